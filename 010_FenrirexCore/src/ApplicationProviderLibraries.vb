@@ -1,0 +1,14 @@
+<Flags()>
+Public Enum ApplicationProviderLibraries
+    None = 0
+    PinGrid = 1
+    PinPhrase = 2
+    PinPass = 4
+    YubiKeyOtp = 8
+    Push = 16
+    Fido = 32
+    ''' <summary>
+    ''' All is its own bit, 256, not the OR of 1 to 32, which is 63.
+    ''' </summary>
+    All = 256
+End Enum

@@ -1,0 +1,8 @@
+Public Enum LicenceProducts
+    ''' <summary>
+    ''' Unknown is 0, the default; licence calls take one product each.
+    ''' </summary>
+    Unknown = 0
+    Psm = 1
+    Mfa = 2
+End Enum

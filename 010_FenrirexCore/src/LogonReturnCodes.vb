@@ -1,0 +1,16 @@
+''' <summary>
+''' Sparse numbers: 3, 4, 6, 9 have no member; AccessChallenge matches RADIUS 11.
+''' </summary>
+Public Enum LogonReturnCodes
+    Succeeded = 0
+    InvalidAccount = 1
+    InvalidPIN = 2
+    AccountExpired = 5
+    AccountBlocked = 7
+    ServiceNotAvailable = 8
+    NumberofRetriesExceeded = 10
+    AccessChallenge = 11
+    RequireMIPChange = 13
+    DatabaseRelatedError = 95       'Very Important
+    AccountRelatedErrors = 111
+End Enum

@@ -1,0 +1,8 @@
+''' <summary>
+''' White is 0, so an unset theme value reads as White.
+''' </summary>
+Public Enum MatrixThemes
+    White = 0
+    Transparent = 1
+    Black = 2
+End Enum

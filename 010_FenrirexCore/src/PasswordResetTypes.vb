@@ -1,0 +1,11 @@
+''' <summary>
+''' This enumeration gives the ability to define to the self service password reset function if a reset link is meant to be send by email or by SMS.
+''' </summary>
+''' <remarks></remarks>
+Public Enum PasswordResetTypes
+    ''' <summary>
+    ''' SMS is 0 and Email is 1 by order.
+    ''' </summary>
+    SMS
+    Email
+End Enum

@@ -1,0 +1,820 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+Partial Class ManageUserWizard
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso components IsNot Nothing Then
+            components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()>
+    Private Sub InitializeComponent()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(ManageUserWizard))
+        Me.cmdCancel = New System.Windows.Forms.Button()
+        Me.cmdNext = New System.Windows.Forms.Button()
+        Me.cmdBack = New System.Windows.Forms.Button()
+        Me.panPage1 = New System.Windows.Forms.Panel()
+        Me.lblPage1Text = New System.Windows.Forms.Label()
+        Me.lblContinue = New System.Windows.Forms.Label()
+        Me.lblWelcome = New System.Windows.Forms.Label()
+        Me.picPage1 = New System.Windows.Forms.PictureBox()
+        Me.gpbLineBottom = New System.Windows.Forms.GroupBox()
+        Me.panPage3 = New System.Windows.Forms.Panel()
+        Me.lblMailAddress = New System.Windows.Forms.Label()
+        Me.txtUPN = New System.Windows.Forms.TextBox()
+        Me.lblUPN = New System.Windows.Forms.Label()
+        Me.txtMobileNumber = New System.Windows.Forms.TextBox()
+        Me.lblMobileNumber = New System.Windows.Forms.Label()
+        Me.lblLastName = New System.Windows.Forms.Label()
+        Me.lblFirstName = New System.Windows.Forms.Label()
+        Me.txtLastName = New System.Windows.Forms.TextBox()
+        Me.txtFirstName = New System.Windows.Forms.TextBox()
+        Me.lblPage3Text = New System.Windows.Forms.Label()
+        Me.rgbAccountOptions = New System.Windows.Forms.GroupBox()
+        Me.chkMobilePrivate = New System.Windows.Forms.CheckBox()
+        Me.chkValidToAlways = New System.Windows.Forms.CheckBox()
+        Me.chkValidFromAlways = New System.Windows.Forms.CheckBox()
+        Me.lblValidFrom = New System.Windows.Forms.Label()
+        Me.lblValidTo = New System.Windows.Forms.Label()
+        Me.dtpValidFrom = New System.Windows.Forms.DateTimePicker()
+        Me.chkAccountDisabled = New System.Windows.Forms.CheckBox()
+        Me.dtpValidTo = New System.Windows.Forms.DateTimePicker()
+        Me.panHeader = New System.Windows.Forms.Panel()
+        Me.picMainMenu = New System.Windows.Forms.PictureBox()
+        Me.lblHeaderText = New System.Windows.Forms.Label()
+        Me.lblHeaderHeading = New System.Windows.Forms.Label()
+        Me.gpbLineTop = New System.Windows.Forms.GroupBox()
+        Me.panPage6 = New System.Windows.Forms.Panel()
+        Me.lblPage6Text = New System.Windows.Forms.Label()
+        Me.chkRandomiseAdPasswordNow = New System.Windows.Forms.CheckBox()
+        Me.chkRandomiseAdPassword = New System.Windows.Forms.CheckBox()
+        Me.panPage5 = New System.Windows.Forms.Panel()
+        Me.lblPage5Text = New System.Windows.Forms.Label()
+        Me.cmdRemoveSelectedADUser = New System.Windows.Forms.Button()
+        Me.clbSelectedADUsers = New System.Windows.Forms.CheckedListBox()
+        Me.cmdAdd = New System.Windows.Forms.Button()
+        Me.panPage10 = New System.Windows.Forms.Panel()
+        Me.lblPage10Text = New System.Windows.Forms.Label()
+        Me.panPage11 = New System.Windows.Forms.Panel()
+        Me.rtbProgress = New System.Windows.Forms.RichTextBox()
+        Me.prbProgress = New System.Windows.Forms.ProgressBar()
+        Me.lblPage11Text = New System.Windows.Forms.Label()
+        Me.panPage2 = New System.Windows.Forms.Panel()
+        Me.lblPage2Text = New System.Windows.Forms.Label()
+        Me.panPage4 = New System.Windows.Forms.Panel()
+        Me.lblPage4Text = New System.Windows.Forms.Label()
+        Me.panPage8 = New System.Windows.Forms.Panel()
+        Me.lblPage8Text = New System.Windows.Forms.Label()
+        Me.panPage9 = New System.Windows.Forms.Panel()
+        Me.lblPage9Text = New System.Windows.Forms.Label()
+        Me.panPage7 = New System.Windows.Forms.Panel()
+        Me.lblPage7Text = New System.Windows.Forms.Label()
+        Me.txtMailAddress = New System.Windows.Forms.TextBox()
+        Me.txtAccountName = New System.Windows.Forms.TextBox()
+        Me.lblAccountName = New System.Windows.Forms.Label()
+        Me.panPage1.SuspendLayout()
+        CType(Me.picPage1, System.ComponentModel.ISupportInitialize).BeginInit()
+        Me.panPage3.SuspendLayout()
+        Me.rgbAccountOptions.SuspendLayout()
+        Me.panHeader.SuspendLayout()
+        CType(Me.picMainMenu, System.ComponentModel.ISupportInitialize).BeginInit()
+        Me.panPage6.SuspendLayout()
+        Me.panPage5.SuspendLayout()
+        Me.panPage10.SuspendLayout()
+        Me.panPage11.SuspendLayout()
+        Me.panPage2.SuspendLayout()
+        Me.panPage4.SuspendLayout()
+        Me.panPage8.SuspendLayout()
+        Me.panPage9.SuspendLayout()
+        Me.panPage7.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'cmdCancel
+        '
+        Me.cmdCancel.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.cmdCancel.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.cmdCancel.Location = New System.Drawing.Point(415, 328)
+        Me.cmdCancel.Name = "cmdCancel"
+        Me.cmdCancel.Size = New System.Drawing.Size(75, 23)
+        Me.cmdCancel.TabIndex = 103
+        Me.cmdCancel.Text = "Cancel"
+        '
+        'cmdNext
+        '
+        Me.cmdNext.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.cmdNext.Location = New System.Drawing.Point(330, 328)
+        Me.cmdNext.Name = "cmdNext"
+        Me.cmdNext.Size = New System.Drawing.Size(75, 23)
+        Me.cmdNext.TabIndex = 101
+        Me.cmdNext.Text = "&Next >"
+        '
+        'cmdBack
+        '
+        Me.cmdBack.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.cmdBack.Location = New System.Drawing.Point(255, 328)
+        Me.cmdBack.Name = "cmdBack"
+        Me.cmdBack.Size = New System.Drawing.Size(75, 23)
+        Me.cmdBack.TabIndex = 100
+        Me.cmdBack.Text = "< &Back"
+        '
+        'panPage1
+        '
+        Me.panPage1.BackColor = System.Drawing.SystemColors.Window
+        Me.panPage1.Controls.Add(Me.lblPage1Text)
+        Me.panPage1.Controls.Add(Me.lblContinue)
+        Me.panPage1.Controls.Add(Me.lblWelcome)
+        Me.panPage1.Controls.Add(Me.picPage1)
+        Me.panPage1.Location = New System.Drawing.Point(0, 0)
+        Me.panPage1.Name = "panPage1"
+        Me.panPage1.Size = New System.Drawing.Size(500, 313)
+        Me.panPage1.TabIndex = 12
+        '
+        'lblPage1Text
+        '
+        Me.lblPage1Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage1Text.Location = New System.Drawing.Point(176, 102)
+        Me.lblPage1Text.Name = "lblPage1Text"
+        Me.lblPage1Text.Size = New System.Drawing.Size(306, 160)
+        Me.lblPage1Text.TabIndex = 3
+        Me.lblPage1Text.Text = "Introduction"
+        '
+        'lblContinue
+        '
+        Me.lblContinue.AutoSize = True
+        Me.lblContinue.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblContinue.Location = New System.Drawing.Point(176, 280)
+        Me.lblContinue.Name = "lblContinue"
+        Me.lblContinue.Size = New System.Drawing.Size(120, 13)
+        Me.lblContinue.TabIndex = 2
+        Me.lblContinue.Text = "To continue, click Next."
+        '
+        'lblWelcome
+        '
+        Me.lblWelcome.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblWelcome.Font = New System.Drawing.Font("Microsoft Sans Serif", 14.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.lblWelcome.Location = New System.Drawing.Point(176, 21)
+        Me.lblWelcome.Name = "lblWelcome"
+        Me.lblWelcome.Size = New System.Drawing.Size(306, 74)
+        Me.lblWelcome.TabIndex = 0
+        Me.lblWelcome.Text = "Welcome to the Wizard"
+        '
+        'picPage1
+        '
+        Me.picPage1.BackColor = System.Drawing.SystemColors.HotTrack
+        Me.picPage1.BackgroundImage = My.Resources.MMC_Wizard_Generic
+        Me.picPage1.ErrorImage = Nothing
+        Me.picPage1.InitialImage = Nothing
+        Me.picPage1.Location = New System.Drawing.Point(0, 0)
+        Me.picPage1.Name = "picPage1"
+        Me.picPage1.Size = New System.Drawing.Size(164, 313)
+        Me.picPage1.TabIndex = 1
+        Me.picPage1.TabStop = False
+        '
+        'gpbLineBottom
+        '
+        Me.gpbLineBottom.BackColor = System.Drawing.SystemColors.Window
+        Me.gpbLineBottom.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.gpbLineBottom.Location = New System.Drawing.Point(0, 311)
+        Me.gpbLineBottom.Name = "gpbLineBottom"
+        Me.gpbLineBottom.Size = New System.Drawing.Size(500, 4)
+        Me.gpbLineBottom.TabIndex = 13
+        Me.gpbLineBottom.TabStop = False
+        '
+        'panPage3
+        '
+        Me.panPage3.BackColor = System.Drawing.SystemColors.Control
+        Me.panPage3.Controls.Add(Me.txtAccountName)
+        Me.panPage3.Controls.Add(Me.lblAccountName)
+        Me.panPage3.Controls.Add(Me.txtMailAddress)
+        Me.panPage3.Controls.Add(Me.lblMailAddress)
+        Me.panPage3.Controls.Add(Me.txtUPN)
+        Me.panPage3.Controls.Add(Me.lblUPN)
+        Me.panPage3.Controls.Add(Me.txtMobileNumber)
+        Me.panPage3.Controls.Add(Me.lblMobileNumber)
+        Me.panPage3.Controls.Add(Me.lblLastName)
+        Me.panPage3.Controls.Add(Me.lblFirstName)
+        Me.panPage3.Controls.Add(Me.txtLastName)
+        Me.panPage3.Controls.Add(Me.txtFirstName)
+        Me.panPage3.Controls.Add(Me.lblPage3Text)
+        Me.panPage3.Location = New System.Drawing.Point(0, 362)
+        Me.panPage3.Name = "panPage3"
+        Me.panPage3.Size = New System.Drawing.Size(500, 253)
+        Me.panPage3.TabIndex = 13
+        '
+        'lblMailAddress
+        '
+        Me.lblMailAddress.AutoSize = True
+        Me.lblMailAddress.Location = New System.Drawing.Point(70, 171)
+        Me.lblMailAddress.Name = "lblMailAddress"
+        Me.lblMailAddress.Size = New System.Drawing.Size(38, 13)
+        Me.lblMailAddress.TabIndex = 25
+        Me.lblMailAddress.Text = "E-mail:"
+        '
+        'txtUPN
+        '
+        Me.txtUPN.Location = New System.Drawing.Point(151, 138)
+        Me.txtUPN.MaxLength = 512
+        Me.txtUPN.Name = "txtUPN"
+        Me.txtUPN.Size = New System.Drawing.Size(276, 20)
+        Me.txtUPN.TabIndex = 18
+        '
+        'lblUPN
+        '
+        Me.lblUPN.AutoSize = True
+        Me.lblUPN.Location = New System.Drawing.Point(70, 141)
+        Me.lblUPN.Name = "lblUPN"
+        Me.lblUPN.Size = New System.Drawing.Size(33, 13)
+        Me.lblUPN.TabIndex = 24
+        Me.lblUPN.Text = "UPN:"
+        '
+        'txtMobileNumber
+        '
+        Me.txtMobileNumber.Location = New System.Drawing.Point(151, 198)
+        Me.txtMobileNumber.MaxLength = 254
+        Me.txtMobileNumber.Name = "txtMobileNumber"
+        Me.txtMobileNumber.Size = New System.Drawing.Size(276, 20)
+        Me.txtMobileNumber.TabIndex = 20
+        '
+        'lblMobileNumber
+        '
+        Me.lblMobileNumber.AutoSize = True
+        Me.lblMobileNumber.Location = New System.Drawing.Point(70, 201)
+        Me.lblMobileNumber.Name = "lblMobileNumber"
+        Me.lblMobileNumber.Size = New System.Drawing.Size(75, 13)
+        Me.lblMobileNumber.TabIndex = 23
+        Me.lblMobileNumber.Text = "Mobile Phone:"
+        '
+        'lblLastName
+        '
+        Me.lblLastName.AutoSize = True
+        Me.lblLastName.Location = New System.Drawing.Point(261, 110)
+        Me.lblLastName.Name = "lblLastName"
+        Me.lblLastName.Size = New System.Drawing.Size(59, 13)
+        Me.lblLastName.TabIndex = 22
+        Me.lblLastName.Text = "Last name:"
+        '
+        'lblFirstName
+        '
+        Me.lblFirstName.AutoSize = True
+        Me.lblFirstName.Location = New System.Drawing.Point(70, 110)
+        Me.lblFirstName.Name = "lblFirstName"
+        Me.lblFirstName.Size = New System.Drawing.Size(58, 13)
+        Me.lblFirstName.TabIndex = 21
+        Me.lblFirstName.Text = "First name:"
+        '
+        'txtLastName
+        '
+        Me.txtLastName.Location = New System.Drawing.Point(321, 108)
+        Me.txtLastName.MaxLength = 254
+        Me.txtLastName.Name = "txtLastName"
+        Me.txtLastName.Size = New System.Drawing.Size(106, 20)
+        Me.txtLastName.TabIndex = 17
+        '
+        'txtFirstName
+        '
+        Me.txtFirstName.Location = New System.Drawing.Point(151, 108)
+        Me.txtFirstName.MaxLength = 254
+        Me.txtFirstName.Name = "txtFirstName"
+        Me.txtFirstName.Size = New System.Drawing.Size(106, 20)
+        Me.txtFirstName.TabIndex = 16
+        '
+        'lblPage3Text
+        '
+        Me.lblPage3Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage3Text.Location = New System.Drawing.Point(27, 20)
+        Me.lblPage3Text.Name = "lblPage3Text"
+        Me.lblPage3Text.Size = New System.Drawing.Size(440, 60)
+        Me.lblPage3Text.TabIndex = 7
+        Me.lblPage3Text.Text = "Page3Text"
+        '
+        'rgbAccountOptions
+        '
+        Me.rgbAccountOptions.Controls.Add(Me.chkMobilePrivate)
+        Me.rgbAccountOptions.Controls.Add(Me.chkValidToAlways)
+        Me.rgbAccountOptions.Controls.Add(Me.chkValidFromAlways)
+        Me.rgbAccountOptions.Controls.Add(Me.lblValidFrom)
+        Me.rgbAccountOptions.Controls.Add(Me.lblValidTo)
+        Me.rgbAccountOptions.Controls.Add(Me.dtpValidFrom)
+        Me.rgbAccountOptions.Controls.Add(Me.chkAccountDisabled)
+        Me.rgbAccountOptions.Controls.Add(Me.dtpValidTo)
+        Me.rgbAccountOptions.Location = New System.Drawing.Point(73, 83)
+        Me.rgbAccountOptions.Name = "rgbAccountOptions"
+        Me.rgbAccountOptions.Size = New System.Drawing.Size(354, 114)
+        Me.rgbAccountOptions.TabIndex = 11
+        Me.rgbAccountOptions.TabStop = False
+        Me.rgbAccountOptions.Text = "Account options"
+        '
+        'chkMobilePrivate
+        '
+        Me.chkMobilePrivate.AutoSize = True
+        Me.chkMobilePrivate.Location = New System.Drawing.Point(208, 25)
+        Me.chkMobilePrivate.Name = "chkMobilePrivate"
+        Me.chkMobilePrivate.Size = New System.Drawing.Size(125, 17)
+        Me.chkMobilePrivate.TabIndex = 16
+        Me.chkMobilePrivate.Text = "Mobile phone private"
+        Me.chkMobilePrivate.UseVisualStyleBackColor = True
+        '
+        'chkValidToAlways
+        '
+        Me.chkValidToAlways.AutoSize = True
+        Me.chkValidToAlways.Location = New System.Drawing.Point(278, 81)
+        Me.chkValidToAlways.Name = "chkValidToAlways"
+        Me.chkValidToAlways.Size = New System.Drawing.Size(59, 17)
+        Me.chkValidToAlways.TabIndex = 15
+        Me.chkValidToAlways.Text = "Always"
+        Me.chkValidToAlways.UseVisualStyleBackColor = True
+        '
+        'chkValidFromAlways
+        '
+        Me.chkValidFromAlways.AutoSize = True
+        Me.chkValidFromAlways.Location = New System.Drawing.Point(278, 54)
+        Me.chkValidFromAlways.Name = "chkValidFromAlways"
+        Me.chkValidFromAlways.Size = New System.Drawing.Size(59, 17)
+        Me.chkValidFromAlways.TabIndex = 13
+        Me.chkValidFromAlways.Text = "Always"
+        Me.chkValidFromAlways.UseVisualStyleBackColor = True
+        '
+        'lblValidFrom
+        '
+        Me.lblValidFrom.AutoSize = True
+        Me.lblValidFrom.Location = New System.Drawing.Point(14, 55)
+        Me.lblValidFrom.Name = "lblValidFrom"
+        Me.lblValidFrom.Size = New System.Drawing.Size(56, 13)
+        Me.lblValidFrom.TabIndex = 17
+        Me.lblValidFrom.Text = "Valid from:"
+        '
+        'lblValidTo
+        '
+        Me.lblValidTo.AutoSize = True
+        Me.lblValidTo.Location = New System.Drawing.Point(14, 81)
+        Me.lblValidTo.Name = "lblValidTo"
+        Me.lblValidTo.Size = New System.Drawing.Size(45, 13)
+        Me.lblValidTo.TabIndex = 19
+        Me.lblValidTo.Text = "Valid to:"
+        '
+        'dtpValidFrom
+        '
+        Me.dtpValidFrom.Location = New System.Drawing.Point(99, 51)
+        Me.dtpValidFrom.Name = "dtpValidFrom"
+        Me.dtpValidFrom.Size = New System.Drawing.Size(164, 20)
+        Me.dtpValidFrom.TabIndex = 12
+        '
+        'chkAccountDisabled
+        '
+        Me.chkAccountDisabled.AutoSize = True
+        Me.chkAccountDisabled.Location = New System.Drawing.Point(17, 25)
+        Me.chkAccountDisabled.Name = "chkAccountDisabled"
+        Me.chkAccountDisabled.Size = New System.Drawing.Size(118, 17)
+        Me.chkAccountDisabled.TabIndex = 11
+        Me.chkAccountDisabled.Text = "Account is disabled"
+        Me.chkAccountDisabled.UseVisualStyleBackColor = True
+        '
+        'dtpValidTo
+        '
+        Me.dtpValidTo.Location = New System.Drawing.Point(99, 77)
+        Me.dtpValidTo.Name = "dtpValidTo"
+        Me.dtpValidTo.Size = New System.Drawing.Size(164, 20)
+        Me.dtpValidTo.TabIndex = 14
+        '
+        'panHeader
+        '
+        Me.panHeader.BackColor = System.Drawing.SystemColors.Window
+        Me.panHeader.Controls.Add(Me.picMainMenu)
+        Me.panHeader.Controls.Add(Me.lblHeaderText)
+        Me.panHeader.Controls.Add(Me.lblHeaderHeading)
+        Me.panHeader.Controls.Add(Me.gpbLineTop)
+        Me.panHeader.Location = New System.Drawing.Point(510, 0)
+        Me.panHeader.Name = "panHeader"
+        Me.panHeader.Size = New System.Drawing.Size(500, 60)
+        Me.panHeader.TabIndex = 14
+        '
+        'picMainMenu
+        '
+        Me.picMainMenu.BackColor = System.Drawing.SystemColors.Window
+        Me.picMainMenu.ErrorImage = Nothing
+        Me.picMainMenu.Image = CType(resources.GetObject("picMainMenu.Image"), System.Drawing.Image)
+        Me.picMainMenu.InitialImage = Nothing
+        Me.picMainMenu.Location = New System.Drawing.Point(446, 6)
+        Me.picMainMenu.Name = "picMainMenu"
+        Me.picMainMenu.Size = New System.Drawing.Size(48, 48)
+        Me.picMainMenu.TabIndex = 19
+        Me.picMainMenu.TabStop = False
+        '
+        'lblHeaderText
+        '
+        Me.lblHeaderText.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblHeaderText.Location = New System.Drawing.Point(40, 26)
+        Me.lblHeaderText.Name = "lblHeaderText"
+        Me.lblHeaderText.Size = New System.Drawing.Size(404, 21)
+        Me.lblHeaderText.TabIndex = 17
+        Me.lblHeaderText.Text = "Header Text"
+        '
+        'lblHeaderHeading
+        '
+        Me.lblHeaderHeading.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblHeaderHeading.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.139131!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.lblHeaderHeading.Location = New System.Drawing.Point(22, 11)
+        Me.lblHeaderHeading.Name = "lblHeaderHeading"
+        Me.lblHeaderHeading.Size = New System.Drawing.Size(422, 16)
+        Me.lblHeaderHeading.TabIndex = 16
+        Me.lblHeaderHeading.Text = "Header Heading"
+        '
+        'gpbLineTop
+        '
+        Me.gpbLineTop.BackColor = System.Drawing.SystemColors.Window
+        Me.gpbLineTop.Location = New System.Drawing.Point(0, 56)
+        Me.gpbLineTop.Name = "gpbLineTop"
+        Me.gpbLineTop.Size = New System.Drawing.Size(500, 4)
+        Me.gpbLineTop.TabIndex = 15
+        Me.gpbLineTop.TabStop = False
+        '
+        'panPage6
+        '
+        Me.panPage6.BackColor = System.Drawing.SystemColors.Control
+        Me.panPage6.Controls.Add(Me.lblPage6Text)
+        Me.panPage6.Location = New System.Drawing.Point(100, 769)
+        Me.panPage6.Name = "panPage6"
+        Me.panPage6.Size = New System.Drawing.Size(500, 253)
+        Me.panPage6.TabIndex = 14
+        '
+        'lblPage6Text
+        '
+        Me.lblPage6Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage6Text.Location = New System.Drawing.Point(27, 20)
+        Me.lblPage6Text.Name = "lblPage6Text"
+        Me.lblPage6Text.Size = New System.Drawing.Size(440, 60)
+        Me.lblPage6Text.TabIndex = 6
+        Me.lblPage6Text.Text = "Page6Text"
+        '
+        'chkRandomiseAdPasswordNow
+        '
+        Me.chkRandomiseAdPasswordNow.AutoSize = True
+        Me.chkRandomiseAdPasswordNow.Location = New System.Drawing.Point(133, 132)
+        Me.chkRandomiseAdPasswordNow.Name = "chkRandomiseAdPasswordNow"
+        Me.chkRandomiseAdPasswordNow.Size = New System.Drawing.Size(153, 17)
+        Me.chkRandomiseAdPasswordNow.TabIndex = 14
+        Me.chkRandomiseAdPasswordNow.Text = "Randomise Password Now"
+        Me.chkRandomiseAdPasswordNow.UseVisualStyleBackColor = True
+        '
+        'chkRandomiseAdPassword
+        '
+        Me.chkRandomiseAdPassword.AutoSize = True
+        Me.chkRandomiseAdPassword.Location = New System.Drawing.Point(133, 102)
+        Me.chkRandomiseAdPassword.Name = "chkRandomiseAdPassword"
+        Me.chkRandomiseAdPassword.Size = New System.Drawing.Size(199, 17)
+        Me.chkRandomiseAdPassword.TabIndex = 13
+        Me.chkRandomiseAdPassword.Text = "Randomise Password every XX days"
+        Me.chkRandomiseAdPassword.UseVisualStyleBackColor = True
+        '
+        'panPage5
+        '
+        Me.panPage5.BackColor = System.Drawing.SystemColors.Control
+        Me.panPage5.Controls.Add(Me.chkRandomiseAdPasswordNow)
+        Me.panPage5.Controls.Add(Me.lblPage5Text)
+        Me.panPage5.Controls.Add(Me.chkRandomiseAdPassword)
+        Me.panPage5.Location = New System.Drawing.Point(41, 795)
+        Me.panPage5.Name = "panPage5"
+        Me.panPage5.Size = New System.Drawing.Size(500, 253)
+        Me.panPage5.TabIndex = 15
+        '
+        'lblPage5Text
+        '
+        Me.lblPage5Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage5Text.Location = New System.Drawing.Point(27, 20)
+        Me.lblPage5Text.Name = "lblPage5Text"
+        Me.lblPage5Text.Size = New System.Drawing.Size(440, 60)
+        Me.lblPage5Text.TabIndex = 7
+        Me.lblPage5Text.Text = "Page5Text"
+        '
+        'cmdRemoveSelectedADUser
+        '
+        Me.cmdRemoveSelectedADUser.Location = New System.Drawing.Point(381, 198)
+        Me.cmdRemoveSelectedADUser.Name = "cmdRemoveSelectedADUser"
+        Me.cmdRemoveSelectedADUser.Size = New System.Drawing.Size(75, 23)
+        Me.cmdRemoveSelectedADUser.TabIndex = 24
+        Me.cmdRemoveSelectedADUser.Text = "Remove"
+        Me.cmdRemoveSelectedADUser.UseVisualStyleBackColor = True
+        '
+        'clbSelectedADUsers
+        '
+        Me.clbSelectedADUsers.FormattingEnabled = True
+        Me.clbSelectedADUsers.Location = New System.Drawing.Point(45, 83)
+        Me.clbSelectedADUsers.Name = "clbSelectedADUsers"
+        Me.clbSelectedADUsers.Size = New System.Drawing.Size(322, 139)
+        Me.clbSelectedADUsers.Sorted = True
+        Me.clbSelectedADUsers.TabIndex = 25
+        '
+        'cmdAdd
+        '
+        Me.cmdAdd.Location = New System.Drawing.Point(381, 169)
+        Me.cmdAdd.Name = "cmdAdd"
+        Me.cmdAdd.Size = New System.Drawing.Size(75, 23)
+        Me.cmdAdd.TabIndex = 8
+        Me.cmdAdd.Text = "Add..."
+        Me.cmdAdd.UseVisualStyleBackColor = True
+        '
+        'panPage10
+        '
+        Me.panPage10.BackColor = System.Drawing.SystemColors.Control
+        Me.panPage10.Controls.Add(Me.lblPage10Text)
+        Me.panPage10.Location = New System.Drawing.Point(426, 625)
+        Me.panPage10.Name = "panPage10"
+        Me.panPage10.Size = New System.Drawing.Size(500, 253)
+        Me.panPage10.TabIndex = 15
+        '
+        'lblPage10Text
+        '
+        Me.lblPage10Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage10Text.Location = New System.Drawing.Point(27, 20)
+        Me.lblPage10Text.Name = "lblPage10Text"
+        Me.lblPage10Text.Size = New System.Drawing.Size(440, 190)
+        Me.lblPage10Text.TabIndex = 6
+        Me.lblPage10Text.Text = "Page10Text"
+        '
+        'panPage11
+        '
+        Me.panPage11.BackColor = System.Drawing.SystemColors.Control
+        Me.panPage11.Controls.Add(Me.rtbProgress)
+        Me.panPage11.Controls.Add(Me.prbProgress)
+        Me.panPage11.Controls.Add(Me.lblPage11Text)
+        Me.panPage11.Location = New System.Drawing.Point(942, 625)
+        Me.panPage11.Name = "panPage11"
+        Me.panPage11.Size = New System.Drawing.Size(500, 253)
+        Me.panPage11.TabIndex = 15
+        '
+        'rtbProgress
+        '
+        Me.rtbProgress.BackColor = System.Drawing.SystemColors.Window
+        Me.rtbProgress.Cursor = System.Windows.Forms.Cursors.Default
+        Me.rtbProgress.DetectUrls = False
+        Me.rtbProgress.Location = New System.Drawing.Point(27, 39)
+        Me.rtbProgress.Name = "rtbProgress"
+        Me.rtbProgress.ReadOnly = True
+        Me.rtbProgress.ScrollBars = System.Windows.Forms.RichTextBoxScrollBars.ForcedVertical
+        Me.rtbProgress.Size = New System.Drawing.Size(446, 161)
+        Me.rtbProgress.TabIndex = 8
+        Me.rtbProgress.Text = ""
+        '
+        'prbProgress
+        '
+        Me.prbProgress.Location = New System.Drawing.Point(27, 214)
+        Me.prbProgress.Maximum = 4
+        Me.prbProgress.Name = "prbProgress"
+        Me.prbProgress.Size = New System.Drawing.Size(446, 23)
+        Me.prbProgress.Step = 1
+        Me.prbProgress.TabIndex = 6
+        '
+        'lblPage11Text
+        '
+        Me.lblPage11Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage11Text.Location = New System.Drawing.Point(27, 20)
+        Me.lblPage11Text.Name = "lblPage11Text"
+        Me.lblPage11Text.Size = New System.Drawing.Size(440, 60)
+        Me.lblPage11Text.TabIndex = 5
+        Me.lblPage11Text.Text = "Page11Text"
+        '
+        'panPage2
+        '
+        Me.panPage2.BackColor = System.Drawing.SystemColors.Control
+        Me.panPage2.Controls.Add(Me.cmdRemoveSelectedADUser)
+        Me.panPage2.Controls.Add(Me.lblPage2Text)
+        Me.panPage2.Controls.Add(Me.cmdAdd)
+        Me.panPage2.Controls.Add(Me.clbSelectedADUsers)
+        Me.panPage2.Location = New System.Drawing.Point(510, 62)
+        Me.panPage2.Name = "panPage2"
+        Me.panPage2.Size = New System.Drawing.Size(500, 253)
+        Me.panPage2.TabIndex = 16
+        '
+        'lblPage2Text
+        '
+        Me.lblPage2Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage2Text.Location = New System.Drawing.Point(27, 20)
+        Me.lblPage2Text.Name = "lblPage2Text"
+        Me.lblPage2Text.Size = New System.Drawing.Size(440, 60)
+        Me.lblPage2Text.TabIndex = 7
+        Me.lblPage2Text.Text = "Page2Text"
+        '
+        'panPage4
+        '
+        Me.panPage4.BackColor = System.Drawing.SystemColors.Control
+        Me.panPage4.Controls.Add(Me.rgbAccountOptions)
+        Me.panPage4.Controls.Add(Me.lblPage4Text)
+        Me.panPage4.Location = New System.Drawing.Point(510, 362)
+        Me.panPage4.Name = "panPage4"
+        Me.panPage4.Size = New System.Drawing.Size(500, 253)
+        Me.panPage4.TabIndex = 17
+        '
+        'lblPage4Text
+        '
+        Me.lblPage4Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage4Text.Location = New System.Drawing.Point(27, 20)
+        Me.lblPage4Text.Name = "lblPage4Text"
+        Me.lblPage4Text.Size = New System.Drawing.Size(440, 60)
+        Me.lblPage4Text.TabIndex = 7
+        Me.lblPage4Text.Text = "Page4Text"
+        '
+        'panPage8
+        '
+        Me.panPage8.BackColor = System.Drawing.SystemColors.Control
+        Me.panPage8.Controls.Add(Me.lblPage8Text)
+        Me.panPage8.Location = New System.Drawing.Point(255, 696)
+        Me.panPage8.Name = "panPage8"
+        Me.panPage8.Size = New System.Drawing.Size(500, 253)
+        Me.panPage8.TabIndex = 39
+        '
+        'lblPage8Text
+        '
+        Me.lblPage8Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage8Text.Location = New System.Drawing.Point(27, 20)
+        Me.lblPage8Text.Name = "lblPage8Text"
+        Me.lblPage8Text.Size = New System.Drawing.Size(440, 60)
+        Me.lblPage8Text.TabIndex = 5
+        Me.lblPage8Text.Text = "Page8Text"
+        '
+        'panPage9
+        '
+        Me.panPage9.BackColor = System.Drawing.SystemColors.Control
+        Me.panPage9.Controls.Add(Me.lblPage9Text)
+        Me.panPage9.Location = New System.Drawing.Point(342, 658)
+        Me.panPage9.Name = "panPage9"
+        Me.panPage9.Size = New System.Drawing.Size(500, 253)
+        Me.panPage9.TabIndex = 104
+        '
+        'lblPage9Text
+        '
+        Me.lblPage9Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage9Text.Location = New System.Drawing.Point(27, 20)
+        Me.lblPage9Text.Name = "lblPage9Text"
+        Me.lblPage9Text.Size = New System.Drawing.Size(440, 60)
+        Me.lblPage9Text.TabIndex = 6
+        Me.lblPage9Text.Text = "Page9Text"
+        '
+        'panPage7
+        '
+        Me.panPage7.BackColor = System.Drawing.SystemColors.Control
+        Me.panPage7.Controls.Add(Me.lblPage7Text)
+        Me.panPage7.Location = New System.Drawing.Point(180, 730)
+        Me.panPage7.Name = "panPage7"
+        Me.panPage7.Size = New System.Drawing.Size(500, 253)
+        Me.panPage7.TabIndex = 105
+        '
+        'lblPage7Text
+        '
+        Me.lblPage7Text.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.lblPage7Text.Location = New System.Drawing.Point(27, 20)
+        Me.lblPage7Text.Name = "lblPage7Text"
+        Me.lblPage7Text.Size = New System.Drawing.Size(440, 60)
+        Me.lblPage7Text.TabIndex = 7
+        Me.lblPage7Text.Text = "Page7Text"
+        '
+        'txtMailAddress
+        '
+        Me.txtMailAddress.Location = New System.Drawing.Point(151, 168)
+        Me.txtMailAddress.MaxLength = 512
+        Me.txtMailAddress.Name = "txtMailAddress"
+        Me.txtMailAddress.Size = New System.Drawing.Size(276, 20)
+        Me.txtMailAddress.TabIndex = 19
+        '
+        'txtAccountName
+        '
+        Me.txtAccountName.Location = New System.Drawing.Point(151, 78)
+        Me.txtAccountName.MaxLength = 254
+        Me.txtAccountName.Name = "txtAccountName"
+        Me.txtAccountName.Size = New System.Drawing.Size(276, 20)
+        Me.txtAccountName.TabIndex = 15
+        '
+        'lblAccountName
+        '
+        Me.lblAccountName.AutoSize = True
+        Me.lblAccountName.Location = New System.Drawing.Point(70, 81)
+        Me.lblAccountName.Name = "lblAccountName"
+        Me.lblAccountName.Size = New System.Drawing.Size(79, 13)
+        Me.lblAccountName.TabIndex = 29
+        Me.lblAccountName.Text = "Account name:"
+        '
+        'ManageUserWizard
+        '
+        Me.AcceptButton = Me.cmdNext
+        Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
+        Me.CancelButton = Me.cmdCancel
+        Me.ClientSize = New System.Drawing.Size(1051, 1060)
+        Me.Controls.Add(Me.panPage5)
+        Me.Controls.Add(Me.panPage3)
+        Me.Controls.Add(Me.panPage6)
+        Me.Controls.Add(Me.panPage7)
+        Me.Controls.Add(Me.panPage8)
+        Me.Controls.Add(Me.panPage9)
+        Me.Controls.Add(Me.panPage10)
+        Me.Controls.Add(Me.panPage2)
+        Me.Controls.Add(Me.panPage4)
+        Me.Controls.Add(Me.panPage11)
+        Me.Controls.Add(Me.panHeader)
+        Me.Controls.Add(Me.panPage1)
+        Me.Controls.Add(Me.cmdBack)
+        Me.Controls.Add(Me.cmdNext)
+        Me.Controls.Add(Me.cmdCancel)
+        Me.Controls.Add(Me.gpbLineBottom)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
+        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.Name = "ManageUserWizard"
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
+        Me.Text = "Wizard"
+        Me.TopMost = True
+        Me.panPage1.ResumeLayout(False)
+        Me.panPage1.PerformLayout()
+        CType(Me.picPage1, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.panPage3.ResumeLayout(False)
+        Me.panPage3.PerformLayout()
+        Me.rgbAccountOptions.ResumeLayout(False)
+        Me.rgbAccountOptions.PerformLayout()
+        Me.panHeader.ResumeLayout(False)
+        CType(Me.picMainMenu, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.panPage6.ResumeLayout(False)
+        Me.panPage5.ResumeLayout(False)
+        Me.panPage5.PerformLayout()
+        Me.panPage10.ResumeLayout(False)
+        Me.panPage11.ResumeLayout(False)
+        Me.panPage2.ResumeLayout(False)
+        Me.panPage4.ResumeLayout(False)
+        Me.panPage8.ResumeLayout(False)
+        Me.panPage9.ResumeLayout(False)
+        Me.panPage7.ResumeLayout(False)
+        Me.ResumeLayout(False)
+
+    End Sub
+
+    Friend WithEvents panPage1 As System.Windows.Forms.Panel
+    Friend WithEvents cmdCancel As System.Windows.Forms.Button
+    Friend WithEvents cmdNext As System.Windows.Forms.Button
+    Friend WithEvents lblWelcome As System.Windows.Forms.Label
+    Friend WithEvents picPage1 As System.Windows.Forms.PictureBox
+    Friend WithEvents cmdBack As System.Windows.Forms.Button
+    Friend WithEvents panHeader As System.Windows.Forms.Panel
+    Friend WithEvents gpbLineBottom As System.Windows.Forms.GroupBox
+    Friend WithEvents gpbLineTop As System.Windows.Forms.GroupBox
+    Friend WithEvents lblHeaderHeading As System.Windows.Forms.Label
+    Friend WithEvents lblHeaderText As System.Windows.Forms.Label
+    Friend WithEvents panPage3 As System.Windows.Forms.Panel
+    Friend WithEvents panPage6 As System.Windows.Forms.Panel
+    Friend WithEvents panPage5 As System.Windows.Forms.Panel
+    Friend WithEvents lblPage1Text As System.Windows.Forms.Label
+    Friend WithEvents lblContinue As System.Windows.Forms.Label
+    Friend WithEvents panPage10 As System.Windows.Forms.Panel
+    Friend WithEvents panPage11 As System.Windows.Forms.Panel
+    Friend WithEvents lblPage11Text As System.Windows.Forms.Label
+    Friend WithEvents lblPage10Text As System.Windows.Forms.Label
+    Friend WithEvents prbProgress As System.Windows.Forms.ProgressBar
+    Friend WithEvents rtbProgress As System.Windows.Forms.RichTextBox
+    Friend WithEvents panPage2 As System.Windows.Forms.Panel
+    Friend WithEvents panPage4 As System.Windows.Forms.Panel
+    Friend WithEvents picMainMenu As System.Windows.Forms.PictureBox
+    Friend WithEvents panPage8 As System.Windows.Forms.Panel
+    Friend WithEvents lblPage8Text As System.Windows.Forms.Label
+    Friend WithEvents panPage9 As System.Windows.Forms.Panel
+    Friend WithEvents lblPage9Text As System.Windows.Forms.Label
+    Friend WithEvents panPage7 As System.Windows.Forms.Panel
+    Friend WithEvents lblPage6Text As System.Windows.Forms.Label
+    Friend WithEvents lblPage3Text As System.Windows.Forms.Label
+    Friend WithEvents lblPage5Text As System.Windows.Forms.Label
+    Friend WithEvents lblPage2Text As System.Windows.Forms.Label
+    Friend WithEvents lblPage4Text As System.Windows.Forms.Label
+    Friend WithEvents cmdAdd As System.Windows.Forms.Button
+    Friend WithEvents cmdRemoveSelectedADUser As System.Windows.Forms.Button
+    Friend WithEvents clbSelectedADUsers As System.Windows.Forms.CheckedListBox
+    Friend WithEvents rgbAccountOptions As System.Windows.Forms.GroupBox
+    Friend WithEvents chkValidToAlways As System.Windows.Forms.CheckBox
+    Friend WithEvents chkValidFromAlways As System.Windows.Forms.CheckBox
+    Friend WithEvents lblValidFrom As System.Windows.Forms.Label
+    Friend WithEvents lblValidTo As System.Windows.Forms.Label
+    Friend WithEvents dtpValidFrom As System.Windows.Forms.DateTimePicker
+    Friend WithEvents chkAccountDisabled As System.Windows.Forms.CheckBox
+    Friend WithEvents dtpValidTo As System.Windows.Forms.DateTimePicker
+    Friend WithEvents chkRandomiseAdPassword As System.Windows.Forms.CheckBox
+    Friend WithEvents chkRandomiseAdPasswordNow As System.Windows.Forms.CheckBox
+    Friend WithEvents chkMobilePrivate As System.Windows.Forms.CheckBox
+    Friend WithEvents lblMailAddress As System.Windows.Forms.Label
+    Friend WithEvents txtUPN As System.Windows.Forms.TextBox
+    Friend WithEvents lblUPN As System.Windows.Forms.Label
+    Friend WithEvents txtMobileNumber As System.Windows.Forms.TextBox
+    Friend WithEvents lblMobileNumber As System.Windows.Forms.Label
+    Friend WithEvents lblLastName As System.Windows.Forms.Label
+    Friend WithEvents lblFirstName As System.Windows.Forms.Label
+    Friend WithEvents txtLastName As System.Windows.Forms.TextBox
+    Friend WithEvents txtFirstName As System.Windows.Forms.TextBox
+    Friend WithEvents txtAccountName As System.Windows.Forms.TextBox
+    Friend WithEvents lblAccountName As System.Windows.Forms.Label
+    Friend WithEvents txtMailAddress As System.Windows.Forms.TextBox
+    Friend WithEvents lblPage7Text As System.Windows.Forms.Label
+End Class

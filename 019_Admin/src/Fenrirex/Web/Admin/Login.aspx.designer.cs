@@ -1,0 +1,10 @@
+namespace Fenrirex.Web.Admin
+{
+    public partial class Login
+    {
+        /// <summary>
+        /// login control.
+        /// </summary>
+        protected global::System.Web.UI.HtmlControls.HtmlForm login;
+    }
+}

@@ -1,0 +1,71 @@
+Imports System.IO
+Imports Fenrirex.Core
+
+ 
+''' <summary>
+''' Handler that always issues a PIN grid token, without reading the "type" query value.
+''' </summary>
+Public Class GetPinGridToken
+    Implements System.Web.IHttpHandler
+
+    Private Const LogfileName As String = "FenrirexGetPinGridToken-{0}.log"  'File name of logfile. {0} will have a full date/timestamp put in when used
+
+    Private Shared _log As Logfile  'Logger 
+
+    Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
+
+        ' The log must exist before the header call. A failed setup leaves _log as Nothing,
+        ' and the next line throws.
+        InitialiseLog()
+        _log.AddHeader1("ProcessRequest")
+
+        ProcessToken.GetPinGridToken(context, _log)
+
+    End Sub
+
+    ''' <summary>
+    ''' Reuse is allowed because the only field is the Shared log.
+    ''' </summary>
+    ReadOnly Property IsReusable() As Boolean Implements System.Web.IHttpHandler.IsReusable
+        Get
+            Return True
+        End Get
+    End Property
+
+    Private Sub InitialiseLog()
+
+        ' Setup errors go to the event log with id 3509 and are swallowed, so the request
+        ' carries on.
+        Try
+
+            'setup an event log
+            If EventLog.SourceExists(Core.EventLogs.FenrirexWebServiceAPI) = False Then EventLog.CreateEventSource(Core.EventLogs.FenrirexWebServiceAPI, "Application")
+
+            ' The log is created once per application domain because _log is Shared across all
+            ' instances.
+            If _log Is Nothing Then
+
+                'Use the singleton class to get the logfile object
+                _log = Singleton.Instance.GetLogfile(LogfileName, False)
+
+                'Some initial trace information
+                _log.AddHeader1("Fenrirex Web Service API")
+
+                _log.AddText("Registry Information:", True)
+                _log.AddText("   LoggingEnabled   : " & _log.Enabled.ToString, True)
+                _log.AddText("   LoggingFolder    : " & _log.LogFilePath, True)
+
+                _log.AddLineBlank()
+                _log.AddLineBlank()
+
+            End If
+
+        Catch ex As Exception
+            'need to deal with this here because normal error handler depends on log file to exist - which it doesnt any more.
+            EventLog.WriteEntry(Core.EventLogs.FenrirexWebServiceAPI, "An unexpected error occurred initialising the log files." & vbCrLf & ex.Message, EventLogEntryType.Error, 3509)
+
+        End Try
+
+    End Sub
+
+End Class
