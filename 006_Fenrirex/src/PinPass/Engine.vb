@@ -1,7 +1,6 @@
 Imports System.Globalization
 Imports System.Security
 Imports System.Security.Cryptography
-Imports System.DirectoryServices.AccountManagement
 Imports System.Text
 Imports Microsoft.VisualBasic
 Namespace PinPass
