@@ -3,4 +3,6 @@
 set -euo pipefail
 cd "$(dirname "$0")/.."
 source tools/env.sh
+tools/servers.sh start
+trap 'tools/servers.sh stop' EXIT
 dotnet test Fenrirex.sln "$@"
