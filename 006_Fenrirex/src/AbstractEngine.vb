@@ -14,6 +14,11 @@ Public MustInherit Class AbstractEngine
         Invalid = 0
         Success = 1
         Unknown = 2
+        ' The names Core reads these results by.
+        InvalidCredentials = 0
+        ValidCredentials = 1
+        Valid = 1
+        DomainIsOffline = 2
         UserNotFound = 525
         NotPermittedToLogonAtThisTime = 530
         NotPermittedToLogonAtThisWorkstation = 531

@@ -18,7 +18,7 @@ Public Class AsymmetricCrypto
     ''' Set by ProcessPrivateKey from Certificate; it can hold only the public key even when the
     ''' certificate has a private key.
     ''' </summary>
-    Private _RSA As RSACng
+    Private _RSA As System.Security.Cryptography.RSA
     Private _Certificate As X509Certificate2
     Private _Loaded As Boolean
     Private _HasPrivateKey As Boolean
@@ -32,7 +32,7 @@ Public Class AsymmetricCrypto
 
 #Region "Properties"
 
-    Public ReadOnly Property RSA As RSACng
+    Public ReadOnly Property RSA As System.Security.Cryptography.RSA
         Get
             Return _RSA
         End Get
@@ -387,20 +387,19 @@ Public Class AsymmetricCrypto
 
     ''' <summary>
     ''' Prefers the private key; any error getting it falls back to the public key, so HasPrivateKey
-    ''' can be True while RSA can only encrypt. A public key that is not RSACng makes the cast below
-    ''' throw.
+    ''' can be True while RSA can only encrypt.
     ''' </summary>
     Public Sub ProcessPrivateKey()
         If Certificate.HasPrivateKey Then
             Try
-                _RSA = CType(Certificate.GetRSAPrivateKey, RSACng)
+                _RSA = Certificate.GetRSAPrivateKey
                 Return
             Catch ex As Exception
                 ' Error loading private key - Keep processing to use public key.
             End Try
         End If
 
-        _RSA = CType(Certificate.GetRSAPublicKey, RSACng)
+        _RSA = Certificate.GetRSAPublicKey
     End Sub
 
     ''' <summary>

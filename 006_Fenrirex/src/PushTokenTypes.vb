@@ -4,4 +4,9 @@ Public Enum PushTokenTypes
     ''' </summary>
     BiometricDisabled = 0
     BiometricEnabled = 1
+    ' The names Core gives the two push seeds: the request-behaviour seed, then the legacy TOTP one.
+    Primary = 0
+    FenriRexPushRequestBehavior = 0
+    Secondary = 1
+    LegacyPushTOTPBehavior = 1
 End Enum

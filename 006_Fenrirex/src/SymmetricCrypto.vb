@@ -432,8 +432,8 @@ Public Class SymmetricCrypto
             Return False
         End If
 
-        If password.Length = 83 Then
-            If password.Substring(0, 11) = "fenrirex-" Then
+        If password.Length = 81 Then
+            If password.Substring(0, 9) = "fenrirex-" Then
                 Return password.Split("-").Length = 10
             Else
                 Return False

@@ -5,4 +5,8 @@ Public Enum TokenRegistrationType
     Manual
     Offline
     [Online]
+    ''' <summary>Registered by pairing with the push service.</summary>
+    Paired
+    ' Core's name for an online registration.
+    Hosted = [Online]
 End Enum

@@ -26,6 +26,7 @@ Public MustInherit Class AbstractConnection
         ''' Users Or Computers gives UsersAndComputers (1 Or 2 = 3). Emails takes the next bit, 4,
         ''' so it can be combined without overlap.
         ''' </summary>
+        None = 0
         Users = 1
         Computers = 2
         UsersAndComputers = 3

@@ -20,7 +20,6 @@ Imports Fenrirex.Directory.Common
 Imports Fenrirex.Directory
 Imports System.Text.RegularExpressions
 Imports System.Security.Cryptography
-Imports Windows.Win32
 
 
 Partial Public Class ActiveDirectoryConnection

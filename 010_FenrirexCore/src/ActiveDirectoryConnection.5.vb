@@ -151,7 +151,7 @@ Partial Public Class ActiveDirectoryConnection
                     user.ValidFrom = Date.Now
                     ' This far-future end date means the account has no expiry.
                     user.ValidTo = New Date(9998, 12, 31)
-                    user.SMSRetryQueue = New List(Of DateTime).ToArray
+                    user.SMSRetryQueue = (New List(Of DateTime)).ToArray
                     user.RandomiseAdPassword = False
                     user.PsmOnly = False
 

@@ -10,8 +10,6 @@ Imports Fenrirex.Common.FenrirexLogger
 Imports System.Security.Principal
 Imports System.Security.AccessControl
 Imports System.Configuration
-Imports WindowsFirewallHelper
-Imports WindowsFirewallHelper.FirewallRules
 Imports System.ServiceProcess
 
 

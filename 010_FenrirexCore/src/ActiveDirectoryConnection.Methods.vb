@@ -635,34 +635,4 @@ Partial Public Class ActiveDirectoryConnection
         End Using
     End Function
 
-    ''' <summary>
-    ''' Escapes a value for use inside an LDAP search filter (RFC 4515)
-    ''' </summary>
-    Private Shared Function EscapeLdapFilterValue(input As String) As String
-        ' Null and empty input come back unchanged. Each special character becomes a backslash
-        ' plus two hex digits, and all other characters pass through. Example: "a*(b)" becomes
-        ' "a\2a\28b\29".
-        If String.IsNullOrEmpty(input) Then Return input
-        Dim sb As New StringBuilder(input.Length)
-        For Each c As Char In input
-            Select Case c
-                ' The backslash itself is escaped so that a backslash in the input is not read
-                ' as the start of an escape.
-                Case "\"c
-                    sb.Append("\5c")
-                Case "*"c
-                    sb.Append("\2a")
-                Case "("c
-                    sb.Append("\28")
-                Case ")"c
-                    sb.Append("\29")
-                Case ChrW(0)
-                    sb.Append("\00")
-                Case Else
-                    sb.Append(c)
-            End Select
-        Next
-        Return sb.ToString()
-    End Function
-
 End Class

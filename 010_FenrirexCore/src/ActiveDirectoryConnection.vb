@@ -2,7 +2,7 @@ Imports System.DirectoryServices
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports System.Xml.Serialization
-Imports Fenrirex.Core.Utilities.ActiveDirectoryTools
+Imports Fenrirex.Core.ActiveDirectoryTools
 Imports Newtonsoft.Json
 
 Partial Public Class ActiveDirectoryConnection

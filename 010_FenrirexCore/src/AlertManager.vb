@@ -64,7 +64,7 @@ Public Class AlertManager
    Private _globalSettings As GlobalSettings
    Private _domainControllerManager As DomainControllerManager
    Private _log As Logfile
-   Private _message As Messages.Message
+   Private _message As Message
    ''' <summary>
    ''' Administrator addresses are cached per instance when first needed. Once assigned, the list is
    ''' never replaced, so later changes to the Administrators role are not seen by this instance.
@@ -82,7 +82,7 @@ Public Class AlertManager
       _globalSettings = Singleton.Instance().GetGlobalSettings()
       _domainControllerManager = Singleton.Instance().GetDomainControllerManager()
       _log = log
-      _message = New Messages.Message()
+      _message = New Message()
    End Sub
 
 #End Region

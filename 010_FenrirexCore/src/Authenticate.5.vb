@@ -209,7 +209,7 @@ Partial Public Class Authenticate
 
             _log.AddText("Getting provisioned YubiKeys.", True, "YubiKeyLogin")
             ' Only enabled devices of the YubikeyHardware type are candidates.
-            yubiKeyPublicIDs.AddRange(authUser.GetEnabledDeviceIds(Fenrirex.Common.DeviceTypes.YubikeyHardware))
+            yubiKeyPublicIDs.AddRange(authUser.GetEnabledDeviceIds(DeviceTypes.YubikeyHardware))
 
             _log.AddText($"yubiKeyPublicIDs count: {yubiKeyPublicIDs.Count}", True, "YubiKeyLogin")
 

@@ -19,12 +19,12 @@ Public Class Common
   Public Const OutlookWebAccessIconUrl As String = "https://download.example/appicons/exchange-owa.png"
 
   Public Shared Function IsLocalAdmin() As Boolean
-    Dim WI As Security.Principal.WindowsIdentity = Nothing
+    Dim WI As System.Security.Principal.WindowsIdentity = Nothing
 
     Try
       ' The identity is disposed in Finally on every path, including the False returns.
-      WI = Security.Principal.WindowsIdentity.GetCurrent()
-      Dim WP As New Security.Principal.WindowsPrincipal(WI)
+      WI = System.Security.Principal.WindowsIdentity.GetCurrent()
+      Dim WP As New System.Security.Principal.WindowsPrincipal(WI)
 
       ' S-1-5-32-544 is the well-known SID of the built-in Administrators group.
       Return WP.Claims.
@@ -624,13 +624,13 @@ Public Class Common
 
   Public Shared Function PathWithSlash(strPath As String) As String
 
-    ' Empty or Nothing input returns Nothing rather than "\".
+    ' Empty or Nothing input returns Nothing rather than a lone separator.
     If Len(strPath) > 0 Then
 
-      If Right(strPath, 1) = "\" Then
+      If Right(strPath, 1) = IO.Path.DirectorySeparatorChar Then
         Return strPath
       Else
-        Return String.Format("{0}\", strPath)
+        Return strPath & IO.Path.DirectorySeparatorChar
       End If
 
     Else
@@ -644,7 +644,7 @@ Public Class Common
     Try
 
       Dim reg As New Registry()
-      ' The result always ends in "\", so callers append file names like "dictionary.txt"
+      ' The result always ends in a separator, so callers append file names like "dictionary.txt"
       ' directly.
       Return PathWithSlash(reg.GetValue("ProgramFolder", RegistryValueKind.String, Nothing).ToString)
 
@@ -704,7 +704,7 @@ Public Class Common
   ''' Produces dd/MM/yyyy, plus " HH:mm:ss" when IncludeTime is set; this is the layout
   ''' GetDateFromString parses back.
   ''' </summary>
-  Public Shared Function GetStringFromDate(datDate As Date, IncludeTime As Boolean) As String
+  Public Shared Function GetStringFromDate(datDate As Date, Optional IncludeTime As Boolean = False) As String
 
     Dim strDateTime As String
 

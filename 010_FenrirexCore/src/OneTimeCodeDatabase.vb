@@ -826,7 +826,7 @@ Public Class OneTimeCodeDatabase
 
     ' Full control for the Administrators group
     Try
-      _ruleFenrirexAdministrators = New ActiveDirectoryAccessRule(securityIdentifierAdministrators, ActiveDirectoryRights.FullControl, AccessControlType.Allow)
+      _ruleFenrirexAdministrators = New ActiveDirectoryAccessRule(securityIdentifierAdministrators, ActiveDirectoryRights.GenericAll, AccessControlType.Allow)
     Catch ex As Exception
       _log.AddText(String.Format("Unable to create {0} ACL.{1}  Error: {2}{3}", DirectoryGroups.Administrators, vbCrLf, ex, vbCrLf), True, "LoadACLs")
       _log.AddLineBlank()
@@ -835,7 +835,7 @@ Public Class OneTimeCodeDatabase
 
     ' Full control for the Servers group
     Try
-      _ruleFenrirexServers = New ActiveDirectoryAccessRule(securityIdentifierServers, ActiveDirectoryRights.FullControl, AccessControlType.Allow)
+      _ruleFenrirexServers = New ActiveDirectoryAccessRule(securityIdentifierServers, ActiveDirectoryRights.GenericAll, AccessControlType.Allow)
     Catch ex As Exception
       _log.AddText(String.Format("Unable to create {0} ACL.{1}  Error: {2}{3}", DirectoryGroups.Servers, vbCrLf, ex, vbCrLf), True, "LoadACLs")
       _log.AddLineBlank()
@@ -849,7 +849,7 @@ Public Class OneTimeCodeDatabase
     Try
       ' Built only for removal in SetDatabaseACL. Full control and read for Authenticated Users
       ' are never granted.
-      _ruleAuthenticatedUsers = New ActiveDirectoryAccessRule(securityIdentifierAuthUsers, ActiveDirectoryRights.FullControl, AccessControlType.Allow)
+      _ruleAuthenticatedUsers = New ActiveDirectoryAccessRule(securityIdentifierAuthUsers, ActiveDirectoryRights.GenericAll, AccessControlType.Allow)
     Catch ex As Exception
       _log.AddText(String.Format("Unable to create Authenticated Users ACL.{0}  Error: {1}{2}", vbCrLf, ex, vbCrLf), True, "LoadACLs")
       _log.AddLineBlank()
@@ -867,7 +867,7 @@ Public Class OneTimeCodeDatabase
     ' Enterprise Admins should have Full Control
     Try
       Dim securityIdentifierEntAdmins As SecurityIdentifier = Singleton.Instance.Connection.GetWellKnownSid(Principal.WellKnownSidType.AccountEnterpriseAdminsSid, "")
-      _ruleEnterpriseAdmins = New ActiveDirectoryAccessRule(securityIdentifierEntAdmins, ActiveDirectoryRights.FullControl, AccessControlType.Allow)
+      _ruleEnterpriseAdmins = New ActiveDirectoryAccessRule(securityIdentifierEntAdmins, ActiveDirectoryRights.GenericAll, AccessControlType.Allow)
     Catch ex As Exception
       _log.AddText(String.Format("Unable to create Enterprise Admins Full Control ACL.{0}  Error: {1}{2}", vbCrLf, ex, vbCrLf), True, "LoadACLs")
       _log.AddLineBlank()

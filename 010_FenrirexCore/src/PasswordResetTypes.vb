@@ -8,4 +8,7 @@ Public Enum PasswordResetTypes
     ''' </summary>
     SMS
     Email
+    ''' <summary>Sent to the alternate e-mail address.</summary>
+    NotifyEmailSingleUse
+    NotifyEmailMultiUse = Email
 End Enum

@@ -137,7 +137,7 @@ Public Class ProcessSettings
             Dim value As String = reg.GetValue("DomainGCs", Microsoft.Win32.RegistryValueKind.String, Nothing).ToString()
             Dim dnsList As New List(Of String)
             Dim dnsStrings = value.Split(","c)
-            For Each str In dnsStrings
+            For Each str As String In dnsStrings
                 ' Entries are trimmed and lowercased before the duplicate check, so "
                 ' GC1.example.com,gc1.example.com,," gives one entry.
                 Dim dns = str.Trim.ToLower
@@ -160,7 +160,7 @@ Public Class ProcessSettings
             Dim value As String = reg.GetValue("DomainDCs", Microsoft.Win32.RegistryValueKind.String, Nothing).ToString()
             Dim dnsList As New List(Of String)
             Dim dnsStrings = value.Split(","c)
-            For Each str In dnsStrings
+            For Each str As String In dnsStrings
                 Dim dns = str.Trim
                 If Not String.IsNullOrEmpty(dns) AndAlso Not dnsList.Contains(dns) Then
                     If Common.IsValidDnsName(dns) Then

@@ -8,4 +8,5 @@ Public Enum RepeatCycle
     Daily
     Weekly
     Monthly
+    None
 End Enum

@@ -501,6 +501,19 @@ Public Class EventLogs
   Public Shared ReadOnly FenrirexIdentityServer As String = "Fenrirex Identity Server"
   Public Shared ReadOnly FenrirexRestApi As String = "Fenrirex Rest Api"
 
+  ''' <summary>The event ids the directory connection writes under FenrirexAD.</summary>
+  Public Class Events
+    Public Enum Use
+      UserCoreDeleted = 1570
+      ADfenrirexGlobalSettingsSaveSuccessful1 = 1571
+      ADfenrirexGlobalsSpecificDCcanNolongerbeFound = 2570
+      UserCoreDeleteFail = 3570
+      ADfenrirexGlobalsUnableToSave = 3571
+      ADfenrirexGlobalSettingsSaveProtectedXMLFail1 = 3572
+      ADfenrirexGlobalSettingsSaveFailedtoSaveProtectedXML = 3573
+    End Enum
+  End Class
+
 End Class
 #End Region
 

@@ -3914,12 +3914,12 @@ Public Class User
         If Not _globalsettings.PasswordVaultEnabled Then
             Throw New ApplicationException("The Server Password Vault Is Not enabled.")
         ElseIf String.IsNullOrEmpty(_globalsettings.FenrirexServerCertificate) Then
-            Fenrirex.Core.EventLog.WriteEntry(EventLogs.FenrirexCore, "Authentication Server Certificate Not found. Unable to decrypt password.", EventLogEntryType.Error, 3764)
+            Fenrirex.EventLog.WriteEntry(EventLogs.FenrirexCore, "Authentication Server Certificate Not found. Unable to decrypt password.", EventLogEntryType.Error, 3764)
             Throw New ApplicationException("Authentication Server Certificate Not found. Unable to decrypt password.")
         ElseIf Not Me.Exists Then
             Throw New ApplicationException("Unable to get Online Vault AD password as the specified user account does Not exist.")
         ElseIf String.IsNullOrEmpty(Me.OnlineVaultAdPassword) Then
-            Fenrirex.Core.EventLog.WriteEntry(EventLogs.FenrirexCore, String.Format("No password Is stored in the Server Password Vault for {0}.", Me), EventLogEntryType.Warning, 2779, Me.AccountSid)
+            Fenrirex.EventLog.WriteEntry(EventLogs.FenrirexCore, String.Format("No password Is stored in the Server Password Vault for {0}.", Me), EventLogEntryType.Warning, 2779, Me.AccountSid)
             Throw New ApplicationException(String.Format("No password Is stored in the Server Password Vault for {0}.", Me))
         End If
 

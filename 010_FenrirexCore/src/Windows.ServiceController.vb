@@ -19,7 +19,7 @@ Public Interface IWindowsServiceCmsEventsChannel
     ''' Only this call takes an account name; removal and enabling identify the device by id and
     ''' type.
     ''' </summary>
-    Sub TokenHardwareAdded(ByVal accountName As String, ByVal deviceId As String, ByVal deviceType As Fenrirex.Core.DeviceTypes, ByVal enabled As Boolean)
-    Sub TokenHardwareRemoved(ByVal deviceId As String, ByVal deviceType As Fenrirex.Core.DeviceTypes)
-    Sub TokenHardwareEnabled(ByVal deviceId As String, ByVal deviceType As Fenrirex.Core.DeviceTypes, ByVal enabled As Boolean)
+    Sub TokenHardwareAdded(ByVal accountName As String, ByVal deviceId As String, ByVal deviceType As Fenrirex.DeviceTypes, ByVal enabled As Boolean)
+    Sub TokenHardwareRemoved(ByVal deviceId As String, ByVal deviceType As Fenrirex.DeviceTypes)
+    Sub TokenHardwareEnabled(ByVal deviceId As String, ByVal deviceType As Fenrirex.DeviceTypes, ByVal enabled As Boolean)
 End Interface

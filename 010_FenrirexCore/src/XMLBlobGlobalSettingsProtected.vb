@@ -1,4 +1,5 @@
 Imports System.Xml
+Imports Fenrirex.Core.Models.Identity
 
 ''' <summary>
 ''' Holds the protected global settings. Setters raise Modified only when the new value differs,
@@ -86,6 +87,55 @@ Public Class XMLBlobGlobalSettingsProtected
     End Property
     Private _psmActivationCode As String
 
+    ' The CMS, application and external sign-in settings are kept as the JSON the blob stores, with
+    ' type names for the derived settings classes; a setter marks the blob Modified only when the
+    ' JSON differs.
+    Private Shared ReadOnly _jsonSettings As New Newtonsoft.Json.JsonSerializerSettings With {.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto}
+    Private _cmsSettings As String
+    Private _applications As String
+    Private _externalSettingsValues As String
+
+    Public Property CmsSettings As CmsSettings
+        Get
+            Return If(_cmsSettings Is Nothing, CmsSettings.Empty, FromJson(Of CmsSettings)(_cmsSettings))
+        End Get
+        Set(value As CmsSettings)
+            SetJson(_cmsSettings, value)
+        End Set
+    End Property
+
+    ''' <summary>An empty list where the blob holds none, as GlobalSettings adds to the list it gets.</summary>
+    Public Property Applications As List(Of ApplicationSettings)
+        Get
+            Return If(FromJson(Of List(Of ApplicationSettings))(_applications), New List(Of ApplicationSettings))
+        End Get
+        Set(value As List(Of ApplicationSettings))
+            SetJson(_applications, value)
+        End Set
+    End Property
+
+    Public Property ExternalSettingsValues As List(Of ExternalSettings)
+        Get
+            Return If(FromJson(Of List(Of ExternalSettings))(_externalSettingsValues), New List(Of ExternalSettings))
+        End Get
+        Set(value As List(Of ExternalSettings))
+            SetJson(_externalSettingsValues, value)
+        End Set
+    End Property
+
+    Private Shared Function FromJson(Of T)(json As String) As T
+        If String.IsNullOrEmpty(json) Then Return Nothing
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of T)(json, _jsonSettings)
+    End Function
+
+    Private Sub SetJson(ByRef field As String, value As Object)
+        Dim json As String = Newtonsoft.Json.JsonConvert.SerializeObject(value, _jsonSettings)
+        If json <> field Then
+            field = json
+            _Modified = True
+        End If
+    End Sub
+
     ''' <summary>
     ''' The full key list is used for decryption, but only the first key is kept for encryption
     ''' on save.
@@ -133,6 +183,9 @@ Public Class XMLBlobGlobalSettingsProtected
 
                     XmlCommon.WriteXMLElement(xwriter, "MfaActivationCode", _mfaActivationCode)
                     XmlCommon.WriteXMLElement(xwriter, "PsmActivationCode", _psmActivationCode)
+                    XmlCommon.WriteXMLElement(xwriter, "CmsSettings", _cmsSettings)
+                    XmlCommon.WriteXMLElement(xwriter, "Applications", _applications)
+                    XmlCommon.WriteXMLElement(xwriter, "ExternalSettingsValues", _externalSettingsValues)
 
                     xwriter.WriteEndElement()
 
@@ -229,6 +282,10 @@ Public Class XMLBlobGlobalSettingsProtected
                 End If
             Catch ex As Exception
             End Try
+
+            _cmsSettings = xmlLoaded.SelectSingleNode("//CmsSettings/node()")?.Value
+            _applications = xmlLoaded.SelectSingleNode("//Applications/node()")?.Value
+            _externalSettingsValues = xmlLoaded.SelectSingleNode("//ExternalSettingsValues/node()")?.Value
 
         End If
     End Sub

@@ -11,6 +11,7 @@ namespace Fenrirex.PasswordSecurity
         public bool? ValidLicence { get; set; }
         public bool? PolicyEnabled { get; set; }
         public bool? PasswordProvided { get; set; }
+        public bool? AccountNameProvided { get; set; }
         public bool? DisallowSpaces { get; set; }
         public bool? DisallowMonthAndDay { get; set; }
         public bool? MaxSequentialKeyboardChars { get; set; }

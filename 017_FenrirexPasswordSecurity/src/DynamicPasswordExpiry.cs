@@ -70,7 +70,7 @@ namespace Fenrirex.PasswordSecurity
 
             if (registryRoot.KeyPathExists)
             {
-                int passwordExpiryMaximumAgeDefault = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeDefault", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryMaximumAgeDefault = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeDefault", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryMaximumAgeDefault > 0)
                 {
                     PasswordExpiryMaximumAgeDefault = passwordExpiryMaximumAgeDefault;
@@ -82,7 +82,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryMaximumAgeDefault: Not Set."), true);
                 }
 
-                int passwordExpiryLengthZone1 = (int)registryRoot.GetValue("PasswordExpiryLengthZone1", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryLengthZone1 = (int)registryRoot.GetValue("PasswordExpiryLengthZone1", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryLengthZone1 > 0)
                 {
                     PasswordExpiryLengthZone[0] = passwordExpiryLengthZone1;
@@ -94,7 +94,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryLengthZone1: Not Set."), true);
                 }
 
-                int passwordExpiryLengthZone2 = (int)registryRoot.GetValue("PasswordExpiryLengthZone2", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryLengthZone2 = (int)registryRoot.GetValue("PasswordExpiryLengthZone2", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryLengthZone2 > 0)
                 {
                     PasswordExpiryLengthZone[1] = passwordExpiryLengthZone2;
@@ -106,7 +106,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryLengthZone2: Not Set."), true);
                 }
 
-                int passwordExpiryLengthZone3 = (int)registryRoot.GetValue("PasswordExpiryLengthZone3", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryLengthZone3 = (int)registryRoot.GetValue("PasswordExpiryLengthZone3", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryLengthZone3 > 0)
                 {
                     PasswordExpiryLengthZone[2] = passwordExpiryLengthZone3;
@@ -118,7 +118,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryLengthZone3: Not Set."), true);
                 }
 
-                int passwordExpiryLengthZone4 = (int)registryRoot.GetValue("PasswordExpiryLengthZone4", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryLengthZone4 = (int)registryRoot.GetValue("PasswordExpiryLengthZone4", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryLengthZone4 > 0)
                 {
                     PasswordExpiryLengthZone[3] = passwordExpiryLengthZone4;
@@ -130,7 +130,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryLengthZone4: Not Set."), true);
                 }
 
-                int passwordExpiryLengthZone5 = (int)registryRoot.GetValue("PasswordExpiryLengthZone5", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryLengthZone5 = (int)registryRoot.GetValue("PasswordExpiryLengthZone5", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryLengthZone5 > 0)
                 {
                     PasswordExpiryLengthZone[4] = passwordExpiryLengthZone5;
@@ -142,7 +142,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryLengthZone5: Not Set."), true);
                 }
 
-                int passwordExpiryMaximumAgeZone1 = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeZone1", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryMaximumAgeZone1 = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeZone1", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryMaximumAgeZone1 > 0)
                 {
                     PasswordExpiryMaximumAgeZone[0] = passwordExpiryMaximumAgeZone1;
@@ -154,7 +154,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryMaximumAgeZone1: Not Set."), true);
                 }
 
-                int passwordExpiryMaximumAgeZone2 = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeZone2", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryMaximumAgeZone2 = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeZone2", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryMaximumAgeZone2 > 0)
                 {
                     PasswordExpiryMaximumAgeZone[1] = passwordExpiryMaximumAgeZone2;
@@ -166,7 +166,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryMaximumAgeZone2: Not Set."), true);
                 }
 
-                int passwordExpiryMaximumAgeZone3 = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeZone3", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryMaximumAgeZone3 = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeZone3", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryMaximumAgeZone3 > 0)
                 {
                     PasswordExpiryMaximumAgeZone[2] = passwordExpiryMaximumAgeZone3;
@@ -178,7 +178,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryMaximumAgeZone3: Not Set."), true);
                 }
 
-                int passwordExpiryMaximumAgeZone4 = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeZone4", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryMaximumAgeZone4 = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeZone4", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryMaximumAgeZone4 > 0)
                 {
                     PasswordExpiryMaximumAgeZone[3] = passwordExpiryMaximumAgeZone4;
@@ -190,7 +190,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryMaximumAgeZone4: Not Set."), true);
                 }
 
-                int passwordExpiryMaximumAgeZone5 = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeZone5", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryMaximumAgeZone5 = (int)registryRoot.GetValue("PasswordExpiryMaximumAgeZone5", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryMaximumAgeZone5 > 0)
                 {
                     PasswordExpiryMaximumAgeZone[4] = passwordExpiryMaximumAgeZone5;
@@ -202,7 +202,7 @@ namespace Fenrirex.PasswordSecurity
                     _log.AddText(string.Format("Policy                 PasswordExpiryMaximumAgeZone5: Not Set."), true);
                 }
 
-                int passwordExpiryNeverExpiresLength = (int)registryRoot.GetValue("PasswordExpiryNeverExpiresLength", Microsoft.Win32.RegistryValueKind.DWord, null);
+                int passwordExpiryNeverExpiresLength = (int)registryRoot.GetValue("PasswordExpiryNeverExpiresLength", Microsoft.Win32.RegistryValueKind.DWord, 0);
                 if (passwordExpiryNeverExpiresLength > 0)
                 {
                     PasswordExpiryNeverExpiresLength = passwordExpiryNeverExpiresLength;

@@ -41,18 +41,18 @@ namespace Fenrirex.PasswordSecurity
             {
                 databasePath = Common.PathWithSlash(databasePath);
 
-                var fullFolderExists = Directory.Exists($"{databasePath}Full\\");
+                var fullFolderExists = Directory.Exists($"{databasePath}Full{Path.DirectorySeparatorChar}");
                 if (fullFolderExists == true)
                 {
-                    _databasePath = $"{databasePath}Full\\";
+                    _databasePath = $"{databasePath}Full{Path.DirectorySeparatorChar}";
                     DatabaseType = OfflineDbType.Full;
                 }
                 else
                 {
-                    var minFolderExists = Directory.Exists($"{databasePath}Min\\");
+                    var minFolderExists = Directory.Exists($"{databasePath}Min{Path.DirectorySeparatorChar}");
                     if (minFolderExists == true)
                     {
-                        _databasePath = $"{databasePath}Min\\";
+                        _databasePath = $"{databasePath}Min{Path.DirectorySeparatorChar}";
                         DatabaseType = OfflineDbType.Min;
                     }
                 }
@@ -70,19 +70,19 @@ namespace Fenrirex.PasswordSecurity
 
             if (type == OfflineDbType.Full)
             {
-                var fullFolderExists = Directory.Exists($"{databasePath}Full\\");
+                var fullFolderExists = Directory.Exists($"{databasePath}Full{Path.DirectorySeparatorChar}");
                 if (fullFolderExists == true)
                 {
-                    _databasePath = $"{databasePath}Full\\";
+                    _databasePath = $"{databasePath}Full{Path.DirectorySeparatorChar}";
                     DatabaseType = OfflineDbType.Full;
                 }
             }
             else if (type == OfflineDbType.Min)
             {
-                var minFolderExists = Directory.Exists($"{databasePath}Min\\");
+                var minFolderExists = Directory.Exists($"{databasePath}Min{Path.DirectorySeparatorChar}");
                 if (minFolderExists == true)
                 {
-                    _databasePath = $"{databasePath}Min\\";
+                    _databasePath = $"{databasePath}Min{Path.DirectorySeparatorChar}";
                     DatabaseType = OfflineDbType.Min;
                 }
             }

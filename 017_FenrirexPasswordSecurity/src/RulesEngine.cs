@@ -913,13 +913,19 @@ namespace Fenrirex.PasswordSecurity
         Shared = 2,
         HashDatabase = 2,
         Remote = 4,
-        BreachAndBlacklist = 3
+        BreachAndBlacklist = 3,
+        // The names the portals pass: every check, as the desktop agent asks with 7.
+        PasswordOrPassphrase = 7,
+        ChangingPassword = 7
     }
 
     public enum LicenceCheckMode
     {
         None = 0,
         Basic = 1,
-        Full = 2
+        Full = 2,
+        // The names the portals and the web service pass: the licence as the server service sees it.
+        Live = 2,
+        ApplyOnline = 2
     }
 }

@@ -403,9 +403,8 @@ Public Class Engine
         Return GetCurrentCounter(DateTime.UtcNow, _epoch, 30)
     End Function
     Public Shared Function GetCurrentCounter(ByVal now As DateTime, ByVal epoch As DateTime, ByVal timeStep As Integer) As Long
-        ' CLng rounds to the nearest whole number, with halves to even, instead of truncating. At
-        ' 30 s, 44 s gives 1 and 46 s gives 2.
-        Return CLng((now - epoch).TotalSeconds / timeStep)
+        ' Whole steps only (RFC 6238), as authenticator apps count them: at 30 s, 59 s is step 1.
+        Return CLng(Math.Floor((now - epoch).TotalSeconds / timeStep))
     End Function
     Private Shared Function GenerateHashedCode(ByVal key As Byte(), ByVal iterationNumber As Long, Optional ByVal digits As Integer = 6) As String
         ' The counter is hashed as 8 bytes, most significant first.

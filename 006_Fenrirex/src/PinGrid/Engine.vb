@@ -96,6 +96,14 @@ Public Class Engine
 	''' <returns>an encoded string containing the CAP</returns>
 	'''<remarks>
 	'''</remarks>
+	Public Shared Function GenerateCAP(ByVal matrixSize As Integer, ByVal message As String, ByVal seed As Byte()) As String
+		Return GenerateCAP(matrixSize, message, seed, New Logfile)
+	End Function
+
+	Public Shared Function GenerateCAP(ByVal matrixSize As Integer, ByVal message As String, ByVal seed As String) As String
+		Return GenerateCAP(matrixSize, message, seed, New Logfile)
+	End Function
+
 	Public Shared Function GenerateCAP(ByVal matrixSize As Integer, ByVal message As String, ByVal seed As Byte(), ByVal log As Logfile) As String
 
 		log.AddHeader1("GenerateCAP")
@@ -1641,6 +1649,10 @@ leave_loop:
 	''' else the current time is used to generate the message</param>
 	''' <param name="log">The log file</param>
 	''' <returns></returns>
+	Public Shared Function GetMessage(ByVal currentTimePeriod As DateTime, ByVal lastLogins As String()) As String
+		Return GetMessage(currentTimePeriod, lastLogins, New Logfile)
+	End Function
+
 	Public Shared Function GetMessage(ByVal currentTimePeriod As DateTime, ByVal lastLogins As String(), ByVal log As Logfile) As String
 		Return GetMessage(GetDateTime(currentTimePeriod, log), lastLogins, log)
 	End Function

@@ -476,6 +476,14 @@ Public Class GridGraphics
         Return rectangleQuadrantCell
     End Function
 
+    Public Function GenerateMatrix(matrixSize As Integer) As Bitmap
+        Return GenerateMatrix(matrixSize, New Logfile)
+    End Function
+
+    Public Function GenerateMatrix(CAP As String) As Bitmap
+        Return GenerateMatrix(CAP, New Logfile)
+    End Function
+
     Public Function GenerateMatrix(matrixSize As Integer, log As Logfile) As Bitmap
 
         log.AddHeader1("GenerateMatrix")

@@ -22,6 +22,13 @@ Public Class MIPComplexity
 
         RestrictQuadrantUsage = 1 << 4
 
+        ' The names Core checks a pattern by.
+        SequentialStraightLine = BlockSequentialStraightLines
+        SinglePlane = BlockSinglePlane
+        Adjacencies = RestrictSequentialLinearAdjacencies
+        MultipleCellUsage = RestrictCellUsageInstances
+        MinNumberofQuadrants = RestrictQuadrantUsage
+
     End Enum
 
 

@@ -436,6 +436,10 @@ Public Class Engine
 
     End Function
 
+    Public Shared Function GetMessage(timeStep As Integer, lastLogins() As String) As String
+        Return GetMessage(timeStep, lastLogins, New Logfile)
+    End Function
+
     Public Shared Function GetMessage(timeStep As Integer, lastLogins() As String, log As Logfile) As String
         Return GetMessage(DateTime.UtcNow, timeStep, lastLogins, Log)
     End Function

@@ -609,6 +609,14 @@ Namespace PinPhrase
         ''' <param name="pincodeLength">Length of the pincode. Set as 0 for a pinless challenge.</param>
         ''' <param name="message">Message used (typically current date in yyyyMMddHHmm)</param>
         ''' <returns>String</returns>
+        Public Shared Function GenerateChallengeMessage(pincodeLength As Integer, message As String, seed As String, questions() As String, answers() As String, spreadAcrossAnswers As Boolean) As String
+            Return GenerateChallengeMessage(pincodeLength, message, seed, questions, answers, spreadAcrossAnswers, New Logfile)
+        End Function
+
+        Public Shared Function GenerateChallengeMessage(pincodeLength As Integer, message As String, seed As Byte(), questions() As String, answers() As String, spreadAcrossAnswers As Boolean) As String
+            Return GenerateChallengeMessage(pincodeLength, message, seed, questions, answers, spreadAcrossAnswers, New Logfile)
+        End Function
+
         Public Shared Function GenerateChallengeMessage(pincodeLength As Integer, message As String, seed As String, questions() As String, answers() As String, spreadAcrossAnswers As Boolean, log As Logfile) As String
 
             Return GenerateChallengeMessage(pincodeLength, message, SeedStringToByteArray(seed, log), questions, answers, spreadAcrossAnswers, log)
@@ -758,6 +766,10 @@ Namespace PinPhrase
         ''' <param name="currentTimePeriod">Current time period </param>
         ''' <param name="lastLogins">Array of the last login time </param>
         ''' <returns>String</returns>
+        Public Shared Function GetMessage(currentTimePeriod As DateTime, lastLogins As String()) As String
+            Return GetMessage(currentTimePeriod, lastLogins, New Logfile)
+        End Function
+
         Public Shared Function GetMessage(currentTimePeriod As DateTime, lastLogins As String(), log As Logfile) As String
             Return GetMessage(GetDateTime(currentTimePeriod, log), lastLogins, log)
         End Function

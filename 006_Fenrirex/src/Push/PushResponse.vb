@@ -7,5 +7,13 @@ Public Enum PushResponse As Integer
     Reject
     RejectNotRequested
     Throttled
+    ''' <summary>A QR code scan the user turned down.</summary>
+    QrCodeRejected
+    ' The names Core reads these responses by.
+    Accepted = Confirm
+    Rejected = Reject
+    UserRejectedPush = Reject
+    Not_Requested = RejectNotRequested
+    AccountLocked = Throttled
 End Enum
 End Namespace

@@ -36,7 +36,7 @@ Namespace Licensing
 		''' </summary>
 		Public LicenceProduct As LicenceProducts
 
-		Private _globalSettings As Settings.GlobalSettings
+		Private _globalSettings As GlobalSettings
 
         ''' <summary>
         ''' Instantiates a new instance of the <see cref="LicenceSettings"></see> class with the given XML data.
@@ -99,10 +99,10 @@ Namespace Licensing
 			' activation code are kept. Any other product writes nothing here but still persists
 			' the settings.
 			Select Case LicenceProduct
-				Case Licensing.LicenceProducts.Psm
+				Case LicenceProducts.Psm
 					_globalSettings.PsmLicenceXML = LicenceXML
 					_globalSettings.PsmActivationCode = ActivationCode
-				Case Licensing.LicenceProducts.Mfa
+				Case LicenceProducts.Mfa
 					_globalSettings.MfaLicenceXML = LicenceXML
 					_globalSettings.MfaActivationCode = ActivationCode
 			End Select

@@ -87,7 +87,7 @@ Namespace Licensing
 
         Public Sub UpdateLicencesUsed()
             Try
-                Dim connection As Connector.ActiveDirectoryConnection = Singleton.Instance().Connection
+                Dim connection As ActiveDirectoryConnection = Singleton.Instance().Connection
 
                 ' The user count only runs when no calculation is flagged as in progress.
                 If IsCalculating = False Then

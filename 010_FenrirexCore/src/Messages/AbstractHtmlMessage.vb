@@ -36,10 +36,10 @@ Namespace Messages
             ' UPN falls back to AccountName so it is never left empty after rendering.
             If String.IsNullOrEmpty(UPN) Then UPN = AccountName
             Dim templateFullPathName As String
-            ' A name containing a backslash is taken as a full path and must exist there. Any
+            ' A name containing a path separator is taken as a full path and must exist there. Any
             ' other name is looked up under the program folder, so the folder value must already
             ' end with a separator.
-            If HtmlTemplateFileName.Contains("\") Then
+            If HtmlTemplateFileName.Contains(Path.DirectorySeparatorChar) Then
                 ''the programmer specified an absolute path for the template
                 If File.Exists(HtmlTemplateFileName) Then
                     templateFullPathName = HtmlTemplateFileName
@@ -50,8 +50,8 @@ Namespace Messages
                 If Not Common.IsValidFilename(HtmlTemplateFileName) Then Throw New ArgumentException($"HtmlTemplateFileName contains illegal file name characters.")
                 ' A copy in the Custom subfolder takes precedence over the one shipped in the
                 ' program folder.
-                If File.Exists($"{_programFolder}Custom\{HtmlTemplateFileName}") Then
-                    templateFullPathName = $"{_programFolder}Custom\{HtmlTemplateFileName}"
+                If File.Exists(Path.Combine(_programFolder, "Custom", HtmlTemplateFileName)) Then
+                    templateFullPathName = Path.Combine(_programFolder, "Custom", HtmlTemplateFileName)
                 ElseIf File.Exists($"{_programFolder}{HtmlTemplateFileName}") Then
                     templateFullPathName = $"{_programFolder}{HtmlTemplateFileName}"
                 Else

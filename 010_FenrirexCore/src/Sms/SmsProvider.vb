@@ -30,7 +30,7 @@ Public Class SmsProvider
     Public ReadOnly Property ErrorMessage As String
     Public ReadOnly Property ProviderName As String
 
-    Private _reg As New Fenrirex.AuthPatch.Registry
+    Private _reg As New Fenrirex.Registry
     Private _flgOmantelMof As Boolean
     Public Sub New()
         Try
