@@ -322,7 +322,7 @@ Partial Public Class ActiveDirectoryConnection
         Try
             ' If IsInRole throws, result keeps its default of False, so a failure reads the same
             ' as "not a member".
-            result = wp.IsInRole(sid)
+            result = iw.HasClaim(System.Security.Claims.ClaimTypes.GroupSid, sid.Value) OrElse wp.IsInRole(sid)
         Catch ex As Exception
             EventLog.WriteEntry(EventLogs.FenrirexAD, "Unable to access the Windows Principal for the role " & CStr(role.ToString) & "." & vbCrLf & CStr(ex.Message), EventLogEntryType.Warning, 2819)
             Log.AddText("Error: " & ex.ToString, True, "IsIdentityInRole")
