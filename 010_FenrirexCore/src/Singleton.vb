@@ -184,8 +184,9 @@ Public Class Singleton
                 _logs = New Dictionary(Of String, Logfile)
 
                 ' Registered once, before the first Logfile, so legacy code-page encodings resolve
-                ' on runtimes that do not include them.
-                System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+                ' on runtimes that do not include them. Mono includes them, and its copy of the
+                ' provider breaks the default encoding lookup there.
+                If Type.GetType("Mono.Runtime") Is Nothing Then System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
             End If
 
             Dim logfile As Logfile = Nothing

@@ -250,7 +250,7 @@ namespace  Fenrirex.ADFS.Agent
                 Load();
             }
 
-            AuthenticationServerManagerPolicy asmp = new AuthenticationServerManagerPolicy();
+            AuthenticationServerManagerPolicy asmp = new AuthenticationServerManagerPolicy(Common.Log);
 
             asmp.FenrirexServerNames = FenrirexServerNames;
             asmp.FenrirexServerPort = FenrirexServerPort;
