@@ -131,7 +131,7 @@ Namespace PinPhrase
                     ' Each code is the minute followed by the sequence number i, padded by
                     ' PadString, and "-0", where "-0" means unused and "-1" used. All codes share
                     ' one minute, so their numeric order equals their sequence order.
-                    pre(i - 1) = defaultToken.Replace("0000", PadString(i.ToString(), 4, "0", False) & "-0")
+                    pre(i - 1) = defaultToken.Substring(0, 12) & PadString(i.ToString(), 4, "0", False) & "-0"
                 Next
                 Return pre
             End If
