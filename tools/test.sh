@@ -1,8 +1,10 @@
 #!/usr/bin/env bash
-# Builds the whole solution and runs every test under Mono, starting first what the tests need.
+# Builds the whole solution and runs every test under Mono, starting first what the tests need:
+# the directory (Samba AD DC) and the outside servers' stand-ins, stopped again at the end.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 source tools/env.sh
+trap 'tools/servers.sh stop; tools/directory.sh stop' EXIT
+tools/directory.sh start
 tools/servers.sh start
-trap 'tools/servers.sh stop' EXIT
 dotnet test Fenrirex.sln "$@"

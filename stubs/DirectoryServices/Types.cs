@@ -1,0 +1,23 @@
+// Stand-in for System.DirectoryServices (see Ldap.cs): the enums and the exception.
+using System.Runtime.InteropServices;
+
+namespace System.DirectoryServices
+{
+    [Flags]
+    public enum AuthenticationTypes { Secure = 1, ServerBind = 512 }
+
+    public enum SearchScope { Base = 0, OneLevel = 1, Subtree = 2 }
+
+    /// <summary>A directory error: ErrorCode is the HRESULT ADSI gives, ExtendedErrorMessage the server's text.</summary>
+    public class DirectoryServicesCOMException : COMException
+    {
+        internal DirectoryServicesCOMException(string message, int hresult, string extendedErrorMessage, Exception inner = null)
+            : base(message, inner)
+        {
+            HResult = hresult;
+            ExtendedErrorMessage = extendedErrorMessage;
+        }
+
+        public string ExtendedErrorMessage { get; }
+    }
+}
