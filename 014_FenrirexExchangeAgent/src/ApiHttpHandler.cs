@@ -193,7 +193,7 @@ namespace Fenrirex.ExchangeAgent
                     await Push.DoStep(context, queryString).ConfigureAwait(false);
                 }
             }
-            catch (Exception ex)
+            catch (Exception ex) when (!(ex is System.Threading.ThreadAbortException)) // Mono's Response.End aborts the request thread here
             {
                 Common.Log.AddText($"Unexpected error in ApiHttpHandler.ProcessRequest. {ex}", true, "ProcessRequestAsync");
                 EventLog.WriteEntry("Fenrirex Exchange Agent", "Unexpected exception occurred in the Fenrirex Exchange Agent responding to an api request. " + ex.Message, EventLogEntryType.Error, 4508);

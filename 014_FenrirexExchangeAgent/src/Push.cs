@@ -195,10 +195,10 @@ namespace Fenrirex.ExchangeAgent
                     }
 
                     var pushResults = pushLogonResult.ParseResult().Split(',');
-                    Compatibility.PushLogonReturnCodes pushLogonReturnCodes = (Compatibility.PushLogonReturnCodes)Enum.Parse(typeof(Compatibility.PushLogonReturnCodes), pushResults[0]);
+                    Core.PushLogonReturnCodes pushLogonReturnCodes = (Core.PushLogonReturnCodes)Enum.Parse(typeof(Core.PushLogonReturnCodes), pushResults[0]);
                     string base64Hash = pushResults[1];
 
-                    if (pushLogonReturnCodes == Compatibility.PushLogonReturnCodes.Success)
+                    if (pushLogonReturnCodes == Core.PushLogonReturnCodes.Accept)
                     {
                         //encode the hash in byte[] format for encryption
                         byte[] flowStepDataBytes = MachineKey.Protect(Encoding.UTF8.GetBytes(base64Hash), "otc");
@@ -303,7 +303,7 @@ namespace Fenrirex.ExchangeAgent
                     var encryptedSessionKey = HttpServerUtility.UrlTokenEncode(MachineKey.Protect(sessionKey, "sessionId"));
                     cookie = new HttpCookie("signal-sessions-" + userAccountGuid)
                     {
-                        SameSite = SameSiteMode.Strict,
+                        Path = "/; SameSite=Strict", // Mono's HttpCookie has no SameSite: the attribute follows the path in the header
                         HttpOnly = true,
                         Expires = DateTime.Now.AddDays(180)
                     };

@@ -823,7 +823,7 @@ Public Class AuthenticationServerManager
           Dim result As New ServerTestResult
           result.Server = "localhost"
           result.Path = ConnectionConstants.ServicesApiFolder
-          result.Version = GetType(Compatibility.Common).Assembly.GetName.Version.ToString
+          result.Version = GetType(AuthenticationServerManager).Assembly.GetName.Version.ToString
           internalServer = result
         Else
           _log.AddText($"Trying to find best valid server using web service", True, "UpdateInternalServerStatusAsync")
