@@ -4,11 +4,12 @@
 # "CN=Fenrirex Authentication Server", added with Mono's certmgr and its private key imported into
 # Mono's machine key store (the key then loads as RSACryptoServiceProvider). Prints its thumbprint,
 # which the directory set-up keeps in the global settings, and writes it to
-# $FENRIREX_RUN/server-certificate.thumbprint.
+# $FENRIREX_RUN/server-certificate.thumbprint. With a subject as its argument it makes that
+# certificate instead (e.g. an agent's "Windows Desktop Agent Cert") and writes no thumbprint file.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 source tools/env.sh
-subject="Fenrirex Authentication Server"
+subject="${1:-Fenrirex Authentication Server}"
 
 find_thumbprint() {   # the first certificate of that subject in LocalMachine\My whose private key loads
   local x509=System.Security.Cryptography.X509Certificates
@@ -33,5 +34,5 @@ if [ -z "$thumbprint" ]; then
   [ -n "$thumbprint" ] || { echo "certificate.sh: the certificate's private key does not load from Mono's store" >&2; exit 1; }
 fi
 mkdir -p "$FENRIREX_RUN"
-echo "$thumbprint" >"$FENRIREX_RUN/server-certificate.thumbprint"
+[ $# -gt 0 ] || echo "$thumbprint" >"$FENRIREX_RUN/server-certificate.thumbprint"
 echo "$thumbprint"

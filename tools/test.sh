@@ -7,4 +7,5 @@ source tools/env.sh
 trap 'tools/servers.sh stop; tools/directory.sh stop' EXIT
 tools/directory.sh start
 tools/servers.sh start
-dotnet test Fenrirex.sln "$@"
+# One test project at a time: several start the same servers, pipes and directory entries.
+dotnet test Fenrirex.sln -m:1 "$@"

@@ -194,7 +194,7 @@ Partial Public NotInheritable Class Authenticate
             Try
                 ' The "" default turns a missing value into an empty string. The check below then
                 ' returns the name unchanged, and the next call reads the registry again.
-                _mspUniqueIdData = New Fenrirex.Registry(policy.MspUniqueIdKeyName).GetValue(policy.MspUniqueIdKeyValue, Fenrirex.RegistryValueKind.String, "").ToString
+                _mspUniqueIdData = New Fenrirex.Registry(policy.MspUniqueIdKeyName).GetValue(policy.MspUniqueIdKeyValue, Microsoft.Win32.RegistryValueKind.String, "").ToString
             Catch ex As Exception
                 Log.AddText($"Error reading registry value from ""{policy.MspUniqueIdKeyName}"" with value ""{policy.MspUniqueIdKeyValue}"". Returning {accountAndDomainName}. {ex}", True, "CheckModifyForMspUniqueId")
                 Return accountAndDomainName

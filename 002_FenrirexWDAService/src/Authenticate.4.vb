@@ -6,7 +6,7 @@ Partial Public NotInheritable Class Authenticate
     ''' Posts the account name and passcode to AuthenticateUser and returns the parsed logon code
     ''' with the server status.
     ''' </summary>
-    Public Shared Async Function AuthenticateUserOnlineAsync(accountName As String, passcode As String) As Task(Of (Core.LogonReturnCodes, Core.AuthenticationServerStatus))
+    Public Shared Async Function AuthenticateUserOnlineAsync(accountName As String, passcode As String) As Task(Of (Code As Core.LogonReturnCodes, Status As Core.AuthenticationServerStatus))
 
         Service.Log.AddHeader2("AuthenticateUserOnlineAsync")
         Service.Log.AddText("                         accountName: " & accountName, True, "AuthenticateUserOnlineAsync")
@@ -31,7 +31,7 @@ Partial Public NotInheritable Class Authenticate
 
         If serverResponse.Success Then
             ' the return value is a single value, not a json document
-            returnCode = Common.GetReturnCode(serverResponse.ParseResult)
+            returnCode = Directory.Common.GetReturnCode(serverResponse.ParseResult)
             Service.Log.AddText(String.Format("returnCode: {0}", returnCode), True, "AuthenticateUserOnlineAsync")
 
 
@@ -74,7 +74,7 @@ Partial Public NotInheritable Class Authenticate
 
         ' the return value is a single value, not a json document
         If serverResponse.Success Then
-            returnCode = Common.GetReturnCode(serverResponse.ParseResult)
+            returnCode = Directory.Common.GetReturnCode(serverResponse.ParseResult)
             Service.Log.AddText(String.Format("returnCode: {0}", returnCode), True, "AuthenticateUserEmergencyAccessAsync")
 
             Return (returnCode, Await manager.GetStatusAsync)

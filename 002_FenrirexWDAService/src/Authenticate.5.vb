@@ -1,6 +1,7 @@
 Imports Fenrirex
 Imports Fenrirex.Core
 Imports Fenrirex.WDA.Directory
+Imports Singleton = Fenrirex.WDA.Directory.Singleton
 
 Partial Public NotInheritable Class Authenticate
 

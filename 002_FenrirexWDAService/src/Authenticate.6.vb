@@ -212,7 +212,7 @@ Partial Public NotInheritable Class Authenticate
     ''' <summary>
     ''' The return code starts as CommunicationError and is replaced only by a successful reply.
     ''' </summary>
-    Public Shared Async Function SendRealTimeTokenOnlineAsync(accountName As String) As Task(Of (returnCode As LogonReturnCodes, authenticationServerStatus As AuthenticationServerStatus))
+    Public Shared Async Function SendRealTimeTokenOnlineAsync(accountName As String) As Task(Of (Code As LogonReturnCodes, Status As AuthenticationServerStatus))
 
         Dim returnCode As LogonReturnCodes
 

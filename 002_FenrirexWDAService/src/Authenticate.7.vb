@@ -1,6 +1,7 @@
 Imports System.Web
 Imports Fenrirex.Core
 Imports Fenrirex.WDA.Directory
+Imports Singleton = Fenrirex.WDA.Directory.Singleton
 Imports Fenrirex.WDA.Directory.Common
 
 

@@ -142,7 +142,7 @@ Partial Public NotInheritable Class Authenticate
     ''' <param name="remoteSeed">Represents the seed value stored on the device.</param>
     ''' <returns>Primitive Type: ComplexityCheckReturnCodes - The return code from the authentication server.</returns>
     Public Shared Async Function AddTokenHardware(accountAndDomainName As String, enabled As Boolean, tokenType As DeviceTypes, tokenId As String,
-                                                  remoteSeed As String) As Task(Of (returnCode As ComplexityCheckReturnCodes, serverStatus As AuthenticationServerStatus))
+                                                  remoteSeed As String) As Task(Of (Complexity As ComplexityCheckReturnCodes, Status As AuthenticationServerStatus))
 
         Log.AddHeader2("AddTokenHardware")
         Log.AddText($"                accountAndDomainName: {accountAndDomainName}")

@@ -1,6 +1,7 @@
 Imports Fenrirex.Core
 Imports Fenrirex.Core.Models.Fido2
 Imports Fenrirex.WDA.Directory
+Imports Singleton = Fenrirex.WDA.Directory.Singleton
 
 Partial Public NotInheritable Class Authenticate
 
@@ -11,7 +12,7 @@ Partial Public NotInheritable Class Authenticate
     ''' the call; a missing password, a server rejection and an exception all give
     ''' PasswordResetCodeInvalid.
     ''' </summary>
-    Public Shared Async Function RemoveTokenHardware(ByVal accountAndDomainName As String, ByVal tokenId As String) As Task(Of (ComplexityCheckReturnCodes, AuthenticationServerStatus))
+    Public Shared Async Function RemoveTokenHardware(ByVal accountAndDomainName As String, ByVal tokenId As String) As Task(Of (Complexity As ComplexityCheckReturnCodes, Status As AuthenticationServerStatus))
 
         ' log the parameters
         Log.AddHeader2("RemoveTokenHardware")

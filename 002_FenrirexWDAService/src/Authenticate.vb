@@ -1,6 +1,7 @@
 Imports Fenrirex.WDA
 Imports Fenrirex.Core
 Imports Fenrirex.WDA.Directory
+Imports Singleton = Fenrirex.WDA.Directory.Singleton
 Imports ServiceWire
 
 Partial Public NotInheritable Class Authenticate

@@ -1,5 +1,6 @@
 Imports Fenrirex.Core
 Imports Fenrirex.WDA.Directory
+Imports Singleton = Fenrirex.WDA.Directory.Singleton
 
 Public Partial Class DesktopLoginAgentChannel
     Implements IFenrirexWinDLA

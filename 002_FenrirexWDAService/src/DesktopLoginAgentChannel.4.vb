@@ -288,7 +288,7 @@ Partial Public Class DesktopLoginAgentChannel
         End If
 
         Log.AddText("WorkstationOnLan is false or DisableWDAOnLAN is false. Turning Fenrirex DLA on.", True, "DetermineDisplayFields")
-        returnValue += DisplayFields.DlaEnabled
+        returnValue += DisplayFields.OTC
 
         Log.AddText($"GPO DevicelessOtpAuthProvider: {gpoPolicy.DevicelessOtpAuthProvider}", True, "DetermineDisplayFields")
         If gpoPolicy.DevicelessOtpAuthProvider > 0 Then
@@ -299,7 +299,7 @@ Partial Public Class DesktopLoginAgentChannel
                 Log.AddText("DisableOfflineDevicelessOtpAuth is true and Workstation is offline. Disable Device-less OTP authentication link.", True, "DetermineDisplayFields")
             Else
                 Log.AddText("Enable Device-less OTP authentication link.", True, "DetermineDisplayFields")
-                returnValue += DisplayFields.DevicelessOtp
+                returnValue += DisplayFields.DevicelessOtpLink
             End If
         End If
 
@@ -307,7 +307,7 @@ Partial Public Class DesktopLoginAgentChannel
         ' the default when the status was never fetched.
         If gpoPolicy.EnableSendMeAToken AndAlso currentStatus <> AuthenticationServerStatus.Offline Then
             Log.AddText("Enable Send me a Token Link", True, "DetermineDisplayFields")
-            returnValue += DisplayFields.SendMeAToken
+            returnValue += DisplayFields.SendMeATokenLink
         End If
 
         Log.AddText($"GPO EnableAdPasswordless: {gpoPolicy.EnableAdPasswordless}", True, "DetermineDisplayFields")
@@ -380,7 +380,7 @@ Partial Public Class DesktopLoginAgentChannel
         ' When offline, only the passcode/PIN option is returned. The server version and user
         ' settings are not consulted.
         If currentStatus = AuthenticationServerStatus.Offline Then
-            returnValue += FormDisplayFields.PassCodePin
+            returnValue += FormDisplayFields.Offline
             Log.AddText($"Status is offline. Returning: {returnValue}", True, "DetermineFormDisplayFields")
             Return returnValue
         End If
@@ -416,7 +416,7 @@ Partial Public Class DesktopLoginAgentChannel
         ' PIN change depends only on a cloud connection point being configured, not on
         ' SspAllowTokenDeviceChange.
         If Not String.IsNullOrEmpty(globalSettings.CloudConnectionPoint) Then
-            returnValue += FormDisplayFields.PinChange
+            returnValue += FormDisplayFields.OnlinePairing
         End If
 
         Log.AddText("Loading DLA user", True, "DetermineFormDisplayFields")
@@ -424,16 +424,16 @@ Partial Public Class DesktopLoginAgentChannel
         dlaUser.Load()
         Log.AddText($"User {dlaUser} loaded", True, "DetermineFormDisplayFields")
 
-        If dlaUser.PinGridEnabled Then returnValue += FormDisplayFields.PinGrid
+        If dlaUser.PinGridEnabled Then returnValue += FormDisplayFields.SetPattern
 
         ' PIN+Pass gets its own button only when its PIN is not the AD password. The YubiKey OTP
         ' check below uses the same rule.
         If dlaUser.PinPassEnabled AndAlso Not dlaUser.PinPassPinIsAdPassword Then
-            returnValue += FormDisplayFields.PinPass
+            returnValue += FormDisplayFields.SetOtcPin
         End If ' PIN+Pass is enabled
 
         If dlaUser.YubiKeyOtpEnabled AndAlso Not dlaUser.YubiKeyOtpPinIsAdPassword Then
-            returnValue += FormDisplayFields.YubikeyOtp
+            returnValue += FormDisplayFields.SetYubiKeyOtpPin
         End If ' Yubikey OTP+PIN+Pass is enabled
 
         Log.AddText($"DetermineFormDisplayFields complete. Return value: {returnValue}", True, "DetermineFormDisplayFields")

@@ -5,6 +5,7 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading.Channels
 Imports Fenrirex.Core
 Imports Fenrirex.WDA.Directory
+Imports Singleton = Fenrirex.WDA.Directory.Singleton
 Imports ServiceWire
 Imports Yubico.YubiKey
 
@@ -28,7 +29,7 @@ Partial Public Class DesktopLoginAgentChannel
         If String.IsNullOrEmpty(accountAndDomainName) Then
             Log.AddText("No accountName specified. Return AccountRelatedErrors.", True, "ValidateUserAdPasswordless")
             Log.AddLineBlank()
-            Return Common.FormatReturnString(LogonReturnCodes.AccountRelatedErrors, "")
+            Return Directory.Common.FormatReturnString(LogonReturnCodes.AccountRelatedErrors, "")
         End If
 
         ' The account name is rewritten before the local SAM check and every lookup. Later steps
@@ -40,7 +41,7 @@ Partial Public Class DesktopLoginAgentChannel
         If Authenticate.IsValidLocalSAMAccount(accountAndDomainName) Then
             Log.AddText("We have a successful local SAM Account logon. Return Succeeded.", True, "ValidateUserAdPasswordless")
             Log.AddLineBlank()
-            Return Common.FormatReturnString(LogonReturnCodes.Succeeded, "")
+            Return Directory.Common.FormatReturnString(LogonReturnCodes.Succeeded, "")
         End If
 
         ' Get shared GPO settings.
@@ -53,7 +54,7 @@ Partial Public Class DesktopLoginAgentChannel
         If String.IsNullOrEmpty(passcode) And Not gpoSettings.AllowUsernameAndPasswordNonOTP Then
             Log.AddText("No passcode specified. Return InvalidPIN.", True, "ValidateUserAdPasswordless")
             Log.AddLineBlank()
-            Return Common.FormatReturnString(LogonReturnCodes.InvalidPIN, "")
+            Return Directory.Common.FormatReturnString(LogonReturnCodes.InvalidPIN, "")
         End If
 
         ' This is a challenge response.
@@ -75,7 +76,7 @@ Partial Public Class DesktopLoginAgentChannel
         Try
             If String.IsNullOrEmpty(msp.FenrirexServerTrustedRootCertificate) Then
                 Log.AddText("Fenrirex Server Trusted Root Certificate NOT specified", True, "ValidateUserAdPasswordless")
-                Common.LoadCertFromFriendlyName(asymCrypt)
+                Directory.Common.LoadCertFromFriendlyName(asymCrypt)
             Else
                 Log.AddText("Fenrirex Server Trusted Root Certificate IS specified", True, "ValidateUserAdPasswordless")
                 asymCrypt.FromBase64RootCertChain(msp.FenrirexServerTrustedRootCertificate)
@@ -87,13 +88,13 @@ Partial Public Class DesktopLoginAgentChannel
             If String.IsNullOrEmpty(base64Cert) Then
                 Log.AddText("Base64 certificate not available. Returning DatabaseRelatedError.", True, "ValidateUserAdPasswordless")
                 Log.AddLineBlank()
-                Return Common.FormatReturnString(LogonReturnCodes.DatabaseRelatedError, "")
+                Return Directory.Common.FormatReturnString(LogonReturnCodes.DatabaseRelatedError, "")
             End If
         Catch ex As Exception
             Log.AddText(String.Format("Error: {0}", ex.Message), True, "ValidateUserAdPasswordless")
             Log.AddText("Error loading certificate. Returning DatabaseRelatedError.", True, "ValidateUserAdPasswordless")
             Log.AddLineBlank()
-            Return Common.FormatReturnString(LogonReturnCodes.DatabaseRelatedError, "")
+            Return Directory.Common.FormatReturnString(LogonReturnCodes.DatabaseRelatedError, "")
         End Try
 
         ' Load user.
@@ -125,7 +126,7 @@ Partial Public Class DesktopLoginAgentChannel
                         Log.AddText($"User {dlaUser} loaded", True, "ValidateUserAdPasswordless")
                     Catch ex As Exception
                         Log.AddText($"Unexpected error occurred loading user. {ex}", True, "ValidateUserAdPasswordless")
-                        Return Common.FormatReturnString(LogonReturnCodes.AccountRelatedErrors, "")
+                        Return Directory.Common.FormatReturnString(LogonReturnCodes.AccountRelatedErrors, "")
                     End Try
 
                     ' Use local system to authenticate user.
@@ -181,7 +182,7 @@ Partial Public Class DesktopLoginAgentChannel
 
                 Log.AddText($"authenticateUserAdPasswordlessResponse: {jsonResponse}", True, "ValidateUserAdPasswordless")
                 Log.AddText("Calling GetReturnCode", True, "ValidateUserAdPasswordless")
-                retCode = Common.GetReturnCode(jsonResponse)
+                retCode = Directory.Common.GetReturnCode(jsonResponse)
                 Log.AddText($"retCode: {retCode}", True, "ValidateUserAdPasswordless")
                 Log.AddText($"status: {currentStatus}", True, "ValidateUserAdPasswordless")
 
@@ -316,7 +317,7 @@ Partial Public Class DesktopLoginAgentChannel
 
         Log.AddText($"Returning ValidateUserAdPasswordless: {retCode}, {Logfile.FormatPassword(plainTextPassword, "Windows Desktop Agent")}", True, "ValidateUserAdPasswordless")
         Log.AddLineBlank()
-        Return Common.FormatReturnString(retCode, plainTextPassword)
+        Return Directory.Common.FormatReturnString(retCode, plainTextPassword)
     End Function
 
     ''' <summary>

@@ -267,10 +267,10 @@ Partial Public Class DesktopLoginAgentChannel
         Dim currentStatus As AuthenticationServerStatus = Directory.Singleton.Instance.GetAuthenticationServerStatus
         Log.AddText($"{NameOf(currentStatus)}: {currentStatus}", True, "DeterminePasswordLogonDisplayFields")
 
-        ' When offline, ShowWorkstationOffline is returned alone, and no user, expiry or reset
+        ' When offline, Offline is returned alone, and no user, expiry or reset
         ' flags are computed.
         If currentStatus = AuthenticationServerStatus.Offline Then
-            retVal += PasswordLogonDisplayFields.ShowWorkstationOffline
+            retVal += PasswordLogonDisplayFields.Offline
             Log.AddText($"Status is offline. Returning: {retVal}", True, "DeterminePasswordLogonDisplayFields")
             Return retVal
         End If

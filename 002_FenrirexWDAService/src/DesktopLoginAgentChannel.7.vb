@@ -1,5 +1,6 @@
 Imports Fenrirex.Core
 Imports Fenrirex.WDA.Directory
+Imports Singleton = Fenrirex.WDA.Directory.Singleton
 
 Partial Public Class DesktopLoginAgentChannel
     Implements IFenrirexWinDLA
@@ -140,7 +141,7 @@ Partial Public Class DesktopLoginAgentChannel
 
         If sharedGPOSettings.EnableAdPasswordless Then
 
-            Dim vaultCertExists As Boolean = Common.OfflineVaultCertExists()
+            Dim vaultCertExists As Boolean = Directory.Common.OfflineVaultCertExists()
 
             Log.AddText(String.Format("OfflineVaultCertExists: {0}", vaultCertExists), True)
 
@@ -354,7 +355,7 @@ Partial Public Class DesktopLoginAgentChannel
         ' the user either has a stored password or is the unnamed "Other user" tile.
         If sharedGPOSettings.EnableAdPasswordless Then
 
-            Dim vaultCertExists As Boolean = Common.OfflineVaultCertExists()
+            Dim vaultCertExists As Boolean = Directory.Common.OfflineVaultCertExists()
 
             Log.AddText(String.Format("OfflineVaultCertExists: {0}", vaultCertExists), True)
 
@@ -552,7 +553,7 @@ Partial Public Class DesktopLoginAgentChannel
             ' Item2 (the server status) is only logged. Only a non-null Item1 replaces the default
             ' parameters.
             If keyPairAndStatus.Item1 IsNot Nothing Then
-                pkp = Common.GetPairKeyParameters(keyPairAndStatus.Item1)
+                pkp = Directory.Common.GetPairKeyParameters(keyPairAndStatus.Item1)
             End If
         Catch ex As Exception
             Log.AddText($"An unexpected error occurred in GetPairKeyParameters. Returning null. {ex}.", True)
@@ -610,4 +611,15 @@ Partial Public Class DesktopLoginAgentChannel
         Log.AddLineBlank()
         Return Nothing
     End Function
+
+    ''' <summary>
+    ''' Runs in the background when the DisableWDAOnLAN policy turns the agent's MFA off for a
+    ''' workstation on the LAN: records that the logon tiles were told to ask for the AD password
+    ''' only.
+    ''' </summary>
+    Private Sub DisableMfaOnLan()
+        Log.AddHeader2("DisableMfaOnLan")
+        Log.AddText("DisableWDAOnLAN: MFA is off while the workstation is on the LAN.", True, "DisableMfaOnLan")
+        EventLog.WriteEntry("Fenrirex Windows Desktop Agent", "The workstation is on the LAN and the DisableWDAOnLAN policy is set. Multi-factor authentication is turned off; logons use the AD password only.", EventLogEntryType.Information, 1570)
+    End Sub
 End Class

@@ -4,6 +4,7 @@ Imports Fenrirex.Common
 Imports Fenrirex.Common.Enums
 Imports Fenrirex.Core
 Imports Fenrirex.WDA.Directory
+Imports Singleton = Fenrirex.WDA.Directory.Singleton
 Imports System.Drawing
 Imports Fenrirex.WDA.Service.Languages
 
@@ -545,6 +546,16 @@ Partial Public Class DesktopLoginAgentChannel
         ChangePassword = 3
         CredUi = 4
         Plap = 5
+    End Enum
+
+    ''' <summary>
+    ''' What SaveVaultAdPassword answers: the numbers of the same outcomes in LogonReturnCodes, which
+    ''' the client's own fallback (InvalidAccount, 1) shares.
+    ''' </summary>
+    Private Enum AuthenticationResponse
+        Succeeded = LogonReturnCodes.Succeeded
+        FailInvalidAccount = LogonReturnCodes.InvalidAccount
+        FailServerUnavailable = LogonReturnCodes.ServiceNotAvailable
     End Enum
 
 End Class

@@ -3,6 +3,7 @@ Imports System.Runtime.CompilerServices
 Imports System.Security.Principal
 Imports Fenrirex.Core
 Imports Fenrirex.WDA.Directory
+Imports Singleton = Fenrirex.WDA.Directory.Singleton
 Imports Yubico.YubiKey
 Imports Yubico.YubiKey.Piv
 Imports System.Security.Cryptography

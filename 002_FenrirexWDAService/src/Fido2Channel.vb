@@ -162,7 +162,7 @@ Public NotInheritable Class Fido2Channel
             Dim globalSettings As DLAGlobalSettings = Singleton.Instance().GetGlobalSettings()
 
             Dim authorityUri As Uri = New System.Uri(globalSettings.IdentityServerSettings.OidcAuthority)
-            Dim relyingPartyId As String = RelyingPartyFromUri(authorityUri)
+            Dim relyingPartyId As String = Common.RelyingPartyFromUri(authorityUri)
             Dim rp As Yubico.YubiKey.Fido2.RelyingParty = New Yubico.YubiKey.Fido2.RelyingParty(relyingPartyId) With {.Name = "MyID Authentication Server"}
 
             Dim currentUser As DLAUser = New DLAUser(accountName)
@@ -176,7 +176,7 @@ Public NotInheritable Class Fido2Channel
 
             Dim pub As Byte() = {}
 
-            Dim collectedClientData As New ClientDataCollection(ClientDataType.Create, OriginFromUri(authorityUri))
+            Dim collectedClientData As New ClientDataCollection(ClientDataType.Create, Common.OriginFromUri(authorityUri))
             Dim clientData As Byte() = collectedClientData.ToClientDataHash()
 
             Using fido As Yubico.YubiKey.Fido2.Fido2Session = New Yubico.YubiKey.Fido2.Fido2Session(device)
@@ -287,9 +287,9 @@ Public NotInheritable Class Fido2Channel
     Public Function AddCredential(accountName As String, id As Byte(), aaGuid As Guid, publicKey As Byte(), signCount As Integer) As Boolean Implements IWindowsServiceFido2Channel.AddCredential
         Log.AddHeader1("AddCredential")
         Log.AddText($"Received values    accountName: {accountName}", True, "AddCredential")
-        Log.AddText($"                            id: {Convert.ToHexString(id)}", True, "AddCredential")
+        Log.AddText($"                            id: {BitConverter.ToString(id).Replace("-", "")}", True, "AddCredential")
         Log.AddText($"                        aaGuid: {aaGuid}", True, "AddCredential")
-        Log.AddText($"                     publicKey: {Convert.ToHexString(publicKey)}", True, "AddCredential")
+        Log.AddText($"                     publicKey: {BitConverter.ToString(publicKey).Replace("-", "")}", True, "AddCredential")
         Log.AddText($"                     signCount: {signCount}", True, "AddCredential")
 
         Try
@@ -563,7 +563,7 @@ Public NotInheritable Class Fido2Channel
             Dim globalSettings As DLAGlobalSettings = Singleton.Instance().GetGlobalSettings()
 
             Dim localUri As Uri = New System.Uri(globalSettings.IdentityServerSettings.OidcAuthority)
-            Dim relyingPartyId As String = RelyingPartyFromUri(localUri)
+            Dim relyingPartyId As String = Common.RelyingPartyFromUri(localUri)
             options.RelyingParty = New FidoCredentialRp With {.Id = relyingPartyId, .Name = "MyID Authentication Server"}
 
             Dim currentUser As DLAUser = New DLAUser(accountName)
@@ -615,7 +615,7 @@ Public NotInheritable Class Fido2Channel
             Dim globalSettings As DLAGlobalSettings = Singleton.Instance().GetGlobalSettings()
 
             Dim authorityUri As Uri = New System.Uri(globalSettings.IdentityServerSettings.OidcAuthority)
-            Dim relyingPartyId As String = RelyingPartyFromUri(authorityUri)
+            Dim relyingPartyId As String = Common.RelyingPartyFromUri(authorityUri)
             Log.AddText($"Got relying party: {relyingPartyId} from uri: {authorityUri}", True, "GetCredentialOptions")
             options.FidoCredentialRp = New FidoCredentialRp With {.Id = relyingPartyId, .Name = "MyID Authentication Server"}
 
@@ -625,10 +625,10 @@ Public NotInheritable Class Fido2Channel
             Log.AddText($"Got dlaUser with accountName: {accountName} and subject: {userId}", True, "GetCredentialOptions")
             options.FidoCredentialUser = New FidoCredentialUser With {.Id = System.Text.Encoding.UTF8.GetBytes(userId), .Name = userId, .DisplayName = currentUser.AccountName}
 
-            Dim origin As String = OriginFromUri(authorityUri)
+            Dim origin As String = Common.OriginFromUri(authorityUri)
             Log.AddText($"Got origin: {origin} from uri: {authorityUri}", True, "GetCredentialOptions")
 
-            Dim collectedClientData As New ClientDataCollection(ClientDataType.Create, OriginFromUri(authorityUri))
+            Dim collectedClientData As New ClientDataCollection(ClientDataType.Create, Common.OriginFromUri(authorityUri))
             options.ClientDataHash = Convert.ToBase64String(collectedClientData.ToClientDataHash())
 
             Dim credentials As List(Of FidoCredential) = currentUser.GetFidoCredentials()
@@ -833,7 +833,7 @@ Public NotInheritable Class Fido2Channel
         Log.AddText($"Received values    sid: {sid}", True, "UserHasDeviceType")
         Log.AddText($"                aaGuid: {aaGuid}", True, "UserHasDeviceType")
 
-        Dim accountName As String = GetNameFromSid(sid)
+        Dim accountName As String = Common.GetNameFromSid(sid)
 
         Dim currentUser As DLAUser = New DLAUser(accountName)
         currentUser.Load()
@@ -862,7 +862,7 @@ Public NotInheritable Class Fido2Channel
         Log.AddHeader1("UserHasCredentials")
         Log.AddText($"Received values    sid: {sid}", True, "UserHasCredentials")
 
-        Dim accountName As String = GetNameFromSid(sid)
+        Dim accountName As String = Common.GetNameFromSid(sid)
 
         Dim currentUser As DLAUser = New DLAUser(accountName)
         currentUser.Load()

@@ -109,7 +109,7 @@ Public Class AsymmetricCrypto
         ' Normalised to upper-case hex without spaces so lower-case or space-separated input
         ' matches the stored thumbprint.
         thumbprint = thumbprint.ToUpper.Replace(" ", "")
-        Using x509s As New X509Store(StoreLocation.LocalMachine)
+        Using x509s As New X509Store(StoreName.My, StoreLocation.LocalMachine)
             x509s.Open(OpenFlags.OpenExistingOnly)
             foundcertificates = x509s.Certificates.Find(X509FindType.FindByThumbprint, thumbprint, False)
         End Using
@@ -131,8 +131,9 @@ Public Class AsymmetricCrypto
     End Sub
 
     ''' <summary>
-    ''' Case-insensitive match on FriendlyName; the first match wins and further certificates with
-    ''' the same name are ignored.
+    ''' Case-insensitive match on FriendlyName, or on the subject's common name where the store keeps
+    ''' no friendly names (Mono); the first match wins and further certificates with the same name
+    ''' are ignored.
     ''' </summary>
     Public Sub FromFriendlyName(ByVal friendlyName As String)
 
@@ -140,10 +141,10 @@ Public Class AsymmetricCrypto
         _IsCertificateInStore = False
 
         'Get the certificate that matches the friendly name
-        Using x509s As New X509Store(StoreLocation.LocalMachine)
+        Using x509s As New X509Store(StoreName.My, StoreLocation.LocalMachine)
             x509s.Open(OpenFlags.OpenExistingOnly)
             For Each x509 As X509Certificate2 In x509s.Certificates
-                If x509.FriendlyName.ToUpper = friendlyName.ToUpper Then
+                If x509.FriendlyName.ToUpper = friendlyName.ToUpper OrElse x509.GetNameInfo(X509NameType.SimpleName, False).ToUpper = friendlyName.ToUpper Then
                     _Certificate = x509
                     _IsCertificateInStore = True
                     Exit For
@@ -233,7 +234,7 @@ Public Class AsymmetricCrypto
         Dim element As X509ChainElement
 
         ' Look for an appropriate Certificate
-        Using x509s As New X509Store(location)
+        Using x509s As New X509Store(StoreName.My, location)
 
             'Open the trust store
             x509s.Open(OpenFlags.OpenExistingOnly)

@@ -9,4 +9,7 @@ Public Enum PushTokenTypes
     FenriRexPushRequestBehavior = 0
     Secondary = 1
     LegacyPushTOTPBehavior = 1
+    ' The desktop agent's names (011) for the same two seeds.
+    Approve = 0
+    Deny = 1
 End Enum

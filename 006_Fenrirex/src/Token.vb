@@ -229,6 +229,32 @@ Public Class Token
     ''' <param name="mask">The mask being used to encode the message</param>
     ''' <returns>the encoded message</returns>
     ''' <remarks>If the mask and message are not of equal length, then leading zero will be applied as is needed.</remarks>
+    ''' <summary>The name a token type is shown by, as TokenToType reads it back; a number without a name gives the number.</summary>
+    Public Shared Function TokenToString(ByVal tokenType As TokenTypes) As String
+        Select Case tokenType
+            Case TokenTypes.Unspecified : Return "Unspecified"
+            Case TokenTypes.WindowsDesktop : Return "Windows Desktop"
+            Case TokenTypes.WindowsStore : Return "Windows Store"
+            Case TokenTypes.WindowsPhone : Return "Windows Phone"
+            Case TokenTypes.Android : Return "Google Android"
+            Case TokenTypes.AppleiOS : Return "Apple iOS"
+            Case TokenTypes.AppleMacOS : Return "Apple macOS"
+            Case TokenTypes.BlackBerry : Return "BlackBerry"
+            Case TokenTypes.YubiKey : Return "Yubico YubiKey"
+            Case Else : Return CInt(tokenType).ToString()
+        End Select
+    End Function
+
+    ''' <summary>The token type TokenToString names so (or whose number the text is); Unspecified for any other text.</summary>
+    Public Shared Function TokenToType(ByVal tokenString As String) As TokenTypes
+        For Each tokenType As TokenTypes In [Enum].GetValues(GetType(TokenTypes))
+            If TokenToString(tokenType) = tokenString Then Return tokenType
+        Next
+        Dim number As Integer
+        If Integer.TryParse(tokenString, number) Then Return CType(number, TokenTypes)
+        Return TokenTypes.Unspecified
+    End Function
+
     Private Shared Function GetXOR(ByVal message As Byte(), ByVal mask As Byte()) As Byte()
 
         Dim mskList As New List(Of Byte)

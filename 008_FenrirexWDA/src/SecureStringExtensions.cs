@@ -55,10 +55,12 @@ namespace Fenrirex.WDA
             byte[] rawData = null;
             nint unmanagedString = Marshal.SecureStringToBSTR(data);
             int i = 0;
+            GCHandle pin = default;
             try
             {
                 // The array is pinned so the GC cannot move it and leave unzeroed copies behind.
-                rawData = GC.AllocateArray<byte>(data.Length, true);
+                rawData = new byte[data.Length];
+                pin = GCHandle.Alloc(rawData, GCHandleType.Pinned);
                 for (; i < rawData.Length; i++)
                 {
                     rawData[i] = Marshal.ReadByte(unmanagedString, i * 2);
@@ -72,7 +74,9 @@ namespace Fenrirex.WDA
                 // This runs even when func throws, so the BSTR is always cleared and freed.
                 Marshal.ZeroFreeBSTR(unmanagedString);
                 if (rawData is byte[])
-                    CryptographicOperations.ZeroMemory(rawData);
+                    Array.Clear(rawData, 0, rawData.Length);
+                if (pin.IsAllocated)
+                    pin.Free();
             }
         }
 
@@ -123,12 +127,12 @@ namespace Fenrirex.WDA
         /// <returns></returns>
         public static byte[] GetBytes(this SecureString data)
         {
-            // Unlike Process, this returns the pinned array without clearing it. The caller owns
-            // the plaintext bytes and must zero them with CryptographicOperations.ZeroMemory.
+            // Unlike Process, this returns the array without clearing it. The caller owns
+            // the plaintext bytes and must zero them.
             nint unmanagedString = Marshal.SecureStringToBSTR(data);
             try
             {
-                var rawData = GC.AllocateArray<byte>(data.Length, true);
+                var rawData = new byte[data.Length];
                 for (int i = 0; i < rawData.Length; i++)
                 {
                     rawData[i] = Marshal.ReadByte(unmanagedString, i * 2);

@@ -19,6 +19,8 @@ Public MustInherit Class AbstractConnection
         MFA = 1
         PSM = 2
         Both = 3
+        ' The domain-controller agent's (025) name for the password security product.
+        Password = PSM
     End Enum
 
     Public Enum MemberTypes

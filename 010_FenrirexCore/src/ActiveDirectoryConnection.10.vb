@@ -31,7 +31,8 @@ Partial Public Class ActiveDirectoryConnection
     
         If (_keys Is Nothing OrElse _keys.Count = 0) Then
             Log.AddText("LoadGlobalSettingsProtected could not continue. Symmetric encryption key was not loaded.", True, "LoadGlobalSettingsProtected")
-            Throw New ApplicationException("LoadGlobalSettingsProtected could not continue. Symmetric encryption key was not loaded.")
+            ' No key without a certificate: the settings load as GlobalSettings.Reset expects (basic only).
+            Throw New System.Security.Cryptography.CryptographicException("LoadGlobalSettingsProtected could not continue. Symmetric encryption key was not loaded.")
         End If
 
         Log.AddText("Getting ProtectedGlobal Settings data", True, "LoadGlobalSettingsProtected")

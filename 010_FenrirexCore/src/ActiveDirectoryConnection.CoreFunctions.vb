@@ -227,6 +227,12 @@ Partial Public Class ActiveDirectoryConnection
         ' because no key is loaded.
         SaveGlobalSettingsBasic(globalSettings)
 
+        ' The first certificate and its key come with these settings (the certificate wizard).
+        If _keys IsNot Nothing AndAlso _keys.Count = 0 Then
+            LoadSymmetricKey(globalSettings)
+            If Not String.IsNullOrEmpty(_symmetricKey) Then _keys.Add(_symmetricKey)
+        End If
+
         '   determine whether to continue
         If _keys Is Nothing OrElse _keys.Count = 0 Then
             ' The keys are needed both to read the existing encrypted value and to write the

@@ -11,4 +11,11 @@ Public Enum ApplicationProviderLibraries
     ''' All is its own bit, 256, not the OR of 1 to 32, which is 63.
     ''' </summary>
     All = 256
+    ' The desktop agent's names (002): the same library under its name, or one of its own.
+    PinGridLib = PinGrid
+    PinPassLib = PinPass
+    PinPhraseLib = PinPhrase
+    Phrase = PinPhrase
+    APPROVEME_PUSH = Push
+    OATH = 64
 End Enum

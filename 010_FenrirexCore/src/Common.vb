@@ -26,9 +26,10 @@ Public Class Common
       WI = System.Security.Principal.WindowsIdentity.GetCurrent()
       Dim WP As New System.Security.Principal.WindowsPrincipal(WI)
 
-      ' S-1-5-32-544 is the well-known SID of the built-in Administrators group.
+      ' S-1-5-32-544 is the well-known SID of the built-in Administrators group. Mono's identity
+      ' carries no group claims; its principal answers the role (root holds it).
       Return WP.Claims.
-          Any(Function(c) c.Value = "S-1-5-32-544")
+          Any(Function(c) c.Value = "S-1-5-32-544") OrElse WP.IsInRole(System.Security.Principal.WindowsBuiltInRole.Administrator)
 
     Catch ex As UnauthorizedAccessException
       Return False

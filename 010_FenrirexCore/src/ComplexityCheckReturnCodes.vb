@@ -14,4 +14,14 @@ Public Enum ComplexityCheckReturnCodes
     ServerUnavailable = 9
     ChangedWithinLastDays = 10
     AccessDenied = 11
+    ' The desktop agent's names (002): the same outcome under its name, or a code of its own.
+    Success = Succeeded
+    Accepted = Succeeded
+    PatternChanged = Succeeded
+    NoServerResponse = ServerUnavailable
+    ServerError = ServerUnavailable
+    GeneralFailure = 12
+    InvalidObject = 13
+    PasswordResetCodeInvalid = 14
+    UnknownError = 15
 End Enum

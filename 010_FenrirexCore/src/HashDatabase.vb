@@ -103,6 +103,35 @@ Public Class HashDatabase
         End SyncLock
     End Function
 
+    ''' <summary>Every stored hash, by user GUID (the server service's remediation reads them all).</summary>
+    Public Function GetUserHashes() As Dictionary(Of String, String)
+        _log.AddHeader1("HashDatabase.GetUserHashes")
+        CheckLoaded()
+        Dim hashes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        SyncLock _lock
+            For Each entry As DirectoryEntry In _databaseContainerDirectoryEntry.Children
+                Using entry
+                    hashes(entry.Properties("cn").Value.ToString()) = DecryptHash(entry)
+                End Using
+            Next
+        End SyncLock
+        Return hashes
+    End Function
+
+    ''' <summary>Deletes the user's entry; False where the user has none.</summary>
+    Public Function RemoveUserHash(userGuid As String) As Boolean
+        _log.AddHeader1("HashDatabase.RemoveUserHash")
+        _log.AddText($"Received Values              userGuid: {userGuid}", True, "RemoveUserHash")
+        CheckLoaded()
+        SyncLock _lock
+            Using entry = FindUserEntry(userGuid)
+                If entry Is Nothing Then Return False
+                entry.DeleteTree()
+            End Using
+        End SyncLock
+        Return True
+    End Function
+
     ''' <summary>
     ''' Stores the user's hash. An existing entry is replaced only when replaceExisting is set;
     ''' otherwise it is kept and False returned.
@@ -152,6 +181,42 @@ Public Class HashDatabase
             keyStore.CommitChanges()
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Makes the domain's container (objectVersion LatestVersion) under the "Hash Database" root of
+    ''' the Fenrirex tree, and the root with its Key Store (a new symmetric key, encrypted with the
+    ''' server certificate) where they are missing, then loads it. An existing container is kept
+    ''' and False returned.
+    ''' </summary>
+    Public Function CreateDatabase() As Boolean
+        _log.AddHeader1("HashDatabase.CreateDatabase")
+        SyncLock _lock
+            If DatabaseExists() Then Return False
+            If _databaseRootDirectoryEntry Is Nothing Then
+                Using searcher As DirectorySearcher = _domainControllerManager.GetDomainPrimarySearcher()
+                    searcher.Filter = "(&(objectClass=container)(CN=Fenrirex))"
+                    Dim result As SearchResult = searcher.FindOne()
+                    If result Is Nothing Then Throw New ApplicationException("The Fenrirex container was not found. Configure the directory first.")
+                    Using fenrirex As DirectoryEntry = result.GetDirectoryEntry()
+                        _databaseRootDirectoryEntry = fenrirex.Children.Add($"CN={DatabaseRootName}", "container")
+                        _databaseRootDirectoryEntry.Properties("displayName").Value = DatabaseRootGuid
+                        _databaseRootDirectoryEntry.CommitChanges()
+                    End Using
+                End Using
+                Using sc As New AsymmetricCrypto(), keyStore As DirectoryEntry = _databaseRootDirectoryEntry.Children.Add($"CN={KeyStoreName}", "serviceConnectionPoint")
+                    sc.FromBase64Cert(_globalSettings.FenrirexServerCertificate)
+                    sc.ReloadCertificateFromStore()
+                    keyStore.Properties("serviceBindingInformation").Add(sc.EncryptString(SymmetricCrypto.CreateEncryptionKeyString()))
+                    keyStore.CommitChanges()
+                End Using
+            End If
+            _databaseContainerDirectoryEntry = _databaseRootDirectoryEntry.Children.Add($"CN={Container}", "container")
+            _databaseContainerDirectoryEntry.Properties("objectVersion").Value = LatestVersion
+            _databaseContainerDirectoryEntry.CommitChanges()
+        End SyncLock
+        Load()
+        Return True
+    End Function
 
     ''' <summary>Removes the domain's container with every hash in it; the root and Key Store stay.</summary>
     Public Sub DeleteDatabase()

@@ -5,4 +5,7 @@ Public Enum LicenceProducts
     Unknown = 0
     Psm = 1
     Mfa = 2
+    ' The server service's names for the two products.
+    SecurityManagement = Psm
+    AuthenticationServer = Mfa
 End Enum

@@ -16,4 +16,26 @@ Public Enum LogonReturnCodes
     RequireMIPChange = 13
     DatabaseRelatedError = 95       'Very Important
     AccountRelatedErrors = 111
+    ' The desktop agent's names (002, 011): the same outcome under its name, or a code of its own.
+    Allowed = Succeeded
+    AuthenticationSuccessful = Succeeded
+    PASSTHROUGH = Succeeded
+    IncorrectPassword = InvalidPIN
+    PasswordIncorrect = InvalidPIN
+    ServerError = ServiceNotAvailable
+    ServerAuthenticationError = ServiceNotAvailable
+    CommunicationError = ServiceNotAvailable
+    ErrorOccured = ServiceNotAvailable
+    AccountRelatedError = AccountRelatedErrors
+    SucceededPasswordExpired = 14
+    PasswordExpiresNow = 15
+    PasswordDoesNotMatchPolicy = 16
+    TokenNotAvailable = 17
+    Push_Failed = 18
+    YubiKey_Failed = 19
+    PlugInProviderError = 20
+    NoMatch = 21
+    UserNotRegistered = 22
+    SystemError = 96
+    UnknownError = 97
 End Enum

@@ -5,4 +5,5 @@ Public Enum MatrixThemes
     White = 0
     Transparent = 1
     Black = 2
+    [Default] = White
 End Enum

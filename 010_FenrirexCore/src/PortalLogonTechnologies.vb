@@ -15,4 +15,6 @@ Public Enum PortalLogonTechnologies
     YubikeyOtp = 8
     Fido2 = 9
     Certificate = 10
+    ' The server service's name for a portal without logon.
+    Off = None
 End Enum

@@ -9,4 +9,9 @@ Public Enum ProcessType
     DomainControllerAgent
     AdfsAgent
     ExchangeAgent
+    ' The desktop agent service (002) and its directory cache (011) read the desktop agent's keys.
+    Service = WindowsDesktopAgent
+    DirectoryMonitor = WindowsDesktopAgent
+    ' The domain-controller agent service (025) reads the domain-controller agent's keys.
+    DCAPService = DomainControllerAgent
 End Enum

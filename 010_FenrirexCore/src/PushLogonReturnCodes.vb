@@ -10,4 +10,10 @@ Public Enum PushLogonReturnCodes
     AccountRelatedErrors = 5            'Not used
     ServiceNotAvailable = 6
     RequestInvalid = 7                  'Not used
+    ' The desktop agent's names (002): the same outcome under its name, or a code of its own.
+    Succeeded = Accept
+    AuthenticationError = Reject
+    AccountRelatedError = AccountRelatedErrors
+    DatabaseRelatedError = ServiceNotAvailable
+    GeneralError = 8
 End Enum

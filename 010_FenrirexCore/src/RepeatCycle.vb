@@ -9,4 +9,6 @@ Public Enum RepeatCycle
     Weekly
     Monthly
     None
+    ' The server service's name for a schedule that does not repeat.
+    Disabled = None
 End Enum

@@ -33,7 +33,7 @@ Public Class Common
     ''' </summary>
     Public Shared Sub InitialiseLog()
         If Log is Nothing then
-            Log = Singleton.Instance.GetLogfile("WDADirectory-{0}", False)
+            Log = Core.Singleton.Instance.GetLogfile("WDADirectory-{0}", False)
         end if
         _JsonSerializerAddTypeNames = New JsonSerializerSettings With {
             .TypeNameHandling = TypeNameHandling.Auto

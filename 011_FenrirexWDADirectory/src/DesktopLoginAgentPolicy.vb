@@ -588,7 +588,7 @@ Public Class DesktopLoginAgentPolicy
             ' Example: "srv1, ,srv2,srv1" splits into four parts. The blank part and the
             ' second srv1 are dropped, giving {"srv1", "srv2"} if both names pass
             ' IsValidDnsName, in order of first appearance.
-            Dim dnsStringList As String() = fenrirexServerNameValue.Split(","c, StringSplitOptions.None)
+            Dim dnsStringList As String() = fenrirexServerNameValue.Split(New Char() {","c}, StringSplitOptions.None)
             For Each dnsEntry In dnsStringList
                 Dim dnsString As String = dnsEntry.Trim()
                 ' Contains compares case-sensitively, so "SRV1" and "srv1" are both kept.
@@ -813,7 +813,7 @@ Public Class DesktopLoginAgentPolicy
 
             ' Split the comma separated list into a list of strings
             Dim dnsEntries As New List(Of String)
-            Dim dnsStringList As String() = dcNameValue.Split(","c, StringSplitOptions.None)
+            Dim dnsStringList As String() = dcNameValue.Split(New Char() {","c}, StringSplitOptions.None)
             For Each dnsEntry In dnsStringList
                 Dim dnsString As String = dnsEntry.Trim()
                 If Not String.IsNullOrEmpty(dnsString) AndAlso Not dnsEntries.Contains(dnsString) Then
@@ -848,7 +848,7 @@ Public Class DesktopLoginAgentPolicy
 
             ' Split the comma separated list into a list of strings
             Dim dnsEntries As New List(Of String)
-            Dim dnsStringList As String() = gcNameValue.Split(","c, StringSplitOptions.None)
+            Dim dnsStringList As String() = gcNameValue.Split(New Char() {","c}, StringSplitOptions.None)
             For Each dnsEntry In dnsStringList
                 Dim dnsString As String = dnsEntry.Trim()
                 If Not String.IsNullOrEmpty(dnsString) AndAlso Not dnsEntries.Contains(dnsString) Then

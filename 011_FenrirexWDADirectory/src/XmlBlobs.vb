@@ -27,6 +27,7 @@ End Enum
 ''' </summary>
 Public Enum DevicelessOtpAuthProviders
     Off = 0
+    None = Off
     PinGrid = 1
     PinPhrase = 2
     Push = 3
@@ -222,7 +223,7 @@ Public Class XmlBlobPinGridUserProtected
             ' The new array is stored only when Common.IsArraySame reports a difference. The
             ' getter hands out the stored array itself, so edits a caller makes to its
             ' elements never pass through this setter.
-            If Common.IsArraySame(value, _pinGridLastLogins) = False Then
+            If Core.Common.IsArraySame(value, _pinGridLastLogins) = False Then
                 _pinGridLastLogins = value
             End If
         End Set
@@ -255,7 +256,7 @@ Public Class XmlBlobPinGridUserProtected
             Return _pinGridMIPHistory
         End Get
         Set(value As String())
-            If Common.IsArraySame(value, _pinGridMIPHistory) = False Then
+            If Core.Common.IsArraySame(value, _pinGridMIPHistory) = False Then
                 _pinGridMIPHistory = value
             End If
         End Set
@@ -266,7 +267,7 @@ Public Class XmlBlobPinGridUserProtected
             Return _pinGridTokenBuffer
         End Get
         Set(value As String())
-            If Common.IsArraySame(value, _pinGridTokenBuffer) = False Then
+            If Core.Common.IsArraySame(value, _pinGridTokenBuffer) = False Then
                 _pinGridTokenBuffer = value
             End If
         End Set
@@ -510,7 +511,7 @@ Public Class XmlBlobPinPassUserProtected
             Return _pinPassLastLogins
         End Get
         Set(value As String())
-            If Common.IsArraySame(value, _pinPassLastLogins) = False Then
+            If Core.Common.IsArraySame(value, _pinPassLastLogins) = False Then
                 _pinPassLastLogins = value
             End If
         End Set
@@ -554,7 +555,7 @@ Public Class XmlBlobPinPassUserProtected
             Return _pinPassTokenBuffer
         End Get
         Set(value As String())
-            If Common.IsArraySame(value, _pinPassTokenBuffer) = False Then
+            If Core.Common.IsArraySame(value, _pinPassTokenBuffer) = False Then
                 _pinPassTokenBuffer = value
             End If
         End Set
@@ -782,7 +783,7 @@ Public Class XmlBlobPinPhraseUserProtected
             Return _pinPhraseLastLogins
         End Get
         Set(value As String())
-            If Common.IsArraySame(value, _pinPhraseLastLogins) = False Then
+            If Core.Common.IsArraySame(value, _pinPhraseLastLogins) = False Then
                 _pinPhraseLastLogins = value
             End If
         End Set
@@ -793,7 +794,7 @@ Public Class XmlBlobPinPhraseUserProtected
             Return _pinPhraseAnswers
         End Get
         Set(value As String())
-            If Common.IsArraySame(value, _pinPhraseAnswers) = False Then
+            If Core.Common.IsArraySame(value, _pinPhraseAnswers) = False Then
                 _pinPhraseAnswers = value
             End If
         End Set
@@ -815,7 +816,7 @@ Public Class XmlBlobPinPhraseUserProtected
             Return _pinPhraseTokenBuffer
         End Get
         Set(value As String())
-            If Common.IsArraySame(value, _pinPhraseTokenBuffer) = False Then
+            If Core.Common.IsArraySame(value, _pinPhraseTokenBuffer) = False Then
                 _pinPhraseTokenBuffer = value
             End If
         End Set

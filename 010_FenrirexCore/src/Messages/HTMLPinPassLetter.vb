@@ -12,6 +12,11 @@ Namespace Messages
 
         Public Property PINisADpassword As Boolean
 
+        ''' <summary>Whether the letter gives the user's remote seed (RemoteSeed) for the token devices.</summary>
+        Public Property EnableRemoteSeed As Boolean
+
+        Public Property RemoteSeed As String
+
 #End Region
 
 #Region " Public Functions "
@@ -68,6 +73,12 @@ Namespace Messages
 
                 ' With no SSP URL the login block is removed; otherwise the link placeholder is
                 ' filled.
+                If Me.EnableRemoteSeed Then
+                    SetCommentToValue("<!-- RemoteSeed -->", Me.RemoteSeed)
+                Else
+                    RemoveBetweenComments("<!-- ShowRemoteSeedStart -->", "<!-- ShowRemoteSeedEnd -->")
+                End If
+
                 If String.IsNullOrEmpty(Me.SSPURL) Then
                     RemoveBetweenComments("<!-- ShowSSPLoginStart -->", "<!-- ShowSSPLoginEnd -->")
                 Else

@@ -19,6 +19,11 @@ Namespace Messages
 
         Public Property MIP As String
 
+        ''' <summary>Whether the letter gives the user's remote seed (RemoteSeed) for the token devices.</summary>
+        Public Property EnableRemoteSeed As Boolean
+
+        Public Property RemoteSeed As String
+
         ''' <summary>
         ''' One value sets both sides, so the grid is always square.
         ''' </summary>
@@ -100,6 +105,12 @@ Namespace Messages
                         SetCommentToValue("<!-- DeliveryMethod -->", "via an app on your mobile device.")
 
                 End Select
+
+                If Me.EnableRemoteSeed Then
+                    SetCommentToValue("<!-- RemoteSeed -->", Me.RemoteSeed)
+                Else
+                    RemoveBetweenComments("<!-- ShowRemoteSeedStart -->", "<!-- ShowRemoteSeedEnd -->")
+                End If
 
                 If String.IsNullOrEmpty(Me.SSPURL) Then
                     RemoveBetweenComments("<!-- ShowSSPLoginStart -->", "<!-- ShowSSPLoginEnd -->")
