@@ -7,5 +7,11 @@ source tools/env.sh
 trap 'tools/servers.sh stop; tools/directory.sh stop' EXIT
 tools/directory.sh start
 tools/servers.sh start
+# The WinForms programs' tests need an X display.
+if [ -z "${DISPLAY:-}" ]; then
+  Xvfb :99 -screen 0 1024x768x24 -nolisten tcp & xpid=$!
+  trap 'kill $xpid; tools/servers.sh stop; tools/directory.sh stop' EXIT
+  export DISPLAY=:99; sleep 1
+fi
 # One test project at a time: several start the same servers, pipes and directory entries.
 dotnet test Fenrirex.sln -m:1 "$@"

@@ -19,7 +19,7 @@ Public Class frmEdit
 #Region "Events"
 
     Private Sub frmEdit_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        _registryIO = Registry.CurrentUser.OpenSubKey("SOFTWARE\\Fenrirex\\" & Application.ProductName, True)
+        _registryIO = Registry.CurrentUser.OpenSubKey("SOFTWARE\Fenrirex\" & Application.ProductName, True)
         _quietClose = False
         lblBuildVersion.Text = "Version: " & Application.ProductVersion
 
@@ -37,7 +37,7 @@ Public Class frmEdit
                 RemoteSeeds(i) = ""
             Else
                 Try
-                    RemoteSeeds(i) = FIPSCrypto.Decrypt(RemoteSeeds(i), systemID & WindowsIdentity.GetCurrent.User.ToString)
+                    RemoteSeeds(i) = FIPSCrypto.Decrypt(RemoteSeeds(i), systemID & WindowsIdentity.GetCurrent.Name)
                 Catch ex As Exception
                     ' A seed that cannot be decrypted, such as one saved under another user, loads
                     ' as empty.
@@ -55,6 +55,9 @@ Public Class frmEdit
                 ' profile.
                 dgvProfiles.Rows.Add(ProfileNames(i), MatrixSizes(i), RemoteSeeds(i))
             Next
+            ' The grid may begin editing its first cell before the rows are filled, so the cell
+            ' being edited is reloaded; otherwise Ok would save it blank.
+            dgvProfiles.RefreshEdit()
         Catch ex As Exception
             MsgBox("There was a problem loading the profiles. Please restart the application and try again.", MsgBoxStyle.Critical, Application.ProductName)
             ' Closing here skips the discard-changes prompt in FormClosing.
@@ -99,9 +102,9 @@ Public Class frmEdit
                         RemoteSeeds.Add("-")
                         remoteSeedTooShort = True
                     Else
-                        ' The key pairs systemID with the current user's SID, so a seed only
-                        ' decrypts for the same system ID and Windows user.
-                        EncRemoteSeed = FIPSCrypto.Encrypt(dgvProfiles.Rows(row).Cells(2).Value.ToString.ToUpper, systemID & WindowsIdentity.GetCurrent.User.ToString)
+                        ' The key pairs systemID with the current user's account name, so a seed only
+                        ' decrypts for the same system ID and user.
+                        EncRemoteSeed = FIPSCrypto.Encrypt(dgvProfiles.Rows(row).Cells(2).Value.ToString.ToUpper, systemID & WindowsIdentity.GetCurrent.Name)
                         RemoteSeeds.Add(EncRemoteSeed)
                     End If
                 End If

@@ -100,7 +100,7 @@ Public Class frmSoftToken
         lastLocation.X = CInt(_registryIO.GetValue("LastX"))
         lastLocation.Y = CInt(_registryIO.GetValue("LastY"))
         Me.Location = lastLocation
-        Me.Width = CInt(_registryIO.GetValue("Width"))
+        Me.Width = Math.Max(CInt(_registryIO.GetValue("Width")), MinimumSize.Width)
         _PINgrid = New GridGraphics(_theme, Me.ClientSize.Width)
         If _options Then
             tslOptions.Text = "Hide Options"
@@ -454,10 +454,10 @@ Public Class frmSoftToken
                 value = ""
             Else
                 Try
-                    ' The key joins the hardware ID and the current Windows user SID. A stored
+                    ' The key joins the hardware ID and the current user's account name. A stored
                     ' seed therefore decrypts only for the same user on the same hardware ID, and
                     ' any change to GetSystemID invalidates every stored remote seed.
-                    value = FIPSCrypto.Decrypt(value, _systemID & System.Security.Principal.WindowsIdentity.GetCurrent.User.ToString)
+                    value = FIPSCrypto.Decrypt(value, _systemID & System.Security.Principal.WindowsIdentity.GetCurrent.Name)
                 Catch ex As Exception
                     MsgBox("There was a problem decrypting the stored Remote Seed. Please re-enter it in the profile.", MsgBoxStyle.Exclamation, Application.ProductName)
                     value = ""
