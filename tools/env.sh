@@ -12,6 +12,7 @@ export FENRIREX_SMTP_PORT=2525 FENRIREX_MAIL_DIR="$FENRIREX_RUN/mail"
 export FENRIREX_SMS_PORT=8441 FENRIREX_SMS_DIR="$FENRIREX_RUN/sms" FENRIREX_SMS_ACCOUNT="fenrirex:sms-secret"
 export FENRIREX_PUSH_PORT=8443 FENRIREX_PUSH_HOST="127.0.0.1:8443"
 export FENRIREX_YUBICO_PORT=8089 FENRIREX_YUBICO_URL="http://127.0.0.1:8089/wsapi/2.0/verify"
+export FENRIREX_OIDC_PORT=8090
 export FENRIREX_YUBICO_KEYS="$FENRIREX_RUN/yubikeys.txt" FENRIREX_YUBICO_CLIENTS="YOUR_YUBICO_CLIENT_ID"
 export no_proxy="${no_proxy:+$no_proxy,}127.0.0.1,localhost,licencing.fenrirex.example,licencing.vendor.example,bulksms.vsms.net,www.bulksms.co.uk,usa.bulksms.com,bulksms.2way.co.za"
 source "$(dirname "${BASH_SOURCE[0]}")/directory.env"

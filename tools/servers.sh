@@ -40,6 +40,7 @@ start)
   run smsgateway "${FENRIREX_SMS_PORT:-8441}" stubs/smsgateway/smsgateway.py --store "$sms_dir" --account "$sms_account" "${tls[@]}"
   run pushrelay "${FENRIREX_PUSH_PORT:-8443}" stubs/pushrelay/pushrelay.py "${tls[@]}"
   run yubicoserver "${FENRIREX_YUBICO_PORT:-8089}" stubs/yubicoserver/yubicoserver.py --keys "$yubico_keys" --clients "$yubico_clients"
+  run identityprovider "${FENRIREX_OIDC_PORT:-8090}" stubs/identityprovider/identityprovider.py
   if [ "$(id -u)" -eq 0 ]; then
     { hosts_without_mark; echo "127.0.0.1 $names $mark"; } >"$dir/hosts"
     cat "$dir/hosts" >/etc/hosts

@@ -9,4 +9,6 @@ Public Enum TokenRegistrationType
     Paired
     ' Core's name for an online registration.
     Hosted = [Online]
+    ' The desktop dialogs' name (007) for a registration whose seed the server holds.
+    Seed = [Online]
 End Enum

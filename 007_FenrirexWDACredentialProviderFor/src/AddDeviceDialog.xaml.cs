@@ -231,7 +231,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             { 
                 Tuple.Create<string, DeviceTypes>(Device.DeviceTypeToString(Fenrirex.DeviceTypes.Android), Fenrirex.DeviceTypes.Android),
                 Tuple.Create<string, DeviceTypes>(Device.DeviceTypeToString(Fenrirex.DeviceTypes.AppleiOS), Fenrirex.DeviceTypes.AppleiOS),
-                Tuple.Create<string, DeviceTypes>(Device.DeviceTypeToString(Fenrirex.DeviceTypes.Yubikey), Fenrirex.DeviceTypes.Yubikey),
+                Tuple.Create<string, DeviceTypes>(Device.DeviceTypeToString(Fenrirex.DeviceTypes.YubiKey), Fenrirex.DeviceTypes.YubiKey),
                 Tuple.Create<string, DeviceTypes>(Device.DeviceTypeToString(Fenrirex.DeviceTypes.WindowsDevice), Fenrirex.DeviceTypes.WindowsDevice),
                 Tuple.Create<string, DeviceTypes>(Device.DeviceTypeToString(Fenrirex.DeviceTypes.WindowsStore), Fenrirex.DeviceTypes.WindowsStore),
             };
@@ -240,7 +240,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             {
                 {Fenrirex.DeviceTypes.Android, Resource.AddDialogDownloadAndroid},
                 {Fenrirex.DeviceTypes.AppleiOS, Resource.AddDialogDownloadAppleiOS },
-                {Fenrirex.DeviceTypes.Yubikey, Resource.AddDialogUseYubikey }
+                {Fenrirex.DeviceTypes.YubiKey, Resource.AddDialogUseYubikey }
             };
 
 
@@ -286,7 +286,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             // Phone IDs are 16 characters (see the Luhn check on text change); a Yubikey ID is
             // capped at 12.
             DeviceIdTextBox.MaxLength = 16;
-            if (SelectedDeviceType == Fenrirex.DeviceTypes.Yubikey)
+            if (SelectedDeviceType == Fenrirex.DeviceTypes.YubiKey)
             {
                 DeviceIdTextBox.MaxLength = 12;
             }
@@ -301,7 +301,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             }
             // For Yubikey the label is hidden but the box stays, and Save is enabled before any
             // text is typed.
-            if (SelectedDeviceType == Fenrirex.DeviceTypes.Yubikey)
+            if (SelectedDeviceType == Fenrirex.DeviceTypes.YubiKey)
             {
                 SaveButtonEnabled = true;
                 ShowDeviceId = true;
@@ -429,7 +429,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
                 // check.
                 SaveButtonEnabled = deviceId.Length == 16 && Common.PassesLuhnCheck(deviceId);
             }
-            else if (SelectedDeviceType == Fenrirex.DeviceTypes.Yubikey)
+            else if (SelectedDeviceType == Fenrirex.DeviceTypes.YubiKey)
             {
                 SaveButtonEnabled = deviceId.Length > 0;
             }

@@ -81,8 +81,9 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
                     NamedPipe = new ServiceNamedPipe();
                 }
                 // The service start is skipped under a debugger, so a service started by hand is
-                // used as it is.
-                if (!System.Diagnostics.Debugger.IsAttached)
+                // used as it is, and where Windows' service manager is missing (Mono on Linux, where
+                // the agent runs as its start script starts it).
+                if (!System.Diagnostics.Debugger.IsAttached && Environment.OSVersion.Platform == PlatformID.Win32NT)
                 {
                     // if user does not have admin rights to start service, start will sliently fail
                     // status will remain Stopped, and DetermineServicesAvailable will return false for both channels

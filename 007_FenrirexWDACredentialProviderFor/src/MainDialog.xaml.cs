@@ -8,12 +8,11 @@ using Fenrirex.Core;
 using Fenrirex.Core.Models;
 using Fenrirex.Core.Models.Fido2;
 using Fenrirex.WDA.CredentialProvider.Forms.Models;
-using Fenrirex.WDA.CredentialProvider.Forms.Properties;
 using ServiceWire.NamedPipes;
 using System.Windows;
 using Yubico.YubiKey;
 using Yubico.YubiKey.Fido2;
-using SettingsButton = Fenrirex.WDA.CredentialProvider.Forms.Controls.SettingsButton;
+using SettingsButton = Fenrirex.WDA.CredentialProvider.Forms.SettingsButton;
 using System.Drawing;
 using System.Windows.Forms;
 using Fenrirex.WDA.Models;
@@ -501,7 +500,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
                 // The credential ID is hex-encoded in lower case. That string becomes Path and is
                 // the key sent to the enable and remove calls. For example, bytes 0xAB 0x01 become
                 // "ab01".
-                var credIdHex = Convert.ToHexString(credential.Id).ToLower();
+                var credIdHex = BitConverter.ToString(credential.Id).Replace("-", "").ToLower();
 
                 // A non-empty AAGUID replaces the generic phone or key label with the description
                 // from the metadata lookup.
@@ -813,7 +812,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
         {
             Fenrirex.WDA.CredentialProvider.Forms.Common.Log.AddHeader2("AddSecurityKeyButton_Click");
 
-            Dialogues.SecurityKeyDialog dialog = new Dialogues.SecurityKeyDialog(_accountName, _connectedYubiKeyDevice, false)
+            SecurityKeyDialog dialog = new SecurityKeyDialog(_accountName, _connectedYubiKeyDevice, false)
             {
                 Owner = this
             };

@@ -55,7 +55,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
                 {
                     Tuple.Create(Device.DeviceTypeToString(Fenrirex.DeviceTypes.Android), Fenrirex.DeviceTypes.Android),
                     Tuple.Create(Device.DeviceTypeToString(Fenrirex.DeviceTypes.Apple_iOS), Fenrirex.DeviceTypes.Apple_iOS),
-                    Tuple.Create(Device.DeviceTypeToString(Fenrirex.DeviceTypes.Yubikey), Fenrirex.DeviceTypes.Yubikey)
+                    Tuple.Create(Device.DeviceTypeToString(Fenrirex.DeviceTypes.YubiKey), Fenrirex.DeviceTypes.YubiKey)
                 };
             // Every type offered in the list needs an entry here, or NextButton_Click fails when
             // it looks up the instructions.
@@ -63,7 +63,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             {
                 { Fenrirex.DeviceTypes.Android, Resource.AddDialogDownloadAndroid },
                 { Fenrirex.DeviceTypes.Apple_iOS, Resource.AddDialogDownloadAppleiOS },
-                { Fenrirex.DeviceTypes.Yubikey, Resource.AddDialogUseYubikey },
+                { Fenrirex.DeviceTypes.YubiKey, Resource.AddDialogUseYubikey },
             };
 
             // The XAML ComboBox uses this view as its items source through the DeviceTypes
@@ -117,7 +117,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             // Yubikeys bypass the QR flow. Setting DialogResult closes the modal window. The
             // caller must check DialogRedirect to tell this case apart from a cancelled dialog,
             // since both return false.
-            if (SelectedDeviceType == Fenrirex.DeviceTypes.Yubikey)
+            if (SelectedDeviceType == Fenrirex.DeviceTypes.YubiKey)
             {
                 // Yubikey pairing flow is different, so we need to redirect to a different dialog.
                 DialogRedirect = true;

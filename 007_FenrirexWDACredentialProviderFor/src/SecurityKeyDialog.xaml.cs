@@ -423,7 +423,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             else
             {
                 // There is a LastBioEnrollSampleResult. It can be good or it could have failed.
-                if (keyEntryData.LastBioEnrollSampleResult.LastEnrollSampleStatus == BioEnrollSampleStatus.Good)
+                if (keyEntryData.LastBioEnrollSampleResult.LastEnrollSampleStatus == BioEnrollSampleStatus.FpGood)
                 {
                     this.Dispatcher.Invoke(() =>
                     {

@@ -13,6 +13,6 @@ public partial class App : Application
     public static void Main()
     {
         Fenrirex.WDA.CredentialProvider.Oidc.App app = new Fenrirex.WDA.CredentialProvider.Oidc.App();
-        app.Run();
+        app.Run(new MainWindow());
     }
 }

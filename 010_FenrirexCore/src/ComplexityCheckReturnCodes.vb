@@ -24,4 +24,18 @@ Public Enum ComplexityCheckReturnCodes
     InvalidObject = 13
     PasswordResetCodeInvalid = 14
     UnknownError = 15
+    ' The older desktop agent's names (023): the same outcome under its name, or a code of its own.
+    ServiceNotAvailable = ServerUnavailable
+    InvalidOldPassword = 16
+    ' The desktop dialogs' names (007): the same outcome under its name, or a code of its own.
+    FailedMinimumLength = InvalidLength
+    TooSoon = ChangedWithinLastDays
+    Exception = GeneralFailure
+    HashParameterValidationError = 17
+    HashGenerationError = 18
+    VaultDecryptionError = 19
+    FailedContainsDigits = 20
+    FailedContainsLowercase = 21
+    FailedContainsPunctuation = 22
+    FailedContainsUppercase = 23
 End Enum

@@ -14,4 +14,13 @@ Public Enum ProcessType
     DirectoryMonitor = WindowsDesktopAgent
     ' The domain-controller agent service (025) reads the domain-controller agent's keys.
     DCAPService = DomainControllerAgent
+    ' The older desktop agent (022) and its service (023) have keys of their own (WinDLA).
+    WinDLA = 5
+    WindowsService = WinDLA
+    ' The desktop agent's WPF dialogs (007) and browser logon (009) read the desktop agent's keys.
+    CredentialProviderForms = WindowsDesktopAgent
+    Fenrirex = WindowsDesktopAgent
+    ' The credential providers (004 MFA, 003 FIDO) read the desktop agent's keys.
+    CP = WindowsDesktopAgent
+    FidoCredentialProvider = WindowsDesktopAgent
 End Enum
