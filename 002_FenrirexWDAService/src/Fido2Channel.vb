@@ -1009,6 +1009,48 @@ Public NotInheritable Class Fido2Channel
 
     End Function
 
+    ''' <summary>
+    ''' Checks a security-key logon by the symmetric key the key's hmac-secret gave: it must open the
+    ''' Windows password kept encrypted on the user's credential. With a temporary access code the
+    ''' PIN is checked as ValidateAccessCode does.
+    ''' </summary>
+    ''' <param name="message">Account, credential id, the key as XML text of its base64, and the PIN.</param>
+    ''' <returns>SKLogonResult whose Result is true when the logon passes.</returns>
+    Public Function VerifyWithSymmetricKey(message As CredentialsMessage) As SKLogonResult Implements IWindowsServiceFido2Channel.VerifyWithSymmetricKey
+        Log.AddHeader1("VerifyWithSymmetricKey")
+        Log.AddText($"Received values    accountName: {message.Username}, useTac: {message.UseTac}", True, "VerifyWithSymmetricKey")
+
+        Dim ret As New SKLogonResult()
+        Try
+            If message.UseTac Then
+                ret.Result = ValidateAccessCode(message.Username, message.PinCredential?.PIN)
+                Return ret
+            End If
+
+            Dim accountName As String = CheckModifyForMspUniqueId(message.Username)
+            Dim currentUser As New DLAUser(accountName)
+            currentUser.Load()
+
+            Dim id As Byte() = Convert.FromBase64String(message.CredentialId)
+            Dim credential As FidoCredential = currentUser.GetFidoCredentials().Find(Function(c) c.GetId().SequenceEqual(id))
+            Dim key As Byte()
+            Using reader As New IO.StringReader(message.SymmetricKey)
+                key = Convert.FromBase64String(CStr(New Xml.Serialization.XmlSerializer(GetType(String)).Deserialize(reader)))
+            End Using
+
+            Dim nonce As Byte() = Nothing
+            Dim cypher As Byte() = Nothing
+            SymmetricCrypto.GetPayload(credential.EncryptedPassword, nonce, cypher)
+            SymmetricCrypto.DecryptWithKey(nonce, cypher, Nothing, key)
+            ret.Result = True
+        Catch ex As Exception
+            Log.AddText($"The symmetric key did not verify. {ex}", True, "VerifyWithSymmetricKey")
+            ret.Data.Add("error", "The security key could not be verified.")
+        End Try
+
+        Return ret
+    End Function
+
 #Region "Support"
     Private Function GetDeviceFromPath(path As String) As Yubico.YubiKey.YubiKeyDevice
 

@@ -1,6 +1,12 @@
+using System;
+using System.IO;
 using System.Security;
 using System.Text;
+using System.Xml.Serialization;
 using Fenrirex.Core;
+using Fenrirex.WDA.FidoCredentialProvider.Models;
+using Fenrirex.WDA.FidoCredentialProvider.Views;
+using ServiceWire.NamedPipes;
 
 namespace Fenrirex.WDA.FidoCredentialProvider
 {
@@ -33,6 +39,39 @@ namespace Fenrirex.WDA.FidoCredentialProvider
             }
         }
         
+        /// <summary>
+        /// The client of the agent service's FIDO2 pipe (008).
+        /// </summary>
+        public static NpClient<IWindowsServiceFido2Channel> GetFido2NamedPipeClient()
+        {
+            return Fenrirex.WDA.Common.GetFido2NamedPipeClient();
+        }
+
+        /// <summary>
+        /// The bytes as the XML text of a T, the form the service reads them in: for a string,
+        /// their base64 text.
+        /// </summary>
+        public static string BytesToXml<T>(byte[] bytes)
+        {
+            object value = typeof(T) == typeof(string) ? Convert.ToBase64String(bytes) : bytes;
+            using var writer = new StringWriter();
+            new XmlSerializer(value.GetType()).Serialize(writer, value);
+            return writer.ToString();
+        }
+
+        /// <summary>
+        /// Sends a CredUI request to the agent service: a security-key logon goes to
+        /// VerifyWithSymmetricKey, with the PIN only where usePin asks for it.
+        /// </summary>
+        public static SKLogonResult SendCredUIRequest(ServiceReference reference, object parameters, DeviceType deviceType, SksLogonFormData data)
+        {
+            Log.AddHeader1("SendCredUIRequest");
+            Log.AddText($"reference: {reference}, deviceType: {deviceType}, username: {data.UsernameField}", true, "SendCredUIRequest");
+            using var client = GetFido2NamedPipeClient();
+            var message = new Fenrirex.WDA.Models.CredentialsMessage(ProviderType.SecurityKey, data.UsernameField, data.CredentialId, data.Password, data.usePin ? data.pinCredential : null, ActionType.Logon);
+            return client.Proxy.VerifyWithSymmetricKey(message);
+        }
+
         public static void AppendChars(this SecureString src, char[] chars)
         {
             Log.AddHeader1("AppendChars");

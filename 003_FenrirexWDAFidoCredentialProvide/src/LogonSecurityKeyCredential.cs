@@ -489,7 +489,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider
 
                 var assertion = new DoAssertionMessage(_deviceInfo.Path)
                 {
-                    AlgorithmType = FidoCose.Es256,
+                    AlgorithmType = FidoCose.ES256,
                     FidoCredentialRp = relyingParty
                 };
 
@@ -570,7 +570,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider
                             {
                                 Common.Log.AddText("Got encrypted password, attempting to decrypt using symmetric key.");
                                 unprotectedSymmetricKey = SecureBytes.Unprotect(provider.ProtectedSymmetricKey);
-                                decryptedMessageBytes = SymmetricCrypto.DecryptWithKey(cipherMessageBytes, ivBytes, additionalAuthenticationData: null, key: unprotectedSymmetricKey);
+                                decryptedMessageBytes = SymmetricCrypto.DecryptWithKey(cipherMessageBytes, ivBytes, nonSecretPayload: null, key: unprotectedSymmetricKey);
                                 _securePassword = Encoding.UTF8.GetString(decryptedMessageBytes);
                             }
                             catch (Exception ex)

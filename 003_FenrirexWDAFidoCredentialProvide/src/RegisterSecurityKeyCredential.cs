@@ -524,7 +524,7 @@ public class RegisterSecurityKeyCredential : CredentialProviderCredential, IConn
                 // This algorithm is required for interoperability unless it is known that the relying party's user population will not include any authenticators lacking support.
                 // P-256 curve
 
-                makeCredential.AlgorithmType = FidoCose.Es256;
+                makeCredential.AlgorithmType = FidoCose.ES256;
 
                 // User verification is requested only when the key reports support for it.
                 if (_deviceOptions.SupportsUserVerification())

@@ -8,7 +8,6 @@ using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using System.Threading.Tasks;
 using Windows.Win32;
-using Windows.Win32.Security.Credentials.Ui;
 using Yubico.YubiKey;
 
 namespace Fenrirex.WDA.FidoCredentialProvider

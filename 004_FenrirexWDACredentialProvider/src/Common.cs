@@ -44,6 +44,12 @@ namespace Fenrirex.WDA.CredentialProvider
         public const string CLSID_CFidoProvider = "F8A1793B-7873-4046-B2A7-1F318747F427";
         public const string CLSID_MyIdFidoProvider = "00005c42-0000-0000-a080-00005a0a0000";
 
+        /// <summary>
+        /// HRESULTs the password change credential returns.
+        /// </summary>
+        public const int S_OK = 0;
+        public const int E_NOTIMPL = unchecked((int)0x80004001);
+
 
         /// <summary>
         /// Return CREDUIWIN_FLAGS as friendly strings.

@@ -73,7 +73,24 @@ namespace Fenrirex.WDA.CredentialProvider
         PushCancelled,
         ResetOidcLogon,
         OidcCancelled,
-        OidcCompleted
+        OidcCompleted,
+        // The names other credentials give the same modes: the password change a tile asks for
+        // after a logon whose password must change (with the user's SID, or for another user),
+        // and the change-password scenario's own mode.
+        ChangePassword = PasswordResetLogon,
+        ADAutoSignIn = PasswordResetLogon,
+        ChangePasswordLogon = PasswordResetLogonOther,
+        NewPassword = PasswordResetLogonOther,
+        Change = PasswordResetLogonOther,
+        LogonCredential_PasswordResetSet = Default
+    }
+
+    /// <summary>
+    /// The agent service's ServiceOperational answer once its global settings are loaded.
+    /// </summary>
+    public enum ServiceStatus
+    {
+        Operational = 1
     }
     // Based on CREDUIWIN_*
     [Flags]

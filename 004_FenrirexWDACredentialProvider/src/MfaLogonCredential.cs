@@ -494,6 +494,10 @@ namespace Fenrirex.WDA.CredentialProvider
                             var parentWindow = GetWindowHandle();
                             var provider = (FenrirexProvider)View.Provider;
                             var dialogUsername = GetUsername();
+                            // The dialogs (WPF) are shown from a function of their own, so that
+                            // the rest of GetSerialization runs where WPF cannot be loaded.
+                            void ShowDialogs()
+                            {
                             try
                             {
                                 if (this._showSetPatternForm)
@@ -523,6 +527,8 @@ namespace Fenrirex.WDA.CredentialProvider
                             {
                                 PInvoke.EnableWindow(parentWindow, true);
                             }
+                            }
+                            ShowDialogs();
                         }
                         catch (Exception ex)
                         {

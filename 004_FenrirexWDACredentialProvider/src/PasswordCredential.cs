@@ -234,6 +234,10 @@ namespace Fenrirex.WDA.CredentialProvider
                     string authority = provider.NamedPipe.GetServerAuthority();
                     Common.Log.AddText("Returned authority value: " + authority);
 
+                    // The browser logon (WPF) is reached from a function of its own, so that
+                    // the other links work where WPF cannot be loaded.
+                    LoginResult Authenticate()
+                    {
                     // The browser logon is static and loaded once, so every credential in the
                     // process shares it and the certificate setting of the first one to click.
                     if (_browserLogon == null)
@@ -251,7 +255,9 @@ namespace Fenrirex.WDA.CredentialProvider
                     // The reset flow signs in with the password-reset client id and passes the
                     // tile's full user name, while the log line above prints the Windows logon
                     // client id.
-                    LoginResult loginResult = _browserLogon.Authenticate(hwnd, _userSettings.PasswordResetOidcClientId, _fullUserName, authority, Resource.DialogPasswordReset).GetAwaiter().GetResult();
+                    return _browserLogon.Authenticate(hwnd, _userSettings.PasswordResetOidcClientId, _fullUserName, authority, Resource.DialogPasswordReset).GetAwaiter().GetResult();
+                    }
+                    LoginResult loginResult = Authenticate();
                     Common.Log.AddText("Authenticate returned non-null LoginValue: " + (loginResult != null));
 
                     if (loginResult != null)

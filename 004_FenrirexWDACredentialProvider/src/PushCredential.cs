@@ -411,6 +411,10 @@ namespace Fenrirex.WDA.CredentialProvider
                     Common.Log.AddText("Returned authority value: " + authority);
 
 
+                    // The browser logon (WPF) is reached from a function of its own, so that
+                    // the other links work where WPF cannot be loaded.
+                    LoginResult Authenticate()
+                    {
                     // Store the instance as we need this for an interactive registration process.
                     if (_browserLogon == null)
                     {
@@ -428,12 +432,14 @@ namespace Fenrirex.WDA.CredentialProvider
 
                     // The reset client id and this tile's full user name are passed. For an
                     // other-user tile _fullUserName can be null.
-                    LoginResult loginResult = _browserLogon.Authenticate(
+                    return _browserLogon.Authenticate(
                                     windowHandle,
                                     this._userSettings.PasswordResetOidcClientId,
                                     this._fullUserName,
                                     authority,
                                     Resource.DialogPasswordReset).GetAwaiter().GetResult();
+                    }
+                    LoginResult loginResult = Authenticate();
 
 
                     Common.Log.AddText($"Authenticate returned non-null LoginValue: {loginResult != null}");

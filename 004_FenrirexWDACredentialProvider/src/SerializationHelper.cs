@@ -3,7 +3,6 @@ using System;
 using System.Runtime.InteropServices;
 using System.Text;
 using static Fenrirex.WDA.CredentialProvider.PInvoke;
-using Fenrirex.WDA.AD;
 using Fenrirex.WDA;
 using Fenrirex.WDA.CredentialProvider.Views;
 
@@ -165,6 +164,20 @@ namespace Fenrirex.WDA.CredentialProvider
                 return (uint)s;
             }
         }
+        /// <summary>
+        /// Packs user name and password for CredUI (credui CredPackAuthenticationBuffer); dwFlags 2
+        /// packs for a 32-bit caller. Returns 0, or E_FAIL with an empty buffer.
+        /// </summary>
+        public static uint CredPackAuthenticationBuffer(int dwFlags, string pszUserName, string pszPassword, out byte[] pPackedCredentials, ref uint pcbPackedCredentials)
+        {
+            Common.Log.AddHeader1("CredPackAuthenticationBuffer");
+            if (PInvoke.CredPackAuthenticationBuffer(dwFlags, pszUserName, pszPassword, out pPackedCredentials, ref pcbPackedCredentials))
+                return 0;
+
+            pPackedCredentials = new byte[] { };
+            return unchecked((uint)0x80004005);
+        }
+
         /// <summary>
         /// Converts pairs of hex digits to bytes, e.g. "0aFF" gives { 0x0A, 0xFF }. An odd length
         /// throws on the last Substring call; a non-hex pair throws FormatException.

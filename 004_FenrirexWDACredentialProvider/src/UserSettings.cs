@@ -1,5 +1,5 @@
 using Fenrirex.WDA;
-using Fenrirex.WDA.AD;
+using Fenrirex.Core;
 using System;
 using System.Collections.Generic;
 

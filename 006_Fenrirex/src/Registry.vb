@@ -54,6 +54,14 @@ Public Class Registry
         End Using
     End Sub
 
+    ''' <summary>The FIDO credential provider's (003) key.</summary>
+    Public Shared ReadOnly Property Fido As New Registry("SOFTWARE\Fenrirex\Fido")
+
+    ''' <summary>The key itself, created where it is missing; the caller closes it.</summary>
+    Public Function GetKey() As RegistryKey
+        Return _hive.CreateSubKey(_path)
+    End Function
+
     Public Function GetValueNames() As String()
         Using key = _hive.OpenSubKey(_path)
             If key Is Nothing Then Return New String() {}

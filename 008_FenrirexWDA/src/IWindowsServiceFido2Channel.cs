@@ -43,6 +43,12 @@ public interface IWindowsServiceFido2Channel
 
     bool ValidateAccessCode(string accountName, string accessCode);
 
+    /// <summary>
+    /// Checks a security-key logon by the symmetric key: it must open the Windows password kept
+    /// on the credential. With a temporary access code, checks the code as ValidateAccessCode.
+    /// </summary>
+    SKLogonResult VerifyWithSymmetricKey(CredentialsMessage message);
+
     bool UpdateWindowsPassword(string accountName, string oldPassword, string newPassword);
 
     bool UpdateCredentialPassword(string accountName, string credentialId, string encryptedPassword);

@@ -14,5 +14,14 @@ public enum OidcLogonDisplayFields
     EnablePasswordResetAlternateEmail = 0x20,
     HasOfflineAccount = 0x40,
     ADPassword = 0x80,
-    Browser = 0x100
+    Browser = 0x100,
+    // The credential provider's (004) names for the same bits; DisplayHtmlError is a bit the
+    // service never sets.
+    TileShowPassword = Browser,
+    TileShowADPassword = ADPassword,
+    OnDeviceAccountExpire = ShowAccountExpiry,
+    OnDevicePasswordExpire = ShowPasswordExpiry,
+    HasOffineAccount = HasOfflineAccount,
+    DisplayOffline = Offline,
+    DisplayHtmlError = 0x200
 }

@@ -18,4 +18,10 @@ Public Enum ApplicationProviderLibraries
     Phrase = PinPhrase
     APPROVEME_PUSH = Push
     OATH = 64
+    ' The older desktop agent's name (023).
+    YubiKey = YubiKeyOtp
+    ' The credential provider's names (004) for the technologies whose secret the user must set
+    ' again (the service's DetermineChangeTechnology): the PinGrid pattern, the PinPass PIN.
+    FenrirexWindowsDesktopAgentSetPattern = PinGrid
+    FenrirexWindowsDesktopAgentResetAnswers = PinPass
 End Enum

@@ -38,4 +38,14 @@ Public Enum LogonReturnCodes
     UserNotRegistered = 22
     SystemError = 96
     UnknownError = 97
+    ' The credential providers' names (004): the same outcome under its name.
+    Successful = Succeeded
+    Accepted = Succeeded
+    PasswordExpired = SucceededPasswordExpired
+    PasswordNeedsChange = SucceededPasswordExpired
+    UsernameIncorrect = InvalidAccount
+    AccountInvalid = InvalidAccount
+    Blocked = AccountBlocked
+    Expired = AccountExpired
+    ServiceOperationalFailed = ServiceNotAvailable
 End Enum

@@ -11,4 +11,6 @@ Public Enum PasswordResetTypes
     ''' <summary>Sent to the alternate e-mail address.</summary>
     NotifyEmailSingleUse
     NotifyEmailMultiUse = Email
+    ' The desktop agent's logon screen (004) names the reset to the alternate e-mail address so.
+    AlternateEmail = NotifyEmailSingleUse
 End Enum

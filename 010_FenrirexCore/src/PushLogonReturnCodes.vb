@@ -16,4 +16,7 @@ Public Enum PushLogonReturnCodes
     AccountRelatedError = AccountRelatedErrors
     DatabaseRelatedError = ServiceNotAvailable
     GeneralError = 8
+    ' The credential provider's names (004): the same outcome under its name.
+    Accepted = Accept
+    ErrorGeneric = GeneralError
 End Enum

@@ -1,6 +1,5 @@
 using Fenrirex.WDA.CredentialProvider.Forms.Models;
 using Fenrirex.WDA.CredentialProvider.Interop;
-using Fenrirex.WDA.CredentialProvider.Interop.Forms;
 using Fenrirex.WDA.FidoCredentialProvider.Views.Fields;
 using Microsoft.Win32;
 using ServiceWire.NamedPipes;
@@ -8,14 +7,13 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Security.Cryptography;
-using Windows.Win32.Security.Credentials.Ui;
 
 namespace Fenrirex.WDA.FidoCredentialProvider.Views
 {
     /// <summary>
     /// This is the logon tile displayed on the desktop.
     /// </summary>
-    public class SecurityKeyLogonView : CredentialView
+    public partial class SecurityKeyLogonView : CredentialView
     {
         /// <summary>
         /// Type is always Logon for this view; forcePasswordOnly is stored as given, and the

@@ -1,7 +1,6 @@
-using Fenrirex.WDA.CredentialProvider.Credentials;
 using Fenrirex.WDA.CredentialProvider.EmbeddedResources;
 using Fenrirex.WDA.CredentialProvider.Interop;
-using Common;
+using static Fenrirex.WDA.CredentialProvider.Common;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -28,8 +27,8 @@ namespace Fenrirex.WDA.CredentialProvider.Views
                 "Icon",
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_DESELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                displayString: "",
-                fieldOptionsString: Guid.Parse(CPFG_CREDENTIAL_PROVIDER_LOGO),
+                defaultValue: "",
+                guidFieldType: Guid.Parse(CPFG_CREDENTIAL_PROVIDER_LOGO),
                 options: CREDENTIAL_PROVIDER_CREDENTIAL_FIELD_OPTIONS.CPCFO_NONE);
 
             AddField(
@@ -37,46 +36,46 @@ namespace Fenrirex.WDA.CredentialProvider.Views
                 "",
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                fieldId: "PinGridDeviceless",
-                fieldName: "imgPinGrid");
+                displayGroup: "PinGridDeviceless",
+                name: "imgPinGrid");
 
             AddField(
                 _CREDENTIAL_PROVIDER_FIELD_TYPE.CPFT_LARGE_TEXT,
                 "",
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                fieldId: "accountExpiry",
-                fieldName: "lblAccountExpiry",
-                displayString: "",
-                fieldOptionsString: Guid.Parse(CPFG_CREDENTIAL_PROVIDER_LABEL));
+                displayGroup: "accountExpiry",
+                name: "lblAccountExpiry",
+                defaultValue: "",
+                guidFieldType: Guid.Parse(CPFG_CREDENTIAL_PROVIDER_LABEL));
 
             AddField(
                 _CREDENTIAL_PROVIDER_FIELD_TYPE.CPFT_LARGE_TEXT,
                 "",
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                fieldId: "passwordExpiry",
-                fieldName: "lblPasswordExpiry",
-                displayString: "",
-                fieldOptionsString: Guid.Parse(CPFG_CREDENTIAL_PROVIDER_LABEL));
+                displayGroup: "passwordExpiry",
+                name: "lblPasswordExpiry",
+                defaultValue: "",
+                guidFieldType: Guid.Parse(CPFG_CREDENTIAL_PROVIDER_LABEL));
 
             AddField(
                 _CREDENTIAL_PROVIDER_FIELD_TYPE.CPFT_LARGE_TEXT,
                 "Phrase",
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                fieldId: "PinPhraseDeviceless",
-                fieldName: "lblPinPhrase",
-                displayString: "",
-                fieldOptionsString: Guid.Parse(CPFG_CREDENTIAL_PROVIDER_LABEL));
+                displayGroup: "PinPhraseDeviceless",
+                name: "lblPinPhrase",
+                defaultValue: "",
+                guidFieldType: Guid.Parse(CPFG_CREDENTIAL_PROVIDER_LABEL));
 
             AddField(
                 _CREDENTIAL_PROVIDER_FIELD_TYPE.CPFT_EDIT_TEXT,
                 Resource.Username,      //User Name
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                 fieldId: "showUsername",
-                 fieldName: "txtUsername");
+                 displayGroup: "showUsername",
+                 name: "txtUsername");
 
             // The password and one-time code fields share the logon password GUID.
             AddField(
@@ -84,52 +83,52 @@ namespace Fenrirex.WDA.CredentialProvider.Views
                 Resource.Password,      //Password
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                fieldId: "Password",
-                fieldName: "txtPassword",
-                fieldOptionsString: Guid.Parse(CPFG_LOGON_PASSWORD_GUID));
+                displayGroup: "Password",
+                name: "txtPassword",
+                guidFieldType: Guid.Parse(CPFG_LOGON_PASSWORD_GUID));
 
             AddField(
                 _CREDENTIAL_PROVIDER_FIELD_TYPE.CPFT_PASSWORD_TEXT,
                 Resource.OneTimeCode,      //One-time code
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                fieldId: "OneTimeCode",
-                fieldName: "txtOneTimeCode",
-                fieldOptionsString: Guid.Parse(CPFG_LOGON_PASSWORD_GUID));
+                displayGroup: "OneTimeCode",
+                name: "txtOneTimeCode",
+                guidFieldType: Guid.Parse(CPFG_LOGON_PASSWORD_GUID));
 
             AddField(
                 _CREDENTIAL_PROVIDER_FIELD_TYPE.CPFT_SUBMIT_BUTTON,
                 Resource.Submit,
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                 fieldName: "btnSubmit");
+                 name: "btnSubmit");
 
             AddField(
                 _CREDENTIAL_PROVIDER_FIELD_TYPE.CPFT_COMMAND_LINK,
                 Resource.SendToken,
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_READONLY,
-                fieldId: "SendToken",
-                fieldName: "cmdSendToken",
-                displayString: Resource.SendToken);
+                displayGroup: "SendToken",
+                name: "cmdSendToken",
+                defaultValue: Resource.SendToken);
 
             AddField(
                 _CREDENTIAL_PROVIDER_FIELD_TYPE.CPFT_COMMAND_LINK,
                 Resource.RefreshGrid,
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_READONLY,
-                fieldId: "RefreshGrid",
-                fieldName: "cmdRefreshGrid",
-                displayString: Resource.RefreshGrid);
+                displayGroup: "RefreshGrid",
+                name: "cmdRefreshGrid",
+                defaultValue: Resource.RefreshGrid);
 
             AddField(
                 _CREDENTIAL_PROVIDER_FIELD_TYPE.CPFT_COMMAND_LINK,
                 Resource.RefreshPhrase,
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_SELECTED_TILE,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_READONLY,
-                fieldId: "RefreshPhrase",
-                fieldName: "cmdRefreshPhrase",
-                displayString: Resource.RefreshPhrase);
+                displayGroup: "RefreshPhrase",
+                name: "cmdRefreshPhrase",
+                defaultValue: Resource.RefreshPhrase);
 
             // A hidden label carrying the provider name, never shown on either tile.
             AddField(
@@ -137,16 +136,16 @@ namespace Fenrirex.WDA.CredentialProvider.Views
                 "Fenrirex Credential Provider",
                 _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_HIDDEN,
                 _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                displayString: "Fenrirex Credential Provider",
-                fieldOptionsString: Guid.Parse(CPFG_CREDENTIAL_PROVIDER_LABEL));
+                defaultValue: "Fenrirex Credential Provider",
+                guidFieldType: Guid.Parse(CPFG_CREDENTIAL_PROVIDER_LABEL));
 
             AddField(
                  _CREDENTIAL_PROVIDER_FIELD_TYPE.CPFT_LARGE_TEXT,
                  "Fenrirex Credential Provider",
                  _CREDENTIAL_PROVIDER_FIELD_STATE.CPFS_DISPLAY_IN_DESELECTED_TILE,
                  _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE.CPFIS_NONE,
-                 fieldName: "lblUserDescription",
-                 displayString: "Fenrirex Credential Provider");
+                 name: "lblUserDescription",
+                 defaultValue: "Fenrirex Credential Provider");
         }
 
         public override ICredentialProviderCredential CreateCredential(int dwIndex)

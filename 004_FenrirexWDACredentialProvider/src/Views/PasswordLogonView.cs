@@ -105,15 +105,15 @@ namespace Fenrirex.WDA.CredentialProvider.Views
                         {
                             // ActivePasswordResets lists the enabled reset types, in the order
                             // text message, e-mail, alternate e-mail.
-                            userSettings.ActivePasswordResets.Add(Fenrirex.PasswordResetTypes.Sms);
+                            userSettings.ActivePasswordResets.Add(Core.PasswordResetTypes.SMS);
                         }
                         if (userSettings.UsePasswordResetEmail)
                         {
-                            userSettings.ActivePasswordResets.Add(Fenrirex.PasswordResetTypes.Email);
+                            userSettings.ActivePasswordResets.Add(Core.PasswordResetTypes.Email);
                         }
                         if (userSettings.UsePasswordResetAlternateEmail)
                         {
-                            userSettings.ActivePasswordResets.Add(Fenrirex.PasswordResetTypes.AlternateEmail);
+                            userSettings.ActivePasswordResets.Add(Core.PasswordResetTypes.AlternateEmail);
                         }
                     }
                 }
@@ -140,17 +140,17 @@ namespace Fenrirex.WDA.CredentialProvider.Views
 
             if (userSettings.UsePasswordResetSms)
             {
-                userSettings.PasswordResets.Add(Fenrirex.PasswordResetTypes.Sms, Resource.Sms);
+                userSettings.PasswordResets.Add(Core.PasswordResetTypes.SMS, Resource.Sms);
             }
             if (userSettings.UsePasswordResetEmail)
             {
-                userSettings.PasswordResets.Add(Fenrirex.PasswordResetTypes.Email, Resource.Email);
+                userSettings.PasswordResets.Add(Core.PasswordResetTypes.Email, Resource.Email);
             }
             if (userSettings.UsePasswordResetAlternateEmail)
             {
                 // A missing alternate e-mail label becomes an empty string so that the dictionary
                 // value is never null.
-                userSettings.PasswordResets.Add(Fenrirex.PasswordResetTypes.AlternateEmail, Resource.AlternateEmail ?? "");
+                userSettings.PasswordResets.Add(Core.PasswordResetTypes.AlternateEmail, Resource.AlternateEmail ?? "");
             }
 
             return userSettings;
@@ -248,17 +248,17 @@ namespace Fenrirex.WDA.CredentialProvider.Views
                     // The destinations are read by position: 0 is the mobile number, 1 the e-mail,
                     // 2 the alternate e-mail. Each entry is formatted and then labelled with its
                     // type, for example "<formatted number> (<Sms label>)".
-                    userSettings.PasswordResets.Add(Fenrirex.PasswordResetTypes.Sms, Core.Common.FormatMobileNumberForReset(passwordResetDestinations[0]) + " (" + Resource.Sms + ")");
+                    userSettings.PasswordResets.Add(Core.PasswordResetTypes.SMS, Core.Common.FormatMobileNumberForReset(passwordResetDestinations[0]) + " (" + Resource.Sms + ")");
                 }
                 if (userSettings.UsePasswordResetEmail)
                 {
                     // FormatEmailNumberForReset is used for both e-mail slots. Only the index and
                     // the label differ.
-                    userSettings.PasswordResets.Add(Fenrirex.PasswordResetTypes.Email, Core.Common.FormatEmailNumberForReset(passwordResetDestinations[1]) + " (" + Resource.Email + ")");
+                    userSettings.PasswordResets.Add(Core.PasswordResetTypes.Email, Core.Common.FormatEmailNumberForReset(passwordResetDestinations[1]) + " (" + Resource.Email + ")");
                 }
                 if (userSettings.UsePasswordResetAlternateEmail)
                 {
-                    userSettings.PasswordResets.Add(Fenrirex.PasswordResetTypes.AlternateEmail, Core.Common.FormatEmailNumberForReset(passwordResetDestinations[2]) + " (" + Resource.AlternateEmail + ")");
+                    userSettings.PasswordResets.Add(Core.PasswordResetTypes.AlternateEmail, Core.Common.FormatEmailNumberForReset(passwordResetDestinations[2]) + " (" + Resource.AlternateEmail + ")");
                 }
             }            
 

@@ -42,6 +42,7 @@ Public Class GridGraphics
         White       'Matrix appears in white
         Transparent 'Matrix appears in transparent (newly generated) 
         Black       'Matrix appears in black (negative)
+        RingLarge   'Matrix for the logon screen's tile (004): no background of its own
     End Enum
     Public Sub New(matrixSizeDPI As Integer)
         Me.New(MatrixThemes.White, matrixSizeDPI)
