@@ -71,7 +71,10 @@ start)
   fi
   trust="${XDG_CONFIG_HOME:-${HOME:-~}/.config}/.mono/new-certs/Trust"
   mkdir -p "$trust"
-  cp "$dir/tls/cert.pem" "$trust/$(openssl x509 -hash -noout -in "$dir/tls/cert.pem").0"
+  # Each checkout's certificate has the same subject hash: keep the others', take the first free .N.
+  hash=$(openssl x509 -hash -noout -in "$dir/tls/cert.pem"); n=0
+  until [ ! -f "$trust/$hash.$n" ] || cmp -s "$dir/tls/cert.pem" "$trust/$hash.$n"; do n=$((n+1)); done
+  cp "$dir/tls/cert.pem" "$trust/$hash.$n"
   if [ "$(cat "$dir/provisioned" 2>/dev/null)" != "$settings" ]; then provision; fi
   samba -s "$conf" -D
   for _ in $(seq 300); do

@@ -1,7 +1,7 @@
 using System.Diagnostics;
-using System.Management;
 using Fenrirex.Core;
 using CliWrap;
+using CliWrap.Buffered;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
 
@@ -98,16 +98,15 @@ internal class Program
     }
 
     /// <summary>
-    /// Stops the service only if WMI reports it as started, so uninstalling an already stopped
+    /// Stops the service only if sc reports it as running, so uninstalling an already stopped
     /// service does not fail on sc stop.
     /// </summary>
     private static async Task StopService()
     {
-        // The service name is repeated literally in this WMI query and must stay in step with
-        // ServiceName.
-        var query = new ManagementObjectSearcher("select started from Win32_Service where name = 'FenrirexDCA'");
-        var results = query.Get().GetEnumerator();
-        if (results.MoveNext() && (bool)results.Current["started"])
+        // sc query, not WMI's Win32_Service, which Mono lacks; a service that does not exist
+        // fails the query and is not running.
+        var query = await Cli.Wrap("sc").WithArguments(["query", ServiceName]).WithValidation(CommandResultValidation.None).ExecuteBufferedAsync();
+        if (query.StandardOutput.Contains("RUNNING"))
         {
             await Cli.Wrap("sc")
                 .WithArguments(["stop", ServiceName])

@@ -6,9 +6,11 @@ using Fenrirex.Core;
 using Fenrirex.DomainControllerAgent.COM;
 using Fenrirex.PasswordSecurity;
 using ServiceWire.NamedPipes;
-using EventLog = System.Diagnostics.EventLog;
 
 namespace Fenrirex.DomainControllerAgent.Service;
+
+// Inside the namespace, so that it wins over the shared Fenrirex.EventLog.
+using EventLog = System.Diagnostics.EventLog;
 
 /// <summary>
 /// Hosted service that loads policy on start, exposes DCAgentChannel over a named pipe and runs
