@@ -13,5 +13,7 @@ if [ -z "${DISPLAY:-}" ]; then
   trap 'kill $xpid; tools/servers.sh stop; tools/directory.sh stop' EXIT
   export DISPLAY=:99; sleep 1
 fi
-# One test project at a time: several start the same servers, pipes and directory entries.
-dotnet test Fenrirex.sln -m:1 "$@"
+# One test project at a time: several start the same servers, pipes and directory entries. The
+# tests run as a machine of the directory's domain: in their own UTS namespace whose NIS domain name
+# (which Mono reports as the computer's domain) is the directory's.
+unshare --uts sh -c 'domainname "$FENRIREX_AD_DOMAIN" && exec dotnet test Fenrirex.sln -m:1 "$@"' sh "$@"

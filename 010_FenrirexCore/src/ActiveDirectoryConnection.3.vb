@@ -124,6 +124,8 @@ Partial Public Class ActiveDirectoryConnection
 
                 Log.AddText(String.Format("user AccountName: {0}", user.AccountName), True, "CreateUser")
                 Log.AddText(String.Format("user Realm: {0}", user.Realm), True, "CreateUser")
+                ' A new realm user ("realm\name") is made in its realm's container.
+                If String.IsNullOrEmpty(user.DirectPath) Then user.DirectPath = RealmManager.GetRealmsTable().Find(Function(r) String.Equals(r.Item1, user.Realm, StringComparison.OrdinalIgnoreCase))?.Item2
                 ' Both the account name and the target container path are required, because
                 ' the new object is named CN=<AccountName> under DirectPath.
                 If (Not String.IsNullOrEmpty(user.AccountName)) AndAlso

@@ -395,7 +395,7 @@ Public Class CertificateWizard
 
                                 ' Column 0 is only used in messages. Column 5 is what the User is
                                 ' constructed from.
-                                Dim users As String(,) = dc.GetUsers(domainDnsName)
+                                Dim users As String(,) = dc.GetUsersTable(domainDnsName, AbstractConnection.Products.Both)
 
                                 Dim userCount As Integer = users.GetLength(0)
                                 _log.AddText(String.Format("userCount: {0}", userCount))
@@ -501,7 +501,7 @@ Public Class CertificateWizard
                                     _log.AddText(String.Format("hashDB.Loaded: {0}", passwordDB.Loaded))
                                     If passwordDB.Loaded Then
                                         _log.AddText("Calling ReplaceCertificate()")
-                                        passwordDB.ReplaceCertificate(_newCrypto.GetBase64Cert())
+                                        passwordDB.ReplaceCertificate(_newCrypto.GetBase64Cert(X509ContentType.Cert))
                                         _log.AddText("  Done.")
                                         AddToProgress("  Done.")
                                     Else
@@ -537,7 +537,7 @@ Public Class CertificateWizard
                             _log.AddText(String.Format("hashDB.Loaded: {0}", passwordDB.Loaded))
                             If passwordDB.Loaded Then
                                 _log.AddText("Calling ReplaceCertificate()")
-                                passwordDB.ReplaceCertificate(_newCrypto.GetBase64Cert())
+                                passwordDB.ReplaceCertificate(_newCrypto.GetBase64Cert(X509ContentType.Cert))
                                 _log.AddText("  Done.")
                                 AddToProgress("  Done.")
                             Else
@@ -575,7 +575,7 @@ Public Class CertificateWizard
         ' This must stay ahead of the global key step: the key below is encrypted with a
         ' certificate loaded from this setting, so moving it later would re-encrypt the key with
         ' the old certificate.
-        _globalSettings.FenrirexServerCertificate = _newCrypto.GetBase64Cert()
+        _globalSettings.FenrirexServerCertificate = _newCrypto.GetBase64Cert(X509ContentType.Cert)
 
         AddToProgress("  Done.")
 

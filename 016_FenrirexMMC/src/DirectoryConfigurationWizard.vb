@@ -363,7 +363,7 @@ Public Class DirectoryConfigurationWizard
         _log.AddText("Calling connection.InitialiseDirectory()", True)
         ' Everything from saving settings to clearing the startup value depends on this result. On
         ' False, only the failure message, the event log entry and re-enabling Next remain.
-        result = connection.InitialiseDirectory(globalSettings, response)
+        result = connection.InitialiseDirectory(_domainControllerManager.ComputerDomainName, globalSettings, response)
         _log.AddText(String.Format("result: {0}", result), True)
         _log.AddText(response.ToString, True)
 
@@ -517,7 +517,7 @@ Public Class DirectoryConfigurationWizard
                             _log.AddText("Calling GetUsers", True)
                             ' Each row is one account. Column 0 is used only for display, and
                             ' column 5 is passed to User.
-                            Dim users As String(,) = activeDirectoryConnection.GetUsers(OneContext, String.Empty)
+                            Dim users As String(,) = activeDirectoryConnection.GetUsersTable(OneContext, String.Empty, AbstractConnection.Products.Both)
                             Dim userCount = users.GetLength(0)
                             _log.AddText(String.Format("userCount: {0}", userCount), True)
 
@@ -626,7 +626,7 @@ Public Class DirectoryConfigurationWizard
                         AddToProgress(String.Format("- Processing data for users in realm {0}...", OneContext))
 
                         Try
-                            Dim users As String(,) = activeDirectoryConnection.GetUsers(OneContext, String.Empty)
+                            Dim users As String(,) = activeDirectoryConnection.GetUsersTable(OneContext, String.Empty, AbstractConnection.Products.Both)
                             Dim userCount = users.GetLength(0)
 
                             _log.AddText(String.Format("userCount: {0}", userCount), True)
@@ -1052,14 +1052,14 @@ Public Class DirectoryConfigurationWizard
 
                     AddToTestProgress("  Incomplete Settings.")
                     AddToTestProgress("  The directory will be re-initialised.")
-                    cmdNext.Enabled = activeDirectoryConnection.IsDirectoryAdmin(response)
+                    cmdNext.Enabled = activeDirectoryConnection.IsDirectoryAdmin(_domainControllerManager.ComputerDomainName, response)
                     AddToTestProgress(response.ToString, False)
 
                 Else
 
                     ' Complete settings require the Fenrirex Administrators role. Without it, Next
                     ' stays disabled from the start of this handler.
-                    If Not activeDirectoryConnection.CurrentContextHasRoleRights(Roles.RoleFenrirexAdmins) Then
+                    If Not activeDirectoryConnection.CurrentContextHasRoleRights(Roles.Administrators) Then
                         AddToTestProgress("  Access Denied.")
                         AddToTestProgress("  The current user context is not a member of the Fenrirex Administrators Role.")
 
@@ -1075,7 +1075,7 @@ Public Class DirectoryConfigurationWizard
                             chkUpgradeUserSchema.Checked = True
                             chkUpgradeUserSchema.Enabled = False
 
-                            If activeDirectoryConnection.LegacyServersExist Then
+                            If activeDirectoryConnection.OtherLegacyServersExist Then
                                 AddToTestProgress("")
 
                                 AddToTestProgress("NOTE: One or more legacy Fenrirex Servers have been found. Versions older than 4.0 must be uninstalled prior to upgrading the directory. Please see the Installation and Configuration Guide for information regarding upgrades.")
@@ -1141,7 +1141,7 @@ Public Class DirectoryConfigurationWizard
                     AddToTestProgress("  The directory will be configured for first use.")
                 End If
 
-                cmdNext.Enabled = activeDirectoryConnection.IsDirectoryAdmin(response)
+                cmdNext.Enabled = activeDirectoryConnection.IsDirectoryAdmin(_domainControllerManager.ComputerDomainName, response)
                 AddToTestProgress(response.ToString, False)
             End If
         End If

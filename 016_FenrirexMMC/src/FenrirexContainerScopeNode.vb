@@ -76,8 +76,8 @@ Public Class FenrirexContainerScopeNode
             ' Label mapping: both licences give "Fenrirex User Accounts", MFA only gives "MFA User
             ' Accounts", and no MFA licence gives "PSM User Accounts". The last applies even when
             ' neither licence is present.
-            If l.HasLicence(LicenceProducts.MultiFactorAuthentication) Then
-                If l.HasLicence(LicenceProducts.PasswordSecurityManagement) Then
+            If l.HasLicence(LicenceProducts.Mfa) Then
+                If l.HasLicence(LicenceProducts.Psm) Then
                     udlListView.DisplayName = "Fenrirex User Accounts"
                 Else
                     udlListView.DisplayName = "MFA User Accounts"

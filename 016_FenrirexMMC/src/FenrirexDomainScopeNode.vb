@@ -61,8 +61,8 @@ Public Class FenrirexDomainScopeNode
 
             ' The same licence-to-label mapping as FenrirexContainerScopeNode. Keep the two in
             ' step.
-            If l.HasLicence(LicenceProducts.MultiFactorAuthentication) Then
-                If l.HasLicence(LicenceProducts.PasswordSecurityManagement) Then
+            If l.HasLicence(LicenceProducts.Mfa) Then
+                If l.HasLicence(LicenceProducts.Psm) Then
                     udlListView.DisplayName = "Fenrirex User Accounts"
                 Else
                     udlListView.DisplayName = "MFA User Accounts"

@@ -28,7 +28,7 @@ Public Class FenrirexRealmScopeNode
             If MsgBox(String.Format("Are you sure you want to delete the Realm {0}?", Me.DisplayName), MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, "Delete Realm") = MsgBoxResult.Yes Then
                 ' A False return means the realm still holds users. On success the parent rebuilds
                 ' the realm list.
-                If RealmManager.Delete(Me.DisplayName) Then
+                If RealmManager.Delete(CStr(Me.Tag)) Then
                     CType(Me.Parent, FenrirexRealmRootScopeNode).RefreshRealmList(Nothing)
                 Else
                     status.Complete("A Realm cannot be deleted if it contains users.", False)
@@ -49,7 +49,7 @@ Public Class FenrirexRealmScopeNode
         status.ReportProgress(0, 1, String.Format("Renaming Realm from {0} to {1}...", Me.DisplayName, newText))
         Try
             ' The current DisplayName is sent as the old name, before the list is refreshed.
-            RealmManager.Rename(Me.DisplayName, newText)
+            RealmManager.Rename(CStr(Me.Tag), newText)
             CType(Me.Parent, FenrirexRealmRootScopeNode).RefreshRealmList(Nothing)
         Catch ex As Exception
             status.Complete(ex.Message, False)

@@ -569,7 +569,7 @@ Public Class FenrirexRealmUserListView
 
             ' An empty _search lists every account under the scope node's tag; otherwise only
             ' matching accounts are returned.
-            Dim listArray(,) As String = _connection.GetUsers(MyBase.ScopeNode.Tag, _search)
+            Dim listArray(,) As String = _connection.GetUsersTable(MyBase.ScopeNode.Tag, _search, Core.AbstractConnection.Products.MFA)
 
             For row As Integer = 0 To listArray.GetLength(0) - 1
                 resultNode = New ResultNode()
@@ -648,7 +648,7 @@ Public Class FenrirexRealmUserListView
             End Try
 
             ' Without this licence, only the General tab is shown.
-            If Core.Singleton.Instance().GetLicenceManager().HasLicence(Core.LicenceProducts.Fenrirex_Multifactor_Authentication) Then
+            If Core.Singleton.Instance().GetLicenceManager().HasLicence(Core.LicenceProducts.Mfa) Then
 
                 Try
                     propertyPageCollection.Add(New Fenrirex.MMC.FenrirexUserPropertiesDevices(_user))
@@ -659,7 +659,7 @@ Public Class FenrirexRealmUserListView
 
                 Try
                     ' The Emergency Override tab also depends on the global setting being on.
-                    If Core.Singleton.Instance().GetGlobalSettings().AllowEmergencyOverride = True Then
+                    If Core.Singleton.Instance().GetGlobalSettings().AllowTemporaryAccessCode = True Then
                         propertyPageCollection.Add(New Fenrirex.MMC.FenrirexUserPropertiesEmergencyOverride(_user))
                     End If
                 Catch ex As Exception

@@ -55,12 +55,12 @@ Public Class FenrirexRoleRootScopeNode
             roles.Add("Operators")
             Dim licMan As LicenceManager = Singleton.Instance.GetLicenceManager
 
-            If licMan.HasLicence(LicenceProducts.RADIUS) Then
+            If licMan.HasLicence(LicenceProducts.Mfa) Then
                 roles.Add("RADIUS Users")
             End If
             If licMan.HasLicence(LicenceProducts.PSM) Then
                 roles.Add("PSM Users")
-                roles.Add("Remediation Exclusion")
+                roles.Add("PSM Exclusion")
             End If
 
             ' Children are cleared first so a refresh does not duplicate role nodes.
@@ -103,7 +103,7 @@ Public Class FenrirexRoleRootScopeNode
                 propertyPageCollection.Add(New FenrirexRolesPropertiesPsm(settings))
             End If
 
-            If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.RADIUS) Then
+            If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa) Then
                 propertyPageCollection.Add(New FenrirexRolesPropertiesRadius(settings))
             End If
 

@@ -45,7 +45,7 @@ Public Class FenrirexRoleUserEmailListView
     End Sub
 
     Protected Overrides Sub OnAction(ByVal action As Microsoft.ManagementConsole.Action, ByVal status As AsyncStatus)
-        Dim oConn As ALServerConnection
+        Dim oConn As AbstractConnection
 
         oConn = Singleton.Instance.Connection
 
@@ -61,7 +61,7 @@ Public Class FenrirexRoleUserEmailListView
 
     Protected Overrides Sub OnSelectionChanged(ByVal status As Microsoft.ManagementConsole.SyncStatus)
 
-        Dim oConn As ALServerConnection
+        Dim oConn As AbstractConnection
         oConn = Singleton.Instance.Connection
 
         ' With nothing selected the selection data is cleared. Otherwise its actions and

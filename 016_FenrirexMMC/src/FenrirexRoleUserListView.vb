@@ -45,7 +45,7 @@ Public Class FenrirexRoleUserListView
     End Sub
 
     Protected Overrides Sub OnAction(ByVal action As Microsoft.ManagementConsole.Action, ByVal status As AsyncStatus)
-        Dim oConn As ALServerConnection
+        Dim oConn As AbstractConnection
 
         oConn = Singleton.Instance.Connection
 
@@ -61,7 +61,7 @@ Public Class FenrirexRoleUserListView
 
     Protected Overrides Sub OnSelectionChanged(ByVal status As Microsoft.ManagementConsole.SyncStatus)
 
-        Dim oConn As ALServerConnection
+        Dim oConn As AbstractConnection
         oConn = Singleton.Instance.Connection
 
         ' Empty selection clears the selection data. Any selection gets no actions and no

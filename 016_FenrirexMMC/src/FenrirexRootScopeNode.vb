@@ -20,11 +20,11 @@ Public Class FenrirexRootScopeNode
 
         ' Examples of the name: both licences give "Fenrirex PSM & MFA", MFA only gives "Fenrirex
         ' MFA", and no licence leaves "Fenrirex".
-        If l.HasLicence(LicenceProducts.PasswordSecurityManagement) Then
+        If l.HasLicence(LicenceProducts.Psm) Then
             Me.DisplayName += " PSM"
         End If
 
-        If l.HasLicence(LicenceProducts.MultiFactorAuthentication) Then
+        If l.HasLicence(LicenceProducts.Mfa) Then
             ' The "PSM" text in the name is the test for whether the PSM licence was found above.
             If Me.DisplayName.Contains("PSM") Then
                 Me.DisplayName += " & MFA"
@@ -43,7 +43,7 @@ Public Class FenrirexRootScopeNode
             Me.ActionsPaneItems.Add(New Microsoft.ManagementConsole.Action("Server Certificate Configuration Wizard", "Start the Fenrirex Server Certificate Configuration Wizard.", IconTypes.Certificate, "CertificateWizard"))
             Me.ActionsPaneItems.Add(New Microsoft.ManagementConsole.Action("Licence Configuration Wizard", "Start the Fenrirex Licence Configuration Wizard.", IconTypes.FenrirexFavicon, "LicenceWizard"))
 
-            If l.HasLicence(LicenceProducts.PasswordSecurityManagement) Then
+            If l.HasLicence(LicenceProducts.Psm) Then
                 Me.ActionsPaneItems.Add(New Microsoft.ManagementConsole.Action("Password Security Management Wizard", "Start the Password Security Management Wizard.", IconTypes.FenrirexAction, "PasswordSecurityManagementWizard"))
             End If
 
@@ -51,7 +51,7 @@ Public Class FenrirexRootScopeNode
             ' ValidAdmin again.
             Me.EnabledStandardVerbs = StandardVerbs.Properties
 
-            If l.HasLicence(LicenceProducts.MultiFactorAuthentication) Then
+            If l.HasLicence(LicenceProducts.Mfa) Then
                 Me.ActionsPaneItems.Add(New Microsoft.ManagementConsole.Action("YubiKey Configuration Wizard", "Start the YubiKey Configuration Wizard.", IconTypes.YubiKey, "YubiKeyWizard"))
             End If
 
@@ -73,7 +73,7 @@ Public Class FenrirexRootScopeNode
                 ' Every page receives the same GlobalSettings reference, g.
                 Dim g As GlobalSettings = Singleton.Instance.GetGlobalSettings()
 
-                If Singleton.Instance.GetLicenceManager().HasLicence(LicenceProducts.MultiFactorAuthentication) Then
+                If Singleton.Instance.GetLicenceManager().HasLicence(LicenceProducts.Mfa) Then
                     propertyPageCollection.Add(New FenrirexSettingsPropertiesGeneral(g))
                     propertyPageCollection.Add(New FenrirexSettingsPropertiesActiveDirectory(g))
                     propertyPageCollection.Add(New FenrirexSettingsPropertiesRadius(g))
@@ -83,7 +83,7 @@ Public Class FenrirexRootScopeNode
                 propertyPageCollection.Add(New FenrirexSettingsPropertiesRemediation(g))
                 propertyPageCollection.Add(New FenrirexSettingsPropertiesSchedule(g))
 
-                If Singleton.Instance.GetLicenceManager().HasLicence(LicenceProducts.MultiFactorAuthentication) Then
+                If Singleton.Instance.GetLicenceManager().HasLicence(LicenceProducts.Mfa) Then
                     propertyPageCollection.Add(New FenrirexSettingsPropertiesAuthenticatorApp(g))
                     propertyPageCollection.Add(New FenrirexSettingsPropertiesPinGrid(g))
                     propertyPageCollection.Add(New FenrirexSettingsPropertiesPinGridGrid(g))

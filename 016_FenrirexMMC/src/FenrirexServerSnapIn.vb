@@ -181,7 +181,7 @@ Public Class FenrirexServerSnapIn
 
         ' Without the administrators role the user is told, but the remaining checks and the tree
         ' still run.
-        If Singleton.Instance().Connection.CurrentContextHasRoleRights(Roles.FenrirexAdministrators) Then
+        If Singleton.Instance().Connection.CurrentContextHasRoleRights(Roles.Administrators) Then
             ValidAdmin = True
         Else
             MsgBox(String.Format("Unable to fully load the Fenrirex MMC.{0}{1}The user account {2} is not a member of the Fenrirex Administrators group.", vbNewLine, vbNewLine, System.Security.Principal.WindowsIdentity.GetCurrent().Name), vbCritical, "Fenrirex MMC - Access is Denied")
@@ -190,18 +190,18 @@ Public Class FenrirexServerSnapIn
         Dim objLicenceManager As Fenrirex.Core.Licensing.LicenceManager = Singleton.Instance().GetLicenceManager
         Dim blnRunLicenceWizard As Boolean
         ' The wizard runs when neither product is licensed.
-        If (objLicenceManager.HasLicence(LicenceProducts.Fenrirex_Authentication_Server) = False) AndAlso (objLicenceManager.HasLicence(LicenceProducts.Fenrirex_Password_Policy_Agent) = False) Then
+        If (objLicenceManager.HasLicence(LicenceProducts.Mfa) = False) AndAlso (objLicenceManager.HasLicence(LicenceProducts.Psm) = False) Then
             blnRunLicenceWizard = True
         Else
             ' The wizard also runs when an installed licence's ProductName contains that product's
             ' own name. Either product alone can trigger it.
-            If objLicenceManager.HasLicence(LicenceProducts.Fenrirex_Authentication_Server) Then
-                If objLicenceManager.GetLicenceDetails(LicenceProducts.Fenrirex_Authentication_Server).ProductName.Contains("Fenrirex Authentication Server") Then
+            If objLicenceManager.HasLicence(LicenceProducts.Mfa) Then
+                If objLicenceManager.GetLicenceDetails(LicenceProducts.Mfa).ProductName.Contains("Fenrirex Authentication Server") Then
                     blnRunLicenceWizard = True
                 End If
             End If
-            If objLicenceManager.HasLicence(LicenceProducts.Fenrirex_Password_Policy_Agent) Then
-                If objLicenceManager.GetLicenceDetails(LicenceProducts.Fenrirex_Password_Policy_Agent).ProductName.Contains("Fenrirex Password Policy Agent") Then
+            If objLicenceManager.HasLicence(LicenceProducts.Psm) Then
+                If objLicenceManager.GetLicenceDetails(LicenceProducts.Psm).ProductName.Contains("Fenrirex Password Policy Agent") Then
                     blnRunLicenceWizard = True
                 End If
             End If
@@ -226,15 +226,15 @@ Public Class FenrirexServerSnapIn
         ' figures appear only in the message text; the threshold that decides is the 14-day one.
         ' For example, 13 days remaining shows a message and 14 shows none.
         Try
-            If objLicenceManager.HasLicence(LicenceProducts.Fenrirex_Authentication_Server) Then
-                Dim objLicence As Fenrirex.Core.Licensing.LicenceDetails = objLicenceManager.GetLicenceDetails(LicenceProducts.Fenrirex_Authentication_Server)
+            If objLicenceManager.HasLicence(LicenceProducts.Mfa) Then
+                Dim objLicence As Fenrirex.Core.Licensing.LicenceDetails = objLicenceManager.GetLicenceDetails(LicenceProducts.Mfa)
                 If objLicence.HasExpired Then
                     MsgBox(String.Format("The installed licence for {0} has expired.", objLicence.ProductName), vbCritical, "Licence Error")
                 ElseIf objLicence.InLicenceTtlWarningPeriod Then
                     MsgBox(String.Format("The installed licence for {0} will expire in {1} days.", objLicence.ProductName, objLicence.LicenceTTLinDays), vbExclamation, "Licence Warning")
                 End If
                 ' Activation grace messages appear only while the activation code fails to verify.
-                If objLicenceManager.VerifyActivationCode(LicenceProducts.Fenrirex_Authentication_Server) = False Then
+                If objLicenceManager.VerifyActivationCode(LicenceProducts.Mfa) = False Then
                     If objLicence.ActivationGracePeriodExpired Then
                         MsgBox(String.Format("The {0} day grace period for activating the {1} licence has expired.", 30, objLicence.ProductName), vbCritical, "Licence Error")
                     ElseIf objLicence.ActivationGracePeriodDaysRemaining < 14 Then
@@ -247,14 +247,14 @@ Public Class FenrirexServerSnapIn
                     MsgBox(String.Format("The {0} day grace period for reporting {1} licence usage information to Fenrirex will expire in {2} days.", 60, objLicence.ProductName, objLicence.LastUpdateGracePeriodDaysRemaining), vbExclamation, "Licence Warning")
                 End If
             End If
-            If objLicenceManager.HasLicence(LicenceProducts.Fenrirex_Password_Policy_Agent) Then
-                Dim objLicence As Fenrirex.Core.Licensing.LicenceDetails = objLicenceManager.GetLicenceDetails(LicenceProducts.Fenrirex_Password_Policy_Agent)
+            If objLicenceManager.HasLicence(LicenceProducts.Psm) Then
+                Dim objLicence As Fenrirex.Core.Licensing.LicenceDetails = objLicenceManager.GetLicenceDetails(LicenceProducts.Psm)
                 If objLicence.HasExpired Then
                     MsgBox(String.Format("The installed licence for {0} has expired.", objLicence.ProductName), vbCritical, "Licence Error")
                 ElseIf objLicence.InLicenceTtlWarningPeriod Then
                     MsgBox(String.Format("The installed licence for {0} will expire in {1} days.", objLicence.ProductName, objLicence.LicenceTTLinDays), vbExclamation, "Licence Warning")
                 End If
-                If objLicenceManager.VerifyActivationCode(LicenceProducts.Fenrirex_Password_Policy_Agent) = False Then
+                If objLicenceManager.VerifyActivationCode(LicenceProducts.Psm) = False Then
                     If objLicence.ActivationGracePeriodExpired Then
                         MsgBox(String.Format("The {0} day grace period for activating the {1} licence has expired.", 30, objLicence.ProductName), vbCritical, "Licence Error")
                     ElseIf objLicence.ActivationGracePeriodDaysRemaining < 14 Then
@@ -288,7 +288,7 @@ Public Class FenrirexServerSnapIn
 
         ' Only checked when the password policy licence is installed.
         Dim blnPasswordSecurityUpgradeAvailable As Boolean
-        If objLicenceManager.HasLicence(LicenceProducts.Fenrirex_Password_Policy_Agent) Then
+        If objLicenceManager.HasLicence(LicenceProducts.Psm) Then
             For Each strDomainDNS As String In objGlobal.PsmEnabledDomains
                 ' Using disposes each database before the next domain is opened.
                 Using objHashDatabase As New HashDatabase(strDomainDNS, objGlobal, Singleton.Instance().GetDomainControllerManager, Singleton.Instance().GetLogfile("HashDatabaseVersionCheck", False))
@@ -335,7 +335,7 @@ Public Class FenrirexServerSnapIn
 
         ' Domains appear when either product is licensed, Realms only with the authentication
         ' server, and Roles always. The children are added in this order.
-        If objLicenceManager.HasLicence(LicenceProducts.Fenrirex_Authentication_Server) Or objLicenceManager.HasLicence(LicenceProducts.Fenrirex_Password_Policy_Agent) Then
+        If objLicenceManager.HasLicence(LicenceProducts.Mfa) Or objLicenceManager.HasLicence(LicenceProducts.Psm) Then
             Dim lvd2 As New MmcListViewDescription
             With lvd2
                 .DisplayName = "Domains"
@@ -350,7 +350,7 @@ Public Class FenrirexServerSnapIn
             RootNode.Children.Add(rsn2)
         End If
 
-        If objLicenceManager.HasLicence(LicenceProducts.Fenrirex_Authentication_Server) Then
+        If objLicenceManager.HasLicence(LicenceProducts.Mfa) Then
             Dim lvd2 As New MmcListViewDescription
             With lvd2
                 .DisplayName = "Realms"

@@ -50,7 +50,7 @@ Public Class FenrirexTopLevelContainersListView
             Me.ActionsPaneItems.Add(New Microsoft.ManagementConsole.Action("Search for User Accounts", "Searches for specific user accounts in the current container.", 12, "SearchUsersInContainer"))
             ' Add label by licence: RADIUS and PSM give Fenrirex, RADIUS alone gives MFA, and no
             ' RADIUS gives PSM.
-            If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.RADIUS) Then
+            If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa) Then
                 If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.PSM) Then
                     Me.ActionsPaneItems.Add(New Microsoft.ManagementConsole.Action("Add Fenrirex User Account", "Create a new Fenrirex user in the domain.", 11, "AddUser"))
                 Else
@@ -72,7 +72,7 @@ Public Class FenrirexTopLevelContainersListView
             ' The description is swapped for a loading message and restored afterwards, whether
             ' the load succeeds or fails.
             language = Me.DescriptionBarText
-            If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.RADIUS) Then
+            If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa) Then
                 If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.PSM) Then
                     DescriptionBarText = "Loading Fenrirex User Account information..."
                 Else
@@ -86,7 +86,7 @@ Public Class FenrirexTopLevelContainersListView
                 ' Each row must have six fields, in column order: account name, first name, last
                 ' name, description, status and direct path. Tag is the container passed to
                 ' GetUsers.
-                Dim results As String(,) = helper.GetUsers(CType(Me.ScopeNode.Tag, String), _search)
+                Dim results As String(,) = helper.GetUsersTable(CType(Me.ScopeNode.Tag, String), _search, AbstractConnection.Products.Both)
                 For I As Integer = 0 To results.GetLength(0) - 1
                     node = New ResultNode
                     node.DisplayName = results(I, 0)
@@ -115,7 +115,7 @@ Public Class FenrirexTopLevelContainersListView
                 ' Search-mode actions are added only after a successful load. After an error no
                 ' actions are added.
                 Me.ActionsPaneItems.Add(New ActionSeparator)
-                If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.RADIUS) Then
+                If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa) Then
                     If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.PSM) Then
                         Me.ActionsPaneItems.Add(New Microsoft.ManagementConsole.Action("Add Fenrirex User Account", "Create a new Fenrirex user in the domain.", 11, "AddUser"))
                     Else

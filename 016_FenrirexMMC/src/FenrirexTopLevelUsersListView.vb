@@ -21,7 +21,7 @@ Public Class FenrirexTopLevelUsersListView
 
         ' The label depends on licences: RADIUS and PSM show Fenrirex, RADIUS alone shows MFA, and
         ' no RADIUS shows PSM.
-        If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.RADIUS) Then
+        If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa) Then
 
             If Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.PSM) Then
                 Me.DescriptionBarText = "All Fenrirex User Accounts in container " & Me.ScopeNode.DisplayName

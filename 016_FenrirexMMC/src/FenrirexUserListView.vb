@@ -35,8 +35,8 @@ Public Class FenrirexUserListView
         ' Authentication with PasswordManagement gives "Fenrirex", Authentication alone gives
         ' "MFA", and otherwise "PSM". OnAction and RefreshUsersInContainer use the same rule, so
         ' keep all three in step.
-        If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Authentication) Then
-            If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.PasswordManagement) Then
+        If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Mfa) Then
+            If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Psm) Then
                 MyBase.DescriptionBarText = String.Format("All Fenrirex User Accounts in container {0}", MyBase.ScopeNode.DisplayName)
             Else
                 MyBase.DescriptionBarText = String.Format("All MFA User Accounts in container {0}", MyBase.ScopeNode.DisplayName)
@@ -68,8 +68,8 @@ Public Class FenrirexUserListView
             Case "AddUser"
                 Try
                     Dim AddUserWizard As New ManageUserWizard
-                    If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Authentication) Then
-                        If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.PasswordManagement) Then
+                    If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Mfa) Then
+                        If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Psm) Then
                             AddUserWizard.ApplicationProductName = "Add Fenrirex User Account Wizard"
                         Else
                             AddUserWizard.ApplicationProductName = "Add MFA User Account Wizard"
@@ -159,7 +159,7 @@ Public Class FenrirexUserListView
 
             MyBase.SelectionData.ActionsPaneItems.Add(New ActionSeparator())
             MyBase.SelectionData.ActionsPaneItems.Add(New Action("Manage User Account settings", "Manage the User Account settings for the current selection.", 5, "ManageUserAccounts"))
-            If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Authentication) Then
+            If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Mfa) Then
                 MyBase.SelectionData.ActionsPaneItems.Add(New Action("Manage PINgrid settings", "Manage the PINgrid settings for the current selection.", 24, "ManagePinGrid"))
                 MyBase.SelectionData.ActionsPaneItems.Add(New Action("Manage PINphrase settings", "Manage the PINphrase settings for the current selection.", 26, "ManagePinPhrase"))
                 MyBase.SelectionData.ActionsPaneItems.Add(New Action("Manage PINpass settings", "Manage the PINpass settings for the current selection.", 25, "ManagePinPass"))
@@ -550,8 +550,8 @@ Public Class FenrirexUserListView
         ' The bar shows a loading message during the fetch. The saved text is put back after the
         ' Try, so it is restored on failure as well.
         Dim SaveDescription As String = MyBase.DescriptionBarText
-        If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Authentication) Then
-            If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.PasswordManagement) Then
+        If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Mfa) Then
+            If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Psm) Then
                 MyBase.DescriptionBarText = "Loading Fenrirex User Account information..."
             Else
                 MyBase.DescriptionBarText = "Loading MFA User Account information..."
@@ -561,7 +561,7 @@ Public Class FenrirexUserListView
         End If
 
         Try
-            output = Connection.GetUsers(MyBase.ScopeNode.Tag, _search)
+            output = Connection.GetUsersTable(MyBase.ScopeNode.Tag, _search, AbstractConnection.Products.Both)
 
             For l As Integer = 0 To output.GetLength(0) - 1
                 ResultNode = New ResultNode
@@ -606,8 +606,8 @@ Public Class FenrirexUserListView
 
             MyBase.ActionsPaneItems.Add(New Action("Refresh Users", "Refreshes the current selection.", 10, "RefreshUsersInDomain"))
 
-            If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Authentication) Then
-                If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.PasswordManagement) Then
+            If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Mfa) Then
+                If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Psm) Then
                     MyBase.ActionsPaneItems.Add(New Action("Add Fenrirex User Account", "Create a new Fenrirex user in the domain.", 11, "AddUser"))
                 Else
                     MyBase.ActionsPaneItems.Add(New Action("Add MFA User Account", "Create a new MFA user in the domain.", 11, "AddUser"))
@@ -661,7 +661,7 @@ Public Class FenrirexUserListView
             ' Devices, Emergency Override and the PIN tabs need the Authentication licence. The
             ' override tab also needs the global setting, and each PIN tab appears only when that
             ' method is provisioned.
-            If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Authentication) Then
+            If Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Mfa) Then
                 Try
                     propertyPageCollection.Add(New FenrirexUserPropertiesDevices(User))
 
@@ -671,7 +671,7 @@ Public Class FenrirexUserListView
                 End Try
 
                 Try
-                    If Singleton.Instance().GetGlobalSettings().AllowEmergencyOverride Then
+                    If Singleton.Instance().GetGlobalSettings().AllowTemporaryAccessCode Then
                         propertyPageCollection.Add(New FenrirexUserPropertiesEmergencyOverride(User))
                     End If
 

@@ -31,4 +31,13 @@ Public Enum IconTypes' As Integer
     PINgrid = 24
     PINpass = 25
     PINphrase = 26
+    ' The nodes' and actions' names for icons of the list above.
+    FenrirexRoot = BlueBuilding
+    ADForest = DomainRoot
+    ADDomain = Domain
+    FolderOpen = FolderRefresh
+    Realm = TwoServers
+    DirectoryWizard = DirectoryConfig
+    FenrirexFavicon = Lic
+    FenrirexAction = Password
 End Enum

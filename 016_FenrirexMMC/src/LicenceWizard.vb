@@ -1068,7 +1068,7 @@ Public Class LicenceWizard
                 ' A licence is accepted only when its product name maps to a known product. None
                 ' means it is not compatible with this version.
                 Select Case LicenceManager.GetLicenceProductFromName(licenceDetails.ProductName)
-                    Case LicenceProducts.None
+                    Case LicenceProducts.Unknown
                         cmdNext.Enabled = False
                         ThreadSafe.MmcMessageBox("The selected licence is not compatible with this version of the product. Please contact sales@vendor.example for further information.", MessageBoxIcon.Exclamation, "Incorrect Licence", Me)
                     Case Else
@@ -1156,7 +1156,7 @@ Public Class LicenceWizard
                 ' None means the listed name is not a current product name, such as a legacy one.
                 ' The details are then found by matching against the installed licence names. If
                 ' nothing matches, the boxes are left unchanged.
-                If selectedProduct = LicenceProducts.None Then
+                If selectedProduct = LicenceProducts.Unknown Then
                     'A constructed name was selected
                     Dim mfaLicenceDetails = LicenceManager.GetLicenceDetails(LicenceProducts.MFA)
                     Dim psmLicenceDetails = LicenceManager.GetLicenceDetails(LicenceProducts.PSM)

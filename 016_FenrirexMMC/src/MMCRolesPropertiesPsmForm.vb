@@ -32,7 +32,7 @@ Public Class MMCRolesPropertiesPsmForm
             Try
                 ' New Guid throws on an empty or malformed stored value, and the lookup throws if
                 ' the group is gone. Both cases uncheck the box here.
-                txtPsmUsersGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDPsmUsers), ActiveDirectoryConnection.TargetScope.Forest)
+                txtPsmUsersGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDPsmUsers), ActiveDirectoryConnection.TargetScope.GC)
                 chkEnablePsmUsersGroup.Checked = True
                 ' Must come after the Text and Checked assignments, because their change handlers
                 ' set Dirty to True.
@@ -56,7 +56,7 @@ Public Class MMCRolesPropertiesPsmForm
 
         If (_globalSettings.PsmRemediationAndAlertsExclusionGroupEnabled) Then
             Try
-                txtRemediationAndAlertsExclusionGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRemediationAndAlertsExclusion), ActiveDirectoryConnection.TargetScope.Forest)
+                txtRemediationAndAlertsExclusionGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRemediationAndAlertsExclusion), ActiveDirectoryConnection.TargetScope.GC)
                 chkEnableRemediationAndAlertsExclusionGroup.Checked = True
                 _propertyPage.Dirty = False
             Catch ex As Exception
@@ -117,7 +117,7 @@ Public Class MMCRolesPropertiesPsmForm
             Try
                     ' Throws if no GUID was ever stored. The text box then keeps its previous
                     ' contents.
-                    txtRemediationAndAlertsExclusionGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRemediationAndAlertsExclusion), ActiveDirectoryConnection.TargetScope.Forest)
+                    txtRemediationAndAlertsExclusionGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRemediationAndAlertsExclusion), ActiveDirectoryConnection.TargetScope.GC)
             Catch ex As Exception
                 'Silent catch
             End Try
@@ -190,7 +190,7 @@ Public Class MMCRolesPropertiesPsmForm
 
                 ' Update group name text box
                 Try
-                    txtPsmUsersGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDPsmUsers), ActiveDirectoryConnection.TargetScope.Forest)
+                    txtPsmUsersGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDPsmUsers), ActiveDirectoryConnection.TargetScope.GC)
                 Catch ex As Exception
                     'Silent catch
                 End Try

@@ -24,7 +24,7 @@ Public Class MMCRolesPropertiesRadiusForm
         If _globalSettings.RadiusFilterEnabled Then
 
             Try
-                txtRadiusGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRadius), ActiveDirectoryConnection.TargetScope.Local)
+                txtRadiusGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRadius), ActiveDirectoryConnection.TargetScope.CurrentDomain)
                 chkEnableRadiusGroup.Checked = True
                 ' Dirty is reset last because setting the text and the check box above fires
                 ' handlers that mark the page dirty.
@@ -80,7 +80,7 @@ Public Class MMCRolesPropertiesRadiusForm
         Try
             ' This shows whatever GUID is stored, so the previous group is shown again when
             ' nothing new was picked.
-            txtRadiusGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRadius), ActiveDirectoryConnection.TargetScope.Local)
+            txtRadiusGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRadius), ActiveDirectoryConnection.TargetScope.CurrentDomain)
         Catch ex As Exception
             'Do nothing
         End Try
@@ -96,8 +96,8 @@ Public Class MMCRolesPropertiesRadiusForm
             With objPicker
                 .InitialOptions = CType(.InitialOptions - 1, Picker.DSOP_OPTIONS)
                 .DirectorySearchScope = Picker.DSOP_SCOPE_TYPE.ENTERPRISE_DOMAIN Or Picker.DSOP_SCOPE_TYPE.GLOBAL_CATALOG Or Picker.DSOP_SCOPE_TYPE.USER_ENTERED_UPLEVEL_SCOPE
-                .ADObjectTypeFilter_Both = Picker.DSOP_UPLEVEL_FILTER.DSOP_FILTER_UNIVERSAL_GROUPS_SE Or Picker.DSOP_UPLEVEL_FILTER.DSOP_FILTER_GLOBAL_GROUPS_SE Or Picker.DSOP_UPLEVEL_FILTER.DSOP_FILTER_DOMAIN_LOCAL_GROUPS_SE
-                .NTObjectTypeFilter = Picker.DSOP_DOWNLEVEL_FILTER.DSOP_DOWNLEVEL_FILTER_LOCAL_GROUPS Or Picker.DSOP_DOWNLEVEL_FILTER.DSOP_DOWNLEVEL_FILTER_GLOBAL_GROUPS
+                .ADObjectTypeFilter_Both = Picker.DSOP_UPLEVEL_FILTER.UNIVERSAL_GROUPS_SE Or Picker.DSOP_UPLEVEL_FILTER.GLOBAL_GROUPS_SE Or Picker.DSOP_UPLEVEL_FILTER.DOMAIN_LOCAL_GROUPS_SE
+                .NTObjectTypeFilter = Picker.DSOP_DOWNLEVEL_FILTER.LOCAL_GROUPS Or Picker.DSOP_DOWNLEVEL_FILTER.GLOBAL_GROUPS
                 .ResultType = Picker.DSOP_SCOPE.WANT_PROVIDER_LDAP
                 .ShowDialog(Handle.ToInt32())
 

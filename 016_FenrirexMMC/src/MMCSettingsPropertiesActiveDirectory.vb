@@ -54,7 +54,7 @@ Public Class MMCSettingsPropertiesActiveDirectory
             Try
                 ' A missing or malformed GUID throws in New Guid as well as in the lookup. Either
                 ' way the catch shows passthrough as disabled.
-                Me.txtADPassthrough.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDADPassthrough), ActiveDirectoryConnection.TargetScope.Domain)
+                Me.txtADPassthrough.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDADPassthrough), ActiveDirectoryConnection.TargetScope.PrimaryDomain)
                 Me.chkEnableADPassthrough.Checked = True
                 ' Setting Text above raised TextChanged, which set Dirty.
                 _propertyPage.Dirty = False
@@ -180,7 +180,7 @@ Public Class MMCSettingsPropertiesActiveDirectory
         Try
             ' The name is looked up again even when the GUID is unchanged. If the lookup fails,
             ' the text box keeps its previous value.
-            Me.txtADPassthrough.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDADPassthrough), ActiveDirectoryConnection.TargetScope.Domain)
+            Me.txtADPassthrough.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDADPassthrough), ActiveDirectoryConnection.TargetScope.PrimaryDomain)
         Catch ex As Exception
             'Most probably access denied.... ignore
         End Try
@@ -195,16 +195,16 @@ Public Class MMCSettingsPropertiesActiveDirectory
             Dim ADPicker As New Picker()
             With ADPicker
                 ' This clears multi-select so the picker returns at most one group.
-                .InitialOptions -= Picker.DSOP_OPTIONS.DSOP_FLAG_MULTISELECT
-                .DirectorySearchScope = Picker.DSOP_SCOPE_TYPE.DSOP_SCOPE_TYPE_ENTERPRISE_DOMAIN Or _
-                                           Picker.DSOP_SCOPE_TYPE.DSOP_SCOPE_TYPE_GLOBAL_CATALOG Or _
-                                           Picker.DSOP_SCOPE_TYPE.DSOP_SCOPE_TYPE_USER_ENTERED_UPLEVEL_SCOPE
+                .InitialOptions -= Picker.DSOP_OPTIONS.MULTISELECT
+                .DirectorySearchScope = Picker.DSOP_SCOPE_TYPE.ENTERPRISE_DOMAIN Or _
+                                           Picker.DSOP_SCOPE_TYPE.GLOBAL_CATALOG Or _
+                                           Picker.DSOP_SCOPE_TYPE.USER_ENTERED_UPLEVEL_SCOPE
 
-                .ADObjectTypeFilter_Both = Picker.DSOP_UPLEVEL_FILTER.DSOP_FILTER_UNIVERSAL_GROUPS_SE Or _
-                                        Picker.DSOP_UPLEVEL_FILTER.DSOP_FILTER_GLOBAL_GROUPS_SE Or _
-                                        Picker.DSOP_UPLEVEL_FILTER.DSOP_FILTER_DOMAIN_LOCAL_GROUPS_SE
+                .ADObjectTypeFilter_Both = Picker.DSOP_UPLEVEL_FILTER.UNIVERSAL_GROUPS_SE Or _
+                                        Picker.DSOP_UPLEVEL_FILTER.GLOBAL_GROUPS_SE Or _
+                                        Picker.DSOP_UPLEVEL_FILTER.DOMAIN_LOCAL_GROUPS_SE
 
-                .NTObjectTypeFilter = Picker.DSOP_DOWNLEVEL_FILTER.DSOP_DOWNLEVEL_FILTER_GLOBAL_GROUPS Or Picker.DSOP_DOWNLEVEL_FILTER.DSOP_DOWNLEVEL_FILTER_LOCAL_GROUPS
+                .NTObjectTypeFilter = Picker.DSOP_DOWNLEVEL_FILTER.GLOBAL_GROUPS Or Picker.DSOP_DOWNLEVEL_FILTER.LOCAL_GROUPS
 
                 ' LDAP paths are requested so that DirectoryEntry below can bind to the result.
                 .ResultType = Picker.DSOP_SCOPE.WANT_PROVIDER_LDAP

@@ -65,36 +65,36 @@ Public Class MMCSettingsPropertiesAlerts
 
         ' Checked state is loaded before any control is disabled, and disabling does not clear it.
         ' UpdateData therefore writes back the stored recipients of a disabled row unchanged.
-        chkAdPasswordExpiresWithinAdmin.Checked = _globalSettings.AlertAdPasswordExpires.HasFlag(SendAlertTo.Administrator)
+        chkAdPasswordExpiresWithinAdmin.Checked = _globalSettings.AlertAdPasswordExpires.HasFlag(SendAlertTo.Administrators)
         chkAdPasswordExpiresWithinUser.Checked = _globalSettings.AlertAdPasswordExpires.HasFlag(SendAlertTo.User)
         chkAdPasswordExpiresWithinManager.Checked = _globalSettings.AlertAdPasswordExpires.HasFlag(SendAlertTo.Manager)
 
-        chkAdDormantAdmin.Checked = _globalSettings.AlertAdDormant.HasFlag(SendAlertTo.Administrator)
+        chkAdDormantAdmin.Checked = _globalSettings.AlertAdDormant.HasFlag(SendAlertTo.Administrators)
         chkAdDormantUser.Checked = _globalSettings.AlertAdDormant.HasFlag(SendAlertTo.User)
         chkAdDormantManager.Checked = _globalSettings.AlertAdDormant.HasFlag(SendAlertTo.Manager)
 
-        chkMfaDormantAdmin.Checked = _globalSettings.AlertMfaDormant.HasFlag(SendAlertTo.Administrator)
+        chkMfaDormantAdmin.Checked = _globalSettings.AlertMfaDormant.HasFlag(SendAlertTo.Administrators)
         chkMfaDormantUser.Checked = _globalSettings.AlertMfaDormant.HasFlag(SendAlertTo.User)
         chkMfaDormantManager.Checked = _globalSettings.AlertMfaDormant.HasFlag(SendAlertTo.Manager)
 
-        chkMfaAccountLockedOutAdmin.Checked = _globalSettings.AlertMfaAccountLockedOut.HasFlag(SendAlertTo.Administrator)
+        chkMfaAccountLockedOutAdmin.Checked = _globalSettings.AlertMfaAccountLockedOut.HasFlag(SendAlertTo.Administrators)
         chkMfaAccountLockedOutUser.Checked = _globalSettings.AlertMfaAccountLockedOut.HasFlag(SendAlertTo.User)
         chkMfaAccountLockedOutManager.Checked = _globalSettings.AlertMfaAccountLockedOut.HasFlag(SendAlertTo.Manager)
 
-        chkMfaDeviceChangeAdmin.Checked = _globalSettings.AlertMfaDeviceChangeOnAccount.HasFlag(SendAlertTo.Administrator)
+        chkMfaDeviceChangeAdmin.Checked = _globalSettings.AlertMfaDeviceChangeOnAccount.HasFlag(SendAlertTo.Administrators)
         chkMfaDeviceChangeUser.Checked = _globalSettings.AlertMfaDeviceChangeOnAccount.HasFlag(SendAlertTo.User)
         chkMfaDeviceChangeManager.Checked = _globalSettings.AlertMfaDeviceChangeOnAccount.HasFlag(SendAlertTo.Manager)
 
         ' Licence events offer only the Administrator recipient, so any User or Manager bits in
         ' the stored value are not shown.
-        chkLicenceEventsAdmin.Checked = _globalSettings.AlertLicenceEvents.HasFlag(SendAlertTo.Administrator)
+        chkLicenceEventsAdmin.Checked = _globalSettings.AlertLicenceEvents.HasFlag(SendAlertTo.Administrators)
 
-        chkBreachedPasswordAdmin.Checked = _globalSettings.AlertBreachPassword.HasFlag(SendAlertTo.Administrator)
+        chkBreachedPasswordAdmin.Checked = _globalSettings.AlertBreachPassword.HasFlag(SendAlertTo.Administrators)
         chkBreachedPasswordUser.Checked = _globalSettings.AlertBreachPassword.HasFlag(SendAlertTo.User)
         chkBreachedPasswordManager.Checked = _globalSettings.AlertBreachPassword.HasFlag(SendAlertTo.Manager)
 
 
-        chkSharedPasswordAdmin.Checked = _globalSettings.AlertSharedPassword.HasFlag(SendAlertTo.Administrator)
+        chkSharedPasswordAdmin.Checked = _globalSettings.AlertSharedPassword.HasFlag(SendAlertTo.Administrators)
         chkSharedPasswordUser.Checked = _globalSettings.AlertSharedPassword.HasFlag(SendAlertTo.User)
         chkSharedPasswordManager.Checked = _globalSettings.AlertSharedPassword.HasFlag(SendAlertTo.Manager)
 
@@ -249,44 +249,44 @@ Public Class MMCSettingsPropertiesAlerts
             ' example, Admin and Manager ticked gives Administrator Or Manager, and nothing ticked
             ' gives 0.
             _globalSettings.AlertAdPasswordExpires = CType(0, SendAlertTo)
-            If chkAdPasswordExpiresWithinAdmin.Checked = True Then _globalSettings.AlertAdPasswordExpires = _globalSettings.AlertAdPasswordExpires Or SendAlertTo.Administrator
+            If chkAdPasswordExpiresWithinAdmin.Checked = True Then _globalSettings.AlertAdPasswordExpires = _globalSettings.AlertAdPasswordExpires Or SendAlertTo.Administrators
             If chkAdPasswordExpiresWithinUser.Checked = True Then _globalSettings.AlertAdPasswordExpires = _globalSettings.AlertAdPasswordExpires Or SendAlertTo.User
             If chkAdPasswordExpiresWithinManager.Checked = True Then _globalSettings.AlertAdPasswordExpires = _globalSettings.AlertAdPasswordExpires Or SendAlertTo.Manager
 
             _globalSettings.AlertAdDormant = CType(0, SendAlertTo)
-            If chkAdDormantAdmin.Checked = True Then _globalSettings.AlertAdDormant = _globalSettings.AlertAdDormant Or SendAlertTo.Administrator
+            If chkAdDormantAdmin.Checked = True Then _globalSettings.AlertAdDormant = _globalSettings.AlertAdDormant Or SendAlertTo.Administrators
             If chkAdDormantUser.Checked = True Then _globalSettings.AlertAdDormant = _globalSettings.AlertAdDormant Or SendAlertTo.User
             If chkAdDormantManager.Checked = True Then _globalSettings.AlertAdDormant = _globalSettings.AlertAdDormant Or SendAlertTo.Manager
 
             _globalSettings.AlertMfaDormant = CType(0, SendAlertTo)
-            If chkMfaDormantAdmin.Checked = True Then _globalSettings.AlertMfaDormant = _globalSettings.AlertMfaDormant Or SendAlertTo.Administrator
+            If chkMfaDormantAdmin.Checked = True Then _globalSettings.AlertMfaDormant = _globalSettings.AlertMfaDormant Or SendAlertTo.Administrators
             If chkMfaDormantUser.Checked = True Then _globalSettings.AlertMfaDormant = _globalSettings.AlertMfaDormant Or SendAlertTo.User
             If chkMfaDormantManager.Checked = True Then _globalSettings.AlertMfaDormant = _globalSettings.AlertMfaDormant Or SendAlertTo.Manager
 
             _globalSettings.AlertMfaAccountLockedOut = CType(0, SendAlertTo)
-            If chkMfaAccountLockedOutAdmin.Checked = True Then _globalSettings.AlertMfaAccountLockedOut = _globalSettings.AlertMfaAccountLockedOut Or SendAlertTo.Administrator
+            If chkMfaAccountLockedOutAdmin.Checked = True Then _globalSettings.AlertMfaAccountLockedOut = _globalSettings.AlertMfaAccountLockedOut Or SendAlertTo.Administrators
             If chkMfaAccountLockedOutUser.Checked = True Then _globalSettings.AlertMfaAccountLockedOut = _globalSettings.AlertMfaAccountLockedOut Or SendAlertTo.User
             If chkMfaAccountLockedOutManager.Checked = True Then _globalSettings.AlertMfaAccountLockedOut = _globalSettings.AlertMfaAccountLockedOut Or SendAlertTo.Manager
 
             _globalSettings.AlertMfaDeviceChangeOnAccount = CType(0, SendAlertTo)
-            If chkMfaDeviceChangeAdmin.Checked = True Then _globalSettings.AlertMfaDeviceChangeOnAccount = _globalSettings.AlertMfaDeviceChangeOnAccount Or SendAlertTo.Administrator
+            If chkMfaDeviceChangeAdmin.Checked = True Then _globalSettings.AlertMfaDeviceChangeOnAccount = _globalSettings.AlertMfaDeviceChangeOnAccount Or SendAlertTo.Administrators
             If chkMfaDeviceChangeUser.Checked = True Then _globalSettings.AlertMfaDeviceChangeOnAccount = _globalSettings.AlertMfaDeviceChangeOnAccount Or SendAlertTo.User
             If chkMfaDeviceChangeManager.Checked = True Then _globalSettings.AlertMfaDeviceChangeOnAccount = _globalSettings.AlertMfaDeviceChangeOnAccount Or SendAlertTo.Manager
 
             ' Only the Administrator bit is rebuilt here, so saving clears any User or Manager
             ' bits stored for licence events.
             _globalSettings.AlertLicenceEvents = CType(0, SendAlertTo)
-            If chkLicenceEventsAdmin.Checked = True Then _globalSettings.AlertLicenceEvents = _globalSettings.AlertLicenceEvents Or SendAlertTo.Administrator
+            If chkLicenceEventsAdmin.Checked = True Then _globalSettings.AlertLicenceEvents = _globalSettings.AlertLicenceEvents Or SendAlertTo.Administrators
 
 
             _globalSettings.AlertBreachPassword = CType(0, SendAlertTo)
-            If chkBreachedPasswordAdmin.Checked = True Then _globalSettings.AlertBreachPassword = _globalSettings.AlertBreachPassword Or SendAlertTo.Administrator
+            If chkBreachedPasswordAdmin.Checked = True Then _globalSettings.AlertBreachPassword = _globalSettings.AlertBreachPassword Or SendAlertTo.Administrators
             If chkBreachedPasswordUser.Checked = True Then _globalSettings.AlertBreachPassword = _globalSettings.AlertBreachPassword Or SendAlertTo.User
             If chkBreachedPasswordManager.Checked = True Then _globalSettings.AlertBreachPassword = _globalSettings.AlertBreachPassword Or SendAlertTo.Manager
 
 
             _globalSettings.AlertSharedPassword = CType(0, SendAlertTo)
-            If chkSharedPasswordAdmin.Checked = True Then _globalSettings.AlertSharedPassword = _globalSettings.AlertSharedPassword Or SendAlertTo.Administrator
+            If chkSharedPasswordAdmin.Checked = True Then _globalSettings.AlertSharedPassword = _globalSettings.AlertSharedPassword Or SendAlertTo.Administrators
             If chkSharedPasswordUser.Checked = True Then _globalSettings.AlertSharedPassword = _globalSettings.AlertSharedPassword Or SendAlertTo.User
             If chkSharedPasswordManager.Checked = True Then _globalSettings.AlertSharedPassword = _globalSettings.AlertSharedPassword Or SendAlertTo.Manager
 

@@ -51,7 +51,7 @@ Public Class MMCSettingsPropertiesAuthenticatorAppForm
         txtLogoDescription.Text = _globalSettings.AppLogoDescription
 
 
-        chkBiometrics.Checked = _globalSettings.AppEnableBiometrics
+        chkBiometrics.Checked = _globalSettings.AppUseBiometrics
         chkOtpCopyPaste.Checked = _globalSettings.AppOtpCopyPaste
         chkTransactionValidation.Checked = _globalSettings.AppTransactionValidation
 
@@ -70,7 +70,7 @@ Public Class MMCSettingsPropertiesAuthenticatorAppForm
         _globalSettings.AppLogoUrl = txtLogoUrl.Text
         _globalSettings.AppLogoDescription = txtLogoDescription.Text
 
-        _globalSettings.AppEnableBiometrics = chkBiometrics.Checked
+        _globalSettings.AppUseBiometrics = chkBiometrics.Checked
         _globalSettings.AppOtpCopyPaste = chkOtpCopyPaste.Checked
         _globalSettings.AppTransactionValidation = chkTransactionValidation.Checked
 

@@ -162,7 +162,7 @@ Public Class MMCSettingsPropertiesCertificates
                 a.FromUI(StoreName.Root, "Certificate Selection", "Select Certificate to be the trusted root.")
                 ' The choice only changes the in-memory settings and marks the page dirty. It is
                 ' written out by UpdateData.
-                _globalSettings.FenrirexServerTrustedRootCertificate = a.GetBase64Cert
+                _globalSettings.FenrirexServerTrustedRootCertificate = a.GetBase64Cert(X509ContentType.Cert)
                 _propertyPage.Dirty = True
                 txtFriendlyNameRoot.Text = a.Certificate.FriendlyName
                 txtSubjectNameRoot.Text = a.Certificate.Subject

@@ -81,9 +81,9 @@ Public Class MMCSettingsPropertiesGeneralForm
             Me.nudMaxOverrideUses.Value = 3
         End Try
         ' Setting Checked fires CheckedChanged, which also toggles the two override fields.
-        Me.chkAllowEmergencyOverride.Checked = _globalSettings.AllowEmergencyOverride
-        Me.nudMaxOverrideTime.Enabled = _globalSettings.AllowEmergencyOverride
-        Me.nudMaxOverrideUses.Enabled = _globalSettings.AllowEmergencyOverride
+        Me.chkAllowEmergencyOverride.Checked = _globalSettings.AllowTemporaryAccessCode
+        Me.nudMaxOverrideTime.Enabled = _globalSettings.AllowTemporaryAccessCode
+        Me.nudMaxOverrideUses.Enabled = _globalSettings.AllowTemporaryAccessCode
 
         ' no changes have been made, so the page is not dirty
         _propertyPage.Dirty = False
@@ -100,7 +100,7 @@ Public Class MMCSettingsPropertiesGeneralForm
         _globalSettings.LockoutReset = Me.nudAccountLockoutReset.Value
         _globalSettings.TolerancePeriod = Me.nudTolerancePeriod.Value
         _globalSettings.RealTimeTokenLifespan = Me.nudRealTimeTokenLifespan.Value
-        _globalSettings.AllowEmergencyOverride = Me.chkAllowEmergencyOverride.Checked
+        _globalSettings.AllowTemporaryAccessCode = Me.chkAllowEmergencyOverride.Checked
         ' While the override is disabled, the stored time and use limits keep their previous
         ' values.
         If Me.chkAllowEmergencyOverride.Checked Then

@@ -36,7 +36,7 @@ Public Class MMCSettingsPropertiesLicenceForm
 
         cmbProduct.Items.Clear()
         cmbProduct.Items.Add(LicenceManager.GetProductName(LicenceProducts.MFA))
-        cmbProduct.Items.Add(LicenceManager.GetProductName(LicenceProducts.USB))
+        cmbProduct.Items.Add(LicenceManager.GetProductName(LicenceProducts.Psm))
 
         ' Setting SelectedIndex raises SelectedIndexChanged, which calls RefreshData.
         ' _licenceManager must already be loaded here, and _propertyPage is still Nothing during
@@ -160,7 +160,7 @@ Public Class MMCSettingsPropertiesLicenceForm
     Public Sub UpdateData()
         Try
             _licenceManager.Save(LicenceProducts.MFA)
-            _licenceManager.Save(LicenceProducts.USB)
+            _licenceManager.Save(LicenceProducts.Psm)
 
             _propertyPage.Dirty = False
         Catch ex As Exception
@@ -274,15 +274,15 @@ Public Class MMCSettingsPropertiesLicenceForm
         Try
             If licenceSettings.HasLicence() Then
                 Select Case licenceProduct
-                    Case LicenceProducts.USB
+                    Case LicenceProducts.Psm
                         ' The counts are fetched from the service only once per product. After
                         ' that, the service is queried again only on an explicit refresh, through
                         ' UpdateUsageCount. Item1 is the used count and Item2 is the purchased
                         ' quantity.
                         If _licenceUsagePsm Is Nothing Then
-                            _licenceUsagePsm = Singleton.Instance().GetWindowsServiceLicenceChannel().GetUsageCount(licenceProduct)
+                            _licenceUsagePsm = Singleton.Instance().GetWindowsServiceLicenceChannel().Proxy.GetUsageCount(licenceProduct)
                         ElseIf refreshFlag = True Then
-                            _licenceUsagePsm = Singleton.Instance().GetWindowsServiceLicenceChannel().UpdateUsageCount(licenceProduct)
+                            _licenceUsagePsm = Singleton.Instance().GetWindowsServiceLicenceChannel().Proxy.UpdateUsageCount(licenceProduct)
                         End If
 
                         ' A missing tuple raises ApplicationException, which the first Catch turns
@@ -297,9 +297,9 @@ Public Class MMCSettingsPropertiesLicenceForm
                         licenceQuantity = _licenceUsagePsm.Item2
                     Case LicenceProducts.MFA
                         If _licenceUsageMfa Is Nothing Then
-                            _licenceUsageMfa = Singleton.Instance().GetWindowsServiceLicenceChannel().GetUsageCount(licenceProduct)
+                            _licenceUsageMfa = Singleton.Instance().GetWindowsServiceLicenceChannel().Proxy.GetUsageCount(licenceProduct)
                         ElseIf refreshFlag = True Then
-                            _licenceUsageMfa = Singleton.Instance().GetWindowsServiceLicenceChannel().UpdateUsageCount(licenceProduct)
+                            _licenceUsageMfa = Singleton.Instance().GetWindowsServiceLicenceChannel().Proxy.UpdateUsageCount(licenceProduct)
                         End If
 
                         If _licenceUsageMfa Is Nothing Then
@@ -388,8 +388,8 @@ Public Class MMCSettingsPropertiesLicenceForm
             Else
                 Try
                     Select Case licenceProduct
-                        Case LicenceProducts.USB
-                            _licenceUsagePsm = Singleton.Instance().GetWindowsServiceLicenceChannel().UpdateUsageCount(licenceProduct)
+                        Case LicenceProducts.Psm
+                            _licenceUsagePsm = Singleton.Instance().GetWindowsServiceLicenceChannel().Proxy.UpdateUsageCount(licenceProduct)
 
                             If _licenceUsagePsm Is Nothing Then
                                 Throw New ApplicationException("The Windows Service did not provide any valid data.")
@@ -397,7 +397,7 @@ Public Class MMCSettingsPropertiesLicenceForm
 
                             usedLicences = _licenceUsagePsm.Item1
                         Case LicenceProducts.MFA
-                            _licenceUsageMfa = Singleton.Instance().GetWindowsServiceLicenceChannel().UpdateUsageCount(licenceProduct)
+                            _licenceUsageMfa = Singleton.Instance().GetWindowsServiceLicenceChannel().Proxy.UpdateUsageCount(licenceProduct)
 
                             If _licenceUsageMfa Is Nothing Then
                                 Throw New ApplicationException("The Windows Service did not provide any valid data.")

@@ -42,11 +42,11 @@ Public Class MMCSettingsPropertiesRadiusForm
 
         txtAccessChallengeReplyMessage.Enabled = chkEnableRadiusExtensions.Checked
 
-        chkDisableDevicelessRadius.Checked = _globalSettings.RadiusDisbaleDeviceless
+        chkDisableDevicelessRadius.Checked = _globalSettings.RadiusDisableDeviceless
 
         If _globalSettings.RadiusFilterEnabled Then
             Try
-                txtRadiusGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRadius), Core.ActiveDirectoryConnection.TargetScope.Domain)
+                txtRadiusGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRadius), Core.ActiveDirectoryConnection.TargetScope.PrimaryDomain)
                 chkEnableRADIUSfiltering.Checked = True
                 ' This must follow the text and check box assignments, whose change handlers mark
                 ' the page dirty during a plain load.
@@ -77,7 +77,7 @@ Public Class MMCSettingsPropertiesRadiusForm
             _globalSettings.RadiusExtensionsEnabled = chkEnableRadiusExtensions.Checked
             _globalSettings.RadiusPasswordExtensionEnabled = chkIncludeAdPasswordithAccept.Checked
             _globalSettings.RadiusAccessChallengeReplyMessage = txtAccessChallengeReplyMessage.Text
-            _globalSettings.RadiusDisbaleDeviceless = chkDisableDevicelessRadius.Checked
+            _globalSettings.RadiusDisableDeviceless = chkDisableDevicelessRadius.Checked
             ' This method never sets RadiusFilterEnabled to True; it only clears it when the box
             ' is unchecked.
             If chkEnableRADIUSfiltering.Checked = False Then
@@ -108,7 +108,7 @@ Public Class MMCSettingsPropertiesRadiusForm
         Try
             ' This runs even when the pick was cancelled, showing the current group's name; a
             ' failed lookup leaves the text unchanged.
-            txtRadiusGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRadius), Core.ActiveDirectoryConnection.TargetScope.Domain)
+            txtRadiusGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRadius), Core.ActiveDirectoryConnection.TargetScope.PrimaryDomain)
         Catch ex As Exception
         End Try
     End Sub
@@ -119,10 +119,10 @@ Public Class MMCSettingsPropertiesRadiusForm
         Try
             Picker = New Picker
             With Picker
-                .InitialOptions = CType((CInt(.InitialOptions) - CInt(Picker.DSOP_OPTIONS.DSOP_FILTER_INCLUDE_ADVANCED_VIEW)), Picker.DSOP_OPTIONS)
-                .DirectorySearchScope = CType((Picker.DSOP_SCOPE.DSOP_SCOPE_TYPE_ENTERPRISE_DOMAIN Or Picker.DSOP_SCOPE.DSOP_SCOPE_TYPE_GLOBAL_CATALOG Or Picker.DSOP_SCOPE.DSOP_SCOPE_TYPE_USER_ENTERED_UPLEVEL_SCOPE), Picker.DSOP_SCOPE_TYPE)
-                .ADObjectTypeFilter_Both = CType((Picker.DSOP_UPLEVEL_FILTER.DSOP_FILTER_DOMAIN_LOCAL_GROUPS_SE Or Picker.DSOP_UPLEVEL_FILTER.DSOP_FILTER_UNIVERSAL_GROUPS_SE Or Picker.DSOP_UPLEVEL_FILTER.DSOP_FILTER_GLOBAL_GROUPS_SE), Picker.DSOP_UPLEVEL_FILTER)
-                .NTObjectTypeFilter = CType((Picker.DSOP_DOWNLEVEL_FILTER.DSOP_DOWNLEVEL_FILTER_GLOBAL_GROUPS Or Picker.DSOP_DOWNLEVEL_FILTER.DSOP_DOWNLEVEL_FILTER_LOCAL_GROUPS), Picker.DSOP_DOWNLEVEL_FILTER)
+                .InitialOptions = CType((CInt(.InitialOptions) - CInt(Picker.DSOP_UPLEVEL_FILTER.INCLUDE_ADVANCED_VIEW)), Picker.DSOP_OPTIONS)
+                .DirectorySearchScope = CType((Picker.DSOP_SCOPE_TYPE.ENTERPRISE_DOMAIN Or Picker.DSOP_SCOPE_TYPE.GLOBAL_CATALOG Or Picker.DSOP_SCOPE_TYPE.USER_ENTERED_UPLEVEL_SCOPE), Picker.DSOP_SCOPE_TYPE)
+                .ADObjectTypeFilter_Both = CType((Picker.DSOP_UPLEVEL_FILTER.DOMAIN_LOCAL_GROUPS_SE Or Picker.DSOP_UPLEVEL_FILTER.UNIVERSAL_GROUPS_SE Or Picker.DSOP_UPLEVEL_FILTER.GLOBAL_GROUPS_SE), Picker.DSOP_UPLEVEL_FILTER)
+                .NTObjectTypeFilter = CType((Picker.DSOP_DOWNLEVEL_FILTER.GLOBAL_GROUPS Or Picker.DSOP_DOWNLEVEL_FILTER.LOCAL_GROUPS), Picker.DSOP_DOWNLEVEL_FILTER)
                 .ResultType = Picker.DSOP_SCOPE.WANT_PROVIDER_LDAP
                 .ShowDialog(Me.Handle.ToInt32)
                 ' If several items come back, the last one wins.

@@ -66,7 +66,7 @@ Public Class MMCSettingsPropertiesRemediation
             Try
                 ' New Guid throws on a missing or malformed stored value; that lands in the Catch
                 ' and turns the filter off, as does a lookup failure.
-                txtRemediationExclusionGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRemediationAndAlertsExclusion), ActiveDirectoryConnection.TargetScope.Domain)
+                txtRemediationExclusionGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRemediationAndAlertsExclusion), ActiveDirectoryConnection.TargetScope.PrimaryDomain)
                 chkEnableExclusionFilter.Checked = True
                 _propertyPage.Dirty = False
             Catch ex As Exception
@@ -112,13 +112,13 @@ Public Class MMCSettingsPropertiesRemediation
         ' whatever the policy allowed.
         Dim licence As LicenceManager = Singleton.Instance().GetLicenceManager()
 
-        If licence.GetLicenceSettings(LicenceProducts.Fenrirex_MFA).HasLicence = False Then
+        If licence.GetLicenceSettings(LicenceProducts.Mfa).HasLicence = False Then
             cmbDormantMfaAccount.Enabled = False
             nudDormantMfaAccountDays.Enabled = False
             RemediationToolTip.SetToolTip(lblDormantMfaAccount, "This feature requires a licence for MFA.")
         End If
 
-        If licence.GetLicenceSettings(LicenceProducts.Fenrirex_PSM).HasLicence = False Then
+        If licence.GetLicenceSettings(LicenceProducts.Psm).HasLicence = False Then
             cmbDormantAdAccount.Enabled = False
             nudDormantAdAccountDays.Enabled = False
             cmbAccountBreachedAction.Enabled = False
@@ -191,7 +191,7 @@ Public Class MMCSettingsPropertiesRemediation
         ' Runs even when nothing was picked, re-reading the name of the stored group; any failure
         ' leaves the text box unchanged.
         Try
-            txtRemediationExclusionGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRemediationAndAlertsExclusion), ActiveDirectoryConnection.TargetScope.Domain)
+            txtRemediationExclusionGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRemediationAndAlertsExclusion), ActiveDirectoryConnection.TargetScope.PrimaryDomain)
         Catch ex As Exception
             ' Do nothing usually initial load when enabled but no feature is configured
         End Try
@@ -204,9 +204,9 @@ Public Class MMCSettingsPropertiesRemediation
             Dim picker As New Picker
             With picker
                 .InitialOptions = CType(.InitialOptions - 1, Picker.DSOP_OPTIONS)
-                .DirectorySearchScope = CType(Picker.DSOP_SCOPE_TYPE.DSOP_SCOPE_TYPE_GLOBAL_CATALOG Or Picker.DSOP_SCOPE_TYPE.DSOP_SCOPE_TYPE_ENTERPRISE_DOMAIN Or Picker.DSOP_SCOPE_TYPE.DSOP_SCOPE_TYPE_USER_ENTERED_UPLEVEL_SCOPE, Picker.DSOP_SCOPE_TYPE)
+                .DirectorySearchScope = CType(Picker.DSOP_SCOPE_TYPE.GLOBAL_CATALOG Or Picker.DSOP_SCOPE_TYPE.ENTERPRISE_DOMAIN Or Picker.DSOP_SCOPE_TYPE.USER_ENTERED_UPLEVEL_SCOPE, Picker.DSOP_SCOPE_TYPE)
                 .ADObjectTypeFilter_Both = Picker.DSOP_UPLEVEL_FILTER.UNIVERSAL_GROUPS_SE Or Picker.DSOP_UPLEVEL_FILTER.GLOBAL_GROUPS_SE Or Picker.DSOP_UPLEVEL_FILTER.DOMAIN_LOCAL_GROUPS_SE
-                .NTObjectTypeFilter = Picker.DSOP_DOWNLEVEL_FILTER.GLOBAL_GROUPS_SE Or Picker.DSOP_DOWNLEVEL_FILTER.LOCAL_GROUPS_SE
+                .NTObjectTypeFilter = Picker.DSOP_DOWNLEVEL_FILTER.GLOBAL_GROUPS Or Picker.DSOP_DOWNLEVEL_FILTER.LOCAL_GROUPS
                 .ResultType = Picker.DSOP_SCOPE.WANT_PROVIDER_LDAP
                 .ShowDialog(Handle.ToInt32())
                 'pick one

@@ -24,7 +24,7 @@ Public Class MMCSettingsPropertiesSMSDeliveryForm
         _globalSettings = globalsettings
 
         ' Add all of the SMS Provider Names
-        cmbProvider.Items.AddRange(SMSprovider.GetProviderNames())
+        cmbProvider.Items.AddRange(sms.GetProviderNames())
 
         _propertyPage = parentPropertyPage
     End Sub
@@ -65,9 +65,9 @@ Public Class MMCSettingsPropertiesSMSDeliveryForm
             cmbProvider.Text = sms.ProviderName
             txtSMSUsername.Text = sms.Username
             txtSMSPassword.Text = sms.Password
-            txtSMSUsername.Enabled = cmbProvider.Text <> SMSprovider.IDtoName(SMSprovider.ProviderIDs.Disabled)
+            txtSMSUsername.Enabled = cmbProvider.Text <> sms.IdToName(SMSprovider.ProviderIDs.Disabled)
             txtSMSPassword.Enabled = sms.SupportsPassword()
-            nudSMSMessagesPerHour.Enabled = cmbProvider.Text <> SMSprovider.IDtoName(SMSprovider.ProviderIDs.Disabled)
+            nudSMSMessagesPerHour.Enabled = cmbProvider.Text <> sms.IdToName(SMSprovider.ProviderIDs.Disabled)
             If sms.RequiresSSL Then
                 chkUseSSL.Checked = True
                 chkUseSSL.Enabled = False

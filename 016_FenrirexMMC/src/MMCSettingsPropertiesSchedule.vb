@@ -98,7 +98,7 @@ Public Class MMCSettingsPropertiesSchedule
     Me.cmdRunNow.Enabled = Me.chkEnableSchedule.Checked AndAlso _globalSettings.PsmScheduleStart <> Date.MinValue.AddMinutes(1)
 
     ' The wizard link is shown only with a PasswordSecurity licence.
-    Me.llbPsmWizard.Visible = Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.PasswordSecurity)
+    Me.llbPsmWizard.Visible = Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Psm)
 
     ' Reset last, because the programmatic changes above fire handlers that set Dirty.
     _propertyPage.Dirty = False

@@ -6,7 +6,7 @@ Imports Fenrirex.Core
 ''' Page content for the portal settings. It reads and writes the shared GlobalSettings and reports
 ''' edits through the parent page's Dirty flag.
 ''' </summary>
-Public Class MMCSettingsPropertiesWebPortalForm
+Partial Public Class MMCSettingsPropertiesWebPortalForm
 
 #Region "Private properties"
     Private _propertyPage As FenrirexSettingsPropertiesWebPortal
@@ -35,7 +35,7 @@ Public Class MMCSettingsPropertiesWebPortalForm
 
 #Region "Public methods"
     Public Sub RefreshData()
-        If _licenceManager.HasLicence(LicenceProducts.PINgrid) Then
+        If _licenceManager.HasLicence(LicenceProducts.Mfa) Then
             ' These item texts are matched as exact strings in RefreshData, UpdateData and both
             ' SelectedIndexChanged handlers, so a rename must be made in all of them.
             cmbSspTechnology.Items.Add("Auto (MFA only)")
@@ -58,24 +58,24 @@ Public Class MMCSettingsPropertiesWebPortalForm
                     ' There is no Auto item. Auto shows as the first entry, which is "Auto (MFA
                     ' only)" with a PINgrid licence and "Password" without one.
                     cmbSspTechnology.SelectedIndex = 0
-                Case PortalLogonTechnologies.AutoMfa
+                Case PortalLogonTechnologies.Auto
                     cmbSspTechnology.SelectedIndex = cmbSspTechnology.FindStringExact("Auto (MFA only)")
-                Case PortalLogonTechnologies.PINgrid
+                Case PortalLogonTechnologies.Pattern
                     cmbSspTechnology.SelectedIndex = cmbSspTechnology.FindStringExact("PINgrid")
-                Case PortalLogonTechnologies.PINphrase
+                Case PortalLogonTechnologies.Phrase
                     cmbSspTechnology.SelectedIndex = cmbSspTechnology.FindStringExact("PINphrase")
-                Case PortalLogonTechnologies.PINpass
+                Case PortalLogonTechnologies.Otc
                     cmbSspTechnology.SelectedIndex = cmbSspTechnology.FindStringExact("PINpass")
                 Case PortalLogonTechnologies.Password
                     cmbSspTechnology.SelectedIndex = cmbSspTechnology.FindStringExact("Password")
-                Case PortalLogonTechnologies.WindowsAuthentication
+                Case PortalLogonTechnologies.Windows
                     cmbSspTechnology.SelectedIndex = cmbSspTechnology.FindStringExact("Windows Authentication")
             End Select
         Catch ex As Exception
             cmbSspTechnology.SelectedIndex = 0
         End Try
 
-        chkSspDevicelessMfa.Checked = (_globalSettings.SspDevicelessMfa And _licenceManager.HasLicence(LicenceProducts.PINgrid))
+        chkSspDevicelessMfa.Checked = (_globalSettings.SspDevicelessMfa And _licenceManager.HasLicence(LicenceProducts.Mfa))
         txtSspUrl.Text = _globalSettings.SspUrl
         chkSspPasswordResetSms.Checked = (_globalSettings.SspPasswordReset And SspPasswordResetOptions.Sms) = SspPasswordResetOptions.Sms
         chkSspPasswordResetEmail.Checked = (_globalSettings.SspPasswordReset And SspPasswordResetOptions.Email) = SspPasswordResetOptions.Email
@@ -85,31 +85,31 @@ Public Class MMCSettingsPropertiesWebPortalForm
         chkSspAllowMobilePhoneUpdate.Checked = _globalSettings.SspAllowUpdateMobilePhoneNumber
         ' Without a PINgrid licence, token devices cannot be changed, and the box is shown
         ' unchecked whatever was saved.
-        chkSspAllowTokenDeviceChange.Enabled = _licenceManager.HasLicence(LicenceProducts.PINgrid)
-        chkSspAllowTokenDeviceChange.Checked = (_globalSettings.SspAllowTokenDeviceChange And _licenceManager.HasLicence(LicenceProducts.PINgrid))
+        chkSspAllowTokenDeviceChange.Enabled = _licenceManager.HasLicence(LicenceProducts.Mfa)
+        chkSspAllowTokenDeviceChange.Checked = (_globalSettings.SspAllowTokenDeviceChange And _licenceManager.HasLicence(LicenceProducts.Mfa))
 
         Try
             Select Case _globalSettings.WmpLogonTechnology
                 Case PortalLogonTechnologies.Auto
                     cmbWmpTechnology.SelectedIndex = 0
-                Case PortalLogonTechnologies.AutoMfa
+                Case PortalLogonTechnologies.Auto
                     cmbWmpTechnology.SelectedIndex = cmbWmpTechnology.FindStringExact("Auto (MFA only)")
-                Case PortalLogonTechnologies.PINgrid
+                Case PortalLogonTechnologies.Pattern
                     cmbWmpTechnology.SelectedIndex = cmbWmpTechnology.FindStringExact("PINgrid")
-                Case PortalLogonTechnologies.PINphrase
+                Case PortalLogonTechnologies.Phrase
                     cmbWmpTechnology.SelectedIndex = cmbWmpTechnology.FindStringExact("PINphrase")
-                Case PortalLogonTechnologies.PINpass
+                Case PortalLogonTechnologies.Otc
                     cmbWmpTechnology.SelectedIndex = cmbWmpTechnology.FindStringExact("PINpass")
                 Case PortalLogonTechnologies.Password
                     cmbWmpTechnology.SelectedIndex = cmbWmpTechnology.FindStringExact("Password")
-                Case PortalLogonTechnologies.WindowsAuthentication
+                Case PortalLogonTechnologies.Windows
                     cmbWmpTechnology.SelectedIndex = cmbWmpTechnology.FindStringExact("Windows Authentication")
             End Select
         Catch ex As Exception
             cmbWmpTechnology.SelectedIndex = 0
         End Try
 
-        chkWmpDevicelessMfa.Checked = (_globalSettings.WmpDevicelessMfa And _licenceManager.HasLicence(LicenceProducts.PINgrid))
+        chkWmpDevicelessMfa.Checked = (_globalSettings.WmpDevicelessMfa And _licenceManager.HasLicence(LicenceProducts.Mfa))
 
         ' Loading the controls above fires their change handlers, which set Dirty, so clearing it
         ' here keeps a plain load from looking like an edit. This line must stay after every
@@ -134,19 +134,19 @@ Public Class MMCSettingsPropertiesWebPortalForm
         ' Text that matches no item, such as a blank selection, saves AutoMfa.
         Select Case cmbSspTechnology.Text
             Case "Auto (MFA only)"
-                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.AutoMfa
+                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.Auto
             Case "PINgrid"
-                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.PINgrid
+                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.Pattern
             Case "PINphrase"
-                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.PINphrase
+                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.Phrase
             Case "PINpass"
-                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.PINpass
+                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.Otc
             Case "Password"
                 _globalSettings.SspLogonTechnology = PortalLogonTechnologies.Password
             Case "Windows Authentication"
-                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.WindowsAuthentication
+                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.Windows
             Case Else
-                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.AutoMfa
+                _globalSettings.SspLogonTechnology = PortalLogonTechnologies.Auto
         End Select
 
         ' A box left checked but disabled by the technology choice or the licence saves False.
@@ -155,19 +155,19 @@ Public Class MMCSettingsPropertiesWebPortalForm
 
         Select Case cmbWmpTechnology.Text
             Case "Auto (MFA only)"
-                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.AutoMfa
+                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.Auto
             Case "PINgrid"
-                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.PINgrid
+                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.Pattern
             Case "PINphrase"
-                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.PINphrase
+                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.Phrase
             Case "PINpass"
-                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.PINpass
+                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.Otc
             Case "Password"
                 _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.Password
             Case "Windows Authentication"
-                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.WindowsAuthentication
+                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.Windows
             Case Else
-                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.AutoMfa
+                _globalSettings.WmpLogonTechnology = PortalLogonTechnologies.Auto
         End Select
 
         _globalSettings.WmpDevicelessMfa = (chkWmpDevicelessMfa.Enabled And chkWmpDevicelessMfa.Checked)
@@ -261,7 +261,7 @@ Public Class MMCSettingsPropertiesWebPortalForm
             ' or email is offered only with Password, and each only when SMS is enabled or an SMTP
             ' server is set.
             Case "Auto (MFA only)", "PINgrid", "PINphrase"
-                chkSspDevicelessMfa.Enabled = _licenceManager.HasLicence(LicenceProducts.PINgrid)
+                chkSspDevicelessMfa.Enabled = _licenceManager.HasLicence(LicenceProducts.Mfa)
                 chkSspPasswordResetSms.Enabled = False
                 chkSspPasswordResetEmail.Enabled = False
             Case "Password"
@@ -280,7 +280,7 @@ Public Class MMCSettingsPropertiesWebPortalForm
     Private Sub cmbWmpTechnology_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbWmpTechnology.SelectedIndexChanged
         Select Case cmbWmpTechnology.Text
             Case "Auto (MFA only)", "PINgrid", "PINphrase"
-                chkWmpDevicelessMfa.Enabled = _licenceManager.HasLicence(LicenceProducts.PINgrid)
+                chkWmpDevicelessMfa.Enabled = _licenceManager.HasLicence(LicenceProducts.Mfa)
             Case "Password"
                 chkWmpDevicelessMfa.Enabled = False
             Case Else

@@ -27,8 +27,8 @@ Public Class MMCUserPropertiesAdPasswordForm
 
         ' This replaces the Enabled state set in the constructor from global settings, so after
         ' the first refresh only the licence decides whether these groups are usable.
-        grpServerVaultPassword.Enabled = Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.PasswordSecurity)
-        grbRandomisePassword.Enabled = Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.PasswordSecurity)
+        grpServerVaultPassword.Enabled = Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Psm)
+        grbRandomisePassword.Enabled = Singleton.Instance().GetLicenceManager().HasLicence(LicenceProducts.Psm)
 
         'Fenrirex Tab
         chkRandomiseAdPassword.Checked = _user.RandomiseAdPassword

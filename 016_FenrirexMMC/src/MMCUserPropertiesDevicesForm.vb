@@ -102,9 +102,9 @@ Public Class MMCUserPropertiesDevicesForm
             _user.TokenIDs = listNewTokenCollection.ToArray
             _user.EnableRemoteSeed = chkEnableRemoteSeed.Checked
             If boolYubiKeyEnabled Then
-                _user.EnableYubiKey(False)
+                _user.EnableYubiKeyOtp(False)
             Else
-                _user.DisableYubiKey(False)
+                _user.DisableYubiKeyOtp(False)
             End If
             _user.Save(False)
 
@@ -123,25 +123,25 @@ Public Class MMCUserPropertiesDevicesForm
             Dim cellDeviceID = CType(dgvTokenDevices.Rows(e.RowIndex).Cells(2), DataGridViewTextBoxCell)
             ' Unknown types fall to Case Else and keep the hint and length from before.
             Select Case Token.TokenToType(CStr(dgvTokenDevices.Rows(e.RowIndex).Cells(1).Value))
-                Case TokenTypes.PCSystemSerialNumber
+                Case TokenTypes.WindowsDesktop
                     cellDeviceID.ToolTipText = "Enter the Serial Number or the Device ID of the PC."
                     cellDeviceID.MaxInputLength = 20
-                Case TokenTypes.PCDeviceID
+                Case TokenTypes.WindowsStore
                     cellDeviceID.ToolTipText = "Enter the Device ID of the computer."
                     cellDeviceID.MaxInputLength = 20
-                Case TokenTypes.CellSerialNumber
+                Case TokenTypes.WindowsPhone
                     cellDeviceID.ToolTipText = "Enter the Device ID of the phone."
                     cellDeviceID.MaxInputLength = 20
-                Case TokenTypes.SmartPhone
+                Case TokenTypes.Android
                     cellDeviceID.ToolTipText = "Enter the Device ID."
                     cellDeviceID.MaxInputLength = 20
-                Case TokenTypes.WinCE
+                Case TokenTypes.BlackBerry
                     cellDeviceID.ToolTipText = "Enter the Device ID."
                     cellDeviceID.MaxInputLength = 20
-                Case TokenTypes.MacAddress
+                Case TokenTypes.AppleMacOS
                     cellDeviceID.ToolTipText = "Enter the Device ID of the Mac."
                     cellDeviceID.MaxInputLength = 20
-                Case TokenTypes.IMEI
+                Case TokenTypes.AppleiOS
                     cellDeviceID.ToolTipText = "Enter the IMEI number of the phone."
                     cellDeviceID.MaxInputLength = 20
                 Case TokenTypes.YubiKey

@@ -71,13 +71,13 @@ Public Class MMCUserPropertiesEmergencyOverrideForm
         chkEmergencyOverrideEnabled.Checked = _user.EmergencyOverrideEnabled
 
         Select Case _user.EmergencyOverrideExpiryMethod
-            Case EmergencyOverrideExpiryMethods.After_X_Successfull_Logins_Or_Date
+            Case EmergencyOverrideExpiryMethods.nLoginsOrTimePeriod
                 rbtExpireAfterDateOrXlogins.Checked = True
 
-            Case EmergencyOverrideExpiryMethods.After_X_Successfull_Logins
+            Case EmergencyOverrideExpiryMethods.nLogins
                 rbtExpireAfterXLogins.Checked = True
 
-            Case EmergencyOverrideExpiryMethods.After_Date
+            Case EmergencyOverrideExpiryMethods.TimePeriod
                 rbtExpireAfterDate.Checked = True
         End Select
 
@@ -133,13 +133,13 @@ Public Class MMCUserPropertiesEmergencyOverrideForm
 
                 ' Has the user has specified a method of expiration, and if so what method?
                 If rbtExpireAfterDateOrXlogins.Checked = True Then
-                    _user.EmergencyOverrideExpiryMethod = EmergencyOverrideExpiryMethods.After_X_Successfull_Logins_Or_Date
+                    _user.EmergencyOverrideExpiryMethod = EmergencyOverrideExpiryMethods.nLoginsOrTimePeriod
 
                 ElseIf rbtExpireAfterXLogins.Checked = True Then
-                    _user.EmergencyOverrideExpiryMethod = EmergencyOverrideExpiryMethods.After_X_Successfull_Logins
+                    _user.EmergencyOverrideExpiryMethod = EmergencyOverrideExpiryMethods.nLogins
 
                 ElseIf rbtExpireAfterDate.Checked = True Then
-                    _user.EmergencyOverrideExpiryMethod = EmergencyOverrideExpiryMethods.After_Date
+                    _user.EmergencyOverrideExpiryMethod = EmergencyOverrideExpiryMethods.TimePeriod
 
                 End If
 
@@ -168,7 +168,7 @@ Public Class MMCUserPropertiesEmergencyOverrideForm
                 ' Disabling resets the expiry method to the default and drops the AD-password
                 ' flag. The stored code is left as it is.
                 _user.EmergencyOverrideEnabled = False
-                _user.EmergencyOverrideExpiryMethod = EmergencyOverrideExpiryMethods.After_X_Successfull_Logins_Or_Date
+                _user.EmergencyOverrideExpiryMethod = EmergencyOverrideExpiryMethods.nLoginsOrTimePeriod
                 _user.EmergencyOverrideUseADpassword = False
 
             End If

@@ -27,7 +27,7 @@ Public Class MMCUserPropertiesPinGridForm
         _user = user
 
         ' Checked once per page; delivery settings stay locked without the multi-factor licence.
-        grpTokenDeliverySettings.Enabled = Core.Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.FenrirexMfa)
+        grpTokenDeliverySettings.Enabled = Core.Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa)
 
         _propertyPage = parentPropertyPage
 
@@ -73,9 +73,9 @@ Public Class MMCUserPropertiesPinGridForm
         ' If multi-factor is already on, it can only be changed while the account is enabled and
         ' licensed. If it is off, only the licence matters.
         If _user.PinGridEnable2FA Then
-            chkEnable2FA.Enabled = (chkPinGridEnabled.Checked And Core.Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.FenrirexMfa))
+            chkEnable2FA.Enabled = (chkPinGridEnabled.Checked And Core.Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa))
         Else
-            chkEnable2FA.Enabled = Core.Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.FenrirexMfa)
+            chkEnable2FA.Enabled = Core.Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa)
         End If
         chkRequire2FA.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked
 
@@ -135,7 +135,7 @@ Public Class MMCUserPropertiesPinGridForm
         chkUserMustChangePattern.Enabled = chkPinGridEnabled.Checked
         chkPatternNeverExpires.Enabled = chkPinGridEnabled.Checked
 
-        chkEnable2FA.Enabled = (chkPinGridEnabled.Checked And Core.Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.FenrirexMfa))
+        chkEnable2FA.Enabled = (chkPinGridEnabled.Checked And Core.Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa))
 
         cmbDelivery.Enabled = chkPinGridEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked
         cmbQueueType.Enabled = chkPinGridEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked And (cmbDelivery.SelectedIndex > 0)

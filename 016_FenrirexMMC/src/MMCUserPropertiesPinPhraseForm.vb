@@ -13,7 +13,7 @@ Public Class MMCUserPropertiesPinPhraseForm
         ' Initialize User
         _user = user
         ' Token delivery settings are only editable when a PINphrase licence is present.
-        grpTokenDeliverySettings.Enabled = Core.Singleton.Instance.GetLicenceManager.HasLicence(Core.LicenceProducts.PINphrase)
+        grpTokenDeliverySettings.Enabled = Core.Singleton.Instance.GetLicenceManager.HasLicence(Core.LicenceProducts.Mfa)
 
         ' Parent reference
         _propertyPage = parentPropertyPage
@@ -105,9 +105,9 @@ Public Class MMCUserPropertiesPinPhraseForm
         ' When 2FA is already on, the checkbox is editable only while PINphrase is enabled.
         ' Otherwise the licence alone decides.
         If _user.PinPhraseEnable2FA Then
-            chkEnable2FA.Enabled = chkPinPhraseEnabled.Checked And Core.Singleton.Instance.GetLicenceManager.HasLicence(Core.LicenceProducts.PINphrase)
+            chkEnable2FA.Enabled = chkPinPhraseEnabled.Checked And Core.Singleton.Instance.GetLicenceManager.HasLicence(Core.LicenceProducts.Mfa)
         Else
-            chkEnable2FA.Enabled = Core.Singleton.Instance.GetLicenceManager.HasLicence(Core.LicenceProducts.PINphrase)
+            chkEnable2FA.Enabled = Core.Singleton.Instance.GetLicenceManager.HasLicence(Core.LicenceProducts.Mfa)
         End If
 
         ' Deviceless can only be disabled when a delivery method other than "No delivery" is
@@ -159,7 +159,7 @@ Public Class MMCUserPropertiesPinPhraseForm
 #Region "PinPhrase enable checkbox"
     Private Sub chkPinPhraseEnabled_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkPinPhraseEnabled.CheckedChanged
         chkPinPhraseAnswersMustChange.Enabled = chkPinPhraseEnabled.Checked
-        chkEnable2FA.Enabled = chkPinPhraseEnabled.Checked And Core.Singleton.Instance.GetLicenceManager.HasLicence(Core.LicenceProducts.PINphrase)
+        chkEnable2FA.Enabled = chkPinPhraseEnabled.Checked And Core.Singleton.Instance.GetLicenceManager.HasLicence(Core.LicenceProducts.Mfa)
         cmbDelivery.Enabled = chkPinPhraseEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked
         cmbQueueType.Enabled = chkPinPhraseEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked And (cmbDelivery.SelectedIndex > 0)
         nudTokenLifespan.Enabled = chkPinPhraseEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked And cmbQueueType.SelectedIndex = 1 And (cmbDelivery.SelectedIndex > 0)

@@ -324,8 +324,7 @@ Public Class ManagePinGridWizard
 
                 ' Printing is offered only if the Windows Print Spooler service is running when
                 ' the page is shown.
-                Dim sc As New ServiceController("Spooler")
-                If sc.Status = ServiceProcess.ServiceControllerStatus.Running Then
+                If IsServiceRunning("Spooler") Then
                     rbtPrintUserDetails.Enabled = True
                 Else
                     lblPrintEmailStatus.Text = "Note: Printing cannot be used as the Print Spooler service is not running."
@@ -432,7 +431,7 @@ Public Class ManagePinGridWizard
                 chkUserMustChangePattern.Enabled = chkPinGridEnabled.Checked
                 ' Multi-factor options need PINgrid enabled on the account and a PINgrid licence.
                 ' The two dependent checkboxes follow chkEnable2FA.
-                chkEnable2FA.Enabled = chkPinGridEnabled.Checked And Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.PINgrid)
+                chkEnable2FA.Enabled = chkPinGridEnabled.Checked And Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa)
                 If chkEnable2FA.Enabled = True Then
                     chkRequire2FA.Enabled = chkEnable2FA.Checked
                     chkEnableRemoteSeed.Enabled = chkEnable2FA.Checked
@@ -451,12 +450,12 @@ Public Class ManagePinGridWizard
                 ' cmbDelivery_SelectedIndexChanged ignores changes made from code. With several
                 ' accounts _user is Nothing here, so DoWork checks each account instead.
                 Select Case cmbDelivery.SelectedIndex
-                    Case Core.DeliveryMethods.MobileNumber
+                    Case Core.DeliveryMethods.SMS
                         If (_user IsNot Nothing AndAlso String.IsNullOrEmpty(_user.MobileNumber)) Then
                             MmcMessageBox("The current user account does not have a Cell / Mobile Phone number configured." & vbNewLine & "Add a Cell / Mobile Phone number or select an alternative delivery method.", MessageBoxIcon.Warning, Me)
                             cmbDelivery.SelectedIndex = 0
                         End If
-                    Case Core.DeliveryMethods.EmailAddress
+                    Case Core.DeliveryMethods.Email
                         If (_user IsNot Nothing AndAlso String.IsNullOrEmpty(_user.MailAddress)) Then
                             MmcMessageBox("The current user account does not have an email address configured." & vbNewLine & "Add an email address or select an alternative delivery method.", MessageBoxIcon.Warning, Me)
                             cmbDelivery.SelectedIndex = 0
@@ -695,15 +694,15 @@ Public Class ManagePinGridWizard
                         ' Only the complex option passes these flags and the related limits to the
                         ' generator; the simple call passes none of them. Generation runs inside
                         ' the loop, so each account gets its own pattern.
-                        Dim blockStraightLines As Boolean = (_globalSettings.PinGridMIPComplexity And PinGrid.MIPComplexity.ComplexityChecks.StraightLine) = PinGrid.MIPComplexity.ComplexityChecks.StraightLine
+                        Dim blockStraightLines As Boolean = (_globalSettings.PinGridMIPComplexity And PinGrid.MIPComplexity.ComplexityChecks.BlockSequentialStraightLines) = PinGrid.MIPComplexity.ComplexityChecks.BlockSequentialStraightLines
                         Dim blockSinglePlaneLines As Boolean = (_globalSettings.PinGridMIPComplexity And PinGrid.MIPComplexity.ComplexityChecks.SinglePlane) = PinGrid.MIPComplexity.ComplexityChecks.SinglePlane
-                        Dim blockExcessAdjacencies As Boolean = (_globalSettings.PinGridMIPComplexity And PinGrid.MIPComplexity.ComplexityChecks.ExcessAdjacencies) = PinGrid.MIPComplexity.ComplexityChecks.ExcessAdjacencies
-                        Dim blockRepeatSquares As Boolean = (_globalSettings.PinGridMIPComplexity And PinGrid.MIPComplexity.ComplexityChecks.RepeatSquares) = PinGrid.MIPComplexity.ComplexityChecks.RepeatSquares
-                        Dim requireDistributedQuadrants As Boolean = (_globalSettings.PinGridMIPComplexity And PinGrid.MIPComplexity.ComplexityChecks.DistributedQuadrant) = PinGrid.MIPComplexity.ComplexityChecks.DistributedQuadrant
+                        Dim blockExcessAdjacencies As Boolean = (_globalSettings.PinGridMIPComplexity And PinGrid.MIPComplexity.ComplexityChecks.RestrictSequentialLinearAdjacencies) = PinGrid.MIPComplexity.ComplexityChecks.RestrictSequentialLinearAdjacencies
+                        Dim blockRepeatSquares As Boolean = (_globalSettings.PinGridMIPComplexity And PinGrid.MIPComplexity.ComplexityChecks.RestrictCellUsageInstances) = PinGrid.MIPComplexity.ComplexityChecks.RestrictCellUsageInstances
+                        Dim requireDistributedQuadrants As Boolean = (_globalSettings.PinGridMIPComplexity And PinGrid.MIPComplexity.ComplexityChecks.RestrictQuadrantUsage) = PinGrid.MIPComplexity.ComplexityChecks.RestrictQuadrantUsage
                         If GetCheckBoxChecked(chkComplexPatterngeneration) Then
-                            _newPattern = PinGrid.Engine.GenerateRandomMIP(intSquareSize, _globalSettings.PinGridMIPMinLength, blockStraightLines, blockSinglePlaneLines, blockExcessAdjacencies, blockRepeatSquares, requireDistributedQuadrants, _globalSettings.PinGridMIPMaxCellUsageInstances, _globalSettings.PinGridMIPMaxAdjacencies, _globalSettings.PinGridMIPMinNumberOfQuadrants, Nothing)
+                            _newPattern = PinGrid.Engine.GenerateRandomMIP(intSquareSize, _globalSettings.PinGridMIPMinLength, blockStraightLines, blockSinglePlaneLines, blockExcessAdjacencies, blockRepeatSquares, requireDistributedQuadrants, _globalSettings.PinGridMIPMaxCellUsageInstances, _globalSettings.PinGridMIPMaxAdjacencies, _globalSettings.PinGridMIPMinNumberOfQuadrants, New Logfile())
                         Else
-                            _newPattern = PinGrid.Engine.GenerateRandomMIP(intSquareSize, _globalSettings.PinGridMIPMinLength, False, Nothing)
+                            _newPattern = PinGrid.Engine.GenerateRandomMIP(intSquareSize, _globalSettings.PinGridMIPMinLength, False, New Logfile())
                         End If
                     End If
 
@@ -734,13 +733,13 @@ Public Class ManagePinGridWizard
                     Select Case GetComboBoxSelectedIndex(cmbDelivery)
                         Case 0
                             _user.PinGridDelivery = DeliveryMethods.None
-                            _user.PinGridQueueType = QueueOptions._notSet
+                            _user.PinGridQueueType = QueueOptions.None
                             _user.PinGridTokenLifespan = 1
                         Case 1
                             If (String.IsNullOrEmpty(_user.MobileNumber)) Then
                                 AddToProgress($"- Warning: The user account ""{_user.AccountName}"" does not have a Cell / Mobile Phone number configured. Delivery type could not be set.", True)
                                 _user.PinGridDelivery = DeliveryMethods.None
-                                _user.PinGridQueueType = QueueOptions._notSet
+                                _user.PinGridQueueType = QueueOptions.None
                                 _user.PinGridTokenLifespan = 1
                             Else
                                 _user.PinGridDelivery = GetComboBoxSelectedIndex(cmbDelivery)
@@ -751,7 +750,7 @@ Public Class ManagePinGridWizard
                             If (String.IsNullOrEmpty(_user.MailAddress) AndAlso String.IsNullOrEmpty(_user.MailAddress2)) Then
                                 AddToProgress($"- Warning: The user account ""{_user.AccountName}"" does not have an email address configured. Delivery type could not be set.", True)
                                 _user.PinGridDelivery = DeliveryMethods.None
-                                _user.PinGridQueueType = QueueOptions._notSet
+                                _user.PinGridQueueType = QueueOptions.None
                                 _user.PinGridTokenLifespan = 1
                             Else
                                 _user.PinGridDelivery = GetComboBoxSelectedIndex(cmbDelivery)
@@ -761,7 +760,7 @@ Public Class ManagePinGridWizard
                     End Select
                     ' A pre-send token goes out before Save. If sending throws, the catch below
                     ' skips both Save and this account's letter.
-                    If (_user.PinGridQueueType = QueueOptions._preSend) Then
+                    If (_user.PinGridQueueType = QueueOptions.PreSend) Then
                         _message.SendToken(_user, 1)
                     End If
 
@@ -877,7 +876,7 @@ Public Class ManagePinGridWizard
                                         ' _message is shared across accounts and recipients and is
                                         ' cleared after each successful send.
                                         _message.SendTo = emailAddress
-                                        _message.DeliveryMethod = DeliveryMethods.EmailAddress
+                                        _message.DeliveryMethod = DeliveryMethods.Email
                                         If htmlMessage IsNot Nothing Then
                                             _message.Subject = htmlMessage.EmailSubject
                                         End If
@@ -1331,32 +1330,32 @@ Public Class ManagePinGridWizard
             If ((_globalSettings.PinGridMIPComplexity And patternComplexityCheck) = patternComplexityCheck) Then
                 Select Case n
                     Case 1
-                        Dim msg As String = Nothing
-                        If (PinGrid.Engine.CheckPatternComplexity(_newPattern, squareSizeSelector, PinGrid.MIPComplexity.ComplexityChecks.StraightLine, msg) = False) Then
+                        Dim msg As New Logfile()
+                        If (PinGrid.Engine.CheckPatternComplexity(_newPattern, squareSizeSelector, PinGrid.MIPComplexity.ComplexityChecks.BlockSequentialStraightLines, msg) = False) Then
                             MmcMessageBox("The Pattern policy does not allow the use of sequential straight lines." & vbNewLine & "Please enter a new pattern.", MessageBoxIcon.Exclamation, "Invalid PINgrid Pattern", Me)
                             additionalTestFailure = True
                         End If
                     Case 2
-                        Dim msg As String = Nothing
+                        Dim msg As New Logfile()
                         If (PinGrid.Engine.CheckPatternComplexity(_newPattern, squareSizeSelector, PinGrid.MIPComplexity.ComplexityChecks.SinglePlane, msg) = False) Then
                             MmcMessageBox("The Pattern policy does not allow the use of a single plane." & vbNewLine & "Please enter a new pattern.", MessageBoxIcon.Exclamation, "Invalid PINgrid Pattern", Me)
                             additionalTestFailure = True
                         End If
                     Case 3
-                        Dim msg As String = Nothing
-                        If (PinGrid.Engine.CheckPatternComplexity(_newPattern, squareSizeSelector, PinGrid.MIPComplexity.ComplexityChecks.ExcessAdjacencies, _globalSettings.PinGridMIPMaxAdjacencies, msg) = False) Then
+                        Dim msg As New Logfile()
+                        If (PinGrid.Engine.CheckPatternComplexity(_newPattern, squareSizeSelector, PinGrid.MIPComplexity.ComplexityChecks.RestrictSequentialLinearAdjacencies, _globalSettings.PinGridMIPMaxAdjacencies, msg) = False) Then
                             MmcMessageBox("The Pattern policy does not allow the use of more than " & _globalSettings.PinGridMIPMaxAdjacencies & " touching squares in a row." & vbNewLine & "Please enter a new pattern.", MessageBoxIcon.Exclamation, "Invalid PINgrid Pattern", Me)
                             additionalTestFailure = True
                         End If
                     Case 4
-                        Dim msg As String = Nothing
-                        If (PinGrid.Engine.CheckPatternComplexity(_newPattern, squareSizeSelector, PinGrid.MIPComplexity.ComplexityChecks.RepeatSquares, _globalSettings.PinGridMIPMaxCellUsageInstances, msg) = False) Then
+                        Dim msg As New Logfile()
+                        If (PinGrid.Engine.CheckPatternComplexity(_newPattern, squareSizeSelector, PinGrid.MIPComplexity.ComplexityChecks.RestrictCellUsageInstances, _globalSettings.PinGridMIPMaxCellUsageInstances, msg) = False) Then
                             MmcMessageBox("The Pattern policy does not allow the use of the same square more than " & _globalSettings.PinGridMIPMaxCellUsageInstances & " times." & vbNewLine & "Please enter a new pattern.", MessageBoxIcon.Exclamation, "Invalid PINgrid Pattern", Me)
                             additionalTestFailure = True
                         End If
                     Case 5
-                        Dim msg As String = Nothing
-                        If (PinGrid.Engine.CheckPatternComplexity(_newPattern, squareSizeSelector, PinGrid.MIPComplexity.ComplexityChecks.DistributedQuadrant, _globalSettings.PinGridMIPMinNumberOfQuadrants, msg) = False) Then
+                        Dim msg As New Logfile()
+                        If (PinGrid.Engine.CheckPatternComplexity(_newPattern, squareSizeSelector, PinGrid.MIPComplexity.ComplexityChecks.RestrictQuadrantUsage, _globalSettings.PinGridMIPMinNumberOfQuadrants, msg) = False) Then
                             MmcMessageBox("The Pattern policy does not allow the use of less than " & _globalSettings.PinGridMIPMinNumberOfQuadrants & " quardants." & vbNewLine & "Please enter a new pattern.", MessageBoxIcon.Exclamation, "Invalid PINgrid Pattern", Me)
                             additionalTestFailure = True
                         End If
@@ -1447,12 +1446,12 @@ Public Class ManagePinGridWizard
     Private Sub cmbDelivery_SelectedIndexChanged(sender As ComboBox, e As EventArgs) Handles cmbDelivery.SelectedIndexChanged
         If sender.Focused Then
             Select Case cmbDelivery.SelectedIndex
-                Case Core.DeliveryMethods.MobileNumber
+                Case Core.DeliveryMethods.SMS
                     If (_user IsNot Nothing AndAlso String.IsNullOrEmpty(_user.MobileNumber)) Then
                         MmcMessageBox("The current user account does not have a Cell / Mobile Phone number configured." & vbNewLine & "Add a Cell / Mobile Phone number or select an alternative delivery method.", MessageBoxIcon.Warning, Me)
                         cmbDelivery.SelectedIndex = 0
                     End If
-                Case Core.DeliveryMethods.EmailAddress
+                Case Core.DeliveryMethods.Email
                     If (_user IsNot Nothing AndAlso String.IsNullOrEmpty(_user.MailAddress) AndAlso String.IsNullOrEmpty(_user.MailAddress2)) Then
                         MmcMessageBox("The current user account does not have an email address configured." & vbNewLine & "Add an email address or select an alternative delivery method.", MessageBoxIcon.Warning, Me)
                         cmbDelivery.SelectedIndex = 0

@@ -455,7 +455,7 @@ Public Class ManagePinPassWizard
 
                 ' Printing requires the Print Spooler service to be running. Its status is read
                 ' again on every visit.
-                If New ServiceController("Spooler").Status = ServiceControllerStatus.Running Then
+                If IsServiceRunning("Spooler") Then
                     rbtPrintUserDetails.Enabled = True
                 Else
                     lblPrintEmailStatus.Text = "Note: Printing cannot be used as the Print Spooler service is not running."
@@ -814,14 +814,14 @@ Public Class ManagePinPassWizard
                     'Set the delivery type
                     Select Case ThreadSafe.GetComboBoxSelectedIndex(cmbDelivery)
                         Case 0 'No Delivery
-                            _user.PinPassDelivery = DeliveryMethods.NoDelivery
+                            _user.PinPassDelivery = DeliveryMethods.None
                             _user.PinPassQueueType = Nothing
                             _user.PinPassTokenLifespan = 1 'SMS and Email expire after 1 minutes for Multi-Factor soft token authentication
                         Case 1 'SMS Delivery
                             If String.IsNullOrEmpty(_user.MobileNumber) Then
                                 'Delivery Method set to None as there is no mobile / cell phone number
                                 AddToProgress(String.Format("- Warning: The user account ""{0}"" does not have a Cell / Mobile Phone number configured. Delivery type could not be set.", _user.AccountName), True)
-                                _user.PinPassDelivery = DeliveryMethods.NoDelivery
+                                _user.PinPassDelivery = DeliveryMethods.None
                                 _user.PinPassQueueType = Nothing
                                 _user.PinPassTokenLifespan = 1 'SMS and Email expire after 1 minutes for Multi-Factor soft token authentication
                             Else
@@ -836,7 +836,7 @@ Public Class ManagePinPassWizard
                             If String.IsNullOrEmpty(_user.MailAddress) AndAlso String.IsNullOrEmpty(_user.MailAddress2) Then
                                 'Delivery Method set to None as there is no email address
                                 AddToProgress(String.Format("- Warning: The user account ""{0}"" does not have an email address configured. Delivery type could not be set.", _user.AccountName), True)
-                                _user.PinPassDelivery = DeliveryMethods.NoDelivery
+                                _user.PinPassDelivery = DeliveryMethods.None
                                 _user.PinPassQueueType = Nothing
                                 _user.PinPassTokenLifespan = 1 'SMS and Email expire after 1 minutes for Multi-Factor soft token authentication
                             Else
@@ -965,7 +965,7 @@ Public Class ManagePinPassWizard
                                     AddToProgress(String.Format("- Sending email to ""{0}""...", email), False)
 
                                     _message.SendTo = email
-                                    _message.DeliveryMethod = DeliveryMethods.EmailDelivery
+                                    _message.DeliveryMethod = DeliveryMethods.Email
                                     If Not HTMLPinPassLetter1 Is Nothing Then
                                         _message.Subject = HTMLPinPassLetter1.EmailSubject
                                     End If

@@ -381,8 +381,7 @@ Public Class ManagePinPhraseWizard
                 End If
 
                 ' Printing needs the Print Spooler service running.
-                Dim sc As ServiceController = New ServiceController("Spooler")
-                If sc.Status = ServiceControllerStatus.Running Then
+                If IsServiceRunning("Spooler") Then
                     rbtPrintUserDetails.Enabled = True
                 Else
                     lblPrintEmailStatus.Text = "Note: Printing cannot be used as the Print Spooler service is not running."
@@ -486,7 +485,7 @@ Public Class ManagePinPhraseWizard
                 chkUserMustChangeAnswers.Enabled = chkPinPhraseEnabled.Checked
                 ' Multi-factor options need PINphrase enabled and a Managed_2FA licence. Page 7 is
                 ' shown only when 2FA is checked.
-                chkEnable2FA.Enabled = chkPinPhraseEnabled.Checked And Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Managed_2FA)
+                chkEnable2FA.Enabled = chkPinPhraseEnabled.Checked And Singleton.Instance.GetLicenceManager.HasLicence(LicenceProducts.Mfa)
                 If chkEnable2FA.Enabled Then
                     chkRequire2FA.Enabled = chkEnable2FA.Checked
                 Else
@@ -509,7 +508,7 @@ Public Class ManagePinPhraseWizard
                                 Me.cmdNext.Enabled = False
                             End If
                         End If
-                    Case DeliveryMethods.Text
+                    Case DeliveryMethods.SMS
                         ' _user is set only for a single account. With several accounts the
                         ' contact details are checked per user in DoWork.
                         If _user IsNot Nothing AndAlso String.IsNullOrEmpty(_user.MobileNumber) Then
@@ -718,7 +717,7 @@ Public Class ManagePinPhraseWizard
                             _user.PinPhraseDelivery = DeliveryMethods.None
                             _user.PinPhraseQueueType = QueueOptions.None
                             _user.PinPhraseTokenLifespan = 1
-                        Case DeliveryMethods.Text
+                        Case DeliveryMethods.SMS
                             If String.IsNullOrEmpty(_user.MobileNumber) Then
                                 AddToProgress(String.Format("- Warning: The user account ""{0}"" does not have a Cell / Mobile Phone number configured. Delivery type could not be set.", _user.AccountName), True)
                                 _user.PinPhraseDelivery = DeliveryMethods.None
@@ -1189,7 +1188,7 @@ Public Class ManagePinPhraseWizard
                             Me.cmdNext.Enabled = False
                         End If
                     End If
-                Case DeliveryMethods.Text
+                Case DeliveryMethods.SMS
                     If _user IsNot Nothing AndAlso String.IsNullOrEmpty(_user.MobileNumber) Then
                         ThreadSafe.MmcMessageBox("The current user account does not have a Cell / Mobile Phone number configured." & vbNewLine & "Add a Cell / Mobile Phone number or select an alternative delivery method.", MessageBoxIcon.Exclamation, Me)
                         Me.cmdNext.Enabled = False

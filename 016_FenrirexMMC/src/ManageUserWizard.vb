@@ -132,10 +132,10 @@ Public Class ManageUserWizard
         End If
 
         ' License pages
-        _skipPage4 = Not licences.HasLicence(LicenceProducts.AdPlugIn)
+        _skipPage4 = Not licences.HasLicence(LicenceProducts.Psm)
         ' Password randomisation needs a positive period, the AdPlugIn licence and a non-external
         ' user.
-        _skipPage5 = (_globalSettings.RandomiseAdPasswordPeriod <= 0) OrElse Not licences.HasLicence(LicenceProducts.AdPlugIn) _
+        _skipPage5 = (_globalSettings.RandomiseAdPasswordPeriod <= 0) OrElse Not licences.HasLicence(LicenceProducts.Psm) _
                 OrElse ExternalUser
 
         'not finished pages, need to add pages here one by one
@@ -568,7 +568,7 @@ Public Class ManageUserWizard
                 ThreadSafe.SetProgressBarMaximum(prbProgress, 1)
                 Try
                     AddToProgress(String.Format("- Adding user account {0}...", _newUser), False)
-                    _newUser = New User(ThreadSafe.GetControlText(txtAccountName), Domain)
+                    _newUser = New User(String.Format("{0}\{1}", Domain, ThreadSafe.GetControlText(txtAccountName)))
                     _newUser.FirstName = ThreadSafe.GetControlText(txtFirstName)
                     _newUser.LastName = ThreadSafe.GetControlText(txtLastName)
                     _newUser.UPN = ThreadSafe.GetControlText(txtUPN)
