@@ -213,6 +213,29 @@ Public Class SymmetricCrypto
 
     End Function
 
+    ''' <summary>
+    ''' The older form of DecryptCompressed (022's caches): the same "a2z:iv:cypher" text and key,
+    ''' with the cypher holding the text itself, not compressed.
+    ''' </summary>
+    Public Shared Function Decrypt(ByVal stringToBeDecrypted As String, ByVal decryptionKey As String) As String
+        If decryptionKey Is Nothing Then Throw New ArgumentNullException("decryptionKey")
+        Dim parts = stringToBeDecrypted.Split(":"c)
+        If parts.Length <> 3 OrElse parts(0) <> "a2z" Then Throw New ArgumentException("stringToBeDecrypted", "stringToBeDecrypted is not in the correct format.")
+        Dim iv As Byte() = Convert.FromBase64String(parts(1))
+        Dim key As Byte()
+        If decryptionKey.Length < 32 Then
+            Using controller As New Rfc2898DeriveBytes(decryptionKey, iv, PBKDF2_HASH_ITERATIONS)
+                key = controller.GetBytes(32)
+            End Using
+        Else
+            key = System.Text.Encoding.UTF8.GetBytes(decryptionKey.Substring(0, 32))
+        End If
+        Using aesProvider As New AesCryptoServiceProvider, decryptor = aesProvider.CreateDecryptor(key, iv)
+            Dim cypher As Byte() = Convert.FromBase64String(parts(2))
+            Return System.Text.Encoding.UTF8.GetString(decryptor.TransformFinalBlock(cypher, 0, cypher.Length))
+        End Using
+    End Function
+
 #End Region
 
 #Region "Secure Message Encryption Decryption"

@@ -15,4 +15,9 @@ Public Enum AuthenticationServerStatus
     Degraded = 4
     OnlineFallback = 5
     ServiceConnected = 6
+    ' The older desktop agent's names (022, 023): the same status under its name, or a status of its own.
+    OfflineAuthentication = Offline
+    LocalActiveDirectoryRuntime = Online
+    RemoteWebApiRuntime = External
+    Disabled = 7
 End Enum

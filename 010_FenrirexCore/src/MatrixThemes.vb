@@ -6,4 +6,6 @@ Public Enum MatrixThemes
     Transparent = 1
     Black = 2
     [Default] = White
+    ' The older desktop agent's (022) theme of its own.
+    Greyscale = 3
 End Enum

@@ -71,6 +71,9 @@ Public Class ProcessSettings
             Case ProcessType.WindowsDesktopAgent
                 settingsPath = "SOFTWARE\Fenrirex\Windows Desktop Agent"
                 policyPath = "SOFTWARE\Policies\Fenrirex\Windows Desktop Agent"
+            Case ProcessType.WinDLA
+                settingsPath = "SOFTWARE\Fenrirex\WinDLA"
+                policyPath = "SOFTWARE\Policies\Fenrirex\WinDLA"
         End Select
         Return (settingsPath, policyPath)
     End Function

@@ -7,4 +7,7 @@ Public Enum ServiceStartupStatus
     Automatic = 2
     Manual = 3
     Disabled = 4
+    ' The older desktop agent's names (022).
+    BootLevel = Boot
+    StartupLevel = System
 End Enum

@@ -104,6 +104,9 @@ Public Class AuthenticationServerManagerPolicy
   End Property
   Private _ExternalAccessServerAddress As String
 
+  ''' <summary>The older desktop agent's (022) policy: work with the directory itself (4.x servers).</summary>
+  Public Property UseLegacyFenrirexServers As Boolean
+
   Public Sub New(log As Logfile)
     _log = log
   End Sub

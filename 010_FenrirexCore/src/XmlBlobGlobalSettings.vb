@@ -1688,6 +1688,9 @@ Friend Class XmlBlobGlobalSettings
                         WriteXMLElement(writer, "SspAllowUpdateMobilePhoneNumber", _sspAllowUpdateMobilePhoneNumber)
                         WriteXMLElement(writer, "SspAllowTokenDeviceChange", _sspAllowTokenDeviceChange)
                         WriteXMLElement(writer, "SspUrl", _sspUrl)
+                        WriteXMLElement(writer, "SspLogonTechnology", _sspLogonTechnology)
+                        WriteXMLElement(writer, "SspDevicelessMfa", _sspDevicelessMfa)
+                        WriteXMLElement(writer, "SspPasswordReset", _sspPasswordReset)
 
                         WriteXMLElement(writer, "WmpDevicelessMfa", _wmpDevicelessMfa)
                         WriteXMLElement(writer, "WmpLogonTechnology", _wmpLogonTechnology)

@@ -27,14 +27,14 @@ Public Class WinDLACOM
     End Sub
 
     Private Sub CreateChannel()
-        Dim proxyBinding As System.ServiceModel.NetNamedPipeBinding
+        Dim proxyBinding As System.ServiceModel.NetTcpBinding
 
         Try
             log.AddHeader1("CreateChannel")
-            log.AddText("Creating NetNamedPipeBinding", True)
+            log.AddText("Creating NetTcpBinding", True)
             'set up the binding and factory endpoint
-            proxyBinding = New System.ServiceModel.NetNamedPipeBinding
-            log.AddText("NetNamedPipeBinding created", True)
+            proxyBinding = New System.ServiceModel.NetTcpBinding
+            log.AddText("NetTcpBinding created", True)
             proxyBinding.ReceiveTimeout = New TimeSpan(0, 23, 0)
             proxyBinding.MaxReceivedMessageSize = 2181876
             proxyBinding.MaxBufferSize = 2181876
@@ -42,8 +42,8 @@ Public Class WinDLACOM
             proxyBinding.MaxConnections = 5
             proxyBinding.ReaderQuotas.MaxArrayLength = 2181876
             proxyBinding.TransactionFlow = True
-            proxyBinding.TransferMode = System.ServiceModel.TransferMode.Streamed
-            proxyBinding.Security.Mode = System.ServiceModel.NetNamedPipeSecurityMode.None
+            proxyBinding.TransferMode = System.ServiceModel.TransferMode.Buffered
+            proxyBinding.Security.Mode = System.ServiceModel.SecurityMode.None
             proxyBinding.OpenTimeout = New TimeSpan(0, 23, 0)
             log.AddText("Binding properties set complete", True)
         Catch ex As Exception
@@ -55,7 +55,7 @@ Public Class WinDLACOM
         Try
             log.AddText("Creating ChannelFactory", True)
             pipeFactory = New System.ServiceModel.ChannelFactory(Of IFenrirexWinDLA)(
-                proxyBinding, New System.ServiceModel.EndpointAddress("net.pipe://localhost/FenrirexWinDLA/AgentService")
+                proxyBinding, New System.ServiceModel.EndpointAddress("net.tcp://127.0.0.1/FenrirexWinDLA/AgentService")
             )
             log.AddText("Opening Pipe Factory", True)
             pipeProxy = pipeFactory.CreateChannel()

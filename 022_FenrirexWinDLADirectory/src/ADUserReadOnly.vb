@@ -1141,7 +1141,7 @@ Public Class ADUserReadOnly
                     ' Conversion happens before the duplicate check, so a PinPass entry is dropped
                     ' only when its converted text matches an earlier entry. A failed conversion
                     ' drops just that one entry.
-                    lastLogin = Fenrirex.PinPass.Engine.ConvertPinPassHexMessageToStandardMessage(lastLogin, 60, Nothing)
+                    lastLogin = Fenrirex.PinPass.Engine.ConvertPinPassHexMessageToStandardMessage(lastLogin, 60)
                 Catch ex As Exception
                     Log.AddText("Error ConvertPinPassHexMessageToStandardMessage: " + ex.ToString, True)
                     lastLogin = String.Empty

@@ -3,7 +3,7 @@ Imports Fenrirex.Core
 Public Class Common
     Public Const DesktopLogonAgentCertFriendlyName As String = "Fenrirex Desktop Logon Agent Cert"
     Public Const ProductName As String = "Fenrirex Windows Desktop Logon Agent"
-    Public Shared Log As Fenrirex.Core.Logfile
+    Public Shared Log As Logfile
     Private Shared _cacheKey As String
 
     ''' <summary>
@@ -29,7 +29,7 @@ Public Class Common
         Dim certExists As Boolean
         Try
             Log.AddText("Getting global settings", True)
-            Dim globalSettings As DLAGlobalSettings = Core.Singleton.Instance.GetGlobalSettings
+            Dim globalSettings As DLAGlobalSettings = Singleton.Instance.GetGlobalSettings
 
             Log.AddText("Loading Desktop Logon Agent Certificate", True)
             Using ac As New AsymmetricCrypto
@@ -257,7 +257,7 @@ Public Class Common
             Log.AddLineBlank()
             Return ComplexityCheckReturnCodes.InvalidLength
 
-        ElseIf pattern.Contains("sequential straight lines") Then
+        ElseIf pattern.Contains("single plane") Then
             Log.AddText("GetComplexityReturnCode returning BlockSinglePlane", True)
             Log.AddLineBlank()
             Return ComplexityCheckReturnCodes.BlockSinglePlane
@@ -460,7 +460,7 @@ Public Class Common
 
         Log.AddHeader2("GetEncryptionKey")
 
-        Dim Registry As New Fenrirex.WinDLA.Directory.Registry("HKEY_LOCAL_MACHINE\SOFTWARE\Fenrirex\WinDLA")
+        Dim Registry As New Fenrirex.Registry("HKEY_LOCAL_MACHINE\SOFTWARE\Fenrirex\WinDLA")
         Dim cacheKeyCyphertext As String = String.Empty
         Dim newkey As String = String.Empty
         Dim cacheKey As String = String.Empty

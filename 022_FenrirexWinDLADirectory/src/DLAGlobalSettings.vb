@@ -39,7 +39,7 @@ Public Class DLAGlobalSettings
     Private _PinPhraseUseMultipleQuestionsPerLogin As Boolean
     Private _PinPassMinLength As Integer
     Private _PinPassPINMinLength As Integer
-    Private _PinPassPINPosition As Core.PINPositions
+    Private _PinPassPINPosition As PinPositions
     Private _PinPassPINEnforced As Boolean
 
     ''' <summary>
@@ -200,7 +200,7 @@ Public Class DLAGlobalSettings
         End Get
     End Property
 
-    Public ReadOnly Property PinPassPINPosition As Core.PINPositions
+    Public ReadOnly Property PinPassPINPosition As PinPositions
         Get
             Return _PinPassPINPosition
         End Get

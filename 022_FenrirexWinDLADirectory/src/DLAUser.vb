@@ -639,7 +639,7 @@ Public Class DLAUser
         ' Because of the clean-up above, "1, 5, 9," and "1,5,9" hash the same; only one trailing
         ' comma is removed. The hash is computed from UserSalt and the global PinGridHASHLevel as
         ' well as the MIP.
-        strEncodedMIP = Engine.GetMIPHash(MIP, UserSalt, globalSettings.PinGridHASHLevel, Nothing)
+        strEncodedMIP = Engine.GetMIPHash(MIP, UserSalt, globalSettings.PinGridHASHLevel, Log)
 
         Log.AddText("strEncodedMIP: " & strEncodedMIP, True)
 
@@ -1226,7 +1226,7 @@ Public Class DLAUser
                     If Loaded Then
                         ' Under this policy the cached row holds no seed (see UpdateUserInDB), so
                         ' the user is refreshed from the directory even when found in the cache.
-                        If (_desktopLoginAgentPolicy.DisableOfflineDevicelessOtpAuth) AndAlso (_desktopLoginAgentPolicy.DevicelessOtpAuthProvider <> DevicelessOtpAuthProviders.None) Then
+                        If (_desktopLoginAgentPolicy.DisableOfflineDevicelessOtpAuth) AndAlso (_desktopLoginAgentPolicy.DevicelessOtpAuthProvider <> DevicelessOtpAuthProviders.Off) Then
                             Log.AddText("This system Is configured to use " & CType(_desktopLoginAgentPolicy.DevicelessOtpAuthProvider, DevicelessOtpAuthProviders).ToString() & " for device-less OTP authentication however offline device-less OTP authentication has been disabled by Group Policy.", True)
                             Log.AddText("Calling UpdateCacheEntryFromDirectory()", True)
                             UpdateCacheEntryFromDirectory()
@@ -3231,7 +3231,7 @@ Public Class DLAUser
 
             Dim datesList As New List(Of Date)
 
-            For Each datestring In ToStringArray(inputString)
+            For Each datestring As String In ToStringArray(inputString)
                 datesList.Add(Fenrirex.Core.Common.GetDateFromString(datestring))
             Next
 
@@ -3246,6 +3246,9 @@ Public Class DLAUser
     ''' </summary>
     Private Function ArrayToString(ByVal inputArray As String()) As String
         ' Takes a string() value and outputs a <--> seperated string value.
+        ' Nothing gives an empty string, as in the Date() overload (a user read from the directory
+        ' has no YubiKey offline tokens).
+        If inputArray Is Nothing Then Return String.Empty
         Dim result As String = ""
         For Each line In inputArray
             If Not String.IsNullOrEmpty(line) Then
@@ -3296,7 +3299,7 @@ Public Class DLAUser
 
         Dim datesList As New List(Of String)
 
-        For Each datestring In inputArray
+        For Each datestring As Date In inputArray
             datesList.Add(GetStringFromDate(datestring, True))
         Next
 
@@ -3340,7 +3343,7 @@ Public Class DLAUser
 
             Log.AddText("Certificate reloaded", True)
 
-            base64cert = aSymetricCrypt.GetBase64Cert()
+            base64cert = aSymetricCrypt.GetBase64Cert(Security.Cryptography.X509Certificates.X509ContentType.SerializedCert)
             If String.IsNullOrEmpty(base64cert) Then
                 Log.AddText("Base64 certificate not available.", True)
                 Log.AddLineBlank()

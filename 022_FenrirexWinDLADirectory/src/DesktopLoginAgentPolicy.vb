@@ -862,7 +862,7 @@ Public Class DesktopLoginAgentPolicy
 	Public Function ToAuthenticationServerManagerPolicy() As AuthenticationServerManagerPolicy
 		Common.Log.AddHeader1("ToAuthenticationServerManagerPolicy")
 		'Copy required authentication service manager properties
-		Dim policy As New AuthenticationServerManagerPolicy
+		Dim policy As New AuthenticationServerManagerPolicy(Common.Log)
 		' Only the server connection settings listed below are copied. DomainDCs, DomainGCs,
 		' DomainControllerRefreshTime and FenrirexDLAServiceAccessTimeout are not passed on.
 		' FenrirexServerNames may be Nothing when no valid name was configured.

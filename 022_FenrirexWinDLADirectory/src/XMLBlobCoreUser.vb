@@ -80,9 +80,9 @@ Public Class XMLBlobCoreUser
             Return _SMSRetryQueue
         End Get
         Set(ByVal Value() As String)
-            ' The array is replaced and flagged only when Core.Common.IsStringArraySame reports a
+            ' The array is replaced and flagged only when Core.Common.IsArraySame reports a
             ' difference.
-            If Not Core.Common.IsStringArraySame(Value, _SMSRetryQueue) Then
+            If Not Core.Common.IsArraySame(Value, _SMSRetryQueue) Then
                 _SMSRetryQueue = Value
                 _modified = True
             End If

@@ -14,9 +14,9 @@ Public Class XMLBlobCoreUserProtected
             Return _badLogins
         End Get
         Set(ByVal Value As DateTime())
-            ' When IsDateArraySame reports a difference, assigning Nothing stores an empty array
+            ' When IsArraySame reports a difference, assigning Nothing stores an empty array
             ' instead.
-            If Not Core.Common.IsDateArraySame(Value, _badLogins) Then
+            If Not Core.Common.IsArraySame(Value, _badLogins) Then
 
                 If Value Is Nothing Then
                     Dim arL As New List(Of DateTime)
@@ -55,7 +55,7 @@ Public Class XMLBlobCoreUserProtected
             Return _tokenIDs
         End Get
         Set(ByVal Value As String())
-            If Not Core.Common.IsStringArraySame(Value, _tokenIDs) Then
+            If Not Core.Common.IsArraySame(Value, _tokenIDs) Then
                 _tokenIDs = Value
             End If
 

@@ -1265,7 +1265,7 @@ Public Class XMLBlobGlobalSettings
             ' There is no null check here. When the element is missing, reading .Value throws and
             ' the empty catch leaves the field at its default, DateTime.MinValue. Whatever
             ' GetDateFromString returns is stored as it is.
-            _randomiseAdPasswordLastRun = Common.GetDateFromString(myXMLDocument.SelectSingleNode("//RandomiseAdPasswordLastRun/node()").Value)
+            _randomiseAdPasswordLastRun = Core.Common.GetDateFromString(myXMLDocument.SelectSingleNode("//RandomiseAdPasswordLastRun/node()").Value)
         Catch ex As Exception
         End Try
 

@@ -47,7 +47,7 @@ Public Class XMLBlobPinGridUserProtected
             Return _pinGridLastLogins
         End Get
         Set(ByVal Value As String())
-            If Common.IsStringArraySame(Value, _pinGridLastLogins) = False Then
+            If Core.Common.IsArraySame(Value, _pinGridLastLogins) = False Then
                 _pinGridLastLogins = Value
             End If
         End Set
@@ -80,7 +80,7 @@ Public Class XMLBlobPinGridUserProtected
             Return _pinGridMIPHistory
         End Get
         Set(ByVal Value As String())
-            If Common.IsStringArraySame(Value, _pinGridMIPHistory) = False Then
+            If Core.Common.IsArraySame(Value, _pinGridMIPHistory) = False Then
                 _pinGridMIPHistory = Value
             End If
         End Set
@@ -91,7 +91,7 @@ Public Class XMLBlobPinGridUserProtected
             Return _pinGridTokenBuffer
         End Get
         Set(ByVal Value As String())
-            If Common.IsStringArraySame(Value, _pinGridTokenBuffer) = False Then
+            If Core.Common.IsArraySame(Value, _pinGridTokenBuffer) = False Then
                 _pinGridTokenBuffer = Value
             End If
 
@@ -177,7 +177,7 @@ Public Class XMLBlobPinGridUserProtected
                 node = xd.SelectSingleNode("//PinGridMIPCreationDate/node()")
                 ' Only a present node reaches the date conversion; if that throws, the field
                 ' keeps its default date.
-                If node IsNot Nothing Then _pinGridMIPCreationDate = Common.GetDateFromString(node.Value)
+                If node IsNot Nothing Then _pinGridMIPCreationDate = Core.Common.GetDateFromString(node.Value)
             Catch ex As Exception
                 'Ignored
             End Try

@@ -48,7 +48,7 @@ Public Class XMLBlobPinPassUserProtected
             Return Me._pinPassLastLogins
         End Get
         Set(ByVal value As String())
-            If Not Common.IsStringArraySame(value, Me._pinPassLastLogins) Then
+            If Not Core.Common.IsArraySame(value, Me._pinPassLastLogins) Then
                 ' The array reference itself is stored, so later changes to the caller's array
                 ' show up here, and the getter hands out that same array.
                 Me._pinPassLastLogins = value
@@ -106,7 +106,7 @@ Public Class XMLBlobPinPassUserProtected
             Return Me._pinPassTokenBuffer
         End Get
         Set(ByVal value As String())
-            If Not Common.IsStringArraySame(value, Me._pinPassTokenBuffer) Then
+            If Not Core.Common.IsArraySame(value, Me._pinPassTokenBuffer) Then
                 Me._pinPassTokenBuffer = value
             End If
         End Set

@@ -31,7 +31,7 @@ Public Class XMLBlobPinPhraseUserProtected
             Return _pinPhraseLastLogins
         End Get
         Set(ByVal Value As String())
-            If Common.IsStringArraySame(Value, _pinPhraseLastLogins) = False Then
+            If Core.Common.IsArraySame(Value, _pinPhraseLastLogins) = False Then
                 _pinPhraseLastLogins = Value
             End If
         End Set
@@ -42,7 +42,7 @@ Public Class XMLBlobPinPhraseUserProtected
             Return _pinPhraseAnswers
         End Get
         Set(ByVal Value As String())
-            If Common.IsStringArraySame(Value, _pinPhraseAnswers) = False Then
+            If Core.Common.IsArraySame(Value, _pinPhraseAnswers) = False Then
                 _pinPhraseAnswers = Value
             End If
         End Set
@@ -65,7 +65,7 @@ Public Class XMLBlobPinPhraseUserProtected
             Return _pinPhraseTokenBuffer
         End Get
         Set(ByVal Value As String())
-            If Common.IsStringArraySame(Value, _pinPhraseTokenBuffer) = False Then
+            If Core.Common.IsArraySame(Value, _pinPhraseTokenBuffer) = False Then
                 _pinPhraseTokenBuffer = Value
             End If
         End Set

@@ -258,7 +258,7 @@ Public Class Authenticate
                 globalSettings.PinGridHASHLevel,
                 failCount,
                 failTime,
-                reasonText) = True Then
+                Service.Log) = True Then
                     Service.Log.AddText(reasonText, True)
                     Service.Log.AddText("Passcode is valid for device-less OTP authentication.", True)
                     Service.Log.AddLineBlank()
@@ -300,7 +300,7 @@ Public Class Authenticate
                         globalSettings.RealTimeTokenLifespan,
                         failCount,
                         failTime,
-                        reasonText) = True Then
+                        Service.Log) = True Then
                         Service.Log.AddText(reasonText, True)
                         Service.Log.AddText("Passcode is valid using mobile device 2 Factor token.", True)
                         Service.Log.AddLineBlank()
@@ -375,7 +375,7 @@ Public Class Authenticate
                     globalSettings.PinPhraseUseMultipleQuestionsPerLogin,
                     failCount,
                     failTime,
-                    reasonText) = True Then
+                    Service.Log) = True Then
                     Service.Log.AddText(reasonText, True)
                     Service.Log.AddText("Passcode is valid for PINphrase device-less OTP authentication.", True)
                     Service.Log.AddLineBlank()
@@ -429,7 +429,7 @@ Public Class Authenticate
             Service.Log.AddText("Converting PINpass lastLogins array to Standard message array", True)
             ' LastLogins is converted to the form the PinPass engine expects before it is handed
             ' to ValidatePasscode.
-            Dim logins = PinPass.Engine.ConvertStandardMessageArrayToPinPassHexMessage(dlUser.LastLogins, Nothing)
+            Dim logins = PinPass.Engine.ConvertStandardMessageArrayToPinPassHexMessage(dlUser.LastLogins, Service.Log)
 
             Service.Log.AddText("Calling PinPass.Engine.ValidatePasscode()", True)
             If mobileTokens IsNot Nothing Then
@@ -449,7 +449,7 @@ Public Class Authenticate
                 dlUser.AccountName,
                 failCount,
                 failTime,
-                reasonText) = True Then
+                reasonText, Service.Log) = True Then
                     Service.Log.AddText(reasonText, True)
                     Service.Log.AddText("Passcode is valid using mobile device 2 Factor token.", True)
                     Service.Log.AddLineBlank()
@@ -519,7 +519,7 @@ Public Class Authenticate
             End Try
 
             Service.Log.AddText("Calling Yubikey.Engine.ValidatePasscode()", True)
-            If Yubikey.Engine.ValidatePasscode(passcode, ykonlinetokens, pinPosition, dlUser.PinPassPINisADpassword, dlUser.PinPassPIN, dlUser.AccountName, ykofflinetokens, ykofflinetoken, reasonText) = True Then
+            If Yubikey.Engine.ValidatePasscode(passcode, ykonlinetokens, dlUser.PinPassPINisADpassword, dlUser.PinPassPIN, dlUser.AccountName, ykofflinetokens, ykofflinetoken, Service.Log) = True Then
                 Service.Log.AddText(reasonText, True)
                 Service.Log.AddText("Passcode is valid using YubiKey MFA token.", True)
 
@@ -742,17 +742,17 @@ Public Class Authenticate
 
                     If globalSettings.PinGridMatrixMinNumberOfSquares > 0 Then
                         Service.Log.AddText("Coresettings contains valid data. Generating a blank grid.", True)
-                        grphMatrix = New PinGrid.GridGraphics(globalSettings.PinGridMatrixTheme, DPI, globalSettings.PinGridMatrixColourQ1, globalSettings.PinGridMatrixColourQ2, globalSettings.PinGridMatrixColourQ3, globalSettings.PinGridMatrixColourQ4).GenerateMatrix(globalSettings.PinGridMatrixMinNumberOfSquares, Nothing)
+                        grphMatrix = New PinGrid.GridGraphics(globalSettings.PinGridMatrixTheme, DPI, globalSettings.PinGridMatrixColourQ1, globalSettings.PinGridMatrixColourQ2, globalSettings.PinGridMatrixColourQ3, globalSettings.PinGridMatrixColourQ4).GenerateMatrix(globalSettings.PinGridMatrixMinNumberOfSquares, Service.Log)
                     Else
                         Service.Log.AddText("Core settings is empty so generate a blank grid using manually inserted default values.", True)
-                        grphMatrix = New PinGrid.GridGraphics(DPI).GenerateMatrix(6, Nothing)
+                        grphMatrix = New PinGrid.GridGraphics(DPI).GenerateMatrix(6, Service.Log)
                     End If
                 Else
                     'Generate the Grid Image
                     '___________________________________________________________________________
 
                     Service.Log.AddText("Calling GenerateMatrix()", True)
-                    grphMatrix = New PinGrid.GridGraphics(globalSettings.PinGridMatrixTheme, DPI, globalSettings.PinGridMatrixColourQ1, globalSettings.PinGridMatrixColourQ2, globalSettings.PinGridMatrixColourQ3, globalSettings.PinGridMatrixColourQ4).GenerateMatrix(CAP, Nothing)
+                    grphMatrix = New PinGrid.GridGraphics(globalSettings.PinGridMatrixTheme, DPI, globalSettings.PinGridMatrixColourQ1, globalSettings.PinGridMatrixColourQ2, globalSettings.PinGridMatrixColourQ3, globalSettings.PinGridMatrixColourQ4).GenerateMatrix(CAP, Service.Log)
                     Service.Log.AddText("Grid for user generated. grphMatrix Size:" & grphMatrix.Size.ToString, True)
                 End If
 
@@ -867,9 +867,9 @@ Public Class Authenticate
                     ' compares against UtcNow.
                     returnCap = PinGrid.Engine.GenerateCAP(
                     dlUser.PinGridMatrixNumberOfSquares,
-                    PinGrid.Engine.GetMessage(Now, dlUser.LastLogins, Nothing),
+                    PinGrid.Engine.GetMessage(Now, dlUser.LastLogins, Service.Log),
                     dlUser.userSeed,
-                    Nothing)
+                    Service.Log)
                     Service.Log.AddText("CAP: " & returnCap, True)
                 Else : Return String.Empty 'Return empty cap
                 End If
@@ -970,7 +970,7 @@ Public Class Authenticate
 
                     ' The placeholder path passes the account name where the real path passes
                     ' UserSeed.
-                    returnPhrase = "What is " & PinPhrase.Engine.GenerateChallengeMessage(DivisibleByThreeIterations, PinPhrase.Engine.GetMessage(Now, dlUser.LastLogins, Nothing), accountAndDomainName, globalSettings.PinPhraseQuestions, pseudoQuestions, globalSettings.PinPhraseUseMultipleQuestionsPerLogin)
+                    returnPhrase = "What is " & PinPhrase.Engine.GenerateChallengeMessage(DivisibleByThreeIterations, PinPhrase.Engine.GetMessage(Now, dlUser.LastLogins, Service.Log), accountAndDomainName, globalSettings.PinPhraseQuestions, pseudoQuestions, globalSettings.PinPhraseUseMultipleQuestionsPerLogin)
                 Catch ex As Exception
                     ' If generation fails here, returnPhrase stays empty.
                     ReDim pseudoQuestions(1)
@@ -988,9 +988,9 @@ Public Class Authenticate
                 ' A user with no stored answers gets a challenge built from a single placeholder
                 ' answer derived from the account name.
                 Dim pseudoAnswers As String() = {accountAndDomainName & "dummy1nf0"}
-                returnPhrase = "What is " & PinPhrase.Engine.GenerateChallengeMessage(dlUser.PinPhraseCodeLength, PinPhrase.Engine.GetMessage(Now, dLUser.LastLogins, Nothing), dlUser.userSeed, globalSettings.PinPhraseQuestions, pseudoAnswers, globalSettings.PinPhraseUseMultipleQuestionsPerLogin)
+                returnPhrase = "What is " & PinPhrase.Engine.GenerateChallengeMessage(dlUser.PinPhraseCodeLength, PinPhrase.Engine.GetMessage(Now, dLUser.LastLogins, Service.Log), dlUser.userSeed, globalSettings.PinPhraseQuestions, pseudoAnswers, globalSettings.PinPhraseUseMultipleQuestionsPerLogin)
             Else
-                returnPhrase = "What is " & PinPhrase.Engine.GenerateChallengeMessage(dlUser.PinPhraseCodeLength, PinPhrase.Engine.GetMessage(Now, dlUser.LastLogins, Nothing), dlUser.userSeed, globalSettings.PinPhraseQuestions, dlUser.PinPhraseAnswers, globalSettings.PinPhraseUseMultipleQuestionsPerLogin)
+                returnPhrase = "What is " & PinPhrase.Engine.GenerateChallengeMessage(dlUser.PinPhraseCodeLength, PinPhrase.Engine.GetMessage(Now, dlUser.LastLogins, Service.Log), dlUser.userSeed, globalSettings.PinPhraseQuestions, dlUser.PinPhraseAnswers, globalSettings.PinPhraseUseMultipleQuestionsPerLogin)
                 ' A PinPhraseCodeLength of 0 means the full answer is asked for.
                 If dlUser.PinPhraseCodeLength = 0 Then
                     Service.Log.AddText("PINPhrase configured to provide the full answer. Modifying challenge accordingly.", True)

@@ -23,7 +23,7 @@ Public Class DesktopLoginAgentHost
 
         Try
             Log.AddText("Getting global settings.", True)
-            Dim gpoSettings = Singleton.Instance().GetGlobalSettings()
+            Dim gpoSettings = Directory.Singleton.Instance().GetGlobalSettings()
             Log.AddText($"GetMinimumPINPassPinCodeLength = {gpoSettings.PinPassPINMinLength}", True)
             returnValue = gpoSettings.PinPassPINMinLength
 
@@ -48,7 +48,7 @@ Public Class DesktopLoginAgentHost
 
         Try
             Log.AddText("Getting global settings", True)
-            Dim gpoSettings = Singleton.Instance().GetGlobalSettings()
+            Dim gpoSettings = Directory.Singleton.Instance().GetGlobalSettings()
             If gpoSettings.PinGridMatrixMinNumberOfSquares = 6 Or gpoSettings.PinGridMatrixMinNumberOfSquares = 0 Then
 
                 Log.AddText("Loading DLA user", True)
@@ -169,7 +169,7 @@ Public Class DesktopLoginAgentHost
 
         Try
             Log.AddText("Getting global settings", True)
-            Dim gpoSettings = Singleton.Instance().GetGlobalSettings()
+            Dim gpoSettings = Directory.Singleton.Instance().GetGlobalSettings()
             If gpoSettings.PinGridMatrixMinNumberOfSquares = 6 Or gpoSettings.PinGridMatrixMinNumberOfSquares = 0 Then
 
                 Log.AddText("Loading DLA user", True)
@@ -210,7 +210,7 @@ Public Class DesktopLoginAgentHost
         Dim complexityCode As ComplexityCheckReturnCodes = ComplexityCheckReturnCodes.ServerUnavailable
         Try
             Log.AddText("Getting Authentication Server Status from Singleton.", True)
-            Dim currentStatus = Singleton.Instance().GetAuthenticationServerStatus()
+            Dim currentStatus = Directory.Singleton.Instance().GetAuthenticationServerStatus()
             Log.AddText($"currentStatus: {currentStatus}", True)
             If currentStatus = AuthenticationServerStatus.Offline Then
                 Log.AddText("Unabled to change PINgird pattern when Offline. Returning ServerUnavailable", True)
@@ -289,7 +289,7 @@ Public Class DesktopLoginAgentHost
 
         Try
             Log.AddText("Getting Authentication Server Status from Singleton.", True)
-            Dim currentStatus = Singleton.Instance().GetAuthenticationServerStatus()
+            Dim currentStatus = Directory.Singleton.Instance().GetAuthenticationServerStatus()
             Log.AddText($"currentStatus: {currentStatus}", True)
             If currentStatus = AuthenticationServerStatus.Offline Then
                 Log.AddText("Unabled to send realtime token when Offline. Returning ServiceNotAvailable", True)
@@ -354,7 +354,7 @@ Public Class DesktopLoginAgentHost
 
 
         Log.AddText("Getting shared GPO settings from Singleton.", True)
-        Dim gpoSettings = Singleton.Instance().GetDesktopLoginAgentPolicyValues()
+        Dim gpoSettings = Directory.Singleton.Instance().GetDesktopLoginAgentPolicyValues()
         If String.IsNullOrEmpty(passcode) And gpoSettings.AllowUsernameAndPasswordNonOTP = False Then
             ' the user has not provided a passcode and they can't skip DLA to the system logon UI
             Log.AddText("No passcode specified. Return InvalidPIN.", True)
@@ -366,7 +366,7 @@ Public Class DesktopLoginAgentHost
         Try
 
             Log.AddText("Getting Authentication Server Status from Singleton.", True)
-            Dim currentStatus = Singleton.Instance().GetAuthenticationServerStatus()
+            Dim currentStatus = Directory.Singleton.Instance().GetAuthenticationServerStatus()
             Log.AddText($"currentStatus: {currentStatus}", True)
 
             If currentStatus = AuthenticationServerStatus.Offline Then
@@ -529,7 +529,7 @@ Public Class DesktopLoginAgentHost
 
         Log.AddText("Getting Authentication Server Status", True)
 
-        Dim currentStatus = Singleton.Instance().GetAuthenticationServerStatus()
+        Dim currentStatus = Directory.Singleton.Instance().GetAuthenticationServerStatus()
         Log.AddText($"currentStatus: {currentStatus}", True)
 
         If currentStatus = AuthenticationServerStatus.Offline Then
@@ -537,7 +537,7 @@ Public Class DesktopLoginAgentHost
 
             Log.AddText("Working offline", True)
             Log.AddText("Getting shared GPO settings from Singleton.", True)
-            Dim gpoSettings = Singleton.Instance().GetDesktopLoginAgentPolicyValues()
+            Dim gpoSettings = Directory.Singleton.Instance().GetDesktopLoginAgentPolicyValues()
             If gpoSettings.DisableOfflineLogons Then
                 Log.AddText("Offline Logons are disabled by policy.", True)
                 EventLog.WriteEntry("Fenrirex Windows Desktop Logon Agent", "Unable to generate a PINgrid login grid as no Fenrirex Authentication Servers are available and Offline logons are disabled via policy.", EventLogEntryType.Warning, 2895)
@@ -602,14 +602,14 @@ Public Class DesktopLoginAgentHost
 
         Dim phrase As String = String.Empty
 
-        Dim currentStatus = Singleton.Instance().GetAuthenticationServerStatus()
+        Dim currentStatus = Directory.Singleton.Instance().GetAuthenticationServerStatus()
         Log.AddText($"currentStatus: {currentStatus}", True)
         If currentStatus = AuthenticationServerStatus.Offline Then
             'working locally
 
             Log.AddText("Working offline", True)
             Log.AddText("Getting shared GPO settings from Singleton.", True)
-            Dim gpoSettings = Singleton.Instance().GetDesktopLoginAgentPolicyValues()
+            Dim gpoSettings = Directory.Singleton.Instance().GetDesktopLoginAgentPolicyValues()
             If gpoSettings.DisableOfflineLogons Then
                 Log.AddText("Offline Logons are disabled by policy.", True)
                 EventLog.WriteEntry("Fenrirex Windows Desktop Logon Agent", "Unable to generate a PINphrase login challenge as no Fenrirex Authentication Servers are available and Offline logons are disabled via policy.", EventLogEntryType.Warning, 2896)
@@ -661,7 +661,7 @@ Public Class DesktopLoginAgentHost
     Public Function WorkstationOnLan() As Boolean Implements IFenrirexWinDLA.WorkstationOnLan
         Log.AddHeader1("WorkstationOnLan")
         Try
-            Dim currentStatus = Singleton.Instance().GetAuthenticationServerStatus()
+            Dim currentStatus = Directory.Singleton.Instance().GetAuthenticationServerStatus()
             Log.AddText($"currentStatus: {currentStatus}", True)
             Dim response As Boolean = currentStatus = AuthenticationServerStatus.OnlineServer
             Log.AddText($"Returning: {response}", True)
@@ -691,7 +691,7 @@ Public Class DesktopLoginAgentHost
 
         Try
             Log.AddText("Getting Authentication Server Status from Singleton.", True)
-            Dim currentStatus = Singleton.Instance().GetAuthenticationServerStatus()
+            Dim currentStatus = Directory.Singleton.Instance().GetAuthenticationServerStatus()
             Log.AddText($"currentStatus: {currentStatus}", True)
             If currentStatus = AuthenticationServerStatus.Offline Then
 
@@ -728,23 +728,23 @@ Public Class DesktopLoginAgentHost
             'No account name specified
             Log.AddText("No accountName specified. Return AccountRelatedErrors.", True)
             Log.AddLineBlank()
-            Return Common.FormatReturnString(ExtendedRadiusReturnCodes.AccountRelatedErrors, "")
+            Return Directory.Common.FormatReturnString(ExtendedRadiusReturnCodes.AccountRelatedErrors, "")
         End If
 
         If _authenticate.IsValidLocalSAMAccount(accountAndDomainName) Then
             Log.AddText("We have a successful local SAM Account logon. Return Succeeded.", True)
             Log.AddLineBlank()
-            Return Common.FormatReturnString(RadiusReturnCodes.Succeeded, "")
+            Return Directory.Common.FormatReturnString(RadiusReturnCodes.Succeeded, "")
         End If
 
 
         Log.AddText("Getting shared GPO settings from Singleton.", True)
-        Dim gpoSettings = Singleton.Instance().GetDesktopLoginAgentPolicyValues()
+        Dim gpoSettings = Directory.Singleton.Instance().GetDesktopLoginAgentPolicyValues()
         If String.IsNullOrEmpty(passcode) And gpoSettings.AllowUsernameAndPasswordNonOTP = False Then
             ' the user has not provided a passcode and they can't skip DLA to the system logon UI
             Log.AddText("No passcode specified. Return InvalidPIN.", True)
             Log.AddLineBlank()
-            Return Common.FormatReturnString(RadiusReturnCodes.InvalidPIN, "")
+            Return Directory.Common.FormatReturnString(RadiusReturnCodes.InvalidPIN, "")
         End If
 
         Dim cypherTextPassword As String = String.Empty
@@ -753,7 +753,7 @@ Public Class DesktopLoginAgentHost
         Dim rsaEngine As New AsymmetricCrypto
 
         Log.AddText("Getting global settings", True)
-        Dim gpoGlobalSettings = Singleton.Instance().GetGlobalSettings()
+        Dim gpoGlobalSettings = Directory.Singleton.Instance().GetGlobalSettings()
 
         Log.AddText("Loading Desktop Logon Agent Cert", True)
         Dim base64certificate As String
@@ -765,25 +765,25 @@ Public Class DesktopLoginAgentHost
                 Log.AddText("Fenrirex Server Trusted Root Certificate IS specified", True)
                 rsaEngine.FromBase64RootCertChain(gpoGlobalSettings.FenrirexServerTrustedRootCertificate)
             End If
-            base64certificate = rsaEngine.GetBase64Cert()
+            base64certificate = rsaEngine.GetBase64Cert(System.Security.Cryptography.X509Certificates.X509ContentType.SerializedCert)
 
             If String.IsNullOrEmpty(base64certificate) Then
                 Log.AddText("Base64 certificate not available. Returning DatabaseRelatedError.", True)
                 Log.AddLineBlank()
-                Return Common.FormatReturnString(ExtendedRadiusReturnCodes.DatabaseRelatedError, "")
+                Return Directory.Common.FormatReturnString(ExtendedRadiusReturnCodes.DatabaseRelatedError, "")
             End If
         Catch ex As Exception
             Log.AddText($"Error: {ex.Message}", True)
             Log.AddText("Error loading certificate. Returning DatabaseRelatedError.", True)
             Log.AddLineBlank()
-            Return Common.FormatReturnString(ExtendedRadiusReturnCodes.DatabaseRelatedError, "")
+            Return Directory.Common.FormatReturnString(ExtendedRadiusReturnCodes.DatabaseRelatedError, "")
         End Try
 
         Dim userPacket As DLAUser = Nothing
         Dim retCode As RadiusReturnCodes = RadiusReturnCodes.ServiceNotAvailable
         Try
             Log.AddText("Getting Authentication Server Status from Singleton.", True)
-            Dim currentStatus = Singleton.Instance().GetAuthenticationServerStatus()
+            Dim currentStatus = Directory.Singleton.Instance().GetAuthenticationServerStatus()
             Log.AddText($"currentStatus: {currentStatus}", True)
 
             If currentStatus = AuthenticationServerStatus.Offline Then
@@ -802,7 +802,7 @@ Public Class DesktopLoginAgentHost
 
                     Catch ex As Exception
                         Log.AddText($"Unexpected error occurred loading user. {ex}", True)
-                        Return Common.FormatReturnString(ExtendedRadiusReturnCodes.AccountRelatedErrors, "")
+                        Return Directory.Common.FormatReturnString(ExtendedRadiusReturnCodes.AccountRelatedErrors, "")
                     End Try
 
                     retCode = _authenticate.AuthenticateUserLocal(userPacket, passcode)
@@ -850,7 +850,7 @@ Public Class DesktopLoginAgentHost
                 Dim authenticateUserAdPasswordlessResponse = returnTuple.Item1
                 Log.AddText($"authenticateUserAdPasswordlessResponse: {authenticateUserAdPasswordlessResponse}", True)
                 Log.AddText("Calling GetReturnCode", True)
-                retCode = Common.GetReturnCode(authenticateUserAdPasswordlessResponse)
+                retCode = Directory.Common.GetReturnCode(authenticateUserAdPasswordlessResponse)
                 Log.AddText($"retCode: {retCode}", True)
                 Log.AddText($"status: {status}", True)
                 If Not String.IsNullOrEmpty(authenticateUserAdPasswordlessResponse) AndAlso authenticateUserAdPasswordlessResponse.Contains(",") Then
@@ -968,7 +968,7 @@ Public Class DesktopLoginAgentHost
 
         Log.AddText($"Returning ValidateUserAdPasswordless: {retCode}, {Logfile.FormatPassword(plainTextPassword, "WinDLA")}", True)
         Log.AddLineBlank()
-        Return Common.FormatReturnString(retCode, plainTextPassword)
+        Return Directory.Common.FormatReturnString(retCode, plainTextPassword)
     End Function
 
     Public Function AdPasswordExistsInVault(accountAndDomainName As String) As Boolean Implements IFenrirexWinDLA.AdPasswordExistsInVault
@@ -978,7 +978,7 @@ Public Class DesktopLoginAgentHost
 
         ' Check to see if the user has a password saved into the user state file.
         Dim returnValue As Boolean
-        Dim gpoGlobalSettings = Singleton.Instance().GetGlobalSettings()
+        Dim gpoGlobalSettings = Directory.Singleton.Instance().GetGlobalSettings()
         Log.AddText($"Password Vault Enabled: {gpoGlobalSettings.PasswordVaultEnabled}", True)
 
         If gpoGlobalSettings.PasswordVaultEnabled = True Then
@@ -1010,7 +1010,7 @@ Public Class DesktopLoginAgentHost
         Log.AddHeader1("ServiceOperational")
 
         Log.AddText("checking if global settings have been created yet...", True)
-        Dim areSettingsLoaded As Boolean = Singleton.Instance().HasGlobalSettings()
+        Dim areSettingsLoaded As Boolean = Directory.Singleton.Instance().HasGlobalSettings()
         Log.AddText("DLASettings Loaded: " + areSettingsLoaded.ToString(), True)
 
         Dim rCode As Integer
@@ -1036,7 +1036,7 @@ Public Class DesktopLoginAgentHost
         Log.AddHeader1("DetermineDisplayFields")
         Log.AddText($"Received values       accountName: {accountAndDomainName}", True)
         Log.AddText("Getting shared GPO settings from Singleton.", True)
-        Dim gpoSettings = Singleton.Instance().GetDesktopLoginAgentPolicyValues()
+        Dim gpoSettings = Directory.Singleton.Instance().GetDesktopLoginAgentPolicyValues()
         Log.AddText($"GPO DisableDLAonLAN: {gpoSettings.DisableDLAonLAN}", True)
         Log.AddText($"GPO DisableOfflineDevicelessOtpAuth: {gpoSettings.DisableOfflineDevicelessOtpAuth}", True)
         Log.AddText($"GPO EnableSendMeAToken: {gpoSettings.EnableSendMeAToken}", True)
@@ -1044,7 +1044,7 @@ Public Class DesktopLoginAgentHost
         Dim currentStatus As AuthenticationServerStatus
         If gpoSettings.DisableDLAonLAN OrElse gpoSettings.DisableOfflineDevicelessOtpAuth OrElse gpoSettings.EnableSendMeAToken Then
             Log.AddText("Checking Authentication Server status", True)
-            currentStatus = Singleton.Instance().GetAuthenticationServerStatus()
+            currentStatus = Directory.Singleton.Instance().GetAuthenticationServerStatus()
             Log.AddText($"currentStatus: {currentStatus}", True)
         End If
         If gpoSettings.DisableDLAonLAN AndAlso currentStatus = AuthenticationServerStatus.OnlineServer Then
@@ -1081,7 +1081,7 @@ Public Class DesktopLoginAgentHost
 
         Log.AddText($"GPO EnableAdPasswordless: {gpoSettings.EnableAdPasswordless}", True)
         If gpoSettings.EnableAdPasswordless Then
-            Dim offlineVaultCertExists = Common.OfflineVaultCertExists()
+            Dim offlineVaultCertExists = Directory.Common.OfflineVaultCertExists()
             Log.AddText($"OfflineVaultCertExists: {offlineVaultCertExists}", True)
             If offlineVaultCertExists Then
                 Log.AddText("Check to see if the accountExists and that the user has a saved password.", True)

@@ -28,7 +28,7 @@ Public Class Service
         MyBase.New()
         InitializeComponent()
         InitialiseProcess()
-        Common.InitialiseLog()
+        Directory.Common.InitialiseLog()
     End Sub
 #End Region
 
@@ -113,7 +113,7 @@ Public Class Service
             Log.AddText("OS Version: " & System.Environment.OSVersion.VersionString, True)
 
         Catch ex As Exception
-            Diagnostics.EventLog.WriteEntry(ProductName, "Error initialising window service logging." & System.Environment.NewLine & ex.Message, EventLogEntryType.Error, 3554)
+            System.Diagnostics.EventLog.WriteEntry(ProductName, "Error initialising window service logging." & System.Environment.NewLine & ex.Message, EventLogEntryType.Error, 3554)
             Log.AddText("ERROR: Initialising window service logging. " & ex.ToString, True)
         End Try
 
@@ -131,14 +131,14 @@ Public Class Service
         Catch ex As Exception
 
             Log.AddText("ERROR: Load group policy. " & ex.ToString, True)
-            Diagnostics.EventLog.WriteEntry(ProductName, "Error loading group policy." & System.Environment.NewLine & ex.Message, EventLogEntryType.Error, 3555)
+            System.Diagnostics.EventLog.WriteEntry(ProductName, "Error loading group policy." & System.Environment.NewLine & ex.Message, EventLogEntryType.Error, 3555)
         End Try
 
         Log.AddLineBlank()
     End Sub
 
     ''' <summary>
-    ''' Starts the named pipe service host
+    ''' Starts the service host (on net.tcp to loopback: Mono has no working WCF named pipes)
     ''' </summary>
     Private Sub StartServiceHost()
         Log.AddHeader2("StartServiceHost")
@@ -147,14 +147,14 @@ Public Class Service
         Try
 
             Log.AddText("Creating ServiceHost Pipe", True)
-            Dim uriList As Uri() = {New Uri("net.pipe://localhost/FenrirexWinDLA")}
+            Dim uriList As Uri() = {New Uri("net.tcp://127.0.0.1/FenrirexWinDLA")}
             _serviceHostFenrirex = New System.ServiceModel.ServiceHost(GetType(DesktopLoginAgentHost), uriList)
             Log.AddText("New ServiceHost declared", True)
 
-            Dim Binding As System.ServiceModel.NetNamedPipeBinding = GetNamedPipeBinding()
+            Dim Binding As System.ServiceModel.NetTcpBinding = GetNamedPipeBinding()
             Log.AddText("ServiceHost bindings completed", True)
 
-            _serviceHostFenrirex.AddServiceEndpoint(GetType(IFenrirexWinDLA), Binding, "net.pipe://localhost/FenrirexWinDLA/AgentService")
+            _serviceHostFenrirex.AddServiceEndpoint(GetType(IFenrirexWinDLA), Binding, "net.tcp://127.0.0.1/FenrirexWinDLA/AgentService")
             Log.AddText("ServiceHost Endpoint created. Calling Open", True)
 
             _serviceHostFenrirex.Open()
@@ -163,7 +163,7 @@ Public Class Service
 
         Catch ex As Exception
             Log.AddText("ERROR: Creating ServiceHost Pipe. " & ex.ToString, True)
-            Diagnostics.EventLog.WriteEntry(ProductName, "Error creating service namedpipe host." & System.Environment.NewLine & ex.Message, EventLogEntryType.Error, 3558)
+            System.Diagnostics.EventLog.WriteEntry(ProductName, "Error creating service namedpipe host." & System.Environment.NewLine & ex.Message, EventLogEntryType.Error, 3558)
         End Try
 
     End Sub
@@ -194,13 +194,13 @@ Public Class Service
             End If
 
 
-            Common.Log.AddText("Load global settings into the singleton.", True)
+            Directory.Common.Log.AddText("Load global settings into the singleton.", True)
 
             Directory.Singleton.Instance.GetGlobalSettings()
 
         Catch ex As Exception
             Log.AddText(String.Format("ERROR: Setup timer callbacks. {0}", ex.ToString), True)
-            Diagnostics.EventLog.WriteEntry(ProductName, String.Format("Error setting up timer callbacks.{0}{1}", vbNewLine, ex.Message), EventLogEntryType.Error, 3559)
+            System.Diagnostics.EventLog.WriteEntry(ProductName, String.Format("Error setting up timer callbacks.{0}{1}", vbNewLine, ex.Message), EventLogEntryType.Error, 3559)
         End Try
 
         Log.AddLineBlank()
@@ -219,12 +219,12 @@ Public Class Service
             User.Load()
             Log.AddText("User databases synced.", True)
 
-            Diagnostics.EventLog.WriteEntry(ProductName, "User and Global Cache synchronisation operation completed.", EventLogEntryType.Information, 1554)
+            System.Diagnostics.EventLog.WriteEntry(ProductName, "User and Global Cache synchronisation operation completed.", EventLogEntryType.Information, 1554)
 
         Catch ex As Exception
 
             Log.AddText("An unexpected error occurred updating User and Global settings cache. " & ex.ToString, True)
-            Diagnostics.EventLog.WriteEntry(ProductName, "An unexpected error occurred syncronising global settings and user cache." & System.Environment.NewLine & ex.Message, EventLogEntryType.Error, 3551)
+            System.Diagnostics.EventLog.WriteEntry(ProductName, "An unexpected error occurred syncronising global settings and user cache." & System.Environment.NewLine & ex.Message, EventLogEntryType.Error, 3551)
         End Try
 
         Log.AddLineBlank()
@@ -238,11 +238,11 @@ Public Class Service
             Log.AddText("Calling ProcessGPO in Directory Singleton", True)
             Directory.Singleton.Instance.ProcessGPO()
 
-            Diagnostics.EventLog.WriteEntry(ProductName, "Group Policy settings were flagged for resync.", EventLogEntryType.Information, 1559)
+            System.Diagnostics.EventLog.WriteEntry(ProductName, "Group Policy settings were flagged for resync.", EventLogEntryType.Information, 1559)
 
         Catch ex As Exception
             Log.AddText("An unexpected error occurred updating GPOSyncTimedEvent." & ex.ToString, True)
-            Diagnostics.EventLog.WriteEntry(ProductName, "Unexpected error during GPO sync." & System.Environment.NewLine & ex.Message, EventLogEntryType.Error, 3560)
+            System.Diagnostics.EventLog.WriteEntry(ProductName, "Unexpected error during GPO sync." & System.Environment.NewLine & ex.Message, EventLogEntryType.Error, 3560)
         End Try
 
         Log.AddLineBlank()
@@ -336,11 +336,11 @@ Public Class Service
 
 #Region "ServiceHost NamePipe"
 
-    Private Function GetNamedPipeBinding() As System.ServiceModel.NetNamedPipeBinding
+    Private Function GetNamedPipeBinding() As System.ServiceModel.NetTcpBinding
 
         Log.AddHeader2("GetNamedPipeBinding")
 
-        Dim newServeiceNamePipeBinding As New ServiceModel.NetNamedPipeBinding
+        Dim newServeiceNamePipeBinding As New ServiceModel.NetTcpBinding
 
         newServeiceNamePipeBinding.ReceiveTimeout = New TimeSpan(0, 23, 0)
         newServeiceNamePipeBinding.MaxReceivedMessageSize = 2181876
@@ -349,8 +349,8 @@ Public Class Service
         newServeiceNamePipeBinding.MaxConnections = 5
         newServeiceNamePipeBinding.ReaderQuotas.MaxArrayLength = 2181876
         newServeiceNamePipeBinding.TransactionFlow = True
-        newServeiceNamePipeBinding.TransferMode = TransferMode.Streamed
-        newServeiceNamePipeBinding.Security.Mode = NetNamedPipeSecurityMode.None
+        newServeiceNamePipeBinding.TransferMode = TransferMode.Buffered
+        newServeiceNamePipeBinding.Security.Mode = SecurityMode.None
         newServeiceNamePipeBinding.OpenTimeout = New TimeSpan(0, 23, 0)
 
         Log.AddText("Binding set complete", True)

@@ -79,6 +79,10 @@ Public Enum RadiusReturnCodes As Integer
     RequireMIPChange = 13
     DatabaseRelatedError = 95
     AccountRelatedErrors = 111
+    ' The older desktop agent's names (022, 023), codes of their own.
+    MultipleSessionsNotAllowed = 112
+    UnknownError = 97
+    Unknown = 98
 End Enum
 
 #End Region

@@ -1,0 +1,89 @@
+Imports System.Drawing
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' The COM class as its native caller uses it, calling the running service (023) on its endpoint,
+''' which reads the directory itself: the tile and the user read from the directory (021-J3, J4;
+''' 023-J1, J4, J5; 022-J1, J2), and the jobs the server does refused where it does not answer.
+''' </summary>
+<Collection("WinDLA")>
+Public Class OnlineTests
+
+    Private Const InvalidLength = 1, ServiceNotAvailable = 8
+
+    Public Sub New(machine As WinDLAMachine)
+        machine.Online()
+    End Sub
+
+    <Fact>
+    Public Sub TheTileIsLaidOutForTheUserReadFromTheDirectory()
+        Dim bridge As New WinDLACOM()
+
+        Assert.Equal(1, bridge.ServiceOperational())
+        Assert.Equal(1, bridge.WorkstationOnlan())
+        Assert.Equal(8, bridge.GetUserPatternChangeGridSize(WinDLAMachine.User))
+        Assert.Equal(8, bridge.GetMinimumPatternSize(WinDLAMachine.User))
+        Assert.Equal(1, bridge.GetProvisionedProductPerUser(WinDLAMachine.User))
+        ' The passcode field, and the password field, as no password is in the vault.
+        Assert.Equal(1 + 8, bridge.DetermineDisplayFields(WinDLAMachine.User))
+    End Sub
+
+    <Fact>
+    Public Sub WhatTheServerMustAnswerIsRefusedWhenItDoesNot()
+        Dim bridge As New WinDLACOM()
+
+        Assert.Equal(ServiceNotAvailable, bridge.ValidateUser(WinDLAMachine.User, "12345678"))
+        Assert.Equal(ServiceNotAvailable, bridge.SendRealTimeToken(WinDLAMachine.User))
+        ' A pattern shorter than the rule is refused before any server is asked.
+        Assert.Equal(InvalidLength, bridge.PINgridChangePattern(WinDLAMachine.User, 8, "1,10,19"))
+    End Sub
+
+End Class
+
+''' <summary>
+''' Logons with no server to ask: the grid and the check from the user the service cached while
+''' online (021-J1, J2; 023-J2, J3; 022-J1, J3), and the error paths.
+''' </summary>
+<Collection("WinDLA")>
+Public Class OfflineTests
+
+    Private Const Succeeded = 0, InvalidAccount = 1, InvalidPIN = 2, ServiceNotAvailable = 8
+
+    Private ReadOnly _machine As WinDLAMachine
+
+    Public Sub New(machine As WinDLAMachine)
+        _machine = machine
+        _machine.Offline()
+    End Sub
+
+    <Fact>
+    Public Sub TheGridIsDrawnAndTheLogonCheckedFromTheCache()
+        Dim bridge As New WinDLACOM()
+
+        Assert.Equal(0, bridge.WorkstationOnlan())
+        Using grid = New Bitmap(New MemoryStream(bridge.GenerateGrid(WinDLAMachine.User, 448)))
+            Assert.Equal(448, grid.Width)
+        End Using
+        Dim passcode = _machine.Passcode()
+        Dim wrongFirstDigit = (CInt(passcode.Substring(0, 1)) + 1) Mod 6 & passcode.Substring(1)
+        Assert.Equal(InvalidPIN, bridge.ValidateUser(WinDLAMachine.User, wrongFirstDigit))
+        Assert.Equal(Succeeded, bridge.ValidateUser(WinDLAMachine.User, passcode))
+    End Sub
+
+    <Fact>
+    Public Sub AnUnknownUserIsRefused()
+        Assert.Equal(InvalidAccount, New WinDLACOM().ValidateUser(WinDLAMachine.Domain & "\nobody", "12345678"))
+    End Sub
+
+    <Fact>
+    Public Sub TheBridgeAnswersItsFallbacksWhenTheServiceIsDown()
+        _machine.Stop()
+        Dim bridge As New WinDLACOM()
+
+        Assert.Equal(0, bridge.ServiceOperational())
+        Assert.Equal(ServiceNotAvailable, bridge.ValidateUser(WinDLAMachine.User, "12345678"))
+        Assert.Null(bridge.GenerateGrid(WinDLAMachine.User, 448))
+    End Sub
+
+End Class
