@@ -15,7 +15,7 @@ Partial Public Class User
     ''' </summary>
     Public Property TokenIDs As String()
         Get
-            Return Devices.Select(Function(d) $"{If(d.Enabled, 1, 0)}:{CInt(d.DeviceType)}:{d.DeviceId}").ToArray()
+            Return If(Devices, New List(Of Device)).Select(Function(d) $"{If(d.Enabled, 1, 0)}:{CInt(d.DeviceType)}:{d.DeviceId}").ToArray()
         End Get
         Set(value As String())
             Dim listed As New List(Of String)

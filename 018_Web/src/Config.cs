@@ -4,9 +4,6 @@ using System.Security.Principal;
 using System.Web;
 using System.Web.UI;
 using Fenrirex.Core;
-using Fenrirex.Web.Extensions;
-using Fenrirex.Web.Helpers;
-using Fenrirex.Web.Security;
 
 /// <summary>
 /// Portal settings for one request: defaults first, then values from the site root web.config
@@ -78,7 +75,7 @@ public class Config
         PINpass
     }
 
-    public Fenrirex.Core.SspPasswordResetOptions PasswordResetOption;
+    public Fenrirex.Core.PasswordResetOptions PasswordResetOption;
 
     public string PasswordLabelText;
 

@@ -38,10 +38,10 @@ public class DisplaySettings
 
         // Licence checks run once at construction; a licence change is not seen by an instance
         // already built.
-        this.HasPsmLicence = licenceManager.HasLicence(LicenceProducts.PasswordSecurityManagement);
-        this.HasMfaLicence = licenceManager.HasLicence(LicenceProducts.MultiFactorAuthentication);
+        this.HasPsmLicence = licenceManager.HasLicence(LicenceProducts.Psm);
+        this.HasMfaLicence = licenceManager.HasLicence(LicenceProducts.Mfa);
 
-        this.AppEnableBiometrics = settings.AppEnableBiometrics;
+        this.AppEnableBiometrics = settings.AppUseBiometrics;
         this.AppLogoDescription = settings.AppLogoDescription;
         this.AppLogoUrl = settings.AppLogoUrl;
         this.AppOtcCopyPaste = settings.AppOtpCopyPaste;

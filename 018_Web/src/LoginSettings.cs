@@ -12,7 +12,7 @@ public class LoginSettings
 		this.WebBasedChallengeEnabled = settings.SspDevicelessMfa;
 		// Password reset is offered only when a reset option is configured and the logon
 		// technology is PINpass.
-		this.PasswordResetEnabled = settings.SspPasswordReset != SspPasswordResetOptions.None && settings.SspLogonTechnology == PortalLogonTechnologies.PINpass;
+		this.PasswordResetEnabled = settings.SspPasswordReset != PasswordResetOptions.None && settings.SspLogonTechnology == PortalLogonTechnologies.Otc;
 		this.PasswordResetOption = settings.SspPasswordReset;
 	}
 
@@ -25,12 +25,12 @@ public class LoginSettings
 		var settings = Fenrirex.Core.Singleton.Instance().GetGlobalSettings();
 		this.PinTechnology = loginTechnology.ToString();
 		this.WebBasedChallengeEnabled = false;
-		this.PasswordResetEnabled = settings.SspPasswordReset != SspPasswordResetOptions.None && loginTechnology == PortalLogonTechnologies.PINpass;
+		this.PasswordResetEnabled = settings.SspPasswordReset != PasswordResetOptions.None && loginTechnology == PortalLogonTechnologies.Otc;
 		this.PasswordResetOption = settings.SspPasswordReset;
 	}
 
 	public bool WebBasedChallengeEnabled;
 	public bool PasswordResetEnabled;
 	public string PinTechnology;
-	public SspPasswordResetOptions PasswordResetOption;
+	public PasswordResetOptions PasswordResetOption;
 }

@@ -1,5 +1,5 @@
 using System.Linq;
-using Fenrirex.Core.PasswordSecurity;
+using Fenrirex.PasswordSecurity;
 
 /// <summary>
 /// Password expiry rules for the policy view; the parameterless form leaves every value null or

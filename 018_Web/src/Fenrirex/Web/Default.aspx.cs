@@ -66,8 +66,8 @@ namespace Fenrirex.Web
             DisplaySettings settings = new DisplaySettings(globalSettings, lm, WebConfig);
 
             // check licences
-            bool HasPasswordLicence = lm.HasLicence(LicenceProducts.Authnetication);
-            bool HasTokenLicence = lm.HasLicence(LicenceProducts.Authorisation);
+            bool HasPasswordLicence = lm.HasLicence(LicenceProducts.Psm);
+            bool HasTokenLicence = lm.HasLicence(LicenceProducts.Mfa);
             bool HasAnyLicences = HasPasswordLicence || HasTokenLicence;
 
             // if the password option is enabled in the query string, always hide password options
@@ -122,7 +122,7 @@ namespace Fenrirex.Web
                 
 
                 // Check if password policy is enabled
-                if (settings.ShowUpdateWindowsPassword && lm.HasLicence(LicenceProducts.Authnetication))
+                if (settings.ShowUpdateWindowsPassword && lm.HasLicence(LicenceProducts.Psm))
                 {
                     PasswordPolicySettings passwordPolicySettings = Common.GetPasswordPolicy();
                     settings.EnablePasswordPolicy = passwordPolicySettings.EnablePasswordPolicy;
@@ -415,7 +415,7 @@ namespace Fenrirex.Web
 
                 User user = Common.GetCurrentUser();
                 TokenTypes tt = (TokenTypes)Enum.Parse(typeof(TokenTypes), tokenType, true);
-                user.AddTokenHardware(isEnabled, tt, tokenID);
+                user.AddTokenHardware(isEnabled, (DeviceTypes)tt, tokenID, TokenRegistrationType.Manual, user.EnableRemoteSeed ? user.GetUserRemoteSeed() : string.Empty, false);
                 user.Save(false);
             }
             catch (Exception e1)

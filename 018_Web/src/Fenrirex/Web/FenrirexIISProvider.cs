@@ -292,7 +292,7 @@ namespace Fenrirex.Web
             using (var user = Common.GetCurrentUser(username))
             {
                 // Check SSP Logon Technology
-                if (globalSettings.SspLogonTechnology == PortalLogonTechnologies.ActiveDirectoryPasscodes |
+                if (globalSettings.SspLogonTechnology == PortalLogonTechnologies.Password |
                     alternateLogin)
                 {
                     try
@@ -313,7 +313,7 @@ namespace Fenrirex.Web
                     }
 
                     // check if passcode is a password reset code
-                    if (globalSettings.SspPasswordReset != SspPasswordResetOptions.Off &&
+                    if (globalSettings.SspPasswordReset != PasswordResetOptions.None &&
                         passcode.Length == ResetCodeLength && Common.IsDigitsOnly(passcode))
                     {
                         #region " Password Reset Verify "
@@ -357,7 +357,7 @@ namespace Fenrirex.Web
                             _log.AddText("Validating AD credentials (Password Mode).", true);
 
                             // verify the AD password
-                            if (user.ValidateADPassword(passcode))
+                            if (user.ValidateADPassword(passcode) == AbstractEngine.ValidateCredentialResults.ValidCredentials)
                             {
                                 _log.AddText("User was successfully authenticated to the Self Service Portal via Active Directory.", true);
                                 EventLog.WriteEntry(EventLogs.FenrirexSSP, string.Format("The user account {0} was successfully authenticated to the Self Service Portal via Active Directory.", user), EventLogEntryType.Information, 1722, user.AccountSid );
@@ -374,7 +374,7 @@ namespace Fenrirex.Web
                                         if (globalSettings.PsmUsersGroupEnabled)
                                         {
                                             // check PSM user
-                                            var psmRole = new Role(Roles.PsmUser);
+                                            var psmRole = new Role(Fenrirex.Core.Roles.PSM);
                                             if (!psmRole.IsUserInRole(user.AccountName, user.Realm))
                                             {
                                                 // The account is not authorised.  Add entry to log file
@@ -402,7 +402,7 @@ namespace Fenrirex.Web
                                         if (globalSettings.PsmUsersGroupEnabled)
                                         {
                                             // check PSM user
-                                            var psmRole = new Role(Roles.PsmUser);
+                                            var psmRole = new Role(Fenrirex.Core.Roles.PSM);
                                             psmRoleCheck = psmRole.IsUserInRole(user.AccountName, user.Realm);
                                         }
                                         else
@@ -454,7 +454,7 @@ namespace Fenrirex.Web
                             // authenticate user locally
                             var authenticate = new Authenticate(_log, globalSettings);
                             _log.AddText("Calling VerifyTransaction",  true);
-                            authResponse = authenticate.VerifyTransaction(user, passcode, string.Empty);
+                            authResponse = authenticate.VerifyTransaction(user, passcode, string.Empty).Item1;
                             _log.AddText("authResponse: " + authResponse, true);
                         }
                         catch (Exception ex)
@@ -468,8 +468,7 @@ namespace Fenrirex.Web
                         }
 
                         // return true/false according to pass/fail code
-                        if (authResponse == Fenrirex.Core.LogonReturnCodes.Success ||
-                            authResponse == Fenrirex.Core.LogonReturnCodes.EmergencyOverrideUsed)
+                        if (authResponse == Fenrirex.Core.LogonReturnCodes.Success)
                         {
                             _log.AddText(string.Format("The user account {0} was successfully authenticated to the Self Service Portal via the Fenrirex server ({1}).", user, authResponse), true);
                             EventLog.WriteEntry(EventLogs.FenrirexSSP, string.Format("The user account {0} was successfully authenticated to the Self Service Portal via the Fenrirex server ({1}).", user, authResponse), EventLogEntryType.Information, 1720, user.AccountSid);

@@ -17,7 +17,7 @@ namespace Fenrirex.Web
 
         public static Config SiteConfig = new Config();
         public static LoginSettings LoginSettings = new LoginSettings();
-        public static LoginSettings AlternateLoginSettings = new LoginSettings(PortalLogonTechnologies.ActiveDirectory);
+        public static LoginSettings AlternateLoginSettings = new LoginSettings(PortalLogonTechnologies.Password);
         private static Logfile _log;
 
         protected HtmlForm login;

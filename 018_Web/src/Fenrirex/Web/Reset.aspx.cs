@@ -30,7 +30,7 @@ namespace Fenrirex.Web
 
             try
             {
-                if (WebConfig.PasswordResetOption == SspPasswordResetOptions.Disabled)
+                if (WebConfig.PasswordResetOption == PasswordResetOptions.None)
                 {
                     throw new ApplicationException("Password Resets have not been enabled by the administrator.");
                 }
@@ -43,12 +43,12 @@ namespace Fenrirex.Web
 
                     PasswordResetTypes resetType = (PasswordResetTypes)(Enum.Parse(typeof(PasswordResetTypes), type));
 
-                    if (WebConfig.PasswordResetOption == SspPasswordResetOptions.EmailOnly && resetType == PasswordResetTypes.SMS)
+                    if (WebConfig.PasswordResetOption == PasswordResetOptions.Email && resetType == PasswordResetTypes.SMS)
                     {
                         throw new ApplicationException("Incorrect reset type (SMS) returned to the form.");
                     }
 
-                    if (WebConfig.PasswordResetOption == SspPasswordResetOptions.SmsOnly && resetType == PasswordResetTypes.Email)
+                    if (WebConfig.PasswordResetOption == PasswordResetOptions.SMS && resetType == PasswordResetTypes.Email)
                     {
                         throw new ApplicationException("Incorrect reset type (Email) returned to the form.");
                     }
