@@ -423,7 +423,9 @@ Partial Public Class ActiveDirectoryConnection
          mySearcher.PropertyNamesOnly = True
 
          Log.AddText("Performing search for group", True, "GetRoleDirectoryEntry")
-         roleDirectoryEntry = mySearcher.FindOne.GetDirectoryEntry
+         ' Bound over LDAP on a DC of the group's domain: the callers change the group, and the
+         ' global catalog the search ran on takes no writes.
+         roleDirectoryEntry = New DirectoryEntry(_domainControllerManager.GetLdapPathWithServerFqdn(mySearcher.FindOne.Path.Replace("GC://", "LDAP://")))
          Log.AddText(String.Format("group path: {0}", roleDirectoryEntry.Path), True, "GetRoleDirectoryEntry")
       Catch ex As Exception
          Log.AddText(String.Format("Error: {0}", ex), True, "GetRoleDirectoryEntry")

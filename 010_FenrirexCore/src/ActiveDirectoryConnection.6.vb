@@ -124,11 +124,11 @@ Partial Public Class ActiveDirectoryConnection
                 user.RequireBiometricSeed = pgu.RequireBiometricSeed
                 Log.AddText(String.Format("RequireBiometricSeed set to: {0}", user.RequireBiometricSeed), True, "LoadUserProtected")
                 user.PushLastLogins = pgu.PushLastLogins
-                Log.AddText(String.Format("PushLastLogins set to: {0} entries", user.PushLastLogins), True, "LoadUserProtected")
+                Log.AddText(String.Format("PushLastLogins set to: {0} entries", user.PushLastLogins?.Length), True, "LoadUserProtected")
                 user.PushDeclinedLogins = pgu.PushDeclinedLogins
-                Log.AddText(String.Format("PushDeclinedLogins set to: {0} entries", user.PushDeclinedLogins), True, "LoadUserProtected")
+                Log.AddText(String.Format("PushDeclinedLogins set to: {0} entries", user.PushDeclinedLogins?.Length), True, "LoadUserProtected")
                 user.OathLastLogins = pgu.OathLastLogins
-                Log.AddText(String.Format("OathLastLogins set to: {0} entries", user.OathLastLogins), True, "LoadUserProtected")
+                Log.AddText(String.Format("OathLastLogins set to: {0} entries", user.OathLastLogins?.Length), True, "LoadUserProtected")
 
                 ' Migration runs only while the user has no devices. Once the migrated devices
                 ' are saved, Devices is no longer empty, so the same TokenIDs are not migrated

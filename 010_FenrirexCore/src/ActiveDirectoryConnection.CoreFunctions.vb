@@ -111,6 +111,9 @@ Partial Public Class ActiveDirectoryConnection
                     Log.AddText("UpdateDataInAttribute PinPassUserProtected to Empty", True, "DeleteUser")
                     SetDataInAttribute(user.DirectoryEntry.Properties(CustomLDAPAttributeXml), String.Empty, LDAPdataType.PinPassUserProtected)
 
+                    Log.AddText("UpdateDataInAttribute YubiKeyOtpUserProtected to Empty", True, "DeleteUser")
+                    SetDataInAttribute(user.DirectoryEntry.Properties(CustomLDAPAttributeXml), String.Empty, LDAPdataType.YubiKeyOtpUserProtected)
+
                     Log.AddText("Committing changes", True, "DeleteUser")
                     ' Until this point the cleared values exist only in the entry's property
                     ' cache. An exception before it leaves the directory unchanged, and it is
@@ -121,7 +124,7 @@ Partial Public Class ActiveDirectoryConnection
                 End If
 
                 Log.AddText(String.Format("The user account {0} has been successfully deleted.", user), True, "DeleteUser")
-                Log.AddText(String.Format("Writing event log using calling user context : {0}.", System.Security.Principal.WindowsIdentity.GetCurrent.User), True, "DeleteUser")
+                Log.AddText(String.Format("Writing event log using calling user context : {0}.", System.Security.Principal.WindowsIdentity.GetCurrent.Name), True, "DeleteUser")
                 EventLog.WriteEntry(EventLogs.FenrirexAD, String.Format("The user account {0} has been successfully deleted.", user), EventLogEntryType.Information, EventLogs.Events.Use.UserCoreDeleted, user.AccountSid, New EventData)
 
             Catch ex As Exception

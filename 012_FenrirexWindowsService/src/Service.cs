@@ -6,11 +6,10 @@ using System.DirectoryServices;
 using System.IO;
 using System.Linq;
 using System.Security.Principal;
-using System.ServiceModel;
-using System.ServiceModel.Description;
 using System.ServiceProcess;
 using System.Threading;
 using System.Xml;
+using ServiceWire.NamedPipes;
 using Fenrirex;
 using Fenrirex.Core;
 using Fenrirex.Core.Licensing;
@@ -31,7 +30,9 @@ namespace Fenrirex.WindowsService
 
         // This is the name of the logfile.
         private const string LogfileName = "FenrirexWindowsService-{0}.log";
-        private const string NamedPipeBase = "net.pipe://localhost/Fenrirex/Service";
+        // The names Core's clients call (Singleton.GetWindowsService*Channel); one that starts
+        // with / is a socket path on Linux, whose folder must exist.
+        private const string NamedPipeBase = "/Fenrirex/Service";
 
         private System.Threading.Timer _timer;
         private bool _timerEventRunning = false;
@@ -47,7 +48,7 @@ namespace Fenrirex.WindowsService
         private bool _midnightRemediationRunning = false;
         private bool _isPrimaryFenrirexServer;
         private string _assemblyVersion;
-        private ServiceHost _host;
+        private List<NpHost> _hosts;
 
         // Static property Log is a Logfile that is
         // available anywhere in the application
@@ -225,9 +226,9 @@ namespace Fenrirex.WindowsService
             try
             {
                 Log.AddText("Closing host.");
-                if (_host != null)
+                if (_hosts != null)
                 {
-                    _host.Close();
+                    _hosts.ForEach(host => host.Close());
                 }
                 Log.AddText("Named pipe host was closed.");
             }
@@ -261,27 +262,12 @@ namespace Fenrirex.WindowsService
             try
             {
                 Log.AddText("Configuring named pipe host.");
-                _host = new ServiceHost(typeof(Fenrirex.WindowsService.Host), new Uri[] { new Uri(NamedPipeBase) });
-                ServiceThrottlingBehavior throttle = new ServiceThrottlingBehavior();
-                throttle.MaxConcurrentSessions = 100;
-                throttle.MaxConcurrentInstances = 100;
-                throttle.MaxConcurrentCalls = 100;
-                _host.Description.Behaviors.Add(throttle);
-
-                System.ServiceModel.NetNamedPipeBinding netNamedPipeBinding = new NetNamedPipeBinding();
-                netNamedPipeBinding.TransferMode = TransferMode.Streamed;
-                netNamedPipeBinding.Security.Mode = NetNamedPipeSecurityMode.None;
-
-                TimeSpan interval = Fenrirex.Core.Singleton.Instance().GetProcessSettings().RadiusInteropTimeout;
-                Log.AddText(string.Format("Radius Interop Timeout: {0} seconds", interval.TotalSeconds));
-
-                netNamedPipeBinding.SendTimeout = interval;
-                netNamedPipeBinding.OpenTimeout = interval;
-                netNamedPipeBinding.CloseTimeout = interval;
-                netNamedPipeBinding.ReceiveTimeout = interval;
-
-                _host.AddServiceEndpoint(typeof(Fenrirex.Core.IWindowsServiceLicenceChannel), netNamedPipeBinding, "net.pipe://localhost/Fenrirex/Service/LicenceChannel");
-                _host.AddServiceEndpoint(typeof(Fenrirex.Core.IWindowsServiceAuthentication), netNamedPipeBinding, "net.pipe://localhost/Fenrirex/Service/AuthenticationChannel");
+                Directory.CreateDirectory(NamedPipeBase);
+                Fenrirex.WindowsService.Host host = new Fenrirex.WindowsService.Host();
+                _hosts = new List<NpHost> { new NpHost(NamedPipeBase + "/LicenceChannel"), new NpHost(NamedPipeBase + "/AuthenticationChannel"), new NpHost(NamedPipeBase + "/CmsEventsChannel") };
+                _hosts[0].AddService<Fenrirex.Core.IWindowsServiceLicenceChannel>(host);
+                _hosts[1].AddService<Fenrirex.Core.IWindowsServiceAuthenticationChannel>(host);
+                _hosts[2].AddService<Fenrirex.Core.IWindowsServiceCmsEventsChannel>(host);
                 Log.AddText("Named pipe host configured successfully.");
             }
             catch (Exception ex)
@@ -293,7 +279,7 @@ namespace Fenrirex.WindowsService
             try
             {
                 Log.AddText("Opening named pipe host.");
-                _host.Open();
+                _hosts.ForEach(host => host.Open());
                 this.EventLog.WriteEntry("The named pipe host is now available.", EventLogEntryType.Information, 1942);
                 Log.AddText("Named pipe host opened.");
             }
@@ -594,7 +580,7 @@ namespace Fenrirex.WindowsService
                 // Attempt to locate the web.config file
                 try
                 {
-                    string filepath = Fenrirex.Core.Common.GetProgramFolder() + "wwwroot\\Web.config";
+                    string filepath = Path.Combine(Fenrirex.Core.Common.GetProgramFolder(), "wwwroot", "Web.config");
 
                     if (System.IO.File.Exists(filepath))
                     {
@@ -751,7 +737,7 @@ namespace Fenrirex.WindowsService
                 // Attempt to locate the web.config file
                 try
                 {
-                    string filepath = Fenrirex.Core.Common.GetProgramFolder() + "wwwroot\\Admin\\Web.config";
+                    string filepath = Path.Combine(Fenrirex.Core.Common.GetProgramFolder(), "wwwroot", "Admin", "Web.config");
 
                     if (System.IO.File.Exists(filepath))
                     {

@@ -154,7 +154,7 @@ Partial Public Class WSAPI
                 Case "PasswordLastSetAD".ToUpper
                     value = Common.GetStringFromDate(user.PasswordLastSetAD, True)
                 Case "PasswordExpiryDateAD".ToUpper
-                    value = Common.GetStringFromDate(user.GetPasswordExpiryDateAD, True)
+                    value = Common.GetStringFromDate(New DynamicPasswordExpiry(_log).GetPasswordExpiryInfo(user).Item1, True)
                 Case "MobileNumber".ToUpper
                     value = user.MobileNumber
                 Case "MobilePrivate".ToUpper
@@ -305,12 +305,20 @@ Partial Public Class WSAPI
                 Case "LastLogonPinPass".ToUpper
                     value = Common.GetStringFromDate(user.GetLastLogonMfa(ApplicationProviderLibraries.PinPass), False)
                 Case "LastLogonYubiKey".ToUpper
-                    value = Common.GetStringFromDate(user.GetLastLogonMfa(ApplicationProviderLibraries.YubiKey), False)
+                    value = Common.GetStringFromDate(user.GetLastLogonMfa(ApplicationProviderLibraries.YubiKeyOtp), False)
+                Case "AccountGuid".ToUpper
+                    value = user.AccountGuid
+                Case "HasPushDevices".ToUpper
+                    value = user.HasPushDevices.ToString
+                Case "PushEnabled".ToUpper
+                    value = user.PushEnabled.ToString
+                Case "PushThrottled".ToUpper
+                    value = user.GetPushThrottled().Item1.ToString
                 Case Else
                     ' Every Case above must also be named in this list. This exception is
                     ' caught below and wrapped, so callers see its text inside an
                     ' ApplicationException.
-                    Throw New ArgumentException($"The requested property {propertyName} is invalid. Valid values include:{vbNewLine}" & "Accountname, DirectPath, UPN, FirstName, LastName, Realm, Exists, ExistsAD, PsmOnly, ExternalUser, LockedOut, LastLogin, BadLogins, PasswordExistsInVault, Enabled, APL, UserCannotChangePasswordAD, PasswordLastSetAD, PasswordExpiryDateAD, PasswordNeverExpiresAD, PasswordLengthAD, MobileNumber, MobilePrivate, MailAddress, ValidFrom, ValidTo, Description, EmergencyOverrideEnabled, RemoteSeed, EnableRemoteSeed, PinGridEnabled, PinGridProvisioned, PinGridMIPCreationDate, PinGridMatrixNumberOfSquares, PinGridMIPMustChange, PinGridMIPNeverExpires, PinGridMIPExpiryDate, PinGridMIPdaysSinceLastChanged, PinGridRequire2FA, PinGridEnable2FA, PinGridTokenLifespan, PinGridDelivery, PinGridQueueType, PinPhraseEnabled, PinPhraseProvisioned, PinPhraseAnswersMustChange, PinPhraseCodeLength, PinPhraseRequire2FA, PinPhraseEnable2FA, PinPhraseAnswers, PinPhraseTokenLifespan, PinPhraseDelivery, PinPhraseQueueType, PinPassEnabled, PinPassProvisioned, PinPassPIN, PinPassPINMustChange, PinPassCodeLength, PinPassPINisADpassword, PinPassTokenLifespan, PinPassDelivery, PinPassQueueType, PinPassTokensPerMessage, TokenIDs, LastLogonAd, LastLogonPinGrid, LastLogonPinPhrase, LastLogonPinPass, LastLogonYubiKey.", propertyName)
+                    Throw New ArgumentException($"The requested property {propertyName} is invalid. Valid values include:{vbNewLine}" & "Accountname, DirectPath, UPN, FirstName, LastName, Realm, Exists, ExistsAD, PsmOnly, ExternalUser, LockedOut, LastLogin, BadLogins, PasswordExistsInVault, Enabled, APL, UserCannotChangePasswordAD, PasswordLastSetAD, PasswordExpiryDateAD, PasswordNeverExpiresAD, PasswordLengthAD, MobileNumber, MobilePrivate, MailAddress, ValidFrom, ValidTo, Description, EmergencyOverrideEnabled, RemoteSeed, EnableRemoteSeed, PinGridEnabled, PinGridProvisioned, PinGridMIPCreationDate, PinGridMatrixNumberOfSquares, PinGridMIPMustChange, PinGridMIPNeverExpires, PinGridMIPExpiryDate, PinGridMIPdaysSinceLastChanged, PinGridRequire2FA, PinGridEnable2FA, PinGridTokenLifespan, PinGridDelivery, PinGridQueueType, PinPhraseEnabled, PinPhraseProvisioned, PinPhraseAnswersMustChange, PinPhraseCodeLength, PinPhraseRequire2FA, PinPhraseEnable2FA, PinPhraseAnswers, PinPhraseTokenLifespan, PinPhraseDelivery, PinPhraseQueueType, PinPassEnabled, PinPassProvisioned, PinPassPIN, PinPassPINMustChange, PinPassCodeLength, PinPassPINisADpassword, PinPassTokenLifespan, PinPassDelivery, PinPassQueueType, PinPassTokensPerMessage, TokenIDs, LastLogonAd, LastLogonPinGrid, LastLogonPinPhrase, LastLogonPinPass, LastLogonYubiKey, AccountGuid, HasPushDevices, PushEnabled, PushThrottled.", propertyName)
             End Select
 
             ' The audit entry is written only once a value was produced. Event ID 1696 marks a

@@ -205,7 +205,7 @@ Partial Public Class WSAPI
                     ' UserPass properties
                 Case "PinPassPIN".ToUpper : user.SetPinPassPIN(Value, False)
                 Case "PinPassPINMustChange".ToUpper : user.PinPassPINMustChange = CBool(Value)
-                Case "PinPassCodeLength".ToUpper : user.SetPinPassCodeLength(CInt(Value))
+                Case "PinPassCodeLength".ToUpper : user.PinPassOTPLength = CInt(Value)
                 Case "PinPassPINisADpassword".ToUpper : user.PinPassPINisADpassword = CBool(Value)
                 Case "PinPassTokenLifespan".ToUpper : user.PinPassTokenLifespan = CInt(Value)
                 Case "PinPassDelivery".ToUpper : user.PinPassDelivery = CInt(Value)

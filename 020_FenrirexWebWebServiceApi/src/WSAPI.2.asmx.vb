@@ -50,7 +50,7 @@ Partial Public Class WSAPI
             Dim aa As New Authenticate(_log, gss)
 
             _log.AddText("Calling SendPresendToken", True)
-            Dim result As String() = aa.SendPresendToken(product, tokenBuffer, lastLogins, tokensPerMessage, codeLength, seed, SMSRetryQueue, delivery, toAddress, PinPhraseAnswers)
+            Dim result As String() = aa.SendPresendToken(product, tokenBuffer, lastLogins, tokensPerMessage, codeLength, seed, SMSRetryQueue, delivery, toAddress, PinPhraseAnswers, _log)
 
             _log.AddText("result length: " & result.Length, True)
             _log.AddLineBlank()
@@ -283,7 +283,7 @@ Partial Public Class WSAPI
             Using user As User = GetCoreUserProtected(accountName)
 
                 _log.AddText("Calling AddTokenHardware", True)
-                user.AddTokenHardware(enabled, tokenType, tokenId, True)
+                user.AddTokenHardware(enabled, tokenType, tokenId, TokenRegistrationType.Manual, True)
 
                 _log.AddText("Calling Save", True)
                 user.Save(False)

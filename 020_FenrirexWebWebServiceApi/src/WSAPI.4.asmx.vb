@@ -72,7 +72,7 @@ Partial Public Class WSAPI
         InitialiseLog()
         ' Computed before anything is logged, so the raw MIP is never written to the log. It sits
         ' outside the Try because the Catch block needs it too.
-        Dim OriginalMIP As String = Core.Logfile.FormatPassword(MIP, "")
+        Dim OriginalMIP As String = Logfile.FormatPassword(MIP, "")
         _log.AddHeader1("SendHTMLPinGridLetter")
         _log.AddText("Received Values           accountName: " & accountName, True)
         _log.AddText("                         templateName: " & templateName, True)
@@ -353,8 +353,8 @@ Partial Public Class WSAPI
             Dim MIP As String = Fenrirex.PinGrid.Engine.GenerateRandomMIP(gridSize, mSettings.PinGridMIPMinLength, complexPattern, Nothing)
             ' Only the FormatPassword form of the MIP goes to the log and event log. The raw MIP
             ' is only returned to the caller.
-            _log.AddText(String.Format("MIP: {0}", Core.Logfile.FormatPassword(MIP, "")), True)
-            OriginalMIP = Core.Logfile.FormatPassword(MIP, "")
+            _log.AddText(String.Format("MIP: {0}", Logfile.FormatPassword(MIP, "")), True)
+            OriginalMIP = Logfile.FormatPassword(MIP, "")
             _log.AddText(String.Format("The identity {0} generated a new PINgrid MIP as follows:{1}Grid Size: {2}X{3}{4}MIP: {5}{6}Complex Pattern: {7}",
                                        GetCurrentIdentityName, vbCrLf, gridSize, gridSize, vbCrLf, OriginalMIP, vbCrLf, complexPattern), True)
             EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, String.Format("The identity {0} generated a new PINgrid MIP as follows:{1}Grid Size: {2}X{3}{4}MIP: {5}{6}Complex Pattern: {7}",
@@ -401,7 +401,7 @@ Partial Public Class WSAPI
             Dim Codeword As String = Common.PinPhraseGenerateCodeword()
             ' Only the FormatPassword form of the codeword is logged. The raw codeword is only
             ' returned to the caller.
-            OriginalCodeword = Core.Logfile.FormatPassword(Codeword, "")
+            OriginalCodeword = Logfile.FormatPassword(Codeword, "")
             _log.AddText(String.Format("The identity {0} generated a new PINphrase Codeword as follows:{1}Codeword: {2}",
                                        GetCurrentIdentityName, vbCrLf, OriginalCodeword), True)
             EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, String.Format("The identity {0} generated a new PINphrase Codeword as follows:{1}Codeword: {2}",
@@ -445,10 +445,10 @@ Partial Public Class WSAPI
             Dim mSettings As GlobalSettings = GetCoreGlobalSettings()
             _log.AddText("Calling GenerateRandomPIN", True)
             ' The minimum PIN length comes from global settings.
-            Dim PIN As String = Fenrirex.PinPass.Engine.GenerateRandomPIN(mSettings.PinPassPINMinLength, Nothing)
+            Dim PIN As String = Fenrirex.PinPass.Engine.GenerateRandomPIN(mSettings.PinPassPINMinLength)
             ' Only the FormatPassword form of the PIN is logged. The raw PIN is only returned to
             ' the caller.
-            OriginalPIN = Core.Logfile.FormatPassword(PIN, "")
+            OriginalPIN = Logfile.FormatPassword(PIN, "")
             _log.AddText(String.Format("The identity {0} generated a new PINpass PIN as follows:{1}PIN: {2}",
                                        GetCurrentIdentityName, vbCrLf, OriginalPIN), True)
             EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, String.Format("The identity {0} generated a new PINpass PIN as follows:{1}PIN: {2}",

@@ -378,7 +378,7 @@ Public Function DeleteRealm(ByVal realmName As String) As String
 
     Try
         _log.AddText("Deleting Realm", True)
-        Call RealmManager.Delete(realmName)
+        Call RealmManager.Delete(New List(Of String) From {realmName})
         _log.AddText(String.Format("The identity {0} deleted the Realm {1}.", GetCurrentIdentityName(), realmName), True)
         EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, String.Format("The identity {0} deleted the Realm {1}.", GetCurrentIdentityName(), realmName), EventLogEntryType.Information, 1650)
         _log.AddLineBlank()
@@ -424,7 +424,7 @@ Public Function RenameRealm(ByVal oldRealmName As String, ByVal newRealmName As 
 
     Try
         _log.AddText("Renaming Realm", True)
-        Call RealmManager.Rename(oldRealmName, newRealmName)
+        Call RealmManager.Rename(New List(Of String) From {oldRealmName}, newRealmName)
         _log.AddText(String.Format("The identity {0} renamed the Realm {1} to {2}.", GetCurrentIdentityName(), oldRealmName, newRealmName), True)
         EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, String.Format("The identity {0} renamed the Realm {1} to {2}.", GetCurrentIdentityName(), oldRealmName, newRealmName), EventLogEntryType.Information, 1649)
         _log.AddLineBlank()

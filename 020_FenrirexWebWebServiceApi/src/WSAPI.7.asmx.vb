@@ -42,7 +42,13 @@ Partial Public Class WSAPI
             _log.AddText("Creating user object", True)
             Dim _newUser As New Fenrirex.Core.User(accountName)
             _log.AddText("Creating user account", True)
-            _newUser.Create(firstName, lastName, mailAddress)
+            If Not String.IsNullOrEmpty(firstName) Then _newUser.FirstName = firstName
+            If Not String.IsNullOrEmpty(lastName) Then _newUser.LastName = lastName
+            If Not String.IsNullOrEmpty(mailAddress) Then _newUser.MailAddress = mailAddress
+            _newUser.Enabled = True
+            _newUser.ValidFrom = DateTime.Now
+            _newUser.ValidTo = New Date(9998, 12, 31)
+            _newUser.Create()
             _log.AddText($"The identity {GetCurrentIdentityName()} created the user account {accountName} as follows:{vbCrLf}" & $"First Name: {firstName}{vbCrLf}Last Name: {lastName}{vbCrLf}MailAddress: {mailAddress}", True)
             EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, $"The identity {GetCurrentIdentityName()} created the user account {accountName} as follows:{vbCrLf}" & $"First Name: {firstName}{vbCrLf}Last Name: {lastName}{vbCrLf}MailAddress: {mailAddress}", EventLogEntryType.Information, 1695)
             _log.AddText("Create user ex completed", True)
@@ -121,7 +127,7 @@ Partial Public Class WSAPI
         End If
 
         ' Get the settings
-        Dim settingsXML As String = GetCoreGlobalSettings().ToXml
+        Dim settingsXML As String = GetCoreGlobalSettings().Xml
         _log.AddText($"settingsXML Length: {settingsXML.Length}", True)
 
         _log.AddText($"Returning: {settingsXML}", True)
@@ -158,15 +164,13 @@ Partial Public Class WSAPI
         _log.AddText("Authentication OK", True)
 
         Try
-            _log.AddText("Creating new ActiveDirectoryConnection", True)
-            Dim adConnection As New ActiveDirectoryConnection
             Dim userArray(,) As String
             Dim userCount As Integer
 
             Dim usersList As New List(Of String)
 
             _log.AddText("Calling GetUsers", True)
-            userArray = adConnection.GetUsers(realm, String.Empty)
+            userArray = RealmManager.GetUsers(New List(Of String) From {realm})
             userCount = CInt(userArray.GetLength(0))
 
             _log.AddText($"The identity {GetCurrentIdentityName()} queried the list of Fenrirex Users in the realm {realm}. Number found: {userCount}", True)
@@ -494,7 +498,6 @@ Partial Public Class WSAPI
             results.Add("DisallowMonthAndDay", _passwordGPO.DisallowMonthandDay)
             results.Add("DisallowSpaces", _passwordGPO.DisallowSpaces)
             results.Add("DisableHeuristics", _passwordGPO.DisableHeuristics)
-            results.Add("EnableCloudHeuristics", _passwordGPO.EnableCloudHeuristics)
             results.Add("EnablePasswordPolicy", _passwordGPO.EnablePasswordPolicy)
             results.Add("ExceptionPolicyMinLength", _passwordGPO.ExceptionPolicyMinLength)
             results.Add("ExceptionPolicyEnableWindowsPasswordComplexity", _passwordGPO.ExceptionPolicyEnableWindowsPasswordComplexity)

@@ -12,8 +12,8 @@ Partial Public Class WSAPI
 #Region "http response codes"
 
   ''' <summary>
-  ''' Logs the code, sets the status on the current response, sends it and ends the request with
-  ''' no body. Each step has its own Try, so one failing step does not stop the next.
+  ''' Logs the code, sets the status on the current response and completes the request. Each
+  ''' step has its own Try, so one failing step does not stop the next.
   ''' </summary>
   Private Shared Sub ReturnHTTPStatusCode(ByVal code As Integer, ByVal descriptionSuffix As String)
 
@@ -47,8 +47,6 @@ Partial Public Class WSAPI
         descriptiontext = "Not Implemented"
     End Select
 
-    ' The status must be set before the Flush below, because flushing sends the headers and they
-    ' cannot change after that.
     Try
       Current.Response.StatusCode = code
       Current.Response.StatusDescription = descriptiontext
@@ -56,19 +54,12 @@ Partial Public Class WSAPI
 
     End Try
 
+    ' The request is completed rather than ended by Response.End: Mono's ASP.NET lets that
+    ' ThreadAbortException escape into the FastCGI server, which then loses the answer. Every
+    ' caller returns right after this call; its empty result is the body (Mono would announce the
+    ' length of a suppressed body and send none).
     Try
-      If Current.Response.IsClientConnected Then
-        Current.Response.Flush()
-      End If
-    Catch ex As Exception
-
-    End Try
-
-    ' Response.End normally ends the request by raising a ThreadAbortException. The runtime
-    ' raises it again after this Catch, so code after a call to this method does not run.
-    Try
-      Current.Response.SuppressContent = True
-      Current.Response.End()
+      Current.ApplicationInstance.CompleteRequest()
     Catch ex As Exception
 
     End Try
@@ -136,7 +127,7 @@ Partial Public Class WSAPI
     Try
       Dim conn As AbstractConnection = Singleton.Instance.Connection
       _log.AddText("Calling IsIdentityInRole", True)
-      isAdmin = conn.IsIdentityInRole(Roles.Administrator, id)
+      isAdmin = conn.IsIdentityInRole(Roles.Administrators, id)
       If (Not (isAdmin) And logevent) Then
         EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, String.Format("The identity {0} is not an authorised Administrator and cannot access the Web Service API.", id.Name), EventLogEntryType.Warning, 2669)
       End If
@@ -168,7 +159,7 @@ Partial Public Class WSAPI
     Try
       Dim conn As AbstractConnection = Singleton.Instance.Connection
       _log.AddText("Calling IsIdentityInRole", True)
-      isOperator = conn.IsIdentityInRole(Roles.Operator, id)
+      isOperator = conn.IsIdentityInRole(Roles.Operators, id)
       If (Not (isOperator) And logevent) Then
         EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, String.Format("The identity {0} is not an authorised Operator and cannot access the Web Service API.", id.Name), EventLogEntryType.Warning, 2670)
       End If
@@ -199,12 +190,12 @@ Partial Public Class WSAPI
       Dim conn As AbstractConnection = Singleton.Instance.Connection
       Dim isAdminOROperator As Boolean
 
-      isAdminOROperator = conn.IsIdentityInRole(Roles.Administrator, id)
+      isAdminOROperator = conn.IsIdentityInRole(Roles.Administrators, id)
       _log.AddText(String.Format("isAdminOROperator: {0}", isAdminOROperator), True)
       ' The Operator lookup runs only when the Administrator lookup returned False, so an
       ' administrator costs one lookup.
       If Not isAdminOROperator Then
-        isAdminOROperator = conn.IsIdentityInRole(Roles.Operator, id)
+        isAdminOROperator = conn.IsIdentityInRole(Roles.Operators, id)
         _log.AddText(String.Format("isAdminOROperator: {0}", isAdminOROperator), True)
       End If
 
@@ -282,7 +273,7 @@ Partial Public Class WSAPI
       ' Local System is shown as DOMAIN\COMPUTER$, e.g. "CORP\SRV01$", to match how the computer
       ' account appears in the directory.
       If (name.ToUpper = "NT AUTHORITY\SYSTEM") Then
-        name = String.Format("{0}\{1}$", ActiveDirectoryTools.GetComputerNetBiosDomainName(), ActiveDirectoryTools.GetComputerNetBiosName())
+        name = String.Format("{0}\{1}$", Singleton.Instance.GetDomainControllerManager.GetNetBiosDomainNameFromDNS(ActiveDirectoryTools.GetComputerDnsDomainName()), ActiveDirectoryTools.GetComputerNetBiosName())
       End If
       Return name
     Catch ex As Exception

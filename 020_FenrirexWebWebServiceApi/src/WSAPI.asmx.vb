@@ -228,6 +228,22 @@ Partial Public Class WSAPI
 #End Region
 
     ''' <summary>
+    ''' Asks the server service, over its licence pipe, for the authentication server's licence
+    ''' (the product that workstation logon and the VPN server are sold under). A service that
+    ''' can't be reached counts as no licence.
+    ''' </summary>
+    Private Function IsServerLicenceValid() As Boolean
+        Try
+            Using licenceClient = Singleton.Instance.GetWindowsServiceLicenceChannel()
+                Return licenceClient.Proxy.IsLicenceValid(LicenceProducts.Mfa)
+            End Using
+        Catch ex As Exception
+            _log.AddText(String.Format("The licence could not be checked: {0}", ex.Message), True)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Get the running version of the server.
     ''' </summary>
     ''' <returns>A string value representing the current installed version</returns>
@@ -241,7 +257,7 @@ Partial Public Class WSAPI
             Return Nothing
         End If
 
-        If Singleton.Instance.GetWindowsServiceLicenceChannel.IsLicenceValid(LicenceProducts.WebAuthenticatorWorkstationLogon) OrElse Singleton.Instance.GetWindowsServiceLicenceChannel.IsLicenceValid(LicenceProducts.MicrosoftAzureVpnServer) Then
+        If IsServerLicenceValid() Then
             Dim version As String = (GetType(Fenrirex.Core.Common)).Assembly.GetName.Version.ToString
 
             _log.AddText(String.Format("Returning version {0}", version), True)
@@ -310,7 +326,7 @@ Partial Public Class WSAPI
 
             If accountUser.ExistsAD Then
                 _log.AddText(String.Format("Calling user.ValidateADPassword({0})", Logfile.FormatPassword(password, "")), True)
-                result = accountUser.ValidateADPassword(password)
+                result = accountUser.ValidateADPassword(password) = AbstractEngine.ValidateCredentialResults.ValidCredentials
             Else
                 _log.AddText("The specified account does not exist in Active Directory.", True)
             End If
@@ -369,7 +385,7 @@ Partial Public Class WSAPI
             ' Get the result and return from this function call.
             ' NOTE: Calling VerifyTransaction increments Incorrect OTP attempts if the passcode is invalid. It also change the LastLogonTime stamp.
             _log.AddText("Calling AuthenticateRadius", True)
-            radiusAuthResult = Authenticator.AuthenticateRadiusAccount(accountName, passcode, IPAddress)
+            radiusAuthResult = Authenticator.AuthenticateRadiusAccount(accountName, passcode, IPAddress, "0.0.0.0")
             _log.AddText(String.Format("RadiusReturnCode: {0}", radiusAuthResult.RadiusReturnCode), True)
         Catch ex As Exception
             _log.AddText(String.Format("Calling VerifyRadiusUser failed with exception. {0}", ex), True)
@@ -420,7 +436,7 @@ Partial Public Class WSAPI
                     ' Get the result and return from this function call.
                     ' NOTE: Calling VerifyTransaction increments Incorrect OTP attempts if the passcode is invalid. It also change the LastLogonTime stamp.
                     _log.AddText("Calling VerifyTransaction", True)
-                    Dim authresponse As LogonReturnCodes = Authenticator.VerifyTransaction(accountUser, passcode, String.Empty)
+                    Dim authresponse As LogonReturnCodes = Authenticator.VerifyTransaction(accountUser, passcode, String.Empty).Item1
                     _log.AddText(String.Format("authResponse: {0}", authresponse), True)
                     _log.AddLineBlank()
 
@@ -484,7 +500,7 @@ Partial Public Class WSAPI
                 ' Get the result and return from this function call.
                 ' NOTE: Calling VerifyTransaction increments Incorrect OTP attempts if the passcode is invalid. It also changes the LastLogonTime stamp.
                 _log.AddText("Calling VerifyTransaction", True)
-                Dim authresponse As LogonReturnCodes = Authenticator.VerifyTransaction(accountUser, passcode, String.Empty)
+                Dim authresponse As LogonReturnCodes = Authenticator.VerifyTransaction(accountUser, passcode, String.Empty).Item1
                 _log.AddText(String.Format("authResponse: {0}", authresponse), True)
 
                 result = CInt(authresponse).ToString
@@ -494,7 +510,7 @@ Partial Public Class WSAPI
                 result &= ","
                 _log.AddText(String.Format("returnString: {0}", result), True)
 
-                If authresponse = LogonReturnCodes.Success Or authresponse = LogonReturnCodes.Success_TakeSelfServiceAction Then
+                If authresponse = LogonReturnCodes.Success Then
                     _log.AddText("Getting Online Vault AD Password.", True)
 
                     Dim securePassword As String = String.Empty
@@ -568,7 +584,7 @@ Partial Public Class WSAPI
                     ' Get the result and return from this function call.
                     ' NOTE: Calling VerifyTransaction increments Incorrect OTP attempts if the passcode is invalid. It also change the LastLogonTime stamp.
                     _log.AddText("Calling VerifyTransaction", True)
-                    Dim authresponse As LogonReturnCodes = Authenticator.VerifyTransaction(accountUser, passcode, transactionData)
+                    Dim authresponse As LogonReturnCodes = Authenticator.VerifyTransaction(accountUser, passcode, transactionData).Item1
                     _log.AddText(String.Format("authResponse: {0}", authresponse), True)
                     _log.AddLineBlank()
 
@@ -625,7 +641,7 @@ Partial Public Class WSAPI
                     ' Get the result and return from this function call.
                     ' NOTE: Calling VerifyTransaction increments Incorrect OTP attempts if the passcode is invalid. It also change the LastLogonTime stamp.
                     _log.AddText("Calling WebPortalVerifyOTP", True)
-                    Dim authresponse As LogonReturnCodes = Authenticator.WebPortalVerifyOTP(accountUser, passcode)
+                    Dim authresponse As LogonReturnCodes = Authenticator.VerifyTransaction(accountUser, passcode, String.Empty).Item1
                     _log.AddText(String.Format("authResponse: {0}", authresponse), True)
                     _log.AddLineBlank()
 
@@ -680,7 +696,7 @@ Partial Public Class WSAPI
 
                 ' Send the 2fa token to the user account.
                 _log.AddText("Calling Send2FARealTimeToken", True)
-                Dim authresponse As LogonReturnCodes = Authenticator.Send2FARealTimeToken(accountUser, Core.ApplicationProviderLibraries.WebServiceApi)
+                Dim authresponse As LogonReturnCodes = Authenticator.Send2FARealTimeToken(accountUser, Core.ApplicationProviderLibraries.All)
 
                 _log.AddText("result: " & CStr(CInt(authresponse)), True)
                 _log.AddLineBlank()

@@ -96,7 +96,7 @@ Partial Public Class WSAPI
                   Throw New ArgumentException("The value provided is not a well formed Uri string.", "AppLogoUrl")
                End If
             Case "AppLogoDescription".ToUpper : globalSettings.AppLogoDescription = value
-            Case "AppEnableBiometrics".ToUpper : globalSettings.AppEnableBiometrics = CBool(value)
+            Case "AppEnableBiometrics".ToUpper : globalSettings.AppUseBiometrics = CBool(value)
             Case "AppOtpCopyPaste".ToUpper : globalSettings.AppOtpCopyPaste = CBool(value)
             Case "AppTransactionValidation".ToUpper : globalSettings.AppTransactionValidation = CBool(value)
 
@@ -124,7 +124,7 @@ Partial Public Class WSAPI
             Case "SMSSendLimit".ToUpper : globalSettings.SMSSendLimit = CInt(value)
             Case "SMSDefaultCountryCode".ToUpper : globalSettings.SMSDefaultCountryCode = value
             Case "RealTimeTokenLifespan".ToUpper : globalSettings.RealTimeTokenLifespan = CInt(value)
-            Case "AllowEmergencyOverride".ToUpper : globalSettings.AllowEmergencyOverride = CBool(value)
+            Case "AllowEmergencyOverride".ToUpper : globalSettings.AllowTemporaryAccessCode = CBool(value)
             Case "MaxOverrideTime".ToUpper : globalSettings.MaxOverrideTime = CInt(value)
             Case "MaxOverrideUses".ToUpper : globalSettings.MaxOverrideUses = CInt(value)
             Case "PasswordVaultEnabled".ToUpper : globalSettings.PasswordVaultEnabled = CBool(value)

@@ -104,7 +104,7 @@ Partial Public Class WSAPI
 
                 Case "AppLogoUrl".ToUpper : result = settingsCurrent.AppLogoUrl
                 Case "AppLogoDescription".ToUpper : result = settingsCurrent.AppLogoDescription
-                Case "AppEnableBiometrics".ToUpper : result = settingsCurrent.AppEnableBiometrics.ToString
+                Case "AppEnableBiometrics".ToUpper : result = settingsCurrent.AppUseBiometrics.ToString
                 Case "AppOtpCopyPaste".ToUpper : result = settingsCurrent.AppOtpCopyPaste.ToString
                 Case "AppTransactionValidation".ToUpper : result = settingsCurrent.AppTransactionValidation.ToString
 
@@ -137,7 +137,7 @@ Partial Public Class WSAPI
                 Case "SMSDefaultCountryCode".ToUpper : result = settingsCurrent.SMSDefaultCountryCode
 
                 Case "RealTimeTokenLifespan".ToUpper : result = settingsCurrent.RealTimeTokenLifespan.ToString
-                Case "AllowEmergencyOverride".ToUpper : result = settingsCurrent.AllowEmergencyOverride.ToString
+                Case "AllowEmergencyOverride".ToUpper : result = settingsCurrent.AllowTemporaryAccessCode.ToString
                 Case "MaxOverrideTime".ToUpper : result = settingsCurrent.MaxOverrideTime.ToString
                 Case "MaxOverrideUses".ToUpper : result = settingsCurrent.MaxOverrideUses.ToString
                 Case "PasswordVaultEnabled".ToUpper : result = settingsCurrent.PasswordVaultEnabled.ToString

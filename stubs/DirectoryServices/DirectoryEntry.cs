@@ -106,7 +106,9 @@ namespace System.DirectoryServices
         {
             get
             {
-                if (!IsNew) Load(new[] { "objectClass" }, _properties != null);
+                if (IsNew) return this;
+                if (Username != null) Session.Rebind();
+                Load(new[] { "objectClass" }, _properties != null);
                 return this;
             }
         }
@@ -275,7 +277,7 @@ namespace System.DirectoryServices
         {
             if (!merge || _properties == null) _properties = new PropertyCollection();
             foreach (LdapAttribute attribute in entry.getAttributeSet())
-                _properties.Load(attribute.Name, LdapDirectory.Values(Session, attribute));
+                _properties.Load(attribute.Name, LdapDirectory.Values(Session, attribute).ConvertAll(v => v is long n ? new LargeInteger(n) : v));
         }
 
         /// <summary>An entry at another DN, reached the same way (scheme, server, account).</summary>

@@ -118,6 +118,24 @@ namespace System.DirectoryServices
             _port = port; _ssl = ssl; _user = user; _password = password;
         }
 
+        // A Novell connection disconnects in its finalizer, which deadlocks when its AppDomain
+        // unloads (as a test host's does): the pooled connections are closed before that.
+        static LdapSession()
+        {
+            AppDomain.CurrentDomain.DomainUnload += (sender, e) => CloseAll();
+            AppDomain.CurrentDomain.ProcessExit += (sender, e) => CloseAll();
+        }
+
+        private static void CloseAll()
+        {
+            lock (Pool)
+            {
+                foreach (LdapSession session in Pool.Values)
+                    try { session._connection.Disconnect(); } catch (LdapException) { }
+                Pool.Clear();
+            }
+        }
+
         internal static LdapSession Get(int port, bool ssl, string user, string password)
         {
             if (user == null) { user = LdapSettings.User; password = LdapSettings.Password; }
@@ -145,6 +163,18 @@ namespace System.DirectoryServices
             catch (Exception ex) when (!(ex is COMException))
             {
                 throw new DirectoryServicesCOMException("The server is not operational.", unchecked((int)0x8007203A), ex.Message, ex);
+            }
+        }
+
+        /// <summary>Binds again with the session's account, so a password changed since it opened is refused;
+        /// a refused session leaves the pool.</summary>
+        internal void Rebind()
+        {
+            try { Run(c => c.Bind(LdapConnection.Ldap_V3, _user, _password ?? "")); }
+            catch (COMException)
+            {
+                lock (Pool) Pool.Remove(_port + "|" + _ssl + "|" + _user + "|" + _password);
+                throw;
             }
         }
 

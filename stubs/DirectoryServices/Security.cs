@@ -31,6 +31,8 @@ namespace System.DirectoryServices
         internal ActiveDirectoryAccessRule(IdentityReference identity, int accessMask, bool isInherited, InheritanceFlags inheritanceFlags,
             PropagationFlags propagationFlags, Guid objectType, Guid inheritedObjectType, AccessControlType type)
             : base(identity, accessMask, isInherited, inheritanceFlags, propagationFlags, objectType, inheritedObjectType, type) { }
+
+        internal int Mask => AccessMask;
     }
 
     public class ActiveDirectorySecurity : DirectoryObjectSecurity
@@ -67,7 +69,30 @@ namespace System.DirectoryServices
             InheritanceFlags inheritanceFlags, PropagationFlags propagationFlags, AuditFlags flags, Guid objectType, Guid inheritedObjectType) => throw new NotSupportedException();
 
         public void AddAccessRule(ActiveDirectoryAccessRule rule) => base.AddAccessRule(rule);
-        public bool RemoveAccessRule(ActiveDirectoryAccessRule rule) => base.RemoveAccessRule(rule);
+        /// <summary>Takes the rule's rights away from the explicit rules of its identity, type, inheritance and
+        /// object type, dropping those left with none (Mono's DiscretionaryAcl does not remove object ACEs).</summary>
+        public bool RemoveAccessRule(ActiveDirectoryAccessRule rule)
+        {
+            var sid = (SecurityIdentifier)rule.IdentityReference.Translate(typeof(SecurityIdentifier));
+            var kept = new System.Collections.Generic.List<ActiveDirectoryAccessRule>();
+            bool removed = false;
+            foreach (ActiveDirectoryAccessRule held in GetAccessRules(true, false, typeof(SecurityIdentifier)))
+            {
+                if (!held.IdentityReference.Equals(sid)) continue;
+                int mask = held.Mask;
+                if (held.AccessControlType == rule.AccessControlType && held.InheritanceFlags == rule.InheritanceFlags
+                    && held.ObjectType == rule.ObjectType && held.InheritedObjectType == rule.InheritedObjectType && (mask & rule.Mask) != 0)
+                {
+                    mask &= ~rule.Mask;
+                    removed = true;
+                }
+                if (mask != 0) kept.Add(new ActiveDirectoryAccessRule(sid, mask, false, held.InheritanceFlags, held.PropagationFlags, held.ObjectType, held.InheritedObjectType, held.AccessControlType));
+            }
+            if (!removed) return false;
+            PurgeAccessRules(sid);
+            foreach (ActiveDirectoryAccessRule held in kept) base.AddAccessRule(held);
+            return true;
+        }
 
         /// <summary>The SD_FLAGS sections to write: owner 1, group 2, DACL 4.</summary>
         internal int ModifiedSections

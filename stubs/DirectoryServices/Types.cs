@@ -20,4 +20,16 @@ namespace System.DirectoryServices
 
         public string ExtendedErrorMessage { get; }
     }
+
+    /// <summary>A large integer (LDAP Integer8) as a DirectoryEntry's property holds it, ADSI's
+    /// IADsLargeInteger: read through HighPart and LowPart; written back as its number. Search
+    /// results hold the number itself, as ADSI gives them.</summary>
+    public sealed class LargeInteger
+    {
+        internal LargeInteger(long value) { Value = value; }
+        internal long Value { get; }
+        public int HighPart => (int)(Value >> 32);
+        public int LowPart => unchecked((int)Value);
+        public override string ToString() => Value.ToString(Globalization.CultureInfo.InvariantCulture);
+    }
 }

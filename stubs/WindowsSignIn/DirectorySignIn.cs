@@ -27,48 +27,60 @@ namespace WindowsSignIn
             if (slash >= 0) { domain = account.Substring(0, slash); account = account.Substring(slash + 1); }
             else if (at >= 0) { domain = account.Substring(at + 1); account = account.Substring(0, at); }
 
-            LdapConnection service = Connect(Setting("FENRIREX_LDAP_USER", ""), Setting("FENRIREX_LDAP_PASSWORD", ""));
+            // One connection, re-bound for each check: connecting and disconnecting each time races
+            // the LDAP library's reader thread, whose failure ends the whole web server.
+            string serviceUser = Setting("FENRIREX_LDAP_USER", ""), servicePassword = Setting("FENRIREX_LDAP_PASSWORD", "");
+            lock (Lock)
+            {
+                if (_service == null) _service = Connect(serviceUser, servicePassword);
+                try { return SignIn(_service, serviceUser, servicePassword, account, domain, password); }
+                catch (LdapException e) when (e.ResultCode != LdapException.INVALID_CREDENTIALS) { _service = null; throw; }
+            }
+        }
+
+        static readonly object Lock = new object();
+        static LdapConnection _service;
+
+        static DirectoryIdentity SignIn(LdapConnection service, string serviceUser, string servicePassword, string account, string domain, string password)
+        {
+            LdapEntry root = service.Read("", new[] { "defaultNamingContext", "configurationNamingContext" });
+            string baseDn = root.getAttribute("defaultNamingContext").StringValue;
+            string dnsDomain = string.Join(".", baseDn.Split(',').Select(part => part.Substring(part.IndexOf('=') + 1)));
+            string netBios = Search(service, "CN=Partitions," + root.getAttribute("configurationNamingContext").StringValue,
+                "(&(objectClass=crossRef)(nCName=" + Escape(baseDn) + "))", "nETBIOSName").First().getAttribute("nETBIOSName").StringValue;
+            if (domain != null && !domain.Equals(netBios, StringComparison.OrdinalIgnoreCase) && !domain.Equals(dnsDomain, StringComparison.OrdinalIgnoreCase))
+                return null;
+
+            LdapEntry user = Search(service, baseDn, "(&(objectClass=user)(sAMAccountName=" + Escape(account) + "))", "sAMAccountName").FirstOrDefault();
+            if (user == null)
+                return null;
             try
             {
-                LdapEntry root = service.Read("", new[] { "defaultNamingContext", "configurationNamingContext" });
-                string baseDn = root.getAttribute("defaultNamingContext").StringValue;
-                string dnsDomain = string.Join(".", baseDn.Split(',').Select(part => part.Substring(part.IndexOf('=') + 1)));
-                string netBios = Search(service, "CN=Partitions," + root.getAttribute("configurationNamingContext").StringValue,
-                    "(&(objectClass=crossRef)(nCName=" + Escape(baseDn) + "))", "nETBIOSName").First().getAttribute("nETBIOSName").StringValue;
-                if (domain != null && !domain.Equals(netBios, StringComparison.OrdinalIgnoreCase) && !domain.Equals(dnsDomain, StringComparison.OrdinalIgnoreCase))
-                    return null;
-
-                LdapEntry user = Search(service, baseDn, "(&(objectClass=user)(sAMAccountName=" + Escape(account) + "))", "sAMAccountName").FirstOrDefault();
-                if (user == null)
-                    return null;
-                try
-                {
-                    Connect(user.DN, password).Disconnect();
-                }
-                catch (LdapException e) when (e.ResultCode == LdapException.INVALID_CREDENTIALS)
-                {
-                    return null;
-                }
-
-                var groups = new Dictionary<string, string>();
-                LdapAttribute tokenGroups = service.Read(user.DN, new[] { "tokenGroups" }).getAttribute("tokenGroups");
-                sbyte[][] sids = tokenGroups == null ? new sbyte[0][] : tokenGroups.ByteValueArray;
-                if (sids.Length > 0)
-                {
-                    string filter = "(|" + string.Concat(sids.Select(sid => "(objectSid=" + EscapeBytes(sid) + ")")) + ")";
-                    foreach (LdapEntry group in Search(service, baseDn, filter, "sAMAccountName", "objectSid"))
-                    {
-                        string sid = new SecurityIdentifier((byte[])(Array)group.getAttribute("objectSid").ByteValue, 0).Value;
-                        string prefix = sid.StartsWith("S-1-5-32-") ? "BUILTIN" : netBios;
-                        groups[sid] = prefix + "\\" + group.getAttribute("sAMAccountName").StringValue;
-                    }
-                }
-                return new DirectoryIdentity(netBios + "\\" + user.getAttribute("sAMAccountName").StringValue, groups);
+                service.Bind(LdapConnection.Ldap_V3, user.DN, password);
+            }
+            catch (LdapException e) when (e.ResultCode == LdapException.INVALID_CREDENTIALS)
+            {
+                return null;
             }
             finally
             {
-                service.Disconnect();
+                service.Bind(LdapConnection.Ldap_V3, serviceUser, servicePassword);
             }
+
+            var groups = new Dictionary<string, string>();
+            LdapAttribute tokenGroups = service.Read(user.DN, new[] { "tokenGroups" }).getAttribute("tokenGroups");
+            sbyte[][] sids = tokenGroups == null ? new sbyte[0][] : tokenGroups.ByteValueArray;
+            if (sids.Length > 0)
+            {
+                string filter = "(|" + string.Concat(sids.Select(sid => "(objectSid=" + EscapeBytes(sid) + ")")) + ")";
+                foreach (LdapEntry group in Search(service, baseDn, filter, "sAMAccountName", "objectSid"))
+                {
+                    string sid = new SecurityIdentifier((byte[])(Array)group.getAttribute("objectSid").ByteValue, 0).Value;
+                    string prefix = sid.StartsWith("S-1-5-32-") ? "BUILTIN" : netBios;
+                    groups[sid] = prefix + "\\" + group.getAttribute("sAMAccountName").StringValue;
+                }
+            }
+            return new DirectoryIdentity(netBios + "\\" + user.getAttribute("sAMAccountName").StringValue, groups);
         }
 
         static LdapConnection Connect(string bindName, string password)

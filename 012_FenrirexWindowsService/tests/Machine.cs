@@ -1,0 +1,100 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Security.Cryptography.X509Certificates;
+using System.Text;
+using System.Threading;
+using Fenrirex.Core;
+using Xunit;
+
+namespace Fenrirex.WindowsService.Tests
+{
+    /// <summary>
+    /// Every test class is in this collection, so the tests run one at a time, and its fixture
+    /// points Mono's machine registry at a folder of this test project, where the installer's
+    /// ProgramFolder names this folder (the alert templates are here), and sets up the directory
+    /// that tools/directory.sh runs where nothing has yet.
+    /// </summary>
+    [CollectionDefinition("Machine")]
+    public class MachineCollection : ICollectionFixture<MachineRegistry>
+    {
+    }
+
+    public class MachineRegistry
+    {
+        internal const string Domain = "fenrirex.test";
+
+        public MachineRegistry()
+        {
+            string folder = AppDomain.CurrentDomain.BaseDirectory;
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(folder, "registry"));
+            using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Fenrirex\Authentication Server"))
+            {
+                key.SetValue("ProgramFolder", folder);
+            }
+            SetUpDirectory();
+        }
+
+        /// <summary>The messages of the Application log's entries with this id since the time, newest first.</summary>
+        internal static List<string> Events(long id, DateTime since)
+        {
+            List<string> messages = new List<string>();
+            using (System.Diagnostics.EventLog log = new System.Diagnostics.EventLog("Application"))
+            {
+                for (int i = log.Entries.Count - 1; i >= 0 && log.Entries[i].TimeGenerated >= since; i--)
+                {
+                    if (log.Entries[i].InstanceId == id) messages.Add(log.Entries[i].Message);
+                }
+            }
+            return messages;
+        }
+
+        /// <summary>
+        /// What the console's directory and certificate wizards do on a directory that holds no
+        /// server certificate yet: the Fenrirex groups and storage, and the settings with the
+        /// certificate tools/certificate.sh made and a new key secured by it.
+        /// </summary>
+        private static void SetUpDirectory()
+        {
+            ActiveDirectoryConnection connection = Singleton.Instance().Connection;
+            GlobalSettings settings = new GlobalSettings();
+            if (connection.DirectoryConfigured()) settings.Load();
+            if (!string.IsNullOrEmpty(settings.FenrirexServerCertificate)) return;
+
+            if (!settings.LoadedBasic) settings.LoadDefaultSettings();
+            using (AsymmetricCrypto certificate = new AsymmetricCrypto())
+            {
+                certificate.FromThumbprint(File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("FENRIREX_RUN"), "server-certificate.thumbprint")).Trim());
+                settings.FenrirexServerCertificate = certificate.GetBase64Cert(X509ContentType.Cert);
+                settings.SecuredSymmetricKey = certificate.EncryptString(SymmetricCrypto.CreateEncryptionKeyString());
+            }
+            StringBuilder output = new StringBuilder();
+            Assert.True(connection.InitialiseDirectory(Domain, settings, output), output.ToString());
+            settings.Save();
+        }
+    }
+
+    /// <summary>
+    /// The service as mono-service runs it: started, with its pipe host open once the background
+    /// initialisation is done; Dispose stops it.
+    /// </summary>
+    internal sealed class RunningService : Service
+    {
+        internal const string Pipes = "/Fenrirex/Service/";
+
+        internal RunningService()
+        {
+            OnStart(new string[0]);
+            for (int i = 0; i < 300 && !File.Exists(Pipes + "CmsEventsChannel"); i++)
+            {
+                Thread.Sleep(100);
+            }
+        }
+
+        protected override void Dispose(bool disposing)
+        {
+            OnStop();
+            base.Dispose(disposing);
+        }
+    }
+}

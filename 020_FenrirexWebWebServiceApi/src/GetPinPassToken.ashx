@@ -1,0 +1,1 @@
+<%@ WebHandler Class="Fenrirex.Web.WebServiceApi.GetPinPassToken" %>

@@ -1,0 +1,1 @@
+<%@ Application Inherits="Fenrirex.Web.WebServiceApi.Global_asax" %>

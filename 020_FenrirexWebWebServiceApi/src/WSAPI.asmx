@@ -1,0 +1,1 @@
+<%@ WebService Class="Fenrirex.Web.WebServiceApi.WSAPI" %>

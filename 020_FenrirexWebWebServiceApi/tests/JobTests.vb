@@ -1,0 +1,226 @@
+Imports System.IO
+Imports System.Net
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Text.RegularExpressions
+Imports Fenrirex.Core
+Imports Xunit
+
+''' <summary>
+''' The web service's jobs (020-J1 to J15), each as its callers use it: form posts to api/&lt;method&gt;
+''' on the running site, signed in where the job asks for rights.
+''' </summary>
+<Collection("Site")>
+Public Class JobTests
+
+    Private ReadOnly _site As RunningSite
+
+    Public Sub New(site As RunningSite)
+        _site = site
+    End Sub
+
+    Private Function Admin(method As String, ParamArray form As String()) As String
+        Dim answer = _site.Post(method, _site.Administrator, form)
+        Assert.True(answer.Status = HttpStatusCode.OK, method & ": " & answer.Text)
+        Return answer.Text
+    End Function
+
+    ' 020-J10, J5, J1, J7 (PIN changes): PINpass provisioned (its PIN kept), a code sent by mail as
+    ' it is asked for, the code accepted behind the PIN and a wrong one refused; the PINs changed.
+    <Fact>
+    Public Sub ACodeSentByMailIsAcceptedBehindThePinAndAWrongOneRefused()
+        Admin("PinPassProvision", "accountName", _site.Member, "PIN", "1357", "PINisADpassword", "false", "OTPcodeLength", "6")
+        Admin("SetUserProperty", "accountName", _site.Member, "names", "PinPassDelivery,PinPassQueueType,PinPassPINMustChange", "values", $"{CInt(DeliveryMethods.Email)},{CInt(QueueOptions.RealTime)},False")
+
+        Assert.Equal(CStr(CInt(LogonReturnCodes.Succeeded)), _site.Post("SendRealTimeToken", Nothing, "accountName", _site.Member).Text)
+        Dim code = Regex.Match(RunningSite.Received(_site.Member.Split("\"c)(1) & "@fenrirex.test"), "Pass:\s+(\d{6})").Groups(1).Value
+
+        Assert.NotEqual(CStr(CInt(LogonReturnCodes.Succeeded)), _site.Post("AuthenticateUser", Nothing, "accountName", _site.Member, "passcode", "1357" & If(code = "000000", "000001", "000000")).Text)
+        Assert.Equal(CStr(CInt(LogonReturnCodes.Succeeded)), _site.Post("AuthenticateUser", Nothing, "accountName", _site.Member, "passcode", "1357" & code).Text)
+
+        ' The agents' PIN changes need the current PIN.
+        Assert.Equal(HttpStatusCode.Forbidden, _site.Post("PinPassChangePin", Nothing, "accountName", _site.Member, "pin", "2468", "currentPin", "9999").Status)
+        Assert.Equal(HttpStatusCode.OK, _site.Post("PinPassChangePin", Nothing, "accountName", _site.Member, "pin", "2468", "currentPin", "1357").Status)
+        Assert.Equal("2468", Admin("GetUserProperty", "accountName", _site.Member, "names", "PinPassPIN"))
+        Assert.Equal(HttpStatusCode.OK, _site.Post("YubiKeyOtpChangePin", _site.Member, "accountName", _site.Member, "pin", "8642", "currentPin", "").Status)
+        Assert.Equal(HttpStatusCode.Forbidden, _site.Post("YubiKeyOtpChangePin", _site.Member, "accountName", _site.Member, "pin", "1111", "currentPin", "").Status)
+    End Sub
+
+    ' 020-J9, J3, J2, J7 (vault): an emergency code opens a RADIUS and a passwordless logon; without
+    ' a licence the vault keeps no password, so the passwordless answer carries none; the code is
+    ' refused once the override is off.
+    <Fact>
+    Public Sub AnEmergencyCodeOpensRadiusAndPasswordlessLogonsUntilItIsDisabled()
+        Admin("EnableEmergencyOverride", "accountName", _site.Member, "emergencyOverrideExpiryMethod", "nLogins", "useADpassword", "false", "emergencyOverrideCode", "Override-4711")
+        Assert.Equal(CStr(CInt(LogonReturnCodes.InvalidPIN)), _site.Post("VerifyEmergencyAccess", Nothing, "accountName", _site.Member, "passcode", "Override-0000").Text)
+        Assert.Equal(CStr(CInt(LogonReturnCodes.Succeeded)), _site.Post("VerifyEmergencyAccess", Nothing, "accountName", _site.Member, "passcode", "Override-4711").Text)
+        Dim radius = _site.Post("AuthenticateRadius", Nothing, "accountName", _site.Member, "passcode", "Override-4711", "IPAddress", "127.0.0.1").Xml
+        Assert.Equal(RadiusRfcCodes.AccessAccept.ToString(), radius.Elements().First(Function(e) e.Name.LocalName = "RadiusReturnCode").Value)
+
+        Assert.Equal(HttpStatusCode.OK, _site.Post("SetOnlineVaultAdPassword", _site.Member, "accountName", _site.Member, "plainTextPassword", RunningSite.Password).Status)
+        Assert.Equal("False", Admin("GetUserProperty", "accountName", _site.Member, "names", "PasswordExistsInVault"))
+        Dim certificate = Singleton.Instance().GetGlobalSettingsNoCache().FenrirexServerCertificate
+        Assert.Equal("00,", _site.Post("AuthenticateUserAdPasswordless", Nothing, "accountName", _site.Member, "passcode", "Override-4711", "base64Cert", certificate).Text)
+
+        Admin("DisableEmergencyOverride", "accountName", _site.Member)
+        Assert.Equal(CStr(CInt(LogonReturnCodes.InvalidPIN)), _site.Post("AuthenticateUser", Nothing, "accountName", _site.Member, "passcode", "Override-4711").Text)
+    End Sub
+
+    ' 020-J4: the signed-in caller's AD password checked against the directory.
+    <Fact>
+    Public Sub AnAdPasswordIsCheckedForTheSignedInCaller()
+        Assert.Equal("true", _site.Post("ValidateAdPassword", _site.Member, "accountName", _site.Member, "password", RunningSite.Password).Text)
+        Assert.Equal("false", _site.Post("ValidateAdPassword", _site.Member, "accountName", _site.Member, "password", "Not-The-Password-1").Text)
+    End Sub
+
+    ' 020-J8: an administrator makes an account a Fenrirex user, reads and changes it, and deletes it.
+    <Fact>
+    Public Sub AnAdministratorMakesAUserReadsAndChangesItAndDeletesIt()
+        Admin("CreateUserEx", "accountName", _site.Stranger, "firstName", "", "lastName", "", "mailAddress", "")
+        Assert.Equal("True,True,False,False,False", Admin("GetUserProperty", "accountName", _site.Stranger, "names", "Exists,Enabled,HasPushDevices,PushEnabled,PushThrottled"))
+        Admin("SetUserProperty", "accountName", _site.Stranger, "names", "PinGridTokenLifespan", "values", "7")
+        Assert.Equal("7", Admin("GetUserProperty", "accountName", _site.Stranger, "names", "PinGridTokenLifespan"))
+        Admin("DeleteUser", "accountName", _site.Stranger)
+        Assert.Equal("False", Admin("GetUserProperty", "accountName", _site.Stranger, "names", "Exists"))
+    End Sub
+
+    ' 020-J11: a hardware token added, disabled and removed, as the user's token list shows.
+    <Fact>
+    Public Sub AHardwareTokenIsAddedDisabledAndRemoved()
+        Dim token = Function() Admin("GetUserProperty", "accountName", _site.Member, "names", "TokenIDs").Trim(""""c).Split(","c).SingleOrDefault(Function(t) t.EndsWith(":cccccc123456"))
+        Admin("TokenHardwareAdd", "accountName", _site.Member, "enabled", "true", "tokenType", TokenTypes.YubiKey.ToString(), "tokenId", "cccccc123456")
+        Assert.Equal($"1:{CInt(DeviceTypes.YubiKey)}:cccccc123456", token())
+        Admin("TokenHardwareEnabled", "accountName", _site.Member, "enabled", "false", "tokenID", "cccccc123456")
+        Assert.Equal($"0:{CInt(DeviceTypes.YubiKey)}:cccccc123456", token())
+        Admin("TokenHardwareRemove", "accountName", _site.Member, "tokenID", "cccccc123456")
+        Assert.Null(token())
+    End Sub
+
+    ' 020-J12: a global setting changed and read back, a PINphrase question added and removed,
+    ' the settings' XML for the agents.
+    <Fact>
+    Public Sub AGlobalSettingAndAPinPhraseQuestionAreChanged()
+        Dim lifespan = Admin("GetSettingsProperty", "names", "RealTimeTokenLifespan")
+        Admin("SetSettingsProperty", "names", "RealTimeTokenLifespan", "values", "20")
+        Assert.Equal("20", Admin("GetSettingsProperty", "names", "RealTimeTokenLifespan"))
+        Admin("SetSettingsProperty", "names", "RealTimeTokenLifespan", "values", lifespan)
+
+        Dim question = $"Your first school ({Guid.NewGuid().ToString("N").Substring(0, 6)})?"
+        Admin("PinPhraseAddQuestion", "question", question)
+        Assert.Contains(question, Admin("GetSettingsProperty", "names", "PinPhraseQuestions"))
+        Admin("PinPhraseRemoveQuestion", "question", question)
+        Assert.DoesNotContain(question, Admin("GetSettingsProperty", "names", "PinPhraseQuestions"))
+        Assert.Contains("<SchemaVersion>", _site.Post("GetGlobalSettings", Nothing).Text)
+    End Sub
+
+    ' 020-J13: a realm made, found, renamed and deleted.
+    <Fact>
+    Public Sub ARealmIsMadeFoundRenamedAndDeleted()
+        Dim realm = "Realm-" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Admin("CreateRealm", "realmName", realm)
+        Assert.Equal("true", Admin("RealmExists", "realm", realm))
+        Admin("RenameRealm", "oldRealmName", realm, "newRealmName", realm & "b")
+        Assert.Contains(realm & "b", _site.Post("GetRealms", _site.Administrator).Xml.Elements().Select(Function(e) e.Value))
+        Admin("DeleteRealm", "realmName", realm & "b")
+        Assert.Equal("false", Admin("RealmExists", "realm", realm & "b"))
+        Assert.Contains(Environ("FENRIREX_AD_DOMAIN"), Admin("GetDomains"))
+    End Sub
+
+    ' 020-J6: the DC agent's hash database, a hash added and found.
+    <Fact>
+    Public Sub APasswordHashIsAddedAndFound()
+        Dim hash = Guid.NewGuid().ToString("N")
+        Assert.Equal("false", Admin("PasswordHashExists", "md4Hash", hash, "dnsDomain", Environ("FENRIREX_AD_DOMAIN")))
+        Assert.Equal("true", Admin("AddUserPasswordHash", "userGuid", Guid.NewGuid().ToString(), "md4Hash", hash, "dnsDomain", Environ("FENRIREX_AD_DOMAIN")))
+        Assert.Equal("true", Admin("PasswordHashExists", "md4Hash", hash, "dnsDomain", Environ("FENRIREX_AD_DOMAIN")))
+    End Sub
+
+    ' 020-J7 (policy), J14: what needs the server's licence refuses without it: the policy is read,
+    ' but no password check runs, and the server version is not given.
+    <Fact>
+    Public Sub WithoutALicenceThePolicyIsReadButNoPasswordCheckedAndNoVersionGiven()
+        Assert.Contains("EnablePasswordPolicy:", _site.Post("GetPasswordPolicySettings", Nothing).Text)
+        Assert.Contains("ValidLicence:False", _site.Post("CheckPasswordAgainstPolicy", Nothing, "accountName", _site.Member, "dnsDomain", Environ("FENRIREX_AD_DOMAIN"), "plainTextPassword", "password", "mode", "Local").Text)
+        Assert.Equal(HttpStatusCode.ServiceUnavailable, _site.Post("GetServerVersion", Nothing).Status)
+    End Sub
+
+    ' 020-J15: the challenge handlers draw the user's PINgrid.
+    <Fact>
+    Public Sub TheHandlersDrawTheUsersPinGrid()
+        Admin("PinGridProvision", "accountName", _site.Member, "gridSize", "6", "MIP", "1,2,3,4,5,6", "OverrideRestrictions", "true")
+        Using client = RunningSite.SignedIn(Nothing)
+            For Each handler In {"GetPinGridToken.ashx?", "GetToken.ashx?type=pingrid&"}
+                Using response = client.GetAsync(_site.Address & handler & "accountName=" & Uri.EscapeDataString(_site.Member)).Result
+                    Assert.Equal("image/png", response.Content.Headers.ContentType.MediaType)
+                    Assert.Equal({&H89, &H50, &H4E, &H47}, response.Content.ReadAsByteArrayAsync().Result.Take(4).Select(Function(b) CInt(b)))
+                End Using
+            Next
+        End Using
+    End Sub
+
+    ' 020-J11 (authenticator app): the owner enrols an app and its first code is accepted behind the PIN.
+    <Fact>
+    Public Sub AnEnrolledAuthenticatorAppsCodeIsAccepted()
+        Admin("PinPassProvision", "accountName", _site.Member, "PIN", "1357", "PINisADpassword", "false", "OTPcodeLength", "6")
+        Admin("SetUserProperty", "accountName", _site.Member, "names", "PinPassPINMustChange", "values", "False")
+        Dim url = _site.Post("GetOathUrl", _site.Member, "accountName", _site.Member).Text
+        Assert.StartsWith("otpauth://totp/", url)
+        Dim secret = Regex.Match(url, "secret=([A-Z2-7]+)").Groups(1).Value
+        Assert.Equal(CStr(CInt(LogonReturnCodes.Succeeded)), _site.Post("AuthenticateUser", Nothing, "accountName", _site.Member, "passcode", "1357" & Oath.Engine.GetCurrentPIN(secret, True)).Text)
+        Assert.Equal(HttpStatusCode.Forbidden, _site.Post("GetOathUrl", _site.Forgetful, "accountName", _site.Member).Status)
+    End Sub
+
+    ' 020-J7 (reset): a reset code sent by mail resets the AD password; a wrong code does not.
+    <Fact>
+    Public Sub AMailedResetCodeResetsTheAdPassword()
+        Assert.Equal("true", _site.Post("CreateUserPasswordReset", Nothing, "accountName", _site.Forgetful, "resetOption", PasswordResetTypes.Email.ToString()).Text)
+        Dim code = Regex.Match(RunningSite.Received(_site.Forgetful.Split("\"c)(1) & "@fenrirex.test"), "code is(?:\s|<[^>]*>)*(\d+)").Groups(1).Value
+        Assert.Equal(HttpStatusCode.Forbidden, _site.Post("ResetADpassword", Nothing, "accountName", _site.Forgetful, "resetCode", "000000", "newADpassword", "Reset-Pass-2").Status)
+        Assert.Equal(HttpStatusCode.OK, _site.Post("ResetADpassword", Nothing, "accountName", _site.Forgetful, "resetCode", code, "newADpassword", "Reset-Pass-2").Status)
+        Using client = RunningSite.SignedIn(_site.Forgetful, "Reset-Pass-2"), answer = client.GetAsync($"{_site.Address}api/ValidateAdPassword?accountName={Uri.EscapeDataString(_site.Forgetful)}&password=Reset-Pass-2").Result
+            Assert.Contains(">true<", answer.Content.ReadAsStringAsync().Result)
+        End Using
+    End Sub
+
+    ' 020-J11 (devices): a pairing started for the owner gives the relay's parameters; devices and
+    ' credentials the account lacks are refused.
+    <Fact>
+    Public Sub APairingStartsAndUnknownDevicesAndCredentialsAreRefused()
+        Dim parameters = _site.Post("GetPairKeyParameters", _site.Member, "accountName", _site.Member).Xml
+        Dim value = Function(name As String) parameters.Elements().Single(Function(e) e.Name.LocalName = name).Value
+        Assert.NotEmpty(value("MessageId"))
+        Assert.NotEmpty(value("ParamK"))
+        Assert.Equal(Singleton.Instance().GetGlobalSettingsNoCache().GetPushDomain(), value("Domain"))
+        Assert.Equal(HttpStatusCode.InternalServerError, _site.Post("SyncDevice", _site.Member, "accountName", _site.Member, "deviceId", "no-such-device").Status)
+        Assert.Equal(HttpStatusCode.InternalServerError, _site.Post("EnableFidoCredential", _site.Member, "accountName", _site.Member, "credentialId", "AAAA", "enabled", "false").Status)
+        Assert.Equal($"{PushLogonReturnCodes.InvalidAccount},", _site.Post("StartPushAuthentication", Nothing, "accountName", _site.Member, "transactionData", "", "description", "Windows Logon",
+            "userAgent", "", "client", "Windows Desktop", "host", "Windows Desktop", "iconUrl", "", "clientIpAddress", "").Text)
+    End Sub
+
+    ' 020-J2 (identity provider): an access token the provider issued to the account stands for the
+    ' passcode; a token it did not issue is refused.
+    <Fact>
+    Public Sub AnAccessTokenOfTheIdentityProviderSignsTheUserIn()
+        Dim authority = "http://localhost:" & Environ("FENRIREX_OIDC_PORT")
+        Dim verifier = Guid.NewGuid().ToString("N") & Guid.NewGuid().ToString("N")
+        Dim challenge = Convert.ToBase64String(System.Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.ASCII.GetBytes(verifier))).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
+        Dim token As String
+        Using client As New Http.HttpClient(New Http.HttpClientHandler With {.AllowAutoRedirect = False})
+            Dim signIn = client.GetAsync($"{authority}/authorize?client_id=wda&redirect_uri=http://127.0.0.1/cb&response_type=code&code_challenge_method=S256&code_challenge={challenge}&username={Uri.EscapeDataString(_site.Member.Split("\"c)(1))}").Result
+            Dim code = Regex.Match(signIn.Headers.Location.ToString(), "code=([^&]+)").Groups(1).Value
+            Dim tokens = client.PostAsync(authority & "/token", New Http.FormUrlEncodedContent(New Dictionary(Of String, String) From {
+                {"grant_type", "authorization_code"}, {"code", Uri.UnescapeDataString(code)}, {"client_id", "wda"}, {"redirect_uri", "http://127.0.0.1/cb"}, {"code_verifier", verifier}})).Result.Content.ReadAsStringAsync().Result
+            token = Regex.Match(tokens, """access_token"":\s*""([^""]+)""").Groups(1).Value
+        End Using
+        For Each bearer In {(token, HttpStatusCode.OK), (token & "x", HttpStatusCode.Unauthorized)}
+            Using client As New Http.HttpClient()
+                client.DefaultRequestHeaders.Authorization = New Http.Headers.AuthenticationHeaderValue("Bearer", bearer.Item1)
+                Dim form As New Http.FormUrlEncodedContent(New Dictionary(Of String, String) From {{"accountName", _site.Member}, {"base64Cert", ""}})
+                Using answer = client.PostAsync(_site.Address & "api/AuthenticateUserOidc", form).Result
+                    Assert.Equal(bearer.Item2, answer.StatusCode)
+                    If answer.IsSuccessStatusCode Then Assert.Contains(">00,<", answer.Content.ReadAsStringAsync().Result)
+                End Using
+            End Using
+        Next
+    End Sub
+
+End Class
