@@ -1,4 +1,4 @@
-using Fenrirex.Core.PasswordSecurity;
+using Fenrirex.PasswordSecurity;
 using System;
 using System.Linq;
 

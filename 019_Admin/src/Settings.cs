@@ -40,10 +40,10 @@ public class Settings
 
     public Settings(GlobalSettings settings, LicenceManager licenceManager, Config webConfig)
     {
-        HasPsmLicence = licenceManager.HasLicence(LicenceProducts.PsmStandalone);
+        HasPsmLicence = licenceManager.HasLicence(LicenceProducts.Psm);
         HasMfaLicence = licenceManager.HasLicence(LicenceProducts.Mfa);
 
-        AllowEmergencyOverride = settings.AllowEmergencyOverride;
+        AllowEmergencyOverride = settings.AllowTemporaryAccessCode;
         // New grids start at the minimum size, square like the user's grid.
         NewCols = settings.PinGridMatrixMinNumberOfSquares;
         NewRows = settings.PinGridMatrixMinNumberOfSquares;

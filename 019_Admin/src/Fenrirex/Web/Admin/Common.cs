@@ -193,26 +193,31 @@ namespace Fenrirex.Web.Admin
         #region Utility Methods
         private static bool IsAutoTechnology(PortalLogonTechnologies technology)
         {
-            return (technology == PortalLogonTechnologies.Both ||
-                technology == PortalLogonTechnologies.Grid  ||
+            return (technology == PortalLogonTechnologies.Auto ||
+                technology == PortalLogonTechnologies.Pattern  ||
                 technology == PortalLogonTechnologies.Phrase  ||
-                technology == PortalLogonTechnologies.PinPass);
+                technology == PortalLogonTechnologies.Otc);
         }
         #endregion
 
         #region Machine Key
         /// <summary>
-        /// Reads HttpRuntime's private auto generated key field by reflection; if the field is not
-        /// present, GetField returns null and the call throws.
+        /// Reads HttpRuntime's private auto generated key field by reflection, or where the field is
+        /// not present (Mono) the machine key section's validation key.
         /// </summary>
         private static string GetMachineKey()
         {
             // from HttpRuntime - 
-            byte[] standInKeyBytes = (byte[])typeof(System.Web.HttpRuntime).GetField(
+            var fieldInfo = typeof(System.Web.HttpRuntime).GetField(
                 "s_autogenKeys",
                 System.Reflection.BindingFlags.NonPublic |
                     System.Reflection.BindingFlags.Static
-                ).GetValue(null);
+                );
+            // Mono's HttpRuntime has no such field: its machine key section holds the site's
+            // validation key (64 bytes, made at start unless <machineKey> sets one).
+            byte[] standInKeyBytes = (byte[])(fieldInfo != null ? fieldInfo.GetValue(null) :
+                typeof(System.Web.Configuration.MachineKeySection).GetMethod("GetValidationKey", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+                    .Invoke(System.Web.Configuration.WebConfigurationManager.GetSection("system.web/machineKey"), null));
 
             // Only the first 64 bytes of the generated keys are used.
             int keyLength = 64;

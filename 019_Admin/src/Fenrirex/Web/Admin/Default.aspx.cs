@@ -48,7 +48,7 @@ namespace Fenrirex.Web.Admin
             Settings settings = new Settings(globalSettings, licenceManager, SiteConfig);
             AbstractConnection connection = Singleton.Instance().Connection;
 
-            if (licenceManager.HasLicence(LicenceProducts.PasswordSecurity))
+            if (licenceManager.HasLicence(LicenceProducts.Psm))
             {
                 PasswordSecurityPolicy passwordSecurityPolicy = new PasswordSecurityPolicy(_log);
                 passwordSecurityPolicy.Load();
@@ -61,11 +61,11 @@ namespace Fenrirex.Web.Admin
 
             _log.AddText(string.Format("user: {0}", currentUser), true);
 
-            if (currentUser.IsAccountInRole(Roles.Administrator))
+            if (currentUser.IsAccountInRole(Roles.Administrators))
             {
                 settings.Role = "Administrator";
             }
-            else if (currentUser.IsAccountInRole(Roles.Operator))
+            else if (currentUser.IsAccountInRole(Roles.Operators))
             {
                 settings.Role = "Operator";
             }
@@ -151,7 +151,7 @@ namespace Fenrirex.Web.Admin
                 AbstractConnection connection = Singleton.Instance().Connection;
                 CheckAccess(connection);
 
-                using (User user = new User(account, domain))
+                using (User user = new User(domain + "\\" + account))
                 {
                     user.LoadBasic();
                     user.ResetAdPassword(password, false, false);
@@ -183,7 +183,7 @@ namespace Fenrirex.Web.Admin
 
             AbstractConnection connection = Singleton.Instance().Connection;
             CheckAccess(connection);
-            string[,] users = connection.GetUsers(domain, search);
+            string[,] users = connection.GetUsersTable(domain, search, AbstractConnection.Products.MFA);
             List<DataUser> results = new List<DataUser>();
             int len = users.GetLength(0);
             for (int i = 0; i < len; i++)
@@ -206,7 +206,7 @@ namespace Fenrirex.Web.Admin
 
             AbstractConnection connection = Singleton.Instance().Connection;
             CheckAccess(connection);
-            string[,] users = connection.GetUsers(domain, search);
+            string[,] users = connection.GetUsersTable(domain, search, AbstractConnection.Products.MFA);
             List<string[]> results = new List<string[]>();
             int len = users.GetLength(0);
             for (int i = 0; i < len; i++)
@@ -229,7 +229,7 @@ namespace Fenrirex.Web.Admin
 
             AbstractConnection connection = Singleton.Instance().Connection;
             CheckAccess(connection);
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 return new DataUser(user);
@@ -244,7 +244,7 @@ namespace Fenrirex.Web.Admin
 
             AbstractConnection connection = Singleton.Instance().Connection;
             CheckAccess(connection);
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 user.MobileNumber = (dataUser.MobileNumber);
@@ -279,7 +279,7 @@ namespace Fenrirex.Web.Admin
 
                     try
                     {
-                        user.EmergencyOverrideExpiryMethod = (EmergencyOverrideExpiryMethods)System.Enum.Parse(typeof(EmergencyOverrideExpiryMethods),
+                        user.EmergencyOverrideExpiryMethod = (TemporaryAccessCodeExpiryMethods)System.Enum.Parse(typeof(TemporaryAccessCodeExpiryMethods),
                            dataUser.EmergencyOverrideExpiryMethod, true);
                     }
                     catch
@@ -332,37 +332,36 @@ namespace Fenrirex.Web.Admin
             CheckAccess(connection);
 
             // Get update the user.
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 Logfile logfile = Singleton.Instance().GetLogfile("FenrirexWebAdmin-{0}.log", false);
                 logfile.Enabled = false;
                 GlobalSettings globalSettings = Singleton.Instance().GetGlobalSettings();
-                LogonReturnCodes retCode = (new Authenticate(logfile, globalSettings)).WebPortalVerifyOTP(user, OTC);
+                LogonReturnCodes retCode = (new Authenticate(logfile, globalSettings)).VerifyTransaction(user, OTC, string.Empty).Item1;
 
                 try
                 {
                     switch (retCode)
                     {
-                        case LogonReturnCodes.UserAccountNotFound:
+                        case LogonReturnCodes.InvalidAccount:
                             throw new System.ApplicationException("User account not found.");
 
-                        case LogonReturnCodes.InvalidOTC:
+                        case LogonReturnCodes.InvalidPIN:
                             throw new System.ApplicationException("Invalid One Time Code.");
 
                         case LogonReturnCodes.AccountExpired:
                             throw new System.ApplicationException("Account expired.");
 
-                        case LogonReturnCodes.InvalidAccountState:
+                        case LogonReturnCodes.AccountBlocked:
                             throw new System.ApplicationException("Account disabled, locked out or not valid at this time.");
 
-                        case LogonReturnCodes.ProductLicenceIssue:
+                        case LogonReturnCodes.ServiceNotAvailable:
                             throw new System.ApplicationException("Authentication halted due to a licence issue.");
 
-                        case LogonReturnCodes.DirectoryError:
+                        case LogonReturnCodes.DatabaseRelatedError:
                             throw new System.ApplicationException("A directory related error occurred.");
 
-                        case LogonReturnCodes.InvalidPassword:
                         case LogonReturnCodes.Successful:
                             return; // alles gut
 
@@ -391,14 +390,14 @@ namespace Fenrirex.Web.Admin
             AbstractConnection connection = Singleton.Instance().Connection;
             CheckAccess(connection);
 
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 GlobalSettings globalSettings = Singleton.Instance().GetGlobalSettings();
                 if (user.PinPhraseProvisioned)
                 {
                     string challenge = string.Empty;
-                    string msgStr = PinPhrase.Engine.GetMessage(DateTime.Now, user.PinPhraseLastLogins, ref challenge);
+                    string msgStr = PinPhrase.Engine.GetMessage(DateTime.Now, user.PinPhraseLastLogins, _log);
                     string challengeMsg = PinPhrase.Engine.GenerateChallengeMessage(user.PinPhraseCodeLength, msgStr, user.UserSeed, globalSettings.PinPhraseQuestions,
                         user.PinPhraseAnswers, globalSettings.PinPhraseUseMultipleQuestionsPerLogin);
                     
@@ -421,7 +420,7 @@ namespace Fenrirex.Web.Admin
             AbstractConnection connection = Singleton.Instance().Connection;
             CheckAccess(connection);
 
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 if (!user.Exists)
@@ -434,21 +433,21 @@ namespace Fenrirex.Web.Admin
                     // PINgrid
                     if (user.PinGridEnabled() && user.PinGridEnable2FA)
                     {
-                        if ((user.PinGridQueueType == Fenrirex.Core.QueueOptions.Custom) || (user.PinGridQueueType == Fenrirex.Core.QueueOptions.Global))
+                        if ((user.PinGridQueueType == Fenrirex.Core.QueueOptions.PreSend) || (user.PinGridQueueType == Fenrirex.Core.QueueOptions.RealTime))
                             msg.SendToken(user, ApplicationProviderLibraries.PinGrid);
                     }
 
                     // PINphrase
                     if (user.PinPhraseEnabled() && user.PinPhraseEnable2FA)
                     {
-                        if ((user.PinPhraseQueueType == Fenrirex.Core.QueueOptions.Custom) || (user.PinPhraseQueueType == Fenrirex.Core.QueueOptions.Global))
+                        if ((user.PinPhraseQueueType == Fenrirex.Core.QueueOptions.PreSend) || (user.PinPhraseQueueType == Fenrirex.Core.QueueOptions.RealTime))
                             msg.SendToken(user, ApplicationProviderLibraries.PinPhrase);
                     }
 
                     // PINpass
                     if (user.PinPassEnabled())
                     {
-                        if ((user.PinPassQueueType == Fenrirex.Core.QueueOptions.Custom) || (user.PinPassQueueType == Fenrirex.Core.QueueOptions.Global))
+                        if ((user.PinPassQueueType == Fenrirex.Core.QueueOptions.PreSend) || (user.PinPassQueueType == Fenrirex.Core.QueueOptions.RealTime))
                             msg.SendToken(user, ApplicationProviderLibraries.PinPass);
                     }
                     // done, everything went smoothly
@@ -485,7 +484,7 @@ namespace Fenrirex.Web.Admin
 
 
             // Get update the user.
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 try
@@ -511,7 +510,7 @@ namespace Fenrirex.Web.Admin
             CheckAccess(connection);
 
             // Get update the user.
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 try
@@ -537,7 +536,7 @@ namespace Fenrirex.Web.Admin
             CheckAccess(connection);
 
             // Get update the user.
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 try
@@ -563,11 +562,11 @@ namespace Fenrirex.Web.Admin
             CheckAccess(connection);
 
             // Get update the user.
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 TokenTypes t = (TokenTypes)Enum.Parse(typeof(TokenTypes), tokenType, true);
-                user.AddTokenHardware(enabled, t, tokenID);
+                user.AddTokenHardware(enabled, (DeviceTypes)t, tokenID, TokenRegistrationType.Manual, user.EnableRemoteSeed ? user.GetUserRemoteSeed() : string.Empty, false);
                 user.Save(false);
             }
         }
@@ -583,7 +582,7 @@ namespace Fenrirex.Web.Admin
             CheckAccess(connection);
 
             // Get update the user.
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 user.RemoveTokenHardware(tokenID);
@@ -602,7 +601,7 @@ namespace Fenrirex.Web.Admin
             CheckAccess(connection);
 
             // Get update the user.
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
                 user.TokenHardwareEnabled(enabled, tokenID);
@@ -632,7 +631,7 @@ namespace Fenrirex.Web.Admin
                     throw new System.ApplicationException("The line requested is not available for the current minute.");
             }
 
-            using (User user = new User(account, domain))
+            using (User user = new User(domain + "\\" + account))
             {
                 user.LoadProtected();
 
@@ -654,7 +653,7 @@ namespace Fenrirex.Web.Admin
                     seed = user.GetUserRemoteSeed();
                 }
 
-                string a = PinGrid.Engine.GenerateVerificationCode(line, user.PinGridMatrixNumberOfSquares, clientServerTimeDiff, tt, device, seed, ref challenge);
+                string a = PinGrid.Engine.GenerateVerificationCode(line, user.PinGridMatrixNumberOfSquares, clientServerTimeDiff, (DeviceTypes)tt, device, seed, _log);
                 string[] arr = a.Split(",".ToCharArray());
 
                 return Tuple.Create(arr[0], arr[1]);
@@ -682,7 +681,7 @@ namespace Fenrirex.Web.Admin
             try
             {
                 User user = Common.GetCurrentUser(System.Web.HttpContext.Current.User.Identity.Name);
-                denyAccess = !user.IsAccountInRole(Roles.Operator) && !user.IsAccountInRole(Roles.Administrator);
+                denyAccess = !user.IsAccountInRole(Roles.Operators) && !user.IsAccountInRole(Roles.Administrators);
             }
             catch (Exception e)
             {

@@ -9,7 +9,7 @@ namespace Fenrirex.Web.Admin
 
         protected void Application_Start(object sender, System.EventArgs e)
         {
-            Core.Calendar.SetGregorianCalendar(null);
+            Fenrirex.Calendar.SetGregorianCalendar(null);
         }
 
         #endregion

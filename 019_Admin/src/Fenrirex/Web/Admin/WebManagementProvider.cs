@@ -289,7 +289,7 @@ namespace Fenrirex.Web.Admin
                     #endregion
 
                     //Verify the credentials against AD
-                    if (currentUser.ValidateADPassword(passcode))
+                    if (currentUser.ValidateADPassword(passcode) == AbstractEngine.ValidateCredentialResults.Success)
                     {
                         #region Log
                         _log.AddText("User was successfully authenticated via Active Directory.", true);
@@ -316,7 +316,7 @@ namespace Fenrirex.Web.Admin
                         try
                         {
                             //Verify that they are in a group that allows them to use the Web Management Portal
-                            failed = !(currentUser.IsAccountInRole(Core.Roles.WebManagementAdmin) || currentUser.IsAccountInRole(Core.Roles.WebManagementUser));
+                            failed = !(currentUser.IsAccountInRole(Core.Roles.Administrators) || currentUser.IsAccountInRole(Core.Roles.Operators));
                         }
                         catch (Exception ex)
                         {
@@ -398,7 +398,7 @@ namespace Fenrirex.Web.Admin
                     var auth = new Core.Authenticate(_log, globalSettings);
                     _log.AddText("Calling VerifyTransaction", true);
                     // The empty third argument is passed as it stands to VerifyTransaction.
-                    authResponse = auth.VerifyTransaction(currentUser, passcode, String.Empty);
+                    authResponse = auth.VerifyTransaction(currentUser, passcode, String.Empty).Item1;
 
                     _log.AddText("authResponse: " + authResponse.ToString(), true);
                 }
@@ -432,7 +432,7 @@ namespace Fenrirex.Web.Admin
                     try
                     {
                         //Verify that they are in a group that allows them to use the Web Management Portal
-                        failed = !(currentUser.IsAccountInRole(Core.Roles.WebManagementAdmin) || currentUser.IsAccountInRole(Core.Roles.WebManagementUser));
+                        failed = !(currentUser.IsAccountInRole(Core.Roles.Administrators) || currentUser.IsAccountInRole(Core.Roles.Operators));
                     }
                     catch (Exception ex)
                     {
