@@ -1,3 +1,4 @@
+Imports System.DirectoryServices
 Imports System.IO
 Imports System.Threading
 Imports Fenrirex.Core.Messages
@@ -9,44 +10,76 @@ Imports Org.BouncyCastle.X509
 Imports Xunit
 
 ''' <summary>
-''' Core's jobs against the outside servers' stand-ins on loopback (tools/servers.sh): codes, letters
-''' and alerts by e-mail and SMS (010-J9, J21, J22, J23), push pairing and approval (J10), licence
-''' downloads (J24). The entry points above these calls read the global settings or the user from
-''' the directory (Send2FARealTimeToken, Message.SendHtmlMessage, AlertManager, PushManager,
-''' LicenceManager); until it is up, the tests call the next step down with settings built in memory.
+''' Core's jobs against the outside servers' stand-ins on loopback (tools/servers.sh), through its own
+''' entry points with the global settings saved in the directory and users made there: codes,
+''' letters and alerts by e-mail and SMS (010-J9, J21, J22, J23), push pairing and approval (J10),
+''' licence downloads (J24). Each test puts back the settings it changes.
 ''' </summary>
 <Collection("Machine")>
 Public Class OutsideServerTests
-    Implements IDisposable
+    Implements IClassFixture(Of DirectoryDomain), IDisposable
 
+    Private Shared _numbers As Integer
+    Private ReadOnly _domain As DirectoryDomain
     Private ReadOnly _log As New Logfile()
     Private ReadOnly _registry As New RegistryValues(Registry.AuthenticationServerPath,
         New Dictionary(Of String, Object) From {{"OmantelMof", 1}, {"ProgramFolder", AppDomain.CurrentDomain.BaseDirectory}})
-    Private ReadOnly _settings As GlobalSettings = PointedAtTheStandIns(Environ("FENRIREX_SMS_ACCOUNT").Split(":"c)(1))
-    Private ReadOnly _run As String = Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private ReadOnly _previous As New Dictionary(Of String, Object)
+
+    Public Sub New(domain As DirectoryDomain)
+        _domain = domain
+        SaveSettings(New Dictionary(Of String, Object) From {
+            {"SMTPServer1", "127.0.0.1"}, {"SMTPPort1", Environ("FENRIREX_SMTP_PORT")}, {"SMTPServer2", ""}, {"SMTPFromAddress", "mfa@fenrirex.test"},
+            {"SMSProviders", SmsProviders(Environ("FENRIREX_SMS_ACCOUNT").Split(":"c)(1))}, {"CloudConnectionPoint", Environ("FENRIREX_PUSH_HOST")},
+            {"AlertMfaAccountLockedOut", SendAlertTo.User}})
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        SaveSettings(New Dictionary(Of String, Object)(_previous))
         _registry.Dispose()
     End Sub
 
-    Private Shared Function PointedAtTheStandIns(smsKey As String) As GlobalSettings
-        Dim settings As New GlobalSettings()
-        settings.LoadDefaultSettings()
-        settings.SMTPServer1 = "127.0.0.1"
-        settings.SMTPPort1 = Environ("FENRIREX_SMTP_PORT")
-        settings.SMTPFromAddress = "mfa@fenrirex.test"
-        settings.SMSProviders = {$"18<->127.0.0.1:{Environ("FENRIREX_SMS_PORT")}<->{smsKey}<->True<->False<->False<->"}
-        settings.CloudConnectionPoint = Environ("FENRIREX_PUSH_HOST")
-        settings.SetDirectoryId(Guid.NewGuid().ToString())
-        Return settings
+    ''' <summary>Saves the values into the directory's global settings, keeping for Dispose the first value each replaced.</summary>
+    Private Sub SaveSettings(values As Dictionary(Of String, Object))
+        Dim settings = Singleton.Instance().GetGlobalSettingsNoCache()
+        For Each value In values
+            If Not _previous.ContainsKey(value.Key) Then _previous(value.Key) = CallByName(settings, value.Key, CallType.Get)
+            CallByName(settings, value.Key, CallType.Let, value.Value)
+        Next
+        settings.Save()
+        Singleton.Instance().GetGlobalSettingsNoCache()
+    End Sub
+
+    Private Shared Function SmsProviders(key As String) As String()
+        Return {$"18<->127.0.0.1:{Environ("FENRIREX_SMS_PORT")}<->{key}<->True<->False<->False<->"}
     End Function
 
-    Private Function NewUser(delivery As DeliveryMethods) As User
-        Dim user As New User("mfa." & _run) With {.Exists = True, .Enabled = True, .APL = ApplicationProviderLibraries.PinPass,
-            .MailAddress = $"jo.{_run}@fenrirex.test", .MobileNumber = "+4477009" & (Convert.ToInt64(_run, 16) Mod 100000).ToString("00000"),
-            .PinPassDelivery = delivery, .PinPassTokenBuffer = {}}
-        user.GenerateUserSeed()
-        Return user
+    ''' <summary>A new domain account's MFA user, with a mailbox and a phone of its own, set up for PinPass codes sent this way.</summary>
+    Private Function NewMfaUser(name As String, delivery As DeliveryMethods, queue As QueueOptions) As User
+        Dim account = _domain.NewAccount(name)
+        Using entry As New DirectoryEntry($"LDAP://CN={account},CN=Users,{DirectoryDomain.DomainDn}")
+            entry.Properties("mail").Value = $"{account}@fenrirex.test"
+            entry.Properties("mobile").Value = $"+447{Convert.ToInt64(_domain.Run, 16) Mod 10000000:0000000}{Interlocked.Increment(_numbers):00}"
+            entry.CommitChanges()
+        End Using
+        Dim user As New User($"{DirectoryDomain.NetBios}\{account}")
+        user.LoadBasic()
+        user.Enabled = True
+        user.ValidFrom = #1/1/1753#  ' valid always, as the console makes users
+        user.ValidTo = #12/31/9998#
+        user.Create()
+        user = Reload(user)
+        user.PinPassProvision("4821", False, 6)
+        user.PinPassDelivery = delivery
+        user.PinPassQueueType = queue
+        user.Save()
+        Return Reload(user)
+    End Function
+
+    Private Shared Function Reload(user As User) As User
+        Dim again As New User(user.UPN)
+        again.LoadProtected()
+        Return again
     End Function
 
     ''' <summary>Where the stand-in keeps what comes for a mailbox or a phone number.</summary>
@@ -67,41 +100,37 @@ Public Class OutsideServerTests
 
     <Fact>
     Public Sub ARealTimeCodeGoesOutByEmailAndBySms()
+        Dim settings = Singleton.Instance().GetGlobalSettings()
         For Each delivery In {DeliveryMethods.Email, DeliveryMethods.SMS}
-            Dim user = NewUser(delivery)
-            Dim token = PinPass.Engine.GetMessage(PinPass.Engine.DefaultTimeStep, Nothing, _log) & "-0"
-            Dim code = PinPass.Engine.GetTOTPToken(user.GetDeliverySeed(delivery), token.Substring(0, 16), 6, False)
-            Try
-                Common.SendRealTimeToken(user, _settings, ApplicationProviderLibraries.PinPass, delivery, token, "Pass:" & vbCrLf & code, _log)
-            Catch ex As Exception When ex.StackTrace.Contains("SaveUser")
-                ' The send is under way; the user, made in memory, is then saved to a directory that lacks it.
-            End Try
+            Dim user = NewMfaUser("realtime" & delivery, delivery, QueueOptions.RealTime)
 
-            Assert.Equal({token}, user.PinPassTokenBuffer)
+            Assert.Equal(LogonReturnCodes.Succeeded, New Authenticate(_log, settings).Send2FARealTimeToken(user, ApplicationProviderLibraries.PinPass))
+
+            Dim saved = Reload(user)
+            Dim token = Assert.Single(saved.PinPassTokenBuffer)
+            Dim code = PinPass.Engine.GetTOTPToken(user.GetDeliverySeed(delivery), token.Substring(0, 16), 6, False)
             If delivery = DeliveryMethods.Email Then
                 Dim mail = Received("FENRIREX_MAIL_DIR", user.MailAddress)
                 Assert.Contains("Subject: One Time Code token", mail)
                 Assert.Contains(code, mail)
             Else
-                Assert.Equal("Pass:" & vbCrLf & code, Received("FENRIREX_SMS_DIR", user.MobileNumber))
-                Assert.Single(user.SMSRetryQueue)
+                Assert.Equal(settings.PinPassMessagePrefix & vbCrLf & "Pass:" & vbCrLf & code, Received("FENRIREX_SMS_DIR", user.MobileNumber))
+                Assert.Single(saved.SMSRetryQueue)
             End If
         Next
     End Sub
 
     <Fact>
     Public Sub APresendBatchCarriesEachCodeOfTheBuffer()
-        Dim user = NewUser(DeliveryMethods.Email)
-        Dim seed = user.GetDeliverySeed(DeliveryMethods.Email)
-        Dim buffer As String() = Nothing, sends As Date() = Nothing
+        Dim user = NewMfaUser("batch", DeliveryMethods.Email, QueueOptions.PreSend)
+        user.PinPassTokensPerMessage = 3
 
-        Dim sent = New Authenticate(_log, _settings).SendPresendToken(ApplicationProviderLibraries.PinPass, buffer, Nothing, 3, 6, seed, sends, DeliveryMethods.Email, user.MailAddress, Nothing, _log)
+        Call New Message().SendToken(user)
 
-        Assert.Equal(3, sent.Length)
-        Assert.Same(sent, buffer)
+        Assert.Equal(3, user.PinPassTokenBuffer.Length)
         Dim mail = Received("FENRIREX_MAIL_DIR", user.MailAddress)
-        For Each entry In sent
-            Dim code = PinPass.Engine.GetTOTPToken(seed, entry, 6, True)
+        For Each entry In user.PinPassTokenBuffer
+            Dim code = PinPass.Engine.GetTOTPToken(user.GetDeliverySeed(DeliveryMethods.Email), entry, 6, True)
             Assert.Matches("^(\d ){5}\d$", code)
             Assert.Contains(code, mail)
         Next
@@ -109,78 +138,75 @@ Public Class OutsideServerTests
 
     <Fact>
     Public Sub AnHtmlLetterAndAnAlertGoOutAsHtml()
-        Dim template = Path.Combine(Path.GetTempPath(), $"letter-{_run}.html")
+        Dim user = NewMfaUser("alert", DeliveryMethods.None, QueueOptions.None)
+        Dim template = Path.Combine(Path.GetTempPath(), $"letter-{_domain.Run}.html")
         File.WriteAllText(template, "<html><title>Your PIN</title>Dear <!-- FirstName -->, your PIN is <!-- PIN --></html>")
-        Dim letter As New HTMLPinPassLetter With {.AccountName = "jo", .PIN = "4321", .EmailAddressTo = $"letter.{_run}@fenrirex.test", .HtmlTemplateFileName = template}
-        Dim alert As New HtmlAlertLockedOut With {.FirstName = "Jo", .LockoutDuration = 0, .EmailAddressTo = $"alert.{_run}@fenrirex.test",
-            .HtmlTemplateFileName = AlertManager.ALERT_USER_LOCKED_OUT_TEMPLATE}
+        Dim letter As New HTMLPinPassLetter With {.AccountName = user.AccountName, .PIN = "4321", .EmailAddressTo = "letter." & user.MailAddress, .HtmlTemplateFileName = template}
         Try
-            For Each html As AbstractHtmlMessage In {letter, alert}
-                ' What Message.SendHtmlMessage sends, with the server it would read from the directory.
-                Dim body = html.RenderHtmlFromTemplate()
-                Assert.True(Message.DeliverEmailMessage(_settings.SMTPServer1, _settings.SMTPPort1, _settings.SMTPServer2, _settings.SMTPPort2, _settings.SMTPEnableSSL,
-                    _settings.SMTPUseWindowsCredentials, _settings.SMTPUsername, _settings.SMTPPassword, _settings.SMTPFromAddress, html.EmailAddressTo, html.EmailSubject, body, _log))
-            Next
+            Call New Message().SendHtmlMessage(letter)
         Finally
             File.Delete(template)
         End Try
+        Call New AlertManager(_log).SendLockoutAlert(user)
 
         Dim letterMail = Received("FENRIREX_MAIL_DIR", letter.EmailAddressTo)
         Assert.Contains("Subject: Your PIN", letterMail)
         Assert.Contains("Content-Type: text/html", letterMail)
-        Dim alertMail = Received("FENRIREX_MAIL_DIR", alert.EmailAddressTo)
+        Dim alertMail = Received("FENRIREX_MAIL_DIR", user.MailAddress)
         Assert.Contains("Subject: Fenrirex: account locked out", alertMail)
         Assert.Contains("Content-Type: text/html", alertMail)
     End Sub
 
     <Fact>
     Public Sub AGatewayErrorLeavesTheBufferAndTheSendLimitUntouched()
-        Dim authenticator As New Authenticate(_log, PointedAtTheStandIns("wrong-key"))
-        Dim number = NewUser(DeliveryMethods.SMS).MobileNumber
-        Dim sends As Date() = Nothing
+        SaveSettings(New Dictionary(Of String, Object) From {{"SMSProviders", SmsProviders("wrong-key")}})
+        Dim user = NewMfaUser("smserror", DeliveryMethods.SMS, QueueOptions.PreSend)
 
-        Assert.Null(authenticator.SendPresendToken(ApplicationProviderLibraries.PinPass, Nothing, Nothing, 1, 6, New Byte(31) {}, sends, DeliveryMethods.SMS, number, Nothing, _log))
-        Assert.Null(sends)
-        Assert.False(Directory.Exists(Kept("FENRIREX_SMS_DIR", number)))
+        Call New Message().SendToken(user)
+
+        Assert.Empty(If(user.PinPassTokenBuffer, {}))
+        Assert.Empty(If(user.SMSRetryQueue, {}))
+        Assert.False(Directory.Exists(Kept("FENRIREX_SMS_DIR", user.MobileNumber)))
     End Sub
 
     <Fact>
     Public Sub ARefusingMailServerSendsNothingAndADeadOneFallsOverToTheSecond()
-        Dim refused = $"jo.{_run}@fenrirex.invalid"
-        Assert.Null(New Authenticate(_log, _settings).SendPresendToken(ApplicationProviderLibraries.PinPass, Nothing, Nothing, 1, 6, New Byte(31) {}, Nothing, DeliveryMethods.Email, refused, Nothing, _log))
+        Dim refused = $"jo.{_domain.Run}@fenrirex.invalid"
+        Assert.Throws(Of ApplicationException)(Sub() Message.SendMessage(refused, "Code", "1234"))
         Assert.False(Directory.Exists(Kept("FENRIREX_MAIL_DIR", refused)))
 
-        Dim address = $"second.{_run}@fenrirex.test"
-        Assert.True(Message.DeliverEmailMessage("127.0.0.1", "1", _settings.SMTPServer1, _settings.SMTPPort1, False, False, "", "", _settings.SMTPFromAddress, address, "Code", "1234", _log))
+        SaveSettings(New Dictionary(Of String, Object) From {{"SMTPPort1", "1"}, {"SMTPServer2", "127.0.0.1"}, {"SMTPPort2", Environ("FENRIREX_SMTP_PORT")}})
+        Dim address = $"second.{_domain.Run}@fenrirex.test"
+        Message.SendMessage(address, "Code", "1234")
         Assert.Contains("1234", Received("FENRIREX_MAIL_DIR", address))
     End Sub
 
     ''' <summary>
-    ''' What PushManager's AwaitPairConfirmation, FinalisePairValues and AuthenticatePush hand the
-    ''' relay, with the push domain and cloud connection point they read from the directory. The
-    ''' pushes begin behind the licence check: PushManager hands on the MFA licence's key, and no
-    ''' licence is held here.
+    ''' Pairs through PushManager with the push domain and cloud connection point of the directory's
+    ''' settings. The pushes begin behind the licence check: PushManager.AuthenticatePush hands on
+    ''' the MFA licence's key, and no licence is held here.
     ''' </summary>
     <Fact>
     Public Sub APairedPhoneApprovesOnePushAndDeniesTheNext()
-        Dim domain = _settings.GetPushDomain()
+        Dim settings = Singleton.Instance().GetGlobalSettings()
         Dim keys = PushServer.GetServerParameters(_log)
         Dim messageId = Push.Common.CreateMessageId().ToString()
-        Dim host = CloudConnectionPoint.GetCcpProxyHost(messageId, _settings.CloudConnectionPoint)
-        Dim phone As New Phone(host, domain)
-        Dim server As New PushServer(_log, TimeSpan.FromSeconds(20), TimeSpan.FromSeconds(10))
+        Dim host = CloudConnectionPoint.GetCcpProxyHost(messageId, settings.CloudConnectionPoint)
+        Dim phone As New Phone(host, settings.GetPushDomain())
+        Dim pushManager = Singleton.Instance().GetPushManager()
 
-        phone.Pair(messageId, keys.PublicKey, "tag-" & _run)
-        Dim pair = server.AwaitConfirmation(host, messageId, domain, keys).Result
+        phone.Pair(messageId, keys.PublicKey, "tag-" & _domain.Run)
+        Dim pair = pushManager.AwaitPairConfirmation(host, messageId, keys)
         Assert.True(pair.IsValid())
         Dim device As New Device With {.Enabled = True}
         device.SetResult(pair)
-        device.PairingId = server.FinaliseValues(host, messageId, domain, New Dictionary(Of String, String) From {{"pn", "jo"}}, pair.SharedKey).Result
+        device.PairingId = pushManager.FinalisePairValues(host, messageId, New Dictionary(Of String, String) From {{"pn", "jo"}}, pair.SharedKey)
         Assert.Equal(device.PairingId, phone.Read(messageId & "/pushvalues")("pi"))
 
+        Dim server As New PushServer(_log, TimeSpan.FromSeconds(20), TimeSpan.FromSeconds(10))
         For Each answer In {PushResponse.Confirm, PushResponse.Reject}
             Dim phoneSaw = phone.Answer(device.PairingId, answer)
-            Dim result = server.AuthenticatePush(CloudConnectionPoint.GetCcpProxyHost(device.PairingId, _settings.CloudConnectionPoint), device.PairingId, domain,
+            Dim result = server.AuthenticatePush(CloudConnectionPoint.GetCcpProxyHost(device.PairingId, device), device.PairingId, settings.GetPushDomain(),
                 device.PushNotificationId, Convert.FromBase64String(device.SharedKey), "licence-key", False, New Dictionary(Of String, String) From {{"user", "jo"}}, CancellationToken.None).Result
             Assert.Equal(answer, result.Status)
             Assert.Equal(answer = PushResponse.Confirm, result.Success)
@@ -190,21 +216,23 @@ Public Class OutsideServerTests
 
     <Fact>
     Public Sub APushNobodyAnswersTimesOut()
+        Dim settings = Singleton.Instance().GetGlobalSettings()
         Dim server As New PushServer(_log, TimeSpan.FromSeconds(2), TimeSpan.FromSeconds(2))
 
-        Dim result = server.AuthenticatePush(_settings.CloudConnectionPoint, "pairing-" & _run, _settings.GetPushDomain(), "tag-" & _run,
+        Dim result = server.AuthenticatePush(settings.CloudConnectionPoint, "pairing-" & _domain.Run, settings.GetPushDomain(), "tag-" & _domain.Run,
             New Byte(31) {}, "licence-key", False, New Dictionary(Of String, String), CancellationToken.None).Result
 
         Assert.True(result.TimedOut)
         Assert.False(result.Success)
     End Sub
 
-    <Fact(Skip:="Needs the global settings in the directory (issue 4: InitialiseDirectory); the licence manager's alerts read them.")>
+    <Fact>
     Public Sub ALicenceDownloadIsRefusedAndTheProductStaysUnlicensed()
+        Singleton.Instance().Reset(True)
         Dim licences = Singleton.Instance().GetLicenceManager()
 
-        Assert.Throws(Of ApplicationException)(Function() licences.DownloadTrialLicenceCode(New Licensing.Data.TrialLicence With {.DirectoryId = _settings.DirectoryID}))
-        Assert.Throws(Of ApplicationException)(Function() licences.DownloadLicenceXml("MFA-" & _run))
+        Assert.Throws(Of ApplicationException)(Function() licences.DownloadTrialLicenceCode(New Licensing.Data.TrialLicence With {.DirectoryId = Singleton.Instance().GetGlobalSettings().DirectoryID}))
+        Assert.Throws(Of ApplicationException)(Function() licences.DownloadLicenceXml("MFA-" & _domain.Run))
         Assert.False(licences.HasLicence(LicenceProducts.Mfa))
         Assert.False(licences.LicenceValidated(LicenceProducts.Mfa))
     End Sub
