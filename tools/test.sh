@@ -15,5 +15,6 @@ if [ -z "${DISPLAY:-}" ]; then
 fi
 # One test project at a time: several start the same servers, pipes and directory entries. The
 # tests run as a machine of the directory's domain: in their own UTS namespace whose NIS domain name
-# (which Mono reports as the computer's domain) is the directory's.
-unshare --uts sh -c 'domainname "$FENRIREX_AD_DOMAIN" && exec dotnet test Fenrirex.sln -m:1 "$@"' sh "$@"
+# (which Mono reports as the computer's domain) is the directory's. A test that hangs (the agents'
+# channels wait 23 minutes for an answer) is stopped after 5 minutes and named, and the rest run on.
+unshare --uts sh -c 'domainname "$FENRIREX_AD_DOMAIN" && exec dotnet test Fenrirex.sln -m:1 --blame-hang-timeout 5m --blame-hang-dump-type none "$@"' sh "$@"

@@ -40,8 +40,10 @@ namespace Fenrirex.WindowsService.Tests
                 entry.CommitChanges();
                 _made.Add(entry);
                 // Enabled, and needing no password: a password is set over LDAPS, whose
-                // connection the directory stand-in keeps open past the test run.
+                // connection the directory stand-in keeps open past the test run. pwdLastSet -1
+                // dates the password now; a new account's 0 means it must change at next logon.
                 entry.Properties["userAccountControl"].Value = 544;
+                entry.Properties["pwdLastSet"].Value = -1;
                 entry.CommitChanges();
             }
             return LoadUser(name);

@@ -44,6 +44,8 @@ Public Class WinDLAMachine
         Directory.CreateDirectory(run)
         Environment.SetEnvironmentVariable("FENRIREX_RUN", run)
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(run, "registry"))
+        ' The service's event log is under the run folder too (tools/env.sh).
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(run, "eventlog"))
         Shell("tools/certificate.sh")
         SetUpDirectory()
         AddLegacyUser()
