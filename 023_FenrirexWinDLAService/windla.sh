@@ -28,6 +28,8 @@ stop)
     pid=$(cat "$lock")
     kill "$pid" 2>/dev/null || true
     for _ in $(seq 100); do kill -0 "$pid" 2>/dev/null || break; sleep 0.1; done
+    # A service that has not ended by then may still hold its port open without answering.
+    if kill -9 "$pid" 2>/dev/null; then for _ in $(seq 50); do kill -0 "$pid" 2>/dev/null || break; sleep 0.1; done; fi
   fi
   ;;
 *)

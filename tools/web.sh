@@ -21,6 +21,8 @@ stop() {
       if grep -qa -e nginx -e fastcgi-mono "/proc/$pid/cmdline" 2>/dev/null; then   # still ours
         kill "$pid"
         for _ in $(seq 50); do kill -0 "$pid" 2>/dev/null || break; sleep 0.1; done
+        # A Mono server that has not ended by then may hold its port open without answering.
+        [ "$name" = nginx ] || if kill -9 "$pid" 2>/dev/null; then for _ in $(seq 50); do kill -0 "$pid" 2>/dev/null || break; sleep 0.1; done; fi
       fi
       rm -f "$web/$name.pid"
     fi

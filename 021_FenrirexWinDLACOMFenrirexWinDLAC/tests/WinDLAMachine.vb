@@ -89,6 +89,7 @@ Public Class WinDLAMachine
     End Sub
 
     Private _running As String
+    Private _gridSize As Integer
     Private _cached As Boolean
 
     Private Sub Start(online As Boolean)
@@ -108,6 +109,12 @@ Public Class WinDLAMachine
         Dim started = Stopwatch.StartNew()
         While New WinDLACOM().ServiceOperational() = 0
             If started.Elapsed > TimeSpan.FromSeconds(90) Then Throw New TimeoutException("The WinDLA service did not open its endpoint.")
+            Threading.Thread.Sleep(500)
+        End While
+        ' The directory sync beside the start has the settings unloaded while it reads them, and a
+        ' user asked for meanwhile is neither read nor cached: online, the user is read once it ran.
+        While online AndAlso New WinDLACOM().GetUserPatternChangeGridSize(User) <> _gridSize
+            If started.Elapsed > TimeSpan.FromSeconds(90) Then Throw New TimeoutException("The WinDLA service did not read the user.")
             Threading.Thread.Sleep(500)
         End While
         _running = If(online, "online", "offline")
@@ -146,6 +153,7 @@ Public Class WinDLAMachine
     ''' an 8 by 8 grid (or another size), its pattern hashed with the directory's salt at the settings' level.
     ''' </summary>
     Friend Sub AddLegacyUser(Optional gridSize As Integer = 8)
+        _gridSize = gridSize
         Dim domainDn = String.Join(",", Environ("FENRIREX_AD_DOMAIN").Split("."c).Select(Function(part) "DC=" & part))
         Dim path = $"LDAP://{Environ("FENRIREX_LDAP_SERVER")}/CN={Account},CN=Users,{domainDn}"
         If DirectoryServices.DirectoryEntry.Exists(path) Then
