@@ -52,6 +52,7 @@ Public Class WinDLAMachine
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        _nudge.Dispose()
         [Stop]()
     End Sub
 
@@ -83,12 +84,21 @@ Public Class WinDLAMachine
         Start(False)
     End Sub
 
+    ''' <summary>
+    ''' Mono's WCF TCP listener misses a connection that comes in as it goes back to accepting, and
+    ''' that caller waits until another connects (or for the binding's 23 minutes). While the service
+    ''' runs, a call every 2 seconds lets such a caller in.
+    ''' </summary>
+    Private ReadOnly _nudge As New Threading.Timer(Sub() If _started Then Call New WinDLACOM().ServiceOperational(), Nothing, 2000, 2000)
+
     Friend Sub [Stop]()
+        _started = False
         Shell("023_FenrirexWinDLAService/windla.sh stop")
         _running = Nothing
     End Sub
 
     Private _running As String
+    Private _started As Boolean
     Private _gridSize As Integer
     Private _cached As Boolean
 
@@ -105,6 +115,7 @@ Public Class WinDLAMachine
             policy.Flush()
         End Using
         Shell("023_FenrirexWinDLAService/windla.sh start")
+        _started = True
         ' ServiceOperational answers 1 from the service; the COM class's own fallback is 0.
         Dim started = Stopwatch.StartNew()
         While New WinDLACOM().ServiceOperational() = 0
