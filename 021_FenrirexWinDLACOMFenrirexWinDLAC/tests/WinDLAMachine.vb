@@ -114,22 +114,36 @@ Public Class WinDLAMachine
             policy.SetValue("FenrirexServerPort", CType(unused.LocalEndpoint, IPEndPoint).Port.ToString())
             policy.Flush()
         End Using
+        Dim opened = HostOpenings()
         Shell("023_FenrirexWinDLAService/windla.sh start")
         _started = True
-        ' ServiceOperational answers 1 from the service; the COM class's own fallback is 0.
+        ' ServiceOperational answers 1 from the service; the COM class's own fallback is 0. Mono's
+        ' WCF may leave a call unanswered that comes in while the host opens: the first is made once
+        ' the service logs its host open, and one not answered in 10 seconds is made again.
         Dim started = Stopwatch.StartNew()
-        While New WinDLACOM().ServiceOperational() = 0
+        While HostOpenings() = opened OrElse Not Answers(Function(bridge) bridge.ServiceOperational() = 1)
             If started.Elapsed > TimeSpan.FromSeconds(90) Then Throw New TimeoutException("The WinDLA service did not open its endpoint.")
             Threading.Thread.Sleep(500)
         End While
         ' The directory sync beside the start has the settings unloaded while it reads them, and a
         ' user asked for meanwhile is neither read nor cached: online, the user is read once it ran.
-        While online AndAlso New WinDLACOM().GetUserPatternChangeGridSize(User) <> _gridSize
+        While online AndAlso Not Answers(Function(bridge) bridge.GetUserPatternChangeGridSize(User) = _gridSize)
             If started.Elapsed > TimeSpan.FromSeconds(90) Then Throw New TimeoutException("The WinDLA service did not read the user.")
             Threading.Thread.Sleep(500)
         End While
         _running = If(online, "online", "offline")
     End Sub
+
+    Private Shared Function Answers(check As Func(Of WinDLACOM, Boolean)) As Boolean
+        Dim answer = Threading.Tasks.Task.Run(Function() check(New WinDLACOM()))
+        Return answer.Wait(10000) AndAlso answer.Result
+    End Function
+
+    Private Shared Function HostOpenings() As Integer
+        Dim logs = Path.Combine(Environ("FENRIREX_RUN"), "windla", "logs")
+        If Not Directory.Exists(logs) Then Return 0
+        Return Directory.GetFiles(logs, "WinDLAService-*.log").Sum(Function(log) File.ReadLines(log).Count(Function(line) line.Contains("ServiceHost opened successfully")))
+    End Function
 
     Private Sub Shell(command As String)
         Using script = Process.Start(New ProcessStartInfo("bash", "-c """ & command & """") With {.WorkingDirectory = Checkout, .UseShellExecute = False})
