@@ -77,9 +77,10 @@ start)
   cp "$dir/tls/cert.pem" "$trust/$hash.$n"
   if [ "$(cat "$dir/provisioned" 2>/dev/null)" != "$settings" ]; then provision; fi
   samba -s "$conf" -D
-  for _ in $(seq 300); do
+  for i in $(seq 300); do
     if answers 389 && answers 636 && answers 3268; then break; fi
-    running || { echo "directory.sh: Samba did not start; see $dc/log/samba.log" >&2; exit 1; }
+    # Samba writes its pid file a moment after it forks.
+    [ "$i" -lt 50 ] || running || { echo "directory.sh: Samba did not start; see $dc/log/samba.log" >&2; exit 1; }
     sleep 0.1
   done
   answers 3268 || { echo "directory.sh: Samba does not answer on 389/636/3268; see $dc/log/samba.log" >&2; exit 1; }
