@@ -32,7 +32,7 @@ namespace Fenrirex.WindowsService.Tests
             {
                 key.SetValue("ProgramFolder", folder);
             }
-            SetUpDirectory();
+            Fenrirex.Tests.DirectorySetUp.SetUp(Domain);
         }
 
         /// <summary>The messages of the Application log's entries with this id since the time, newest first.</summary>
@@ -47,30 +47,6 @@ namespace Fenrirex.WindowsService.Tests
                 }
             }
             return messages;
-        }
-
-        /// <summary>
-        /// What the console's directory and certificate wizards do on a directory that holds no
-        /// server certificate yet: the Fenrirex groups and storage, and the settings with the
-        /// certificate tools/certificate.sh made and a new key secured by it.
-        /// </summary>
-        private static void SetUpDirectory()
-        {
-            ActiveDirectoryConnection connection = Singleton.Instance().Connection;
-            GlobalSettings settings = new GlobalSettings();
-            if (connection.DirectoryConfigured()) settings.Load();
-            if (!string.IsNullOrEmpty(settings.FenrirexServerCertificate)) return;
-
-            if (!settings.LoadedBasic) settings.LoadDefaultSettings();
-            using (AsymmetricCrypto certificate = new AsymmetricCrypto())
-            {
-                certificate.FromThumbprint(File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("FENRIREX_RUN"), "server-certificate.thumbprint")).Trim());
-                settings.FenrirexServerCertificate = certificate.GetBase64Cert(X509ContentType.Cert);
-                settings.SecuredSymmetricKey = certificate.EncryptString(SymmetricCrypto.CreateEncryptionKeyString());
-            }
-            StringBuilder output = new StringBuilder();
-            Assert.True(connection.InitialiseDirectory(Domain, settings, output), output.ToString());
-            settings.Save();
         }
     }
 

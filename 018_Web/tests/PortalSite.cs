@@ -12,6 +12,8 @@ using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
 using Fenrirex.Core;
+using Fenrirex.Tests;
+using static Fenrirex.Tests.DirectorySetUp;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Xunit;
@@ -79,7 +81,8 @@ namespace Fenrirex.Web.Tests
             _licenceChannel.AddService<IWindowsServiceLicenceChannel>(new RefusingLicenceChannel());
             _licenceChannel.Open();
             Shell("tools/certificate.sh");
-            SetUpDirectory();
+            // The directory as the console sets it up, and the storage of the password reset codes.
+            DirectorySetUp.SetUp(Environment.GetEnvironmentVariable("FENRIREX_AD_DOMAIN"));
             using (var resetCodes = new OneTimeCodeDatabase(User.PasswordResetContainer, Singleton.Instance().GetLogfile("FenrirexOtc-{0}.log", false)))
                 if (!resetCodes.DatabaseExists()) resetCodes.CreateDatabase();
             var options = new Dictionary<string, object>
@@ -92,39 +95,6 @@ namespace Fenrirex.Web.Tests
             GlobalSettings current = Singleton.Instance().GetGlobalSettingsNoCache();
             _original = options.Keys.Concat(new[] { "SspLogonTechnology" }).ToDictionary(name => name, name => typeof(GlobalSettings).GetProperty(name).GetValue(current));
             ChangeSettings(options);
-        }
-
-        /// <summary>Sets these global settings (by name) in the directory, leaving the others as they are.</summary>
-        static void ChangeSettings(Dictionary<string, object> values)
-        {
-            GlobalSettings settings = Singleton.Instance().GetGlobalSettingsNoCache();
-            foreach (var value in values)
-                typeof(GlobalSettings).GetProperty(value.Key).SetValue(settings, value.Value);
-            settings.Save();
-        }
-
-        /// <summary>
-        /// What the console's directory and certificate wizards do on a directory that holds no
-        /// server certificate yet: the Fenrirex groups and storage, the settings with the
-        /// certificate tools/certificate.sh made and a new key secured by it, and the storage of
-        /// the password reset codes.
-        /// </summary>
-        static void SetUpDirectory()
-        {
-            ActiveDirectoryConnection connection = Singleton.Instance().Connection;
-            var settings = new GlobalSettings();
-            if (connection.DirectoryConfigured()) settings.Load();
-            if (!string.IsNullOrEmpty(settings.FenrirexServerCertificate)) return;
-            if (!settings.LoadedBasic) settings.LoadDefaultSettings();
-            using (var certificate = new AsymmetricCrypto())
-            {
-                certificate.FromThumbprint(File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("FENRIREX_RUN"), "server-certificate.thumbprint")).Trim());
-                settings.FenrirexServerCertificate = certificate.GetBase64Cert(X509ContentType.Cert);
-                settings.SecuredSymmetricKey = certificate.EncryptString(SymmetricCrypto.CreateEncryptionKeyString());
-            }
-            var output = new StringBuilder();
-            Assert.True(connection.InitialiseDirectory(Environment.GetEnvironmentVariable("FENRIREX_AD_DOMAIN"), settings, output), output.ToString());
-            settings.Save();
         }
 
         /// <summary>Serves the portal with this logon technology (SspLogonTechnology), which the site reads once.</summary>
@@ -206,15 +176,6 @@ namespace Fenrirex.Web.Tests
             }
         }
 
-        static int FreePort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return port;
-        }
-
         public void Dispose()
         {
             Shell("tools/web.sh stop");
@@ -224,17 +185,6 @@ namespace Fenrirex.Web.Tests
                     entry.DeleteTree();
             ChangeSettings(_original);
         }
-    }
-
-    /// <summary>
-    /// The server service's licence channel, which the portal asks before it checks a password:
-    /// without a licence the server refuses every product, and so does this.
-    /// </summary>
-    public class RefusingLicenceChannel : IWindowsServiceLicenceChannel
-    {
-        public bool IsLicenceValid(LicenceProducts product) => false;
-        public Tuple<int, int> GetUsageCount(LicenceProducts product) => null;
-        public Tuple<int, int> UpdateUsageCount(LicenceProducts product) => null;
     }
 
     /// <summary>A person's browser on the portal: its cookies, the pages' forms and their page methods.</summary>

@@ -32,31 +32,7 @@ public class Machine
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Folder, "registry"));
         Directory.CreateDirectory(Path.GetDirectoryName(Pipe));
         Service.InitialiseProcess();
-        SetUpDirectory();
-    }
-
-    /// <summary>
-    /// What the console's directory and certificate wizards do on a directory that holds no
-    /// server certificate yet: the Fenrirex groups and storage, and the settings with the
-    /// certificate tools/certificate.sh made and a new key secured by it.
-    /// </summary>
-    private static void SetUpDirectory()
-    {
-        var connection = Singleton.Instance().Connection;
-        var settings = new GlobalSettings();
-        if (connection.DirectoryConfigured()) settings.Load();
-        if (!string.IsNullOrEmpty(settings.FenrirexServerCertificate)) return;
-
-        if (!settings.LoadedBasic) settings.LoadDefaultSettings();
-        using (var certificate = new AsymmetricCrypto())
-        {
-            certificate.FromThumbprint(File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("FENRIREX_RUN"), "server-certificate.thumbprint")).Trim());
-            settings.FenrirexServerCertificate = certificate.GetBase64Cert(X509ContentType.Cert);
-            settings.SecuredSymmetricKey = certificate.EncryptString(SymmetricCrypto.CreateEncryptionKeyString());
-        }
-        var output = new StringBuilder();
-        Assert.True(connection.InitialiseDirectory(Domain, settings, output), output.ToString());
-        settings.Save();
+        Fenrirex.Tests.DirectorySetUp.SetUp(Domain);
     }
 
     /// <summary>An entry of the directory, bound as the given account (the administrator's when none).</summary>
