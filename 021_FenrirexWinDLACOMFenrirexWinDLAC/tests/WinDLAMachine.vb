@@ -77,8 +77,7 @@ Public Class WinDLAMachine
     Friend Sub Offline()
         If _running = "offline" Then Return
         If Not _cached Then
-            Online()
-            Call New WinDLACOM().GetUserPatternChangeGridSize(User)
+            Online() ' which reads the user, and so caches it
             _cached = True
         End If
         Start(False)
