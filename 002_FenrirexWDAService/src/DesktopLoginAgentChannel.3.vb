@@ -56,7 +56,7 @@ Partial Public Class DesktopLoginAgentChannel
 
             ' This serialized certificate is sent with every server call. If it is empty, the
             ' method returns before any server is contacted.
-            base64Cert = asymCrypt.GetBase64Cert(X509ContentType.SerializedCert)
+            base64Cert = asymCrypt.GetBase64Cert(X509ContentType.Cert)
 
             If String.IsNullOrEmpty(base64Cert) Then
                 Log.AddText("Base64 certificate not available. Returning DatabaseRelatedError.", True, NameOf(StartPushAuthentication))
@@ -326,7 +326,7 @@ Partial Public Class DesktopLoginAgentChannel
                 asymCrypt.FromBase64RootCertChain(gpoGlobalSettings.FenrirexServerTrustedRootCertificate)
             End If
 
-            base64Cert = asymCrypt.GetBase64Cert(X509ContentType.SerializedCert)
+            base64Cert = asymCrypt.GetBase64Cert(X509ContentType.Cert)
 
             If String.IsNullOrEmpty(base64Cert) Then
                 Log.AddText("Base64 certificate not available. Returning DatabaseRelatedError.", True, NameOf(OidcAuthenticate))

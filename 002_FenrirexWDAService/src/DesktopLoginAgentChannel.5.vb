@@ -83,7 +83,7 @@ Partial Public Class DesktopLoginAgentChannel
             End If
 
             ' This serialized certificate is sent with the online request.
-            base64Cert = asymCrypt.GetBase64Cert(X509ContentType.SerializedCert)
+            base64Cert = asymCrypt.GetBase64Cert(X509ContentType.Cert)
 
             If String.IsNullOrEmpty(base64Cert) Then
                 Log.AddText("Base64 certificate not available. Returning DatabaseRelatedError.", True, "ValidateUserAdPasswordless")

@@ -3040,7 +3040,7 @@ Public Class DLAUser
             Log.AddText("Reload Certificate From Store", True, "LoadUserFromWebAPI")
             crypto.ReloadCertificateFromStore()
             Log.AddText("Certificate reloaded", True, "LoadUserFromWebAPI")
-            base64Cert = crypto.GetBase64Cert(X509ContentType.SerializedCert)
+            base64Cert = crypto.GetBase64Cert(X509ContentType.Cert)
 
             If authServerManager.UseRestApi Then base64Cert = EncodeBase64Certificate(base64Cert)
 

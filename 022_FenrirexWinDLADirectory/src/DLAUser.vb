@@ -3343,7 +3343,7 @@ Public Class DLAUser
 
             Log.AddText("Certificate reloaded", True)
 
-            base64cert = aSymetricCrypt.GetBase64Cert(Security.Cryptography.X509Certificates.X509ContentType.SerializedCert)
+            base64cert = aSymetricCrypt.GetBase64Cert(Security.Cryptography.X509Certificates.X509ContentType.Cert)
             If String.IsNullOrEmpty(base64cert) Then
                 Log.AddText("Base64 certificate not available.", True)
                 Log.AddLineBlank()

@@ -765,7 +765,7 @@ Public Class DesktopLoginAgentHost
                 Log.AddText("Fenrirex Server Trusted Root Certificate IS specified", True)
                 rsaEngine.FromBase64RootCertChain(gpoGlobalSettings.FenrirexServerTrustedRootCertificate)
             End If
-            base64certificate = rsaEngine.GetBase64Cert(System.Security.Cryptography.X509Certificates.X509ContentType.SerializedCert)
+            base64certificate = rsaEngine.GetBase64Cert(System.Security.Cryptography.X509Certificates.X509ContentType.Cert)
 
             If String.IsNullOrEmpty(base64certificate) Then
                 Log.AddText("Base64 certificate not available. Returning DatabaseRelatedError.", True)
