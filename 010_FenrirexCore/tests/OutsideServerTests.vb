@@ -3,10 +3,7 @@ Imports System.IO
 Imports System.Threading
 Imports Fenrirex.Core.Messages
 Imports Fenrirex.Push
-Imports Newtonsoft.Json
-Imports Org.BouncyCastle.Crypto
-Imports Org.BouncyCastle.Security
-Imports Org.BouncyCastle.X509
+Imports Fenrirex.Stubs
 Imports Xunit
 
 ''' <summary>
@@ -192,25 +189,26 @@ Public Class OutsideServerTests
         Dim keys = PushServer.GetServerParameters(_log)
         Dim messageId = Push.Common.CreateMessageId().ToString()
         Dim host = CloudConnectionPoint.GetCcpProxyHost(messageId, settings.CloudConnectionPoint)
-        Dim phone As New Phone(host, settings.GetPushDomain())
+        Dim phone As New Phone With {.Relay = host, .Domain = settings.GetPushDomain()}
         Dim pushManager = Singleton.Instance().GetPushManager()
 
-        phone.Pair(messageId, keys.PublicKey, "tag-" & _domain.Run)
+        phone.Pair(messageId, keys.PublicKey)
         Dim pair = pushManager.AwaitPairConfirmation(host, messageId, keys)
         Assert.True(pair.IsValid())
         Dim device As New Device With {.Enabled = True}
         device.SetResult(pair)
         device.PairingId = pushManager.FinalisePairValues(host, messageId, New Dictionary(Of String, String) From {{"pn", "jo"}}, pair.SharedKey)
-        Assert.Equal(device.PairingId, phone.Read(messageId & "/pushvalues")("pi"))
+        Assert.Equal(device.PairingId, phone.ReadPairingValues(messageId)("pi"))
 
         Dim server As New PushServer(_log, TimeSpan.FromSeconds(20), TimeSpan.FromSeconds(10))
         For Each answer In {PushResponse.Confirm, PushResponse.Reject}
-            Dim phoneSaw = phone.Answer(device.PairingId, answer)
+            Dim phoneSaw = Task.Run(Function() phone.Answer(answer))
             Dim result = server.AuthenticatePush(CloudConnectionPoint.GetCcpProxyHost(device.PairingId, device), device.PairingId, settings.GetPushDomain(),
                 device.PushNotificationId, Convert.FromBase64String(device.SharedKey), "licence-key", False, New Dictionary(Of String, String) From {{"user", "jo"}}, CancellationToken.None).Result
             Assert.Equal(answer, result.Status)
             Assert.Equal(answer = PushResponse.Confirm, result.Success)
-            Assert.Equal("jo", phoneSaw.Result("user"))
+            Assert.Contains("""licence-key""", phoneSaw.Result.Notification)
+            Assert.Equal("jo", phoneSaw.Result.Values("user"))
         Next
     End Sub
 
@@ -236,57 +234,5 @@ Public Class OutsideServerTests
         Assert.False(licences.HasLicence(LicenceProducts.Mfa))
         Assert.False(licences.LicenceValidated(LicenceProducts.Mfa))
     End Sub
-
-    ''' <summary>Plays the user's phone at the relay, as the app does: pairs by ECDH, then reads and answers pushes.</summary>
-    Private Class Phone
-        Private ReadOnly _relay As Net.Http.HttpClient = HttpUtil.Create(False, New Logfile()).CreateHttpClient(TimeSpan.FromSeconds(30))
-        Private ReadOnly _host As String
-        Private ReadOnly _cache As String
-        Private _key As Byte()
-        Private _tag As String
-
-        Public Sub New(host As String, domain As String)
-            _host = host
-            _cache = $"https://{host}/api/cache/{domain}/"
-        End Sub
-
-        ''' <summary>Answers the pairing code: a shared key from its own key pair and the server's public key, and its details under that key.</summary>
-        Public Sub Pair(messageId As String, serverPublicKey As String, tag As String)
-            Dim keys As AsymmetricCipherKeyPair
-            Do ' A secret with a leading zero byte gives a key short of the 32 bytes PairResult.IsValid asks for: pair again.
-                Dim generator = GeneratorUtilities.GetKeyPairGenerator("ECDH")
-                generator.Init(New KeyGenerationParameters(New SecureRandom(), 256))
-                keys = generator.GenerateKeyPair()
-                Dim agreement = AgreementUtilities.GetBasicAgreement("ECDH")
-                agreement.Init(keys.Private)
-                _key = agreement.CalculateAgreement(PublicKeyFactory.CreateKey(Convert.FromBase64String(serverPublicKey))).ToByteArrayUnsigned()
-            Loop Until _key.Length = 32
-            _tag = tag
-            Put(messageId & "/pushconfirm", New With {.DeviceId = "phone-1", .DeviceName = "Jo's phone", .PushNotificationId = tag},
-                SubjectPublicKeyInfoFactory.CreateSubjectPublicKeyInfo(keys.Public).GetDerEncoded())
-        End Sub
-
-        Public Function Read(item As String) As Dictionary(Of String, String)
-            Dim data = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(_relay.GetStringAsync(_cache & item & "/wait/20").Result)("Data")
-            Dim nonce As Byte() = Nothing, cipher As Byte() = Nothing
-            Dim associated = SymmetricCrypto.GetPayload(data, nonce, cipher)
-            Return JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(Text.Encoding.UTF8.GetString(SymmetricCrypto.DecryptWithKey(nonce, cipher, associated, _key)))
-        End Function
-
-        ''' <summary>Once the notification comes, reads the push and answers it; gives the values it read.</summary>
-        Public Function Answer(pairingId As String, status As PushResponse) As Task(Of Dictionary(Of String, String))
-            Return Task.Run(Function()
-                                Assert.Contains("""licence-key""", _relay.GetStringAsync($"https://{_host}/api/notifications/{_tag}/wait/20").Result)
-                                Dim values = Read(pairingId & "/pushauthorise")
-                                Put(pairingId & "/pushauthoriseresponse", New With {.Otp = "482913", .Nonce = "n-1", .Status = CInt(status).ToString()}, Nothing)
-                                Return values
-                            End Function)
-        End Function
-
-        Private Sub Put(item As String, values As Object, associated As Byte())
-            Dim body = SymmetricCrypto.EncryptWithKey(Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(values)), _key, associated)
-            _relay.PutAsync(_cache & item, New Net.Http.StringContent(body)).Result.EnsureSuccessStatusCode()
-        End Sub
-    End Class
 
 End Class
