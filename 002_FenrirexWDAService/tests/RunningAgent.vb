@@ -34,12 +34,14 @@ Public Class RunningAgent
     Private ReadOnly _service As Process
 
     Public Sub New()
-        Dim unused As New TcpListener(IPAddress.Loopback, 0)
-        unused.Start()
-        unused.Stop()
+        Me.New(UnusedPort())
+    End Sub
+
+    ''' <summary>The agent with its Authentication Server at this port of localhost.</summary>
+    Friend Sub New(serverPort As String)
         Using policy = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Fenrirex\Windows Desktop Agent")
             policy.SetValue("FenrirexServerNames", "localhost")
-            policy.SetValue("FenrirexServerPort", CType(unused.LocalEndpoint, IPEndPoint).Port.ToString())
+            policy.SetValue("FenrirexServerPort", serverPort)
             policy.SetValue("EnableOTPinSafeMode", 1)
         End Using
         Dim checkout = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
@@ -53,6 +55,13 @@ Public Class RunningAgent
         ' Mono writes a process's registry changes to disk 3 seconds after they are made.
         Threading.Thread.Sleep(4000)
     End Sub
+
+    Private Shared Function UnusedPort() As String
+        Dim unused As New TcpListener(IPAddress.Loopback, 0)
+        unused.Start()
+        unused.Stop()
+        Return CType(unused.LocalEndpoint, IPEndPoint).Port.ToString()
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not _service.HasExited Then _service.Kill()

@@ -3,7 +3,9 @@ Imports System.Net.Http.Headers
 Imports System.Web.Services
 Imports System.Web.Services.Protocols
 Imports Fenrirex.Core
+Imports Fenrirex.Core.Models.Fido2
 Imports Fenrirex.Push
+Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
@@ -235,6 +237,80 @@ Partial Public Class WSAPI
         Catch ex As Exception
             _log.AddText(String.Format("EnableFidoCredential failed with exception. {0}", ex), True)
             Throw New SoapException(String.Format("An error occurred calling EnableFidoCredential. {0}", ex.Message), SoapException.ClientFaultCode)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The FIDO credential the agent posts as JSON to api/&lt;Method&gt;/&lt;account&gt;; the
+    ''' site hands the account on as accountName.
+    ''' </summary>
+    Private Function PostedFidoCredential() As FidoCredential
+        Context.Request.InputStream.Position = 0
+        Using reader As New IO.StreamReader(Context.Request.InputStream)
+            Return JsonConvert.DeserializeObject(Of FidoCredential)(reader.ReadToEnd())
+        End Using
+    End Function
+
+    ''' <summary>Adds a FIDO credential (a registered security key) to the user's.</summary>
+    <WebMethod()>
+    Public Function AddFidoCredential() As String
+        Dim accountName As String = Context.Request.QueryString("accountName")
+        InitialiseLog()
+        _log.AddHeader1("AddFidoCredential")
+        _log.AddText("Received Values           accountName: " & accountName, True)
+        If Not VerifyNetworkConnection() OrElse OwnerOrAdministratorRefused(accountName, "AddFidoCredential") Then Return Nothing
+        Try
+            Using user As User = GetExistingUser(accountName)
+                Dim credential = PostedFidoCredential()
+                user.AddCredential(credential)
+                user.Save(True)
+                Return String.Format("FIDO credential {0} added.", Convert.ToBase64String(credential.Id))
+            End Using
+        Catch ex As Exception
+            _log.AddText(String.Format("AddFidoCredential failed with exception. {0}", ex), True)
+            Throw New SoapException(String.Format("An error occurred calling AddFidoCredential. {0}", ex.Message), SoapException.ClientFaultCode)
+        End Try
+    End Function
+
+    ''' <summary>Replaces one of the user's FIDO credentials with the posted one of the same id (its sign count or kept password changed).</summary>
+    <WebMethod()>
+    Public Function UpdateFidoCredential() As String
+        Dim accountName As String = Context.Request.QueryString("accountName")
+        InitialiseLog()
+        _log.AddHeader1("UpdateFidoCredential")
+        _log.AddText("Received Values           accountName: " & accountName, True)
+        If Not VerifyNetworkConnection() OrElse OwnerOrAdministratorRefused(accountName, "UpdateFidoCredential") Then Return Nothing
+        Try
+            Using user As User = GetExistingUser(accountName)
+                Dim credential = PostedFidoCredential()
+                user.UpdateCredential(credential)
+                user.Save(True)
+                Return String.Format("FIDO credential {0} updated.", Convert.ToBase64String(credential.Id))
+            End Using
+        Catch ex As Exception
+            _log.AddText(String.Format("UpdateFidoCredential failed with exception. {0}", ex), True)
+            Throw New SoapException(String.Format("An error occurred calling UpdateFidoCredential. {0}", ex.Message), SoapException.ClientFaultCode)
+        End Try
+    End Function
+
+    ''' <summary>Removes the user's FIDO credential of the posted credential's id.</summary>
+    <WebMethod()>
+    Public Function RemoveFidoCredential() As String
+        Dim accountName As String = Context.Request.QueryString("accountName")
+        InitialiseLog()
+        _log.AddHeader1("RemoveFidoCredential")
+        _log.AddText("Received Values           accountName: " & accountName, True)
+        If Not VerifyNetworkConnection() OrElse OwnerOrAdministratorRefused(accountName, "RemoveFidoCredential") Then Return Nothing
+        Try
+            Using user As User = GetExistingUser(accountName)
+                Dim credential = PostedFidoCredential()
+                user.RemoveCredential(credential, False)
+                user.Save(True)
+                Return String.Format("FIDO credential {0} removed.", Convert.ToBase64String(credential.Id))
+            End Using
+        Catch ex As Exception
+            _log.AddText(String.Format("RemoveFidoCredential failed with exception. {0}", ex), True)
+            Throw New SoapException(String.Format("An error occurred calling RemoveFidoCredential. {0}", ex.Message), SoapException.ClientFaultCode)
         End Try
     End Function
 

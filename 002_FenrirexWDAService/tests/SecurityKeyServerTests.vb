@@ -1,0 +1,66 @@
+Imports Fenrirex.Core
+Imports Fenrirex.Core.Models.Fido2
+Imports Xunit
+
+''' <summary>
+''' The web service's site (RunningSite of 020's tests) and the agent service pointed at it, as
+''' wda.sh points it: localhost at the site's HTTPS port. The password vault is off, so the agent
+''' keeps a logon's password in memory to sign in to the server with.
+''' </summary>
+Public Class RunningAgentAndSite
+    Implements IDisposable
+
+    Friend ReadOnly Site As New RunningSite()
+    Friend ReadOnly Agent As RunningAgent
+
+    Public Sub New()
+        Site.ChangeSettings(New Dictionary(Of String, Object) From {{"PasswordVaultEnabled", False}})
+        Agent = New RunningAgent(Environ("FENRIREX_HTTPS_PORT"))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Agent.Dispose()
+        Site.Dispose()
+    End Sub
+End Class
+
+''' <summary>
+''' The FIDO2 pipe's jobs that reach the server (002-J18, J19, J21), called as the providers call
+''' them (007 registers and removes a key, 003 keeps the password after a key logon and asks
+''' whether the users of its tiles have keys), for users made as the console makes them.
+''' </summary>
+<Collection("Agent")>
+Public Class SecurityKeyServerTests
+    Implements IClassFixture(Of RunningAgentAndSite)
+
+    Private ReadOnly _site As RunningSite
+
+    Public Sub New(fixture As RunningAgentAndSite)
+        _site = fixture.Site
+    End Sub
+
+    Private Shared Function ServerCredentials(account As String) As List(Of FidoCredential)
+        Using user As New User(account)
+            user.LoadProtected()
+            Return user.GetFidoCredentials()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub AKeyIsRegisteredItsPasswordKeptAndItIsRemovedOnTheServer()
+        ' The agent signs in to the server with the password a logon left with it.
+        Assert.Equal(CInt(LogonReturnCodes.Succeeded), New ServiceNamedPipe().SaveVaultAdPassword(_site.Member, RunningSite.Password))
+        Dim id = Guid.NewGuid().ToByteArray()
+        Using fido = Common.GetFido2NamedPipeClient()
+            Assert.True(fido.Proxy.AddCredential(_site.Member, id, New Guid("ee882879-721c-4913-9775-3dfcce97072a"), {1, 2, 3}, 0))
+            Assert.Equal(id, ServerCredentials(_site.Member).Single().Id)
+
+            Assert.True(fido.Proxy.UpdateCredentialPassword(_site.Member, Convert.ToBase64String(id), "sealed-password"))
+            Assert.Equal("sealed-password", ServerCredentials(_site.Member).Single().EncryptedPassword)
+
+            Assert.True(fido.Proxy.RemoveCredential(_site.Member, Convert.ToBase64String(id)))
+            Assert.Empty(ServerCredentials(_site.Member))
+        End Using
+    End Sub
+
+End Class
