@@ -1,3 +1,4 @@
+Imports System.Security.Principal
 Imports Fenrirex.Core
 Imports Fenrirex.Core.Models.Fido2
 Imports Xunit
@@ -60,6 +61,21 @@ Public Class SecurityKeyServerTests
 
             Assert.True(fido.Proxy.RemoveCredential(_site.Member, Convert.ToBase64String(id)))
             Assert.Empty(ServerCredentials(_site.Member))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADomainUsersSidIsAnsweredWithTheUsersKeys()
+        Dim sid As String
+        Using user As New User(_site.Forgetful)
+            user.LoadProtected()
+            user.AddCredential(New FidoCredential With {.Id = Guid.NewGuid().ToByteArray(), .Enabled = True, .AaGuid = New Guid("ee882879-721c-4913-9775-3dfcce97072a")})
+            user.Save(True)
+            sid = New SecurityIdentifier(user.AccountSid, 0).Value
+        End Using
+
+        Using fido = Common.GetFido2NamedPipeClient()
+            Assert.True(fido.Proxy.UserHasCredentials(sid))
         End Using
     End Sub
 

@@ -2,6 +2,7 @@ using Fenrirex.Core;
 using ServiceWire.NamedPipes;
 using System;
 using System.Collections.Generic;
+using System.DirectoryServices;
 using System.Linq;
 using System.Security.Principal;
 using System.Text;
@@ -141,8 +142,21 @@ namespace Fenrirex.WDA
         {
             Log.AddHeader1("GetNameFromSid");
 
-            NTAccount acct = (NTAccount)sid.Translate(typeof(NTAccount));
-            return acct.ToString();
+            try
+            {
+                NTAccount acct = (NTAccount)sid.Translate(typeof(NTAccount));
+                return acct.ToString();
+            }
+            catch (IdentityNotMappedException)
+            {
+                // Mono translates well-known SIDs only: a domain account's name comes from the directory.
+                using (var searcher = new DirectorySearcher(new DirectoryEntry("LDAP://" + ActiveDirectoryTools.GetComputerDomainDistinguishedName())) { Filter = "(objectSid=" + sid.Value + ")" })
+                {
+                    SearchResult account = searcher.FindOne();
+                    if (account == null) throw;
+                    return Singleton.Instance().GetDomainControllerManager().GetNetBiosDomainNameFromDns(ActiveDirectoryTools.GetDNSdomainFromLDAPpath(account.Path)) + "\\" + account.Properties["sAMAccountName"][0];
+                }
+            }
         }
 
         /// <summary>
