@@ -3,10 +3,11 @@
 # installer's and the group policy's part on this machine:
 # - its ProgramFolder (offline caches) and LoggingFolder under $FENRIREX_RUN/windla;
 # - its certificate "Fenrirex Desktop Logon Agent Cert" in Mono's machine store (tools/certificate.sh);
-# - the policy that has it read the directory itself (UseLegacyFenrirexServers) and points it at the
-#   web service on this machine (FenrirexServerNames localhost, FenrirexServerPort
-#   $FENRIREX_HTTPS_PORT, 8444 by default, as tools/web.sh serves it), unless FenrirexServerNames
-#   is set already. Other policy values are left as they are set.
+# - the policy that points it at the web service on this machine, whose web API it reads users and
+#   settings from (FenrirexServerNames localhost, FenrirexServerPort $FENRIREX_HTTPS_PORT, 8444 by
+#   default, as tools/web.sh serves it), unless FenrirexServerNames is set already. Other policy
+#   values are left as they are set: UseLegacyFenrirexServers 1 has it read a legacy server's
+#   blobs from the directory itself.
 #   023_FenrirexWinDLAService/windla.sh start|stop
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -19,7 +20,7 @@ start)
   csharp -e "var settings = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\Fenrirex\\WinDLA\");
     settings.SetValue(\"ProgramFolder\", \"$FENRIREX_RUN/windla/\"); settings.SetValue(\"LoggingFolder\", \"$FENRIREX_RUN/windla/logs\"); settings.SetValue(\"LoggingEnabled\", 1); settings.Close();
     var policy = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\Policies\\Fenrirex\\WinDLA\");
-    if (policy.GetValue(\"FenrirexServerNames\") == null) { policy.SetValue(\"UseLegacyFenrirexServers\", 1); policy.SetValue(\"FenrirexServerNames\", \"localhost\"); policy.SetValue(\"FenrirexServerPort\", \"${FENRIREX_HTTPS_PORT:-8444}\"); }
+    if (policy.GetValue(\"FenrirexServerNames\") == null) { policy.SetValue(\"FenrirexServerNames\", \"localhost\"); policy.SetValue(\"FenrirexServerPort\", \"${FENRIREX_HTTPS_PORT:-8444}\"); }
     policy.Close();"
   mono-service -l:"$lock" -d:"$PWD/023_FenrirexWinDLAService/src/bin/Debug/net48" FenrirexWinDLAService.exe
   ;;

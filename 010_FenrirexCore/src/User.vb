@@ -2141,6 +2141,7 @@ Public Class User
 
                 XmlCommon.WriteXMLElement(xmlWriter, "UserSeed", Me.UserSeed)
                 XmlCommon.WriteXMLElement(xmlWriter, "UserSalt", Me.UserSalt)
+                XmlCommon.WriteXMLElement(xmlWriter, "EnableRemoteSeed", Me.EnableRemoteSeed)
 
                 XmlCommon.WriteXMLElement(xmlWriter, "PasswordExistsInVault", Not (String.IsNullOrEmpty(Me.OnlineVaultAdPassword)))
 
