@@ -19,9 +19,10 @@ End Class
 ''' of this test project (Mono's registry, the agent's caches and logs), the directory's global
 ''' settings as the console's wizards make them where there are none yet (the directory is the one
 ''' tools/directory.sh runs), and a PinGrid user whose blobs the legacy server wrote (its protected
-''' ones under the default key). Online and Offline run the service as the README does (windla.sh): online (the
-''' one server named localhost, which the agent takes without asking it) or offline (a server
-''' where nothing listens), with safe-mode logons enabled.
+''' ones under the default key). Online and Offline run the service as the README does (windla.sh),
+''' reading the directory itself (UseLegacyFenrirexServers): online (the one server named
+''' localhost, which the agent takes without asking it) or offline (a server where nothing
+''' listens), with safe-mode logons enabled; OnServer runs it on windla.sh's own policy.
 ''' </summary>
 Public Class WinDLAMachine
     Implements IDisposable
@@ -73,6 +74,14 @@ Public Class WinDLAMachine
         If _running <> "online" Then Start(True)
     End Sub
 
+    ''' <summary>
+    ''' The service reading the web service's API: online as windla.sh points it where no policy
+    ''' names a server (the site on this machine at $FENRIREX_HTTPS_PORT), or offline.
+    ''' </summary>
+    Friend Sub OnServer(Optional online As Boolean = True)
+        If _running <> "server " & online Then Start(online, True)
+    End Sub
+
     ''' <summary>The service running offline, after it cached the user while online.</summary>
     Friend Sub Offline()
         If _running = "offline" Then Return
@@ -101,16 +110,22 @@ Public Class WinDLAMachine
     Private _gridSize As Integer
     Private _cached As Boolean
 
-    Private Sub Start(online As Boolean)
+    Private Sub Start(online As Boolean, Optional webApi As Boolean = False)
         [Stop]()
         Dim unused As New TcpListener(IPAddress.Loopback, 0)
         unused.Start()
         unused.Stop()
         Using policy = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Fenrirex\WinDLA")
-            policy.SetValue("UseLegacyFenrirexServers", 1)
+            If online AndAlso webApi Then
+                For Each name In {"UseLegacyFenrirexServers", "FenrirexServerNames", "FenrirexServerPort"}
+                    policy.DeleteValue(name, False)
+                Next
+            Else
+                policy.SetValue("UseLegacyFenrirexServers", If(webApi, 0, 1))
+                policy.SetValue("FenrirexServerNames", If(online, "localhost", "127.0.0.1"))
+                policy.SetValue("FenrirexServerPort", CType(unused.LocalEndpoint, IPEndPoint).Port.ToString())
+            End If
             policy.SetValue("EnableOTPinSafeMode", 1)
-            policy.SetValue("FenrirexServerNames", If(online, "localhost", "127.0.0.1"))
-            policy.SetValue("FenrirexServerPort", CType(unused.LocalEndpoint, IPEndPoint).Port.ToString())
             policy.Flush()
         End Using
         Dim opened = HostOpenings()
@@ -126,11 +141,11 @@ Public Class WinDLAMachine
         End While
         ' The directory sync beside the start has the settings unloaded while it reads them, and a
         ' user asked for meanwhile is neither read nor cached: online, the user is read once it ran.
-        While online AndAlso Not Answers(Function(bridge) bridge.GetUserPatternChangeGridSize(User) = _gridSize)
+        While online AndAlso Not webApi AndAlso Not Answers(Function(bridge) bridge.GetUserPatternChangeGridSize(User) = _gridSize)
             If started.Elapsed > TimeSpan.FromSeconds(90) Then Throw New TimeoutException("The WinDLA service did not read the user.")
             Threading.Thread.Sleep(500)
         End While
-        _running = If(online, "online", "offline")
+        _running = If(webApi, "server " & online, If(online, "online", "offline"))
     End Sub
 
     Private Shared Function Answers(check As Func(Of WinDLACOM, Boolean)) As Boolean
