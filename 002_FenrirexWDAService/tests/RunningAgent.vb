@@ -34,13 +34,13 @@ Public Class RunningAgent
     Private ReadOnly _service As Process
 
     Public Sub New()
-        Me.New(UnusedPort())
+        Me.New("localhost", UnusedPort())
     End Sub
 
-    ''' <summary>The agent with its Authentication Server at this port of localhost.</summary>
-    Friend Sub New(serverPort As String)
+    ''' <summary>The agent with its Authentication Server at this name and port.</summary>
+    Friend Sub New(serverName As String, serverPort As String)
         Using policy = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Fenrirex\Windows Desktop Agent")
-            policy.SetValue("FenrirexServerNames", "localhost")
+            policy.SetValue("FenrirexServerNames", serverName)
             policy.SetValue("FenrirexServerPort", serverPort)
             policy.SetValue("EnableOTPinSafeMode", 1)
         End Using

@@ -16,7 +16,7 @@ Public Class RunningAgentAndSite
 
     Public Sub New()
         Site.ChangeSettings(New Dictionary(Of String, Object) From {{"PasswordVaultEnabled", False}})
-        Agent = New RunningAgent(Environ("FENRIREX_HTTPS_PORT"))
+        Agent = New RunningAgent("localhost", Environ("FENRIREX_HTTPS_PORT"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

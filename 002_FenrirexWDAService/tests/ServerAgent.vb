@@ -1,14 +1,11 @@
-Imports System.Diagnostics
-Imports System.IO
-
 ''' <summary>
-''' The agent service started as the README starts it (wda.sh), its policy pointing it at the web
-''' service's site on this machine, where the console made the member a PinGrid user.
+''' The agent service (RunningAgent) pointed at the web service's site on this machine as wda.sh
+''' points it, where the console made the member a PinGrid user.
 ''' </summary>
 Public Class ServerAgent
     Inherits ConsoleUser
 
-    Private _service As Process
+    Private _agent As RunningAgent
 
     Public Sub New()
         Start(True)
@@ -16,35 +13,13 @@ Public Class ServerAgent
 
     ''' <summary>Starts the service against the site (online) or a server where nothing listens (offline).</summary>
     Friend Sub Start(online As Boolean)
-        [Stop]()
-        Using policy = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Fenrirex\Windows Desktop Agent")
-            If online Then
-                ' wda.sh's own: the web service on this machine.
-                policy.DeleteValue("FenrirexServerNames", False)
-            Else
-                ' A server named localhost alone is taken without asking it, so offline names another.
-                policy.SetValue("FenrirexServerNames", "127.0.0.1")
-                policy.SetValue("FenrirexServerPort", "1")
-            End If
-            policy.Flush()
-        End Using
-        Dim checkout = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
-        _service = Process.Start(New ProcessStartInfo("bash", Path.Combine(checkout, "002_FenrirexWDAService/wda.sh")) With {.UseShellExecute = False})
-        Dim started = Stopwatch.StartNew()
-        While New ServiceNamedPipe().ServiceOperational() = 0
-            If _service.HasExited OrElse started.Elapsed > TimeSpan.FromSeconds(90) Then Throw New TimeoutException("The agent service did not open its pipe.")
-            Threading.Thread.Sleep(500)
-        End While
-    End Sub
-
-    Private Sub [Stop]()
-        If _service Is Nothing Then Return
-        If Not _service.HasExited Then _service.Kill()
-        _service.WaitForExit()
+        _agent?.Dispose()
+        ' A server named localhost alone is taken without asking it, so offline names another.
+        _agent = If(online, New RunningAgent("localhost", Environ("FENRIREX_HTTPS_PORT")), New RunningAgent("127.0.0.1", "1"))
     End Sub
 
     Public Overrides Sub Dispose()
-        [Stop]()
+        _agent?.Dispose()
         MyBase.Dispose()
     End Sub
 

@@ -254,63 +254,38 @@ Partial Public Class WSAPI
     ''' <summary>Adds a FIDO credential (a registered security key) to the user's.</summary>
     <WebMethod()>
     Public Function AddFidoCredential() As String
-        Dim accountName As String = Context.Request.QueryString("accountName")
-        InitialiseLog()
-        _log.AddHeader1("AddFidoCredential")
-        _log.AddText("Received Values           accountName: " & accountName, True)
-        If Not VerifyNetworkConnection() OrElse OwnerOrAdministratorRefused(accountName, "AddFidoCredential") Then Return Nothing
-        Try
-            Using user As User = GetExistingUser(accountName)
-                Dim credential = PostedFidoCredential()
-                user.AddCredential(credential)
-                user.Save(True)
-                Return String.Format("FIDO credential {0} added.", Convert.ToBase64String(credential.Id))
-            End Using
-        Catch ex As Exception
-            _log.AddText(String.Format("AddFidoCredential failed with exception. {0}", ex), True)
-            Throw New SoapException(String.Format("An error occurred calling AddFidoCredential. {0}", ex.Message), SoapException.ClientFaultCode)
-        End Try
+        Return ChangeFidoCredential("AddFidoCredential", "added", Sub(user, credential) user.AddCredential(credential))
     End Function
 
     ''' <summary>Replaces one of the user's FIDO credentials with the posted one of the same id (its sign count or kept password changed).</summary>
     <WebMethod()>
     Public Function UpdateFidoCredential() As String
-        Dim accountName As String = Context.Request.QueryString("accountName")
-        InitialiseLog()
-        _log.AddHeader1("UpdateFidoCredential")
-        _log.AddText("Received Values           accountName: " & accountName, True)
-        If Not VerifyNetworkConnection() OrElse OwnerOrAdministratorRefused(accountName, "UpdateFidoCredential") Then Return Nothing
-        Try
-            Using user As User = GetExistingUser(accountName)
-                Dim credential = PostedFidoCredential()
-                user.UpdateCredential(credential)
-                user.Save(True)
-                Return String.Format("FIDO credential {0} updated.", Convert.ToBase64String(credential.Id))
-            End Using
-        Catch ex As Exception
-            _log.AddText(String.Format("UpdateFidoCredential failed with exception. {0}", ex), True)
-            Throw New SoapException(String.Format("An error occurred calling UpdateFidoCredential. {0}", ex.Message), SoapException.ClientFaultCode)
-        End Try
+        Return ChangeFidoCredential("UpdateFidoCredential", "updated", Sub(user, credential) user.UpdateCredential(credential))
     End Function
 
     ''' <summary>Removes the user's FIDO credential of the posted credential's id.</summary>
     <WebMethod()>
     Public Function RemoveFidoCredential() As String
+        Return ChangeFidoCredential("RemoveFidoCredential", "removed", Sub(user, credential) user.RemoveCredential(credential, False))
+    End Function
+
+    ''' <summary>Changes the user's FIDO credentials by the posted credential, for the named method; saves the user.</summary>
+    Private Function ChangeFidoCredential(method As String, done As String, change As Action(Of User, FidoCredential)) As String
         Dim accountName As String = Context.Request.QueryString("accountName")
         InitialiseLog()
-        _log.AddHeader1("RemoveFidoCredential")
+        _log.AddHeader1(method)
         _log.AddText("Received Values           accountName: " & accountName, True)
-        If Not VerifyNetworkConnection() OrElse OwnerOrAdministratorRefused(accountName, "RemoveFidoCredential") Then Return Nothing
+        If Not VerifyNetworkConnection() OrElse OwnerOrAdministratorRefused(accountName, method) Then Return Nothing
         Try
             Using user As User = GetExistingUser(accountName)
                 Dim credential = PostedFidoCredential()
-                user.RemoveCredential(credential, False)
+                change(user, credential)
                 user.Save(True)
-                Return String.Format("FIDO credential {0} removed.", Convert.ToBase64String(credential.Id))
+                Return String.Format("FIDO credential {0} {1}.", Convert.ToBase64String(credential.Id), done)
             End Using
         Catch ex As Exception
-            _log.AddText(String.Format("RemoveFidoCredential failed with exception. {0}", ex), True)
-            Throw New SoapException(String.Format("An error occurred calling RemoveFidoCredential. {0}", ex.Message), SoapException.ClientFaultCode)
+            _log.AddText(String.Format("{0} failed with exception. {1}", method, ex), True)
+            Throw New SoapException(String.Format("An error occurred calling {0}. {1}", method, ex.Message), SoapException.ClientFaultCode)
         End Try
     End Function
 
