@@ -52,7 +52,7 @@ Partial Public Class WSAPI
             _log.AddText("Calling SendPresendToken", True)
             Dim result As String() = aa.SendPresendToken(product, tokenBuffer, lastLogins, tokensPerMessage, codeLength, seed, SMSRetryQueue, delivery, toAddress, PinPhraseAnswers, _log)
 
-            _log.AddText("result length: " & result.Length, True)
+            _log.AddText("result length: " & result?.Length, True)
             _log.AddLineBlank()
             Return result
         Catch ex As Exception
@@ -61,7 +61,7 @@ Partial Public Class WSAPI
             EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, "An error occurred while attempting to send a Presend Token to the address " & toAddress & " as follows:" & vbNewLine & _
                          "Error: " & ex.Message, EventLogEntryType.Error, 4112)
 
-            Throw New SoapException("An error occurred calling SendRealTimeTokenbyProduct. " & ex.Message, SoapException.ClientFaultCode)
+            Throw New SoapException("An error occurred calling SendPresendToken. " & ex.Message, SoapException.ClientFaultCode)
         End Try
     End Function
 

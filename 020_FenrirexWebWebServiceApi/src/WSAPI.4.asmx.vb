@@ -350,7 +350,7 @@ Partial Public Class WSAPI
             ' every MIP generated here.
             Dim mSettings As GlobalSettings = GetCoreGlobalSettings()
             _log.AddText("Calling GenerateRandomMIP", True)
-            Dim MIP As String = Fenrirex.PinGrid.Engine.GenerateRandomMIP(gridSize, mSettings.PinGridMIPMinLength, complexPattern, Nothing)
+            Dim MIP As String = Fenrirex.PinGrid.Engine.GenerateRandomMIP(gridSize, mSettings.PinGridMIPMinLength, complexPattern, _log)
             ' Only the FormatPassword form of the MIP goes to the log and event log. The raw MIP
             ' is only returned to the caller.
             _log.AddText(String.Format("MIP: {0}", Logfile.FormatPassword(MIP, "")), True)
