@@ -93,7 +93,7 @@ namespace Fenrirex.ExchangeAgent
                         var validateResult = await Common.AuthenticationServerManager.PostDataToServerAsync("ValidateAdPassword", postDataForValidate).ConfigureAwait(false);
                         Common.Log.AddText($"Got ValidateAdPassword result: {validateResult}", true, "DoStep");
                         Common.Log.AddText("ParseResult = " + validateResult.ParseResult(), true, "DoStep");
-                        if (validateResult.ParseResult() != "Success")
+                        if (validateResult.ParseResult() != "true")
                         {
                             Common.Log.AddText("Password not valid.", true, "DoStep");
                             result = "{\"flowError\":\"Invalid user or password\", \"flowStep\":\"\", \"flowStepUser\":\"\", \"flowStepData\":\"\"}";

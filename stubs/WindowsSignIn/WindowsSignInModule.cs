@@ -5,8 +5,12 @@
 // the account's directory groups as GroupSid claims, and answers IsInRole from them. A request
 // without credentials stays anonymous, as under IIS with anonymous access on; wrong credentials get
 // 401, and every 401 of such a site carries the Basic challenge, so a client retries signed in.
+// In every site that loads it, it also gives the process the network identity that IIS's worker
+// process carries on Windows, its default credentials (which Mono leaves empty): the directory
+// identity of tools/directory.env, FENRIREX_LDAP_USER and FENRIREX_LDAP_PASSWORD.
 using System;
 using System.Collections.Generic;
+using System.Net;
 using System.Security.Claims;
 using System.Security.Principal;
 using System.Text;
@@ -19,6 +23,8 @@ namespace WindowsSignIn
     {
         public void Init(HttpApplication application)
         {
+            CredentialCache.DefaultNetworkCredentials.UserName = Environment.GetEnvironmentVariable("FENRIREX_LDAP_USER");
+            CredentialCache.DefaultNetworkCredentials.Password = Environment.GetEnvironmentVariable("FENRIREX_LDAP_PASSWORD");
             var section = (AuthenticationSection)WebConfigurationManager.GetSection("system.web/authentication");
             if (section == null || section.Mode != AuthenticationMode.Windows)
                 return;

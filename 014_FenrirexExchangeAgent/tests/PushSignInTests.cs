@@ -1,0 +1,109 @@
+using System;
+using System.Diagnostics;
+using System.DirectoryServices;
+using System.IO;
+using System.Linq;
+using System.Net.Http;
+using System.Text;
+using Fenrirex.Core;
+using Fenrirex.Tests;
+using Xunit;
+
+namespace Fenrirex.ExchangeAgent.Tests
+{
+    /// <summary>
+    /// The handler's site and the server's web service (020) served together as tools/web.sh
+    /// serves them, the agent's server values naming the service on this machine (an installer's
+    /// part); the directory set up as the console does, and a new account that is a Fenrirex user
+    /// with a paired phone. The account is deleted and the server values put back at the end.
+    /// </summary>
+    public sealed class AgentWithServer : IDisposable
+    {
+        public const string Password = "Owa-Pass-1";
+        static readonly string DomainDn = string.Join(",", Environment.GetEnvironmentVariable("FENRIREX_AD_DOMAIN").Split('.').Select(part => "DC=" + part));
+        readonly string _checkout = AppDomain.CurrentDomain.BaseDirectory, _name = "owa-" + Guid.NewGuid().ToString("N").Substring(0, 6);
+        public readonly string Account;
+        public readonly HttpClient Client;
+
+        public AgentWithServer()
+        {
+            while (!File.Exists(Path.Combine(_checkout, "tools", "web.sh")))
+                _checkout = Path.GetDirectoryName(_checkout.TrimEnd('/'));
+            string run = AppDomain.CurrentDomain.BaseDirectory, apps = Path.Combine(run, "web.apps");
+            File.WriteAllText(apps, $"/owa {_checkout}/014_FenrirexExchangeAgent/src\n/Services {_checkout}/020_FenrirexWebWebServiceApi/src\n");
+            int port = MachineRegistry.ClosedPort();
+            foreach (var setting in new[] { ("FENRIREX_RUN", run), ("FENRIREX_WEB_APPS", apps), ("FENRIREX_HTTP_PORT", port.ToString()),
+                                            ("FENRIREX_HTTPS_PORT", MachineRegistry.ClosedPort().ToString()), ("FENRIREX_FASTCGI_PORT", MachineRegistry.ClosedPort().ToString()) })
+                Environment.SetEnvironmentVariable(setting.Item1, setting.Item2);
+            MachineRegistry.SetValues(Registry.AuthenticationServerPath, "FenrirexServerNames", "localhost", "FenrirexServerPort", port.ToString(), "FenrirexServerDisableSsl", 1);
+            MachineRegistry.SetPolicy(disableDeviceless: 0, requireMfa: 0, enableAdPasswordless: 0, authenticationTechnology: 3);
+
+            Shell("tools/certificate.sh");
+            DirectorySetUp.SetUp(Environment.GetEnvironmentVariable("FENRIREX_AD_DOMAIN"));
+            using (var users = new DirectoryEntry("LDAP://CN=Users," + DomainDn))
+            using (DirectoryEntry entry = users.Children.Add("CN=" + _name, "user"))
+            {
+                entry.Properties["sAMAccountName"].Value = _name;
+                entry.CommitChanges();
+                entry.Invoke("SetPassword", Password);
+                entry.Properties["userAccountControl"].Value = 0x200;
+                entry.CommitChanges();
+            }
+            Account = Environment.GetEnvironmentVariable("FENRIREX_AD_NETBIOS") + "\\" + _name;
+            using (var user = new User(Account))
+            {
+                user.LoadProtected();
+                user.Enabled = true;
+                user.ValidFrom = DateTime.Now;
+                user.ValidTo = new DateTime(9998, 12, 31);
+                user.Create();
+                user.LoadProtected();
+                user.AddTokenHardware(new Device { Enabled = true, DeviceType = DeviceTypes.Android, DeviceId = Guid.NewGuid().ToString("N"),
+                                                   RegistrationType = TokenRegistrationType.Paired, PairingId = "pairing-" + _name });
+                user.Save(true);
+            }
+            Shell("tools/web.sh start");
+            Client = new HttpClient { BaseAddress = new Uri($"http://127.0.0.1:{port}/owa/api/") };
+        }
+
+        void Shell(string command)
+        {
+            using (Process script = Process.Start(new ProcessStartInfo("bash", "-c \"" + command + "\"") { WorkingDirectory = _checkout, UseShellExecute = false }))
+            {
+                script.WaitForExit();
+                if (script.ExitCode != 0) throw new InvalidOperationException(command + " failed");
+            }
+        }
+
+        public void Dispose()
+        {
+            Client.Dispose();
+            Shell("tools/web.sh stop");
+            MachineRegistry.SetValues(Registry.AuthenticationServerPath, "FenrirexServerPort", MachineRegistry.ClosedPort().ToString());
+            using (var entry = new DirectoryEntry($"LDAP://CN={_name},CN=Users,{DomainDn}"))
+                entry.DeleteTree();
+        }
+    }
+
+    /// <summary>The push sign-in against the server (014-J4).</summary>
+    [Collection("Machine")]
+    public class PushSignInTests : IClassFixture<AgentWithServer>
+    {
+        readonly AgentWithServer _site;
+
+        public PushSignInTests(AgentWithServer site) => _site = site;
+
+        string Step(string password) =>
+            _site.Client.PostAsync("dostep?" + Uri.EscapeDataString(_site.Account),
+                new StringContent("{\"flowStep\":\"\", \"flowStepUser\":\"\", \"flowStepData\":\"" + password + "\"}", Encoding.UTF8)).Result.Content.ReadAsStringAsync().Result;
+
+        // The first step has the server check the AD password; with no push session in the
+        // browser it goes on to the one-time code.
+        [Fact]
+        public void ThePushStepChecksTheAdPasswordAtTheServer()
+        {
+            Assert.Contains("\"flowError\":\"Invalid user or password\"", Step("Not-The-Password-1"));
+            Assert.StartsWith("{\"flowError\":\"\", \"flowStep\":\"otc\"", Step(AgentWithServer.Password));
+        }
+    }
+}
