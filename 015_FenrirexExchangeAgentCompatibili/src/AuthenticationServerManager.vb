@@ -278,11 +278,26 @@ Public Class AuthenticationServerManager
     Return addresses
   End Function
 
+  ''' <summary>
+  ''' Lets the Fenrirex servers (other than this computer) read this computer's event log: the
+  ''' firewall rules of remote event log management (the RPC endpoint mapper, and the event log
+  ''' service's dynamic RPC ports) allowed from the servers' addresses only, replacing earlier ones.
+  ''' </summary>
   Public Sub ConfigureFirewallEventLogFromFenrirexServers()
     _log.AddHeader1("ConfigureFirewallEventLogFromFenrirexServers")
 
-    Throw New NotImplementedException
-    End Sub
+    Dim addresses As String = String.Join(",", GetServerIpAddresses(True))
+    If String.IsNullOrEmpty(addresses) Then
+      _log.AddText("No Fenrirex Server addresses: the firewall is left as it is.", True, "ConfigureFirewallEventLogFromFenrirexServers")
+      Return
+    End If
+    Dim svchost As String = "%SystemRoot%\system32\svchost.exe"
+    Dim description As String = "Allows the Fenrirex Authentication Servers to read this computer's event log."
+    Dim rules As New Firewall()
+    rules.AddApplicationRule("Fenrirex Remote Event Log Management (RPC)", Firewall.Action.Allow, addresses, Firewall.PortType.RPCDynamicPorts, "eventlog", svchost, description, "Fenrirex")
+    rules.AddApplicationRule("Fenrirex Remote Event Log Management (RPC-EPMAP)", Firewall.Action.Allow, addresses, Firewall.PortType.RPCEndpointMapper, "RPCSS", svchost, description, "Fenrirex")
+    _log.AddText($"Event log rules allow: {addresses}", True, "ConfigureFirewallEventLogFromFenrirexServers")
+  End Sub
 #End Region
 
 #Region "Private methods"
