@@ -5,9 +5,8 @@
 # - its LoggingFolder $FENRIREX_RUN/dca/logs, logging on (settings key);
 # - Windows' sc for /Install and /Uninstall: the stand-in stubs/sc, first on PATH.
 # The agent runs on the domain controller. This machine is the one tools/directory.sh serves the
-# domain from, so the agent runs in a mount and UTS namespace of its own where the machine is named
-# as that controller (dc1.$FENRIREX_AD_DOMAIN for "localhost") in its DNS domain
-# ($FENRIREX_AD_DOMAIN); the rest of the machine keeps its names. As root.
+# domain from, so the agent runs where the machine is named as that controller
+# (dc1.$FENRIREX_AD_DOMAIN) in its DNS domain: tools/domain.sh. As root.
 #   025_FenrirexDomainControllerAgentSer/dca.sh [/Install | /Uninstall]   (runs until stopped: Ctrl+C or kill)
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -16,6 +15,4 @@ mkdir -p /DomainControllerAgent "$FENRIREX_RUN/dca/logs"
 export PATH="$PWD/stubs/sc:$PATH"
 csharp -e "var settings = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\Fenrirex\\Domain Controller Agent\");
   settings.SetValue(\"LoggingFolder\", \"$FENRIREX_RUN/dca/logs\"); settings.SetValue(\"LoggingEnabled\", 1); settings.Close();"
-printf '127.0.0.1\tdc1.%s localhost\n::1\tlocalhost\n' "$FENRIREX_AD_DOMAIN" >"$FENRIREX_RUN/dca/hosts"
-exec unshare --mount --uts --propagation private sh -c 'mount --bind "$1/dca/hosts" /etc/hosts && domainname "$2" && shift 2 && exec mono "$@"' \
-  dca "$FENRIREX_RUN" "$FENRIREX_AD_DOMAIN" 025_FenrirexDomainControllerAgentSer/src/bin/Debug/net48/DomainControllerAgentService.exe "$@"
+exec tools/domain.sh mono 025_FenrirexDomainControllerAgentSer/src/bin/Debug/net48/DomainControllerAgentService.exe "$@"

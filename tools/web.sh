@@ -2,7 +2,8 @@
 # The stand-in for IIS: fastcgi-mono-server4 runs the ASP.NET sites listed in tools/web.apps (or
 # in the file named by FENRIREX_WEB_APPS), and nginx serves them on loopback, HTTP on
 # FENRIREX_HTTP_PORT (8080) and HTTPS on FENRIREX_HTTPS_PORT (8444) with a self-signed certificate.
-# Config, certificate, pids and logs go to $FENRIREX_RUN/web.
+# Config, certificate, pids and logs go to $FENRIREX_RUN/web. The start does the installer's part
+# (tools/install.sh) and runs the sites as the machine the directory holds (tools/domain.sh; as root).
 #   tools/web.sh start | stop
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -43,7 +44,8 @@ start() {
     -addext "subjectAltName=DNS:localhost,IP:127.0.0.1" -keyout "$web/key.pem" -out "$web/cert.pem" 2>/dev/null
   sed -e "s|@WEB@|$web|g" -e "s|@HTTP_PORT@|$http_port|g" -e "s|@HTTPS_PORT@|$https_port|g" \
     -e "s|@FASTCGI_PORT@|$fastcgi_port|g" tools/nginx.conf.template > "$web/nginx.conf"
-  (IFS=,; TMPDIR="$web/temp" nohup fastcgi-mono-server4 --applications="${apps[*]}" --socket="tcp:127.0.0.1:$fastcgi_port" \
+  tools/install.sh
+  (IFS=,; TMPDIR="$web/temp" nohup tools/domain.sh fastcgi-mono-server4 --applications="${apps[*]}" --socket="tcp:127.0.0.1:$fastcgi_port" \
     --logfile="$web/fastcgi.log" --loglevels=Standard > "$web/fastcgi.out" 2>&1 & echo $! > "$web/fastcgi.pid")
   nginx -q -p "$web" -c "$web/nginx.conf" -e "$web/nginx-error.log" || { stop; exit 1; }
   for _ in $(seq 100); do

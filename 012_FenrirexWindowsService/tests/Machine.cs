@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
@@ -11,9 +12,10 @@ namespace Fenrirex.WindowsService.Tests
 {
     /// <summary>
     /// Every test class is in this collection, so the tests run one at a time, and its fixture
-    /// points Mono's machine registry at a folder of this test project, where the installer's
-    /// ProgramFolder names this folder (the alert templates are here), and sets up the directory
-    /// that tools/directory.sh runs where nothing has yet.
+    /// points Mono's machine registry at a run folder of this test project, does the installer's
+    /// part there as the service's start does (tools/install.sh: the program folder with the alert
+    /// templates and the portals' Web.config), and sets up the directory that tools/directory.sh
+    /// runs where nothing has yet.
     /// </summary>
     [CollectionDefinition("Machine")]
     public class MachineCollection : ICollectionFixture<MachineRegistry>
@@ -26,11 +28,14 @@ namespace Fenrirex.WindowsService.Tests
 
         public MachineRegistry()
         {
-            string folder = AppDomain.CurrentDomain.BaseDirectory;
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(folder, "registry"));
-            using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Fenrirex\Authentication Server"))
+            string run = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "run");
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(run, "registry"));
+            var install = new ProcessStartInfo("bash", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../tools/install.sh")) { UseShellExecute = false };
+            install.EnvironmentVariables["FENRIREX_RUN"] = run;
+            using (Process script = Process.Start(install))
             {
-                key.SetValue("ProgramFolder", folder);
+                script.WaitForExit();
+                Assert.Equal(0, script.ExitCode);
             }
             Fenrirex.Tests.DirectorySetUp.SetUp(Domain);
         }

@@ -30,7 +30,7 @@ namespace Fenrirex.WindowsService.Tests
         /// </summary>
         private static string BreachDatabase(string breached, params string[] others)
         {
-            string folder = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Min");
+            string folder = Path.Combine(Fenrirex.Core.Common.GetProgramFolder(), "Min");
             Directory.CreateDirectory(folder);
             foreach (string hash in others)
             {

@@ -2,6 +2,8 @@ using System;
 using System.DirectoryServices;
 using System.IO;
 using System.Reflection;
+using System.Text;
+using System.Threading;
 using System.Xml;
 using Fenrirex.Core;
 using Xunit;
@@ -12,20 +14,9 @@ namespace Fenrirex.WindowsService.Tests
     [Collection("Machine")]
     public class TimerTests
     {
-        private static readonly string Site = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "wwwroot");
-
         private static void Run(Service service, string method, params object[] arguments)
         {
             typeof(Service).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(service, arguments);
-        }
-
-        private static string WebConfig(params string[] folders)
-        {
-            string folder = Path.Combine(Site, Path.Combine(folders));
-            Directory.CreateDirectory(folder);
-            string path = Path.Combine(folder, "Web.config");
-            File.WriteAllText(path, "<configuration><system.web><authentication mode=\"Windows\" /></system.web></configuration>");
-            return path;
         }
 
         private static string AuthenticationMode(string path)
@@ -36,18 +27,17 @@ namespace Fenrirex.WindowsService.Tests
         }
 
         [Fact]
-        public void APassKeepsThePortalsInLineAndFindsThePrimaryServer()
+        public void APassKeepsTheInstalledPortalsInLineAndFindsThePrimaryServer()
         {
             DateTime since = DateTime.Now.AddSeconds(-1);
-            string portal = WebConfig();
-            string admin = WebConfig("Admin");
+            // The installed layout: links to the Web.config files of the portals tools/web.sh serves.
+            string portal = Path.Combine(Fenrirex.Core.Common.GetProgramFolder(), "wwwroot", "Web.config");
+            string admin = Path.Combine(Fenrirex.Core.Common.GetProgramFolder(), "wwwroot", "Admin", "Web.config");
+            string portalText = File.ReadAllText(portal), adminText = File.ReadAllText(admin);
             try
             {
                 using (TestDirectory directory = new TestDirectory())
                 {
-                    directory.Settings.SspLogonTechnology = PortalLogonTechnologies.Password;
-                    directory.Settings.WmpLogonTechnology = PortalLogonTechnologies.Auto;
-                    directory.SaveSettings();
                     // A server whose name sorts first joins the servers group, so it is the primary.
                     DirectoryEntry computer = directory.AddComputer("aaa");
                     using (DirectorySearcher searcher = Singleton.Instance().GetDomainControllerManager().GetDomainSearcher(MachineRegistry.Domain))
@@ -57,13 +47,18 @@ namespace Fenrirex.WindowsService.Tests
                         group.Properties["member"].Add(computer.Properties["distinguishedName"].Value);
                         group.CommitChanges();
                     }
+                    foreach (PortalLogonTechnologies technology in new[] { PortalLogonTechnologies.Windows, PortalLogonTechnologies.Password })
+                    {
+                        directory.Settings.SspLogonTechnology = directory.Settings.WmpLogonTechnology = technology;
+                        directory.SaveSettings();
+                        Service service = new Service();
+                        service.InitialiseLog();
+                        Run(service, "ServiceBackgroundCallback", new object[] { null });
 
-                    Service service = new Service();
-                    service.InitialiseLog();
-                    Run(service, "ServiceBackgroundCallback", new object[] { null });
-
-                    Assert.Equal("Forms", AuthenticationMode(portal));
-                    Assert.Equal("Forms", AuthenticationMode(admin));
+                        string mode = technology == PortalLogonTechnologies.Windows ? "Windows" : "Forms";
+                        Assert.Equal(mode, AuthenticationMode(portal));
+                        Assert.Equal(mode, AuthenticationMode(admin));
+                    }
                     Assert.Contains(MachineRegistry.Events(1958, since), message => message.Contains(computer.Properties["cn"].Value + ".fenrirex.test"));
                     Assert.NotEmpty(MachineRegistry.Events(1968, since));
                     // RADIUS settings are the MFA licence's: none are written without it.
@@ -72,32 +67,38 @@ namespace Fenrirex.WindowsService.Tests
             }
             finally
             {
-                Directory.Delete(Site, true);
+                File.WriteAllText(portal, portalText);
+                File.WriteAllText(admin, adminText);
             }
         }
 
         [Fact]
-        public void APrimaryServerPurgesExpiredOneTimeCodes()
+        public void TheServerTheDirectorySetUpAddsIsThePrimaryAndPurgesExpiredOneTimeCodes()
         {
+            DateTime since = DateTime.Now.AddSeconds(-1);
             using (TestDirectory directory = new TestDirectory())
             using (User expired = directory.AddUser("otc"))
             using (User valid = directory.AddUser("otcvalid"))
             using (OneTimeCodeDatabase database = new OneTimeCodeDatabase("AD Password Reset", new Logfile()))
             {
+                // The console's directory set-up, run on this machine as the directory's dc1
+                // (tools/domain.sh), puts it in the servers group.
+                StringBuilder output = new StringBuilder();
+                Assert.True(Singleton.Instance().Connection.InitialiseDirectory(MachineRegistry.Domain, directory.Settings, output), output.ToString());
                 if (!database.DatabaseExists()) Assert.True(database.CreateDatabase());
                 database.Load();
                 database.CreateOneTimeCode(expired, TimeSpan.FromMinutes(-1));
                 string code = database.CreateOneTimeCode(valid, TimeSpan.FromHours(1));
 
-                Service service = new Service();
-                service.InitialiseLog();
-                Run(service, "DoOneTimeCodeDatabaseWork", Common.GetApplicationLog(Service.Log));
-
+                // The service's first pass comes 10 seconds after its start.
+                using (new RunningService())
                 using (DirectorySearcher searcher = Singleton.Instance().GetDomainControllerManager().GetDomainSearcher(MachineRegistry.Domain))
                 {
                     searcher.Filter = "(cn=" + expired.AccountGuid + ")";
+                    for (int i = 0; i < 600 && searcher.FindOne() != null; i++) Thread.Sleep(100);
                     Assert.Null(searcher.FindOne());
                 }
+                Assert.NotEmpty(MachineRegistry.Events(1957, since));
                 Assert.True(database.CheckOneTimeCode(valid, code));
                 database.RemoveEntry(valid);
             }
