@@ -26,7 +26,7 @@ namespace Fenrirex.Web.Tests
     /// <summary>
     /// The portal as the README starts it (tools/web.sh), on free ports and with a run folder of
     /// this test project (Mono's registry, logs), after the installer's and the administrator's
-    /// part: the registry values and a password policy, the directory set up where nothing has
+    /// part: tools/install.sh, the SMS gateway's form and a password policy, the directory set up where nothing has
     /// yet (the one tools/directory.sh runs), the portal's options and the outside servers'
     /// stand-ins (tools/servers.sh) in the global settings, and the server service's licence
     /// channel. The site is started again when a test asks for another logon technology; the
@@ -52,7 +52,7 @@ namespace Fenrirex.Web.Tests
         public PortalSite()
         {
             string run = Path.Combine(Bin, "run"), site = Path.Combine(_checkout, "018_Web", "src");
-            Directory.CreateDirectory(Path.Combine(run, "logs"));
+            Directory.CreateDirectory(run);
             File.WriteAllText(Path.Combine(run, "web.apps"), "/Portal " + site + "\n");
             int port = FreePort();
             foreach (var setting in new Dictionary<string, string> {
@@ -61,11 +61,9 @@ namespace Fenrirex.Web.Tests
                 Environment.SetEnvironmentVariable(setting.Key, setting.Value);
             Address = $"http://127.0.0.1:{port}/Portal/";
 
+            Shell("tools/install.sh"); // the installer's part, which tools/web.sh does again at each start
             using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(Registry.AuthenticationServerPath))
             {
-                key.SetValue("ProgramFolder", Path.Combine(site, "bin") + "/");
-                key.SetValue("LoggingFolder", Path.Combine(run, "logs"));
-                key.SetValue("LoggingEnabled", 1);
                 key.SetValue("OmantelMof", 1); // the SMS gateway's form that the stand-in answers at the address the settings give
                 key.Flush(); // Mono writes the file some seconds later otherwise, too late for the site
             }

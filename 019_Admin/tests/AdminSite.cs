@@ -26,7 +26,7 @@ namespace Fenrirex.Web.Admin.Tests
     /// <summary>
     /// The admin portal as the README starts it (tools/web.sh), on free ports and with a run folder
     /// of this test project (Mono's registry, logs), after the installer's and the console's part:
-    /// the registry values, the directory set up where nothing has yet (the one tools/directory.sh
+    /// tools/install.sh, the directory set up where nothing has yet (the one tools/directory.sh
     /// runs), and the mail server's stand-in (tools/servers.sh) in the global settings; the server
     /// service's licence channel answers as an unlicensed server does. The site is
     /// started again when a test asks for another logon technology; the accounts made are deleted
@@ -51,7 +51,7 @@ namespace Fenrirex.Web.Admin.Tests
         public AdminSite()
         {
             string run = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "run"), site = Path.Combine(_checkout, "019_Admin", "src");
-            Directory.CreateDirectory(Path.Combine(run, "logs"));
+            Directory.CreateDirectory(run);
             File.WriteAllText(Path.Combine(run, "web.apps"), "/Admin " + site + "\n");
             int port = FreePort();
             foreach (var setting in new Dictionary<string, string> {
@@ -60,13 +60,7 @@ namespace Fenrirex.Web.Admin.Tests
                 Environment.SetEnvironmentVariable(setting.Key, setting.Value);
             Address = $"http://127.0.0.1:{port}/Admin/";
 
-            using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(Registry.AuthenticationServerPath))
-            {
-                key.SetValue("ProgramFolder", Path.Combine(site, "bin") + "/");
-                key.SetValue("LoggingFolder", Path.Combine(run, "logs"));
-                key.SetValue("LoggingEnabled", 1);
-                key.Flush(); // Mono writes the file some seconds later otherwise, too late for the site
-            }
+            Shell("tools/install.sh"); // the installer's part, which tools/web.sh does again at each start
             using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Policies\Fenrirex\Password Policy"))
             {
                 key.SetValue("EnablePasswordPolicy", 1); // the password policy as its group policy sets it

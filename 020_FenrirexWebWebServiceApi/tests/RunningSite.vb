@@ -19,8 +19,8 @@ End Class
 
 ''' <summary>
 ''' The web service's site as the README starts it (tools/web.sh), on free ports and with a run
-''' folder (Mono's registry, logs) of this test project, after doing the installer's part: the
-''' registry values, the directory set up as the console's wizards do it where nothing has yet
+''' folder (Mono's registry, logs) of this test project, after doing the installer's part
+''' (tools/install.sh), the directory set up as the console's wizards do it where nothing has yet
 ''' (the directory is the one tools/directory.sh runs), the mail server and the password vault in
 ''' the settings, and the server service's licence channel, which refuses as the server does
 ''' without a licence. Three new directory accounts: an administrator (in the Fenrirex
@@ -48,7 +48,7 @@ Public Class RunningSite
     Public Sub New()
         Dim run = Path.Combine(Bin, "run")
         Dim site = Path.Combine(_checkout, "020_FenrirexWebWebServiceApi/src")
-        Directory.CreateDirectory(Path.Combine(run, "logs"))
+        Directory.CreateDirectory(run)
         File.WriteAllText(Path.Combine(run, "web.apps"), $"/Services {site}{vbLf}")
         Dim httpPort = FreePort()
         For Each setting In {("FENRIREX_RUN", run), ("MONO_REGISTRY_PATH", Path.Combine(run, "registry")), ("FENRIREX_WEB_APPS", Path.Combine(run, "web.apps")),
@@ -57,14 +57,7 @@ Public Class RunningSite
         Next
         Address = $"http://127.0.0.1:{httpPort}/Services/"
 
-        Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(Fenrirex.Registry.AuthenticationServerPath)
-            key.SetValue("ProgramFolder", Path.Combine(site, "bin") & "/")
-            key.SetValue("LoggingFolder", Path.Combine(run, "logs"))
-            key.SetValue("LoggingEnabled", 1)
-            key.SetValue("AllowedHttpIpAddresses", "")
-            key.SetValue("RadiusAccessChallengeOverrideIpAddresses", "")
-            key.Flush() ' Mono writes the file some seconds later otherwise, too late for the site
-        End Using
+        Shell("tools/install.sh") ' the installer's part, which tools/web.sh does again at each start
         Directory.CreateDirectory("/Fenrirex/Service")
         _licenceChannel.AddService(Of IWindowsServiceLicenceChannel)(New RefusingLicenceChannel())
         _licenceChannel.Open()
