@@ -3,7 +3,8 @@
 export FENRIREX_RUN="${FENRIREX_RUN:-$PWD/.run}"
 mkdir -p "$FENRIREX_RUN/eventlog"
 export MONO_EVENTLOG_TYPE="local:$FENRIREX_RUN/eventlog"
-# Mono's registry (HKLM and HKCU) kept in the checkout, not in /etc/mono/registry.
+# Mono's machine registry (HKLM) kept in the checkout, not in /etc/mono/registry; HKCU stays in the
+# user's ~/.mono/registry (MONO_REGISTRY_PATH moves LocalMachine only).
 export MONO_REGISTRY_PATH="$FENRIREX_RUN/registry"
 export MONO_IOMAP=all
 export DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
