@@ -14,7 +14,7 @@ if [ -z "${DISPLAY:-}" ]; then
   export DISPLAY=:99; sleep 1
 fi
 # One test project at a time: several start the same servers, pipes and directory entries. The
-# tests run as the server side does, as the machine the directory holds (tools/domain.sh). A test
-# that hangs (the agents' channels wait 23 minutes for an answer) is stopped after 5 minutes and
-# named, and the rest run on.
-tools/domain.sh dotnet test Fenrirex.sln -m:1 --blame-hang-timeout 5m --blame-hang-dump-type none "$@"
+# tests run as a machine of the directory's domain: in their own UTS namespace whose NIS domain name
+# (which Mono reports as the computer's domain) is the directory's. A test that hangs (the agents'
+# channels wait 23 minutes for an answer) is stopped after 5 minutes and named, and the rest run on.
+unshare --uts sh -c 'domainname "$FENRIREX_AD_DOMAIN" && exec dotnet test Fenrirex.sln -m:1 --blame-hang-timeout 5m --blame-hang-dump-type none "$@"' sh "$@"

@@ -25,19 +25,25 @@ namespace Fenrirex.WindowsService.Tests
     public class MachineRegistry
     {
         internal const string Domain = "fenrirex.test";
+        internal static readonly string Run = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "run");
 
         public MachineRegistry()
         {
-            string run = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "run");
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(run, "registry"));
-            var install = new ProcessStartInfo("bash", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../tools/install.sh")) { UseShellExecute = false };
-            install.EnvironmentVariables["FENRIREX_RUN"] = run;
-            using (Process script = Process.Start(install))
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Run, "registry"));
+            Script("tools/install.sh");
+            Fenrirex.Tests.DirectorySetUp.SetUp(Domain);
+        }
+
+        /// <summary>Runs a script of the checkout with this project's run folder, as its README command does.</summary>
+        internal static void Script(string path)
+        {
+            var start = new ProcessStartInfo("bash", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../..", path)) { UseShellExecute = false };
+            start.EnvironmentVariables["FENRIREX_RUN"] = Run;
+            using (Process script = Process.Start(start))
             {
                 script.WaitForExit();
                 Assert.Equal(0, script.ExitCode);
             }
-            Fenrirex.Tests.DirectorySetUp.SetUp(Domain);
         }
 
         /// <summary>The messages of the Application log's entries with this id since the time, newest first.</summary>

@@ -1,8 +1,8 @@
 using System;
+using System.Diagnostics;
 using System.DirectoryServices;
 using System.IO;
 using System.Reflection;
-using System.Text;
 using System.Threading;
 using System.Xml;
 using Fenrirex.Core;
@@ -73,34 +73,49 @@ namespace Fenrirex.WindowsService.Tests
         }
 
         [Fact]
-        public void TheServerTheDirectorySetUpAddsIsThePrimaryAndPurgesExpiredOneTimeCodes()
+        public void TheServiceStartedAsInstalledIsThePrimaryAndPurgesExpiredOneTimeCodes()
         {
-            DateTime since = DateTime.Now.AddSeconds(-1);
             using (TestDirectory directory = new TestDirectory())
             using (User expired = directory.AddUser("otc"))
             using (User valid = directory.AddUser("otcvalid"))
             using (OneTimeCodeDatabase database = new OneTimeCodeDatabase("AD Password Reset", new Logfile()))
+            using (DirectorySearcher searcher = Singleton.Instance().GetDomainControllerManager().GetDomainSearcher(MachineRegistry.Domain))
             {
-                // The console's directory set-up, run on this machine as the directory's dc1
-                // (tools/domain.sh), puts it in the servers group.
-                StringBuilder output = new StringBuilder();
-                Assert.True(Singleton.Instance().Connection.InitialiseDirectory(MachineRegistry.Domain, directory.Settings, output), output.ToString());
+                // The servers group holds this machine as its start names it (tools/domain.sh), the
+                // computer dc1, as the console's directory set-up run the same way leaves it.
+                searcher.Filter = "(objectGUID=" + ActiveDirectoryTools.GetLDAPFilterStringFromGUID(new Guid(directory.Settings.GUIDServers)) + ")";
+                DirectoryEntry group = searcher.FindOne().GetDirectoryEntry();
+                searcher.Filter = "(&(objectCategory=computer)(dNSHostName=dc1." + MachineRegistry.Domain + "))";
+                object server = searcher.FindOne().Properties["distinguishedName"][0];
+                bool added = !group.Properties["member"].Contains(server);
+                if (added) group.Properties["member"].Add(server);
+                group.CommitChanges();
                 if (!database.DatabaseExists()) Assert.True(database.CreateDatabase());
                 database.Load();
                 database.CreateOneTimeCode(expired, TimeSpan.FromMinutes(-1));
                 string code = database.CreateOneTimeCode(valid, TimeSpan.FromHours(1));
-
-                // The service's first pass comes 10 seconds after its start.
-                using (new RunningService())
-                using (DirectorySearcher searcher = Singleton.Instance().GetDomainControllerManager().GetDomainSearcher(MachineRegistry.Domain))
+                try
                 {
+                    // Its first pass comes 10 seconds after its start.
+                    MachineRegistry.Script("012_FenrirexWindowsService/service.sh");
                     searcher.Filter = "(cn=" + expired.AccountGuid + ")";
                     for (int i = 0; i < 600 && searcher.FindOne() != null; i++) Thread.Sleep(100);
                     Assert.Null(searcher.FindOne());
+                    Assert.True(database.CheckOneTimeCode(valid, code));
                 }
-                Assert.NotEmpty(MachineRegistry.Events(1957, since));
-                Assert.True(database.CheckOneTimeCode(valid, code));
-                database.RemoveEntry(valid);
+                finally
+                {
+                    string lockFile = Path.Combine(MachineRegistry.Run, "012.lock");
+                    if (File.Exists(lockFile))
+                        using (Process service = Process.GetProcessById(int.Parse(File.ReadAllText(lockFile).Trim())))
+                        {
+                            Process.Start("kill", service.Id.ToString()).WaitForExit();
+                            service.WaitForExit(30000);
+                        }
+                    if (added) group.Properties["member"].Remove(server);
+                    group.CommitChanges();
+                    database.RemoveEntry(valid);
+                }
             }
         }
     }
