@@ -26,9 +26,9 @@ namespace Fenrirex.Web.Tests
     /// <summary>
     /// The portal as the README starts it (tools/web.sh), on free ports and with a run folder of
     /// this test project (Mono's registry, logs), after the installer's and the administrator's
-    /// part: tools/install.sh, the SMS gateway's form and a password policy, the directory set up where nothing has
-    /// yet (the one tools/directory.sh runs), the portal's options and the outside servers'
-    /// stand-ins (tools/servers.sh) in the global settings, and the server service's licence
+    /// part: tools/install.sh, the SMS gateway's form and a password policy, the directory set up
+    /// where nothing has yet (the one tools/directory.sh runs), the portal's options and the
+    /// outside servers' stand-ins (tools/servers.sh) in the global settings, and the server service's licence
     /// channel. The site is started again when a test asks for another logon technology; the
     /// accounts made are deleted and the settings changed put back at the end.
     /// </summary>
