@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
@@ -11,9 +12,10 @@ namespace Fenrirex.WindowsService.Tests
 {
     /// <summary>
     /// Every test class is in this collection, so the tests run one at a time, and its fixture
-    /// points Mono's machine registry at a folder of this test project, where the installer's
-    /// ProgramFolder names this folder (the alert templates are here), and sets up the directory
-    /// that tools/directory.sh runs where nothing has yet.
+    /// points Mono's machine registry at a run folder of this test project, does the installer's
+    /// part there as the service's start does (tools/install.sh: the program folder with the alert
+    /// templates and the portals' Web.config), and sets up the directory that tools/directory.sh
+    /// runs where nothing has yet.
     /// </summary>
     [CollectionDefinition("Machine")]
     public class MachineCollection : ICollectionFixture<MachineRegistry>
@@ -23,16 +25,25 @@ namespace Fenrirex.WindowsService.Tests
     public class MachineRegistry
     {
         internal const string Domain = "fenrirex.test";
+        internal static readonly string Run = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "run");
 
         public MachineRegistry()
         {
-            string folder = AppDomain.CurrentDomain.BaseDirectory;
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(folder, "registry"));
-            using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Fenrirex\Authentication Server"))
-            {
-                key.SetValue("ProgramFolder", folder);
-            }
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Run, "registry"));
+            Script("tools/install.sh");
             Fenrirex.Tests.DirectorySetUp.SetUp(Domain);
+        }
+
+        /// <summary>Runs a script of the checkout with this project's run folder, as its README command does.</summary>
+        internal static void Script(string path)
+        {
+            var start = new ProcessStartInfo("bash", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../..", path)) { UseShellExecute = false };
+            start.EnvironmentVariables["FENRIREX_RUN"] = Run;
+            using (Process script = Process.Start(start))
+            {
+                script.WaitForExit();
+                Assert.Equal(0, script.ExitCode);
+            }
         }
 
         /// <summary>The messages of the Application log's entries with this id since the time, newest first.</summary>

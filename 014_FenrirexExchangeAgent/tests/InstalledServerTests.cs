@@ -12,30 +12,33 @@ using Xunit;
 namespace Fenrirex.ExchangeAgent.Tests
 {
     /// <summary>
-    /// The handler's site and the server's web service (020) served together as tools/web.sh
-    /// serves them, the agent's server values naming the service on this machine (an installer's
-    /// part); the directory set up as the console does, and a new account that is a Fenrirex user
-    /// with a paired phone. The account is deleted and the server values put back at the end.
+    /// The agent's site beside the web service's (/Services), as tools/web.sh serves them, with the
+    /// installer's settings (tools/install.sh names the server: this machine's web service), not
+    /// MachineRegistry's. The directory is set up as the console does, and holds a new account that
+    /// is a Fenrirex user with a paired phone. The account is deleted and the closed port put back at the end.
     /// </summary>
-    public sealed class AgentWithServer : IDisposable
+    public sealed class InstalledServer : IDisposable
     {
         public const string Password = "Owa-Pass-1";
         static readonly string DomainDn = string.Join(",", Environment.GetEnvironmentVariable("FENRIREX_AD_DOMAIN").Split('.').Select(part => "DC=" + part));
-        readonly string _checkout = AppDomain.CurrentDomain.BaseDirectory, _name = "owa-" + Guid.NewGuid().ToString("N").Substring(0, 6);
+        readonly string _checkout = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../..")), _name = "owa-" + Guid.NewGuid().ToString("N").Substring(0, 6);
         public readonly string Account;
         public readonly HttpClient Client;
 
-        public AgentWithServer()
+        public InstalledServer()
         {
-            while (!File.Exists(Path.Combine(_checkout, "tools", "web.sh")))
-                _checkout = Path.GetDirectoryName(_checkout.TrimEnd('/'));
             string run = AppDomain.CurrentDomain.BaseDirectory, apps = Path.Combine(run, "web.apps");
-            File.WriteAllText(apps, $"/owa {_checkout}/014_FenrirexExchangeAgent/src\n/Services {_checkout}/020_FenrirexWebWebServiceApi/src\n");
-            int port = MachineRegistry.ClosedPort();
+            File.WriteAllText(apps, $"/Services {_checkout}/020_FenrirexWebWebServiceApi/src\n/owa {_checkout}/014_FenrirexExchangeAgent/src\n");
+            int port = DirectorySetUp.FreePort();
             foreach (var setting in new[] { ("FENRIREX_RUN", run), ("FENRIREX_WEB_APPS", apps), ("FENRIREX_HTTP_PORT", port.ToString()),
-                                            ("FENRIREX_HTTPS_PORT", MachineRegistry.ClosedPort().ToString()), ("FENRIREX_FASTCGI_PORT", MachineRegistry.ClosedPort().ToString()) })
+                ("FENRIREX_HTTPS_PORT", DirectorySetUp.FreePort().ToString()), ("FENRIREX_FASTCGI_PORT", DirectorySetUp.FreePort().ToString()) })
                 Environment.SetEnvironmentVariable(setting.Item1, setting.Item2);
-            MachineRegistry.SetValues(Registry.AuthenticationServerPath, "FenrirexServerNames", "localhost", "FenrirexServerPort", port.ToString(), "FenrirexServerDisableSsl", 1);
+            // As on a new machine: the installer names the server.
+            using (var settings = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(Registry.AuthenticationServerPath))
+            {
+                settings.DeleteValue("FenrirexServerNames", false);
+                settings.Flush();
+            }
             MachineRegistry.SetPolicy(disableDeviceless: 0, requireMfa: 0, enableAdPasswordless: 0, authenticationTechnology: 3);
 
             Shell("tools/certificate.sh");
@@ -68,7 +71,7 @@ namespace Fenrirex.ExchangeAgent.Tests
 
         void Shell(string command)
         {
-            using (Process script = Process.Start(new ProcessStartInfo("bash", "-c \"" + command + "\"") { WorkingDirectory = _checkout, UseShellExecute = false }))
+            using (Process script = Process.Start(new ProcessStartInfo("bash", command) { WorkingDirectory = _checkout, UseShellExecute = false }))
             {
                 script.WaitForExit();
                 if (script.ExitCode != 0) throw new InvalidOperationException(command + " failed");
@@ -85,25 +88,34 @@ namespace Fenrirex.ExchangeAgent.Tests
         }
     }
 
-    /// <summary>The push sign-in against the server (014-J4).</summary>
+    /// <summary>The agent's jobs that ask the server, found where the installer's settings name it.</summary>
     [Collection("Machine")]
-    public class PushSignInTests : IClassFixture<AgentWithServer>
+    public class InstalledServerTests : IClassFixture<InstalledServer>
     {
-        readonly AgentWithServer _site;
+        readonly InstalledServer _server;
 
-        public PushSignInTests(AgentWithServer site) => _site = site;
+        public InstalledServerTests(InstalledServer server) => _server = server;
+
+        /// <summary>The logon settings of a Fenrirex user (014-J1).</summary>
+        [Fact]
+        public void AFenrirexUserIsAnMfaUser()
+        {
+            Assert.Contains("\"isMfaUser\":true", _server.Client.GetStringAsync("getsettings?" + Uri.EscapeDataString(_server.Account)).Result);
+        }
 
         string Step(string password) =>
-            _site.Client.PostAsync("dostep?" + Uri.EscapeDataString(_site.Account),
+            _server.Client.PostAsync("dostep?" + Uri.EscapeDataString(_server.Account),
                 new StringContent("{\"flowStep\":\"\", \"flowStepUser\":\"\", \"flowStepData\":\"" + password + "\"}", Encoding.UTF8)).Result.Content.ReadAsStringAsync().Result;
 
-        // The first step has the server check the AD password; with no push session in the
-        // browser it goes on to the one-time code.
+        /// <summary>
+        /// The push sign-in (014-J4): the first step has the server check the AD password; with no
+        /// push session in the browser it goes on to the one-time code.
+        /// </summary>
         [Fact]
         public void ThePushStepChecksTheAdPasswordAtTheServer()
         {
             Assert.Contains("\"flowError\":\"Invalid user or password\"", Step("Not-The-Password-1"));
-            Assert.StartsWith("{\"flowError\":\"\", \"flowStep\":\"otc\"", Step(AgentWithServer.Password));
+            Assert.StartsWith("{\"flowError\":\"\", \"flowStep\":\"otc\"", Step(InstalledServer.Password));
         }
     }
 }
