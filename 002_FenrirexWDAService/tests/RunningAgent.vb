@@ -1,7 +1,5 @@
 Imports System.Diagnostics
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports Xunit
 
 ''' <summary>
@@ -34,7 +32,7 @@ Public Class RunningAgent
     Private ReadOnly _service As Process
 
     Public Sub New()
-        Me.New("localhost", UnusedPort())
+        Me.New("localhost", RunningSite.FreePort().ToString())
     End Sub
 
     ''' <summary>The agent with its Authentication Server at this name and port.</summary>
@@ -55,13 +53,6 @@ Public Class RunningAgent
         ' Mono writes a process's registry changes to disk 3 seconds after they are made.
         Threading.Thread.Sleep(4000)
     End Sub
-
-    Private Shared Function UnusedPort() As String
-        Dim unused As New TcpListener(IPAddress.Loopback, 0)
-        unused.Start()
-        unused.Stop()
-        Return CType(unused.LocalEndpoint, IPEndPoint).Port.ToString()
-    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not _service.HasExited Then _service.Kill()

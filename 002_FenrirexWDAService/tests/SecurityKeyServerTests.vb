@@ -4,39 +4,17 @@ Imports Fenrirex.Core.Models.Fido2
 Imports Xunit
 
 ''' <summary>
-''' The web service's site (RunningSite of 020's tests) and the agent service pointed at it, as
-''' wda.sh points it: localhost at the site's HTTPS port. The password vault is off, so the agent
-''' keeps a logon's password in memory to sign in to the server with.
-''' </summary>
-Public Class RunningAgentAndSite
-    Implements IDisposable
-
-    Friend ReadOnly Site As New RunningSite()
-    Friend ReadOnly Agent As RunningAgent
-
-    Public Sub New()
-        Site.ChangeSettings(New Dictionary(Of String, Object) From {{"PasswordVaultEnabled", False}})
-        Agent = New RunningAgent("localhost", Environ("FENRIREX_HTTPS_PORT"))
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Agent.Dispose()
-        Site.Dispose()
-    End Sub
-End Class
-
-''' <summary>
 ''' The FIDO2 pipe's jobs that reach the server (002-J18, J19, J21), called as the providers call
 ''' them (007 registers and removes a key, 003 keeps the password after a key logon and asks
 ''' whether the users of its tiles have keys), for users made as the console makes them.
 ''' </summary>
 <Collection("Agent")>
 Public Class SecurityKeyServerTests
-    Implements IClassFixture(Of RunningAgentAndSite)
+    Implements IClassFixture(Of ServerAgent)
 
     Private ReadOnly _site As RunningSite
 
-    Public Sub New(fixture As RunningAgentAndSite)
+    Public Sub New(fixture As ServerAgent)
         _site = fixture.Site
     End Sub
 

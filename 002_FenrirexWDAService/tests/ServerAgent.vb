@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The agent service (RunningAgent) pointed at the web service's site on this machine as wda.sh
-''' points it, where the console made the member a PinGrid user.
+''' points it, where the console made the member a PinGrid user. The password vault is off, so the
+''' agent keeps a logon's password in memory to sign in to the server with.
 ''' </summary>
 Public Class ServerAgent
     Inherits ConsoleUser
@@ -8,6 +9,7 @@ Public Class ServerAgent
     Private _agent As RunningAgent
 
     Public Sub New()
+        Site.ChangeSettings(New Dictionary(Of String, Object) From {{"PasswordVaultEnabled", False}})
         Start(True)
     End Sub
 

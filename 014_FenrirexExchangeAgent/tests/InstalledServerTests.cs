@@ -29,9 +29,9 @@ namespace Fenrirex.ExchangeAgent.Tests
         {
             string run = AppDomain.CurrentDomain.BaseDirectory, apps = Path.Combine(run, "web.apps");
             File.WriteAllText(apps, $"/Services {_checkout}/020_FenrirexWebWebServiceApi/src\n/owa {_checkout}/014_FenrirexExchangeAgent/src\n");
-            int port = DirectorySetUp.FreePort();
+            int port = MachineRegistry.ClosedPort();
             foreach (var setting in new[] { ("FENRIREX_RUN", run), ("FENRIREX_WEB_APPS", apps), ("FENRIREX_HTTP_PORT", port.ToString()),
-                ("FENRIREX_HTTPS_PORT", DirectorySetUp.FreePort().ToString()), ("FENRIREX_FASTCGI_PORT", DirectorySetUp.FreePort().ToString()) })
+                ("FENRIREX_HTTPS_PORT", MachineRegistry.ClosedPort().ToString()), ("FENRIREX_FASTCGI_PORT", MachineRegistry.ClosedPort().ToString()) })
                 Environment.SetEnvironmentVariable(setting.Item1, setting.Item2);
             // As on a new machine: the installer names the server.
             using (var settings = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(Registry.AuthenticationServerPath))

@@ -161,7 +161,7 @@ Public Class RunningSite
         End Using
     End Sub
 
-    Private Shared Function FreePort() As Integer
+    Friend Shared Function FreePort() As Integer
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port

@@ -1,6 +1,5 @@
 using System.Diagnostics;
 using System.Net;
-using System.Net.Sockets;
 using Xunit;
 
 namespace Fenrirex.DomainControllerAgent.Service.Tests;
@@ -20,13 +19,10 @@ public class FirewallTests
     {
         var rules = Path.Combine(Machine.Folder, "firewall.rules");
         File.Delete(rules);
-        var closed = new TcpListener(IPAddress.Loopback, 0);
-        closed.Start();
-        closed.Stop();
         using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(PolicyKey))
         {
             key.SetValue("FenrirexServerNames", "localhost");
-            key.SetValue("FenrirexServerPort", ((IPEndPoint)closed.LocalEndpoint).Port.ToString());
+            key.SetValue("FenrirexServerPort", Fenrirex.Tests.DirectorySetUp.FreePort().ToString());
             key.Flush();
         }
 
