@@ -4,6 +4,9 @@
 set -euo pipefail
 cd "$(dirname "$0")/.."
 source tools/env.sh
+# All is built before any test runs: a part's tests start others (tools/install.sh takes the
+# console's build). With --no-build, as built already.
+[[ " $* " == *" --no-build "* ]] || { dotnet build Fenrirex.sln -nologo -v q; set -- --no-build "$@"; }
 trap 'tools/servers.sh stop; tools/directory.sh stop' EXIT
 tools/directory.sh start
 tools/servers.sh start
