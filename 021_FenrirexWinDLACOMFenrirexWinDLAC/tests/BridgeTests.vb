@@ -18,25 +18,21 @@ Public Class OnlineTests
 
     <Fact>
     Public Sub TheTileIsLaidOutForTheUserReadFromTheDirectory()
-        Dim bridge As New WinDLACOM()
-
-        Assert.Equal(1, bridge.ServiceOperational())
-        Assert.Equal(1, bridge.WorkstationOnlan())
-        Assert.Equal(8, bridge.GetUserPatternChangeGridSize(WinDLAMachine.User))
-        Assert.Equal(8, bridge.GetMinimumPatternSize(WinDLAMachine.User))
-        Assert.Equal(1, bridge.GetProvisionedProductPerUser(WinDLAMachine.User))
+        Assert.Equal(1, WinDLAMachine.Bridge(Function(b) b.ServiceOperational()))
+        Assert.Equal(1, WinDLAMachine.Bridge(Function(b) b.WorkstationOnlan()))
+        Assert.Equal(8, WinDLAMachine.Bridge(Function(b) b.GetUserPatternChangeGridSize(WinDLAMachine.User)))
+        Assert.Equal(8, WinDLAMachine.Bridge(Function(b) b.GetMinimumPatternSize(WinDLAMachine.User)))
+        Assert.Equal(1, WinDLAMachine.Bridge(Function(b) b.GetProvisionedProductPerUser(WinDLAMachine.User)))
         ' The passcode field, and the password field, as no password is in the vault.
-        Assert.Equal(1 + 8, bridge.DetermineDisplayFields(WinDLAMachine.User))
+        Assert.Equal(1 + 8, WinDLAMachine.Bridge(Function(b) b.DetermineDisplayFields(WinDLAMachine.User)))
     End Sub
 
     <Fact>
     Public Sub WhatTheServerMustAnswerIsRefusedWhenItDoesNot()
-        Dim bridge As New WinDLACOM()
-
-        Assert.Equal(ServiceNotAvailable, bridge.ValidateUser(WinDLAMachine.User, "12345678"))
-        Assert.Equal(ServiceNotAvailable, bridge.SendRealTimeToken(WinDLAMachine.User))
+        Assert.Equal(ServiceNotAvailable, WinDLAMachine.Bridge(Function(b) b.ValidateUser(WinDLAMachine.User, "12345678")))
+        Assert.Equal(ServiceNotAvailable, WinDLAMachine.Bridge(Function(b) b.SendRealTimeToken(WinDLAMachine.User)))
         ' A pattern shorter than the rule is refused before any server is asked.
-        Assert.Equal(InvalidLength, bridge.PINgridChangePattern(WinDLAMachine.User, 8, "1,10,19"))
+        Assert.Equal(InvalidLength, WinDLAMachine.Bridge(Function(b) b.PINgridChangePattern(WinDLAMachine.User, 8, "1,10,19")))
     End Sub
 
 End Class
@@ -59,31 +55,27 @@ Public Class OfflineTests
 
     <Fact>
     Public Sub TheGridIsDrawnAndTheLogonCheckedFromTheCache()
-        Dim bridge As New WinDLACOM()
-
-        Assert.Equal(0, bridge.WorkstationOnlan())
-        Using grid = New Bitmap(New MemoryStream(bridge.GenerateGrid(WinDLAMachine.User, 448)))
+        Assert.Equal(0, WinDLAMachine.Bridge(Function(b) b.WorkstationOnlan()))
+        Using grid = New Bitmap(New MemoryStream(WinDLAMachine.Bridge(Function(b) b.GenerateGrid(WinDLAMachine.User, 448))))
             Assert.Equal(448, grid.Width)
         End Using
         Dim passcode = _machine.Passcode()
         Dim wrongFirstDigit = (CInt(passcode.Substring(0, 1)) + 1) Mod 6 & passcode.Substring(1)
-        Assert.Equal(InvalidPIN, bridge.ValidateUser(WinDLAMachine.User, wrongFirstDigit))
-        Assert.Equal(Succeeded, bridge.ValidateUser(WinDLAMachine.User, passcode))
+        Assert.Equal(InvalidPIN, WinDLAMachine.Bridge(Function(b) b.ValidateUser(WinDLAMachine.User, wrongFirstDigit)))
+        Assert.Equal(Succeeded, WinDLAMachine.Bridge(Function(b) b.ValidateUser(WinDLAMachine.User, passcode)))
     End Sub
 
     <Fact>
     Public Sub AnUnknownUserIsRefused()
-        Assert.Equal(InvalidAccount, New WinDLACOM().ValidateUser(WinDLAMachine.Domain & "\nobody", "12345678"))
+        Assert.Equal(InvalidAccount, WinDLAMachine.Bridge(Function(b) b.ValidateUser(WinDLAMachine.Domain & "\nobody", "12345678")))
     End Sub
 
     <Fact>
     Public Sub TheBridgeAnswersItsFallbacksWhenTheServiceIsDown()
         _machine.Stop()
-        Dim bridge As New WinDLACOM()
-
-        Assert.Equal(0, bridge.ServiceOperational())
-        Assert.Equal(ServiceNotAvailable, bridge.ValidateUser(WinDLAMachine.User, "12345678"))
-        Assert.Null(bridge.GenerateGrid(WinDLAMachine.User, 448))
+        Assert.Equal(0, WinDLAMachine.Bridge(Function(b) b.ServiceOperational()))
+        Assert.Equal(ServiceNotAvailable, WinDLAMachine.Bridge(Function(b) b.ValidateUser(WinDLAMachine.User, "12345678")))
+        Assert.Null(WinDLAMachine.Bridge(Function(b) b.GenerateGrid(WinDLAMachine.User, 448)))
     End Sub
 
 End Class

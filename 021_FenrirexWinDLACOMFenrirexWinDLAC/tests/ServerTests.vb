@@ -24,21 +24,20 @@ Public Class ServerTests
 
     <Fact>
     Public Sub AConsoleMadeUserIsReadFromTheServerAndLogsOnOfflineFromTheCache()
-        Dim bridge As New WinDLACOM()
-        Assert.Equal(PinGridProduct, bridge.GetProvisionedProductPerUser(_account))
-        Assert.Equal(8, bridge.GetUserPatternChangeGridSize(_account))
-        Assert.Equal(Succeeded, bridge.ValidateUser(_account, _user.Passcode()))
+        Assert.Equal(PinGridProduct, WinDLAMachine.Bridge(Function(b) b.GetProvisionedProductPerUser(_account)))
+        Assert.Equal(8, WinDLAMachine.Bridge(Function(b) b.GetUserPatternChangeGridSize(_account)))
+        Assert.Equal(Succeeded, WinDLAMachine.Bridge(Function(b) b.ValidateUser(_account, _user.Passcode())))
 
         ' Offline, the grid of the coming minute, on which neither side recorded a logon yet: the
         ' agent's tolerance takes it.
         _machine.OnServer(online:=False)
-        Assert.Equal(Succeeded, New WinDLACOM().ValidateUser(_account, _user.Passcode(_user.ServerGrid(Now.AddMinutes(1)))))
+        Assert.Equal(Succeeded, WinDLAMachine.Bridge(Function(b) b.ValidateUser(_account, _user.Passcode(_user.ServerGrid(Now.AddMinutes(1))))))
     End Sub
 
     <Fact>
     Public Sub APasswordlessLogonIsCheckedByTheServer()
         ' Succeeded, with no password: the server's vault keeps none without a licence.
-        Assert.Equal("00,", New WinDLACOM().ValidateUserAdPasswordless(_account, _user.Passcode()))
+        Assert.Equal("00,", WinDLAMachine.Bridge(Function(b) b.ValidateUserAdPasswordless(_account, _user.Passcode())))
     End Sub
 
 End Class

@@ -148,6 +148,19 @@ Public Class WinDLAMachine
         _running = If(webApi, "server " & online, If(online, "online", "offline"))
     End Sub
 
+    ''' <summary>
+    ''' A call of the COM class, on a new object as each call opens its own channel. Mono's WCF TCP
+    ''' listener now and then loses a connection it accepted, and the service never sees that call
+    ''' (the nudge above does not bring it in): a call not answered in 30 seconds is made again.
+    ''' </summary>
+    Friend Shared Function Bridge(Of T)(method As Func(Of WinDLACOM, T)) As T
+        For attempt = 1 To 3
+            Dim answer = Threading.Tasks.Task.Run(Function() method(New WinDLACOM()))
+            If answer.Wait(30000) Then Return answer.Result
+        Next
+        Throw New TimeoutException("The WinDLA service answered none of three calls.")
+    End Function
+
     Private Shared Function Answers(check As Func(Of WinDLACOM, Boolean)) As Boolean
         Dim answer = Threading.Tasks.Task.Run(Function() check(New WinDLACOM()))
         Return answer.Wait(10000) AndAlso answer.Result

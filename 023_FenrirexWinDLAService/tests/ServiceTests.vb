@@ -36,7 +36,7 @@ Public Class ServiceTests
             Assert.Equal(1, providers.GetValue("ProhibitFallbacks"))
         End Using
         _machine.Stop()
-        Assert.Equal(0, New WinDLACOM().ServiceOperational())
+        Assert.Equal(0, WinDLAMachine.Bridge(Function(b) b.ServiceOperational()))
         Dim serviceLog = Directory.GetFiles(Logs, "WinDLAService-*.log").OrderBy(Function(name) File.GetLastWriteTime(name)).Last()
         Assert.Contains("Fenrirex Windows Desktop Logon Agent Service has STOPPED.", File.ReadAllText(serviceLog))
     End Sub
@@ -49,7 +49,7 @@ Public Class ServiceTests
             _machine.Online()
             ' The sync runs beside the start; the user is read from the cache until it has run.
             Dim started = Stopwatch.StartNew()
-            While New WinDLACOM().GetUserPatternChangeGridSize(WinDLAMachine.User) <> 10
+            While WinDLAMachine.Bridge(Function(b) b.GetUserPatternChangeGridSize(WinDLAMachine.User)) <> 10
                 Assert.True(started.Elapsed < TimeSpan.FromSeconds(60), "The cached user was not refreshed.")
                 Threading.Thread.Sleep(500)
             End While
