@@ -12,7 +12,7 @@ namespace Fenrirex.Tests
 {
     /// <summary>
     /// What the server parts' tests do to the directory that tools/directory.sh runs before they
-    /// run, as the console would; this file is shared by the test projects of 012, 018, 019 and 025.
+    /// run, as the console would; this file is shared by the test projects of 012, 014, 018, 019 and 025.
     /// </summary>
     public static class DirectorySetUp
     {
@@ -38,6 +38,19 @@ namespace Fenrirex.Tests
             var output = new StringBuilder();
             Assert.True(connection.InitialiseDirectory(domain, settings, output), output.ToString());
             settings.Save();
+        }
+
+        /// <summary>Makes the directory account a Fenrirex user as the console does: enabled and valid from now on with no end; returns it read again.</summary>
+        public static User NewFenrirexUser(string account)
+        {
+            var user = new User(account);
+            user.LoadProtected();
+            user.Enabled = true;
+            user.ValidFrom = DateTime.Now;
+            user.ValidTo = new DateTime(9998, 12, 31);
+            user.Create();
+            user.LoadProtected();
+            return user;
         }
 
         /// <summary>Sets these global settings (by name) in the directory, leaving the others as they are.</summary>

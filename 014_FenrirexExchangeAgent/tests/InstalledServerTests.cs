@@ -53,14 +53,8 @@ namespace Fenrirex.ExchangeAgent.Tests
                 entry.CommitChanges();
             }
             Account = Environment.GetEnvironmentVariable("FENRIREX_AD_NETBIOS") + "\\" + _name;
-            using (var user = new User(Account))
+            using (var user = DirectorySetUp.NewFenrirexUser(Account))
             {
-                user.LoadProtected();
-                user.Enabled = true;
-                user.ValidFrom = DateTime.Now;
-                user.ValidTo = new DateTime(9998, 12, 31);
-                user.Create();
-                user.LoadProtected();
                 user.AddTokenHardware(new Device { Enabled = true, DeviceType = DeviceTypes.Android, DeviceId = Guid.NewGuid().ToString("N"),
                                                    RegistrationType = TokenRegistrationType.Paired, PairingId = "pairing-" + _name });
                 user.Save(true);

@@ -125,13 +125,7 @@ namespace Fenrirex.Web.Tests
                 entry.Properties["userAccountControl"].Value = 0x200;
                 entry.CommitChanges();
             }
-            var user = new User(account);
-            user.LoadProtected();
-            user.Enabled = true;
-            user.ValidFrom = DateTime.Now;
-            user.ValidTo = new DateTime(9998, 12, 31);
-            user.Create();
-            user.LoadProtected();
+            var user = NewFenrirexUser(account);
             user.PinGridProvision(6, "1,2,3,4,5,6", true);
             user.PinPhraseProvision("", 4);
             user.PinPassProvision(Pin, false, 6);
