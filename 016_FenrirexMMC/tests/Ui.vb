@@ -171,13 +171,14 @@ Friend Module Ui
         Return test & work
     End Function
 
-    ''' <summary>Welcome, the server certificate picked from the machine store, the work, Finish.</summary>
+    ''' <summary>Welcome, the server certificate the installer made (tools/certificate.sh) picked from the machine store by its thumbprint, the work, Finish.</summary>
     Friend Sub ConfigureCertificate(wizard As CertificateWizard)
         ClickWhenEnabled(wizard.cmdNext)
+        Dim thumbprint As String = File.ReadAllText(Path.Combine(Environ("FENRIREX_RUN"), "server-certificate.thumbprint")).Trim()
         WhenShown(Of CertificateListDialog)(Sub(dialog)
                                                  Dim items = dialog.Certificates.Items.Cast(Of ListViewItem)
-                                                 Dim server = items.FirstOrDefault(Function(i) i.Text = "Fenrirex Authentication Server")
-                                                 Assert.True(server IsNot Nothing, String.Join(", ", items.Select(Function(i) i.Text)))
+                                                 Dim server = items.FirstOrDefault(Function(i) i.SubItems(3).Text = thumbprint)
+                                                 Assert.True(server IsNot Nothing, String.Join(", ", items.Select(Function(i) i.Text & " " & i.SubItems(3).Text)))
                                                  server.Selected = True
                                                  dialog.DialogResult = DialogResult.OK
                                              End Sub)
