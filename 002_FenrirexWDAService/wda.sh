@@ -9,6 +9,8 @@
 # - the policy that points it at the web service on this machine (FenrirexServerNames localhost,
 #   FenrirexServerPort $FENRIREX_HTTPS_PORT, 8444 by default, as tools/web.sh serves it), unless
 #   FenrirexServerNames is set already. Other policy values are left as they are set.
+# It runs as a workstation of the directory's domain (tools/domain.sh), where Mono's computer domain
+# is the directory's, so that a domain SID's lookup in the directory (008 GetNameFromSid) finds it.
 #   002_FenrirexWDAService/wda.sh        (runs until stopped: Ctrl+C or kill)
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -23,4 +25,4 @@ csharp -e "var providers = @\"SOFTWARE\\Microsoft\\Windows\\CurrentVersion\\Auth
   var policy = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\Policies\\Fenrirex\\Windows Desktop Agent\");
   if (policy.GetValue(\"FenrirexServerNames\") == null) { policy.SetValue(\"FenrirexServerNames\", \"localhost\"); policy.SetValue(\"FenrirexServerPort\", \"${FENRIREX_HTTPS_PORT:-8444}\"); }
   policy.Close();"
-exec mono 002_FenrirexWDAService/src/bin/Debug/net48/FenrirexWDAService.exe "$@"
+exec tools/domain.sh mono 002_FenrirexWDAService/src/bin/Debug/net48/FenrirexWDAService.exe "$@"

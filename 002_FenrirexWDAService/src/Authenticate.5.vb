@@ -118,7 +118,7 @@ Partial Public NotInheritable Class Authenticate
 
         Else
 
-            Return (response.Result, Await authenticationServerManager.GetStatusAsync())
+            Return (response.ParseResult, Await authenticationServerManager.GetStatusAsync())
 
         End If
 

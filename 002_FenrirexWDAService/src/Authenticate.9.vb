@@ -212,7 +212,7 @@ Partial Public NotInheritable Class Authenticate
             Log.AddText("Calling PostDataToServerAsync() for EnableFidoCredential")
 
             ' get the response from the server
-            Dim response As ServerResponse = Await authenticationServerManager.PostDataToServerAsync("EnableFidoCredential", parameters)
+            Dim response As ServerResponse = Await authenticationServerManager.PostDataToServerAsync("EnableFidoCredential", parameters, accountAndDomain.Item1, accountAndDomain.Item2, wsapiPassword)
             Log.AddText($"Got data from url: {response}")
             If response.Success Then
                 result = True

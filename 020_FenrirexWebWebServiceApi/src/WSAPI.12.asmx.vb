@@ -81,6 +81,8 @@ Partial Public Class WSAPI
         _log.AddHeader1("StartPushAuthentication")
         _log.AddText("Received Values           accountName: " & accountName, True)
         If Not VerifyNetworkConnection() Then Return Nothing
+        ' An agent that sends no address is at the request's calling address.
+        If String.IsNullOrEmpty(clientIpAddress) Then clientIpAddress = HttpContext.Current.Request.UserHostAddress
         Try
             Using user As User = GetCoreUserProtected(accountName)
                 If Not user.Exists OrElse Not user.PushEnabled OrElse Not user.HasPushDevices Then Return $"{PushLogonReturnCodes.InvalidAccount},"
@@ -158,7 +160,7 @@ Partial Public Class WSAPI
 
     ''' <summary>
     ''' Waits for the device's answer to the pairing message, keeps the device on the user (in place
-    ''' of deviceId when isUpdate) and hands the device its pairing values; returns the device id.
+    ''' of deviceId when isUpdate) with push on, and hands the device its pairing values; returns the device id.
     ''' </summary>
     <WebMethod()>
     Public Function PairDevice(ByVal accountName As String, ByVal messageId As String, ByVal tokenType As String, ByVal isUpdate As Boolean, ByVal deviceId As String) As String
@@ -181,6 +183,7 @@ Partial Public Class WSAPI
                 If device.PairingId Is Nothing Then Throw New ApplicationException("The pairing values could not be handed to the device.")
                 If isUpdate AndAlso Not String.IsNullOrEmpty(deviceId) Then user.RemoveTokenHardware(deviceId)
                 user.AddTokenHardware(device)
+                user.EnablePush()
                 user.KeySetupParameters = KeySetupParameters.Empty
                 user.Save(True)
                 EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, String.Format("The identity {0} paired the device {1} with the account {2}.", GetCurrentIdentityName(), device.DeviceId, accountName), EventLogEntryType.Information, 1657)
@@ -407,7 +410,7 @@ Partial Public Class WSAPI
             End Using
             Using user As User = GetExistingUser(accountName)
                 Dim signedIn As String = CStr(If(claims("preferred_username"), claims("sub")))
-                If Not {user.AccountName, user.UPN, String.Format("{0}\{1}", user.Realm, user.AccountName)}.Contains(signedIn, StringComparer.OrdinalIgnoreCase) AndAlso
+                If Not {user.AccountName, user.UPN, String.Format("{0}\{1}", user.Realm, user.AccountName), user.ToAdFormat()}.Contains(signedIn, StringComparer.OrdinalIgnoreCase) AndAlso
                    Not accountName.Equals(signedIn, StringComparison.OrdinalIgnoreCase) Then
                     ReturnHTTPStatusCode(403, "The access token was issued to another account.")
                     Return Nothing

@@ -18,7 +18,7 @@ Partial Public Class WSAPI
 #Region "MFA Specific WebMethods"
 
     <WebMethod()> _
-    Public Function PinGridChangeMIP(accountName As String, gridSize As Integer, MIP As String) As String
+    Public Function PinGridChangeMIP(accountName As String, gridSize As Integer, MIP As String, currentMIP As String) As String
         InitialiseLog()
 
         Dim MIPlog As String = String.Empty
@@ -35,9 +35,11 @@ Partial Public Class WSAPI
         _log.AddText(String.Format("Identity.Name: {0}", System.Web.HttpContext.Current.User.Identity.Name), True)
         _log.AddText(String.Format("Identity.IsAuthenticated: {0}", System.Web.HttpContext.Current.User.Identity.IsAuthenticated), True)
 
-        If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then
-            Dim admin As Boolean = AdminOrOperatorRights(False)
-            If admin OrElse CurrentUserRights(accountName) Then
+        ' An anonymous caller (the desktop agent) proves the account with its current pattern.
+        Dim anonymous As Boolean = Not System.Web.HttpContext.Current.User.Identity.IsAuthenticated
+        If Not anonymous OrElse Not String.IsNullOrEmpty(currentMIP) Then
+            Dim admin As Boolean = Not anonymous AndAlso AdminOrOperatorRights(False)
+            If admin OrElse anonymous OrElse CurrentUserRights(accountName) Then
                 _log.AddText("Authentication OK", True)
 
                 Try
@@ -63,6 +65,10 @@ Partial Public Class WSAPI
 
                         If Not user.PinGridProvisioned Then
                             Throw New System.ApplicationException("The account must be provisioned before a Pattern can be changed.")
+                        End If
+                        If anonymous AndAlso user.PinGridMIP <> currentMIP Then
+                            ReturnHTTPStatusCode(403, "The current pattern is not correct.")
+                            Return Nothing
                         End If
                         user.PinGridMatrixNumberOfSquares = gridSize
 

@@ -47,6 +47,8 @@ Partial Public Class WSAPI
             Using user As Core.User = GetCoreUserProtected(accountName)
                 _log.AddText("Calling SendToken", True)
                 message.SendToken(user)
+                ' The batch sent is kept on the user, as the console keeps it.
+                user.Save(False)
             End Using
             _log.AddText(String.Format("The identity {0} sent a token to the account {1}.", GetCurrentIdentityName, accountName), True)
             ' Event IDs pair up per method: 1677 to 1683 for success and 3677 to 3683 for failure,

@@ -216,9 +216,9 @@ Partial Public Class WSAPI
         ' Get user account
         _log.AddText("Getting user", True)
         Using _user As Fenrirex.Core.User = GetCoreUserProtected(accountName)
-            ' Get XML
+            ' Get XML, with the password expiry as GetUserProperty computes it
             _log.AddText("Calling ToXML", True)
-            plainXML = _user.ToXML()
+            plainXML = _user.ToXML(New DynamicPasswordExpiry(_log).GetPasswordExpiryInfo(_user).Item1)
         End Using
         If String.IsNullOrEmpty(plainXML) Then
             _log.AddText("plainXML: Empty", True)

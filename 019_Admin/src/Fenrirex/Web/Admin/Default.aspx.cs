@@ -450,6 +450,8 @@ namespace Fenrirex.Web.Admin
                         if ((user.PinPassQueueType == Fenrirex.Core.QueueOptions.PreSend) || (user.PinPassQueueType == Fenrirex.Core.QueueOptions.RealTime))
                             msg.SendToken(user, ApplicationProviderLibraries.PinPass);
                     }
+                    // The batches sent are kept on the user, as the console keeps them.
+                    user.Save(false);
                     // done, everything went smoothly
                 }
                 catch (Exception e)
