@@ -21,8 +21,8 @@ End Class
 ''' The web service's site as the README starts it (tools/web.sh), on free ports and with a run
 ''' folder (Mono's registry, logs) of this test project, after doing the installer's part
 ''' (tools/install.sh), the directory set up as the console's wizards do it where nothing has yet
-''' (the directory is the one tools/directory.sh runs), the mail server and the password vault in
-''' the settings, and the server service's licence channel, which refuses as the server does
+''' (the directory is the one tools/directory.sh runs), the mail server, the push relay and the
+''' password vault in the settings, and the server service's licence channel, which refuses as the server does
 ''' without a licence. Three new directory accounts: an administrator (in the Fenrirex
 ''' Administrators group), a Fenrirex user and an account that is none yet. The accounts are
 ''' deleted and the settings put back at the end.
@@ -64,7 +64,7 @@ Public Class RunningSite
         Shell("tools/certificate.sh")
         SetUpDirectory()
         ChangeSettings(New Dictionary(Of String, Object) From {
-            {"SMTPServer1", "127.0.0.1"}, {"SMTPPort1", Environ("FENRIREX_SMTP_PORT")}, {"SMTPFromAddress", "mfa@fenrirex.test"}, {"PasswordVaultEnabled", True},
+            {"SMTPServer1", "127.0.0.1"}, {"SMTPPort1", Environ("FENRIREX_SMTP_PORT")}, {"SMTPFromAddress", "mfa@fenrirex.test"}, {"PasswordVaultEnabled", True}, {"CloudConnectionPoint", Environ("FENRIREX_PUSH_HOST")},
             {"PsmEnabledDomains", Singleton.Instance().GetGlobalSettingsNoCache().PsmEnabledDomains.Union({Environ("FENRIREX_AD_DOMAIN")}).ToArray()}})
         Dim identityProvider = Singleton.Instance().GetGlobalSettingsNoCache().IdentityServerSettings
         identityProvider.OidcAuthority = "http://localhost:" & Environ("FENRIREX_OIDC_PORT")
