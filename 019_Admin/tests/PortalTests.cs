@@ -109,6 +109,18 @@ namespace Fenrirex.Web.Admin.Tests
             _admin.Call("ValidateUser", On(user, new { OTC = AdminSite.Pin + code }));
         }
 
+        /// <summary>A pre-send batch the portal mails is kept on the user, so its code is accepted (019-J8, J7).</summary>
+        [Fact]
+        public void APreSentBatchIsKeptAndItsMailedCodeAccepted()
+        {
+            User user = _site.NewUser("presend");
+            user.PinPassQueueType = QueueOptions.PreSend;   // as the console's PINpass wizard sets it
+            user.Save();
+            _admin.Call("sendToken", On(user));
+            string code = Regex.Match(AdminSite.Mail(user.MailAddress), @"Pass:\s*([\d ]+)").Groups[1].Value.Replace(" ", "");   // mailed as "5 5 5 5 3 7"
+            _admin.Call("ValidateUser", On(user, new { OTC = AdminSite.Pin + code }));
+        }
+
         [Fact]
         public void APinPhraseChallengeIsShownAndEachTechnologysSecretSet()
         {
