@@ -184,8 +184,13 @@ namespace Fenrirex.Web.Tests
     {
         readonly HttpClient _client;
 
-        public Browser(PortalSite site) =>
+        /// <summary>A browser, which sends Basic credentials ("account:password") with each request when given them.</summary>
+        public Browser(PortalSite site, string credentials = null)
+        {
             _client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer(), AllowAutoRedirect = false }) { BaseAddress = new Uri(site.Address) };
+            if (credentials != null)
+                _client.DefaultRequestHeaders.Authorization = new System.Net.Http.Headers.AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(credentials)));
+        }
 
         public HttpResponseMessage Get(string path) => _client.GetAsync(path).Result;
 

@@ -1,12 +1,14 @@
 using System;
+using System.IO;
 using System.Net;
 using System.Text.RegularExpressions;
 using Fenrirex.Core;
+using Fenrirex.WindowsService;
 using Xunit;
 
 namespace Fenrirex.Web.Tests
 {
-    /// <summary>Signing in and out (018-J1, J10) and the password reset by a code (J3), with their error paths.</summary>
+    /// <summary>Signing in and out (018-J1, J10), from the site's folder address and in Windows mode too, and the password reset by a code (J3), with their error paths.</summary>
     [Collection("Portal")]
     public class SignInTests
     {
@@ -20,13 +22,43 @@ namespace Fenrirex.Web.Tests
             User user = _site.NewUser("signin");
             using (var browser = new Browser(_site))
             {
-                Assert.Equal(HttpStatusCode.Found, browser.Get("Default.aspx").StatusCode);
-                Assert.True(browser.SignIn(user.AccountName, PortalSite.Password));
-                Assert.Equal(HttpStatusCode.OK, browser.Get("Default.aspx").StatusCode);
+                // The README's address, the site's folder, serves its default page, as IIS does.
+                Assert.EndsWith("Login.aspx?ReturnUrl=%2fPortal%2f", browser.Get("").Headers.Location.OriginalString);
+                Assert.Equal("/Portal/", browser.PostBack("Login.aspx?ReturnUrl=%2fPortal%2f", "username", user.AccountName, "password", PortalSite.Password).Headers.Location.OriginalString);
+                Assert.Equal(HttpStatusCode.OK, browser.Get("").StatusCode);
                 Assert.Equal(user.AccountName, (string)browser.Call("Default.aspx", "GetDisplaySettings")["AccountName"]);
 
                 browser.Call("Default.aspx", "Logout");
                 Assert.Equal(HttpStatusCode.Found, browser.Get("Default.aspx").StatusCode);
+            }
+        }
+
+        /// <summary>
+        /// Windows mode: with SspLogonTechnology Windows the server service's pass switches the installed
+        /// portal's Web.config (a link to this site's) to Windows authentication, the running site takes
+        /// it up, and a user signs in with Basic DOMAIN\account. The file is put back as it was.
+        /// </summary>
+        [Fact]
+        public void InWindowsModeAUserSignsInWithHisDirectoryAccount()
+        {
+            User user = _site.NewUser("windowsmode");
+            string config = Path.Combine(Fenrirex.Core.Common.GetProgramFolder(), "wwwroot", "Web.config"), text = File.ReadAllText(config);
+            try
+            {
+                _site.Serve(PortalLogonTechnologies.Windows);
+                var service = new Service();
+                service.InitialiseLog();
+                service.DoSspIisConfigurationWork(Singleton.Instance().GetGlobalSettingsNoCache(), Singleton.Instance().GetLicenceManager(), Service.ApplicationLog);
+                using (var browser = new Browser(_site, user.ToAdFormat() + ":" + PortalSite.Password))
+                {
+                    Assert.Equal(HttpStatusCode.OK, browser.Get("").StatusCode);
+                    Assert.Equal(user.AccountName, (string)browser.Call("Default.aspx", "GetDisplaySettings")["AccountName"]);
+                }
+            }
+            finally
+            {
+                File.WriteAllText(config, text);
+                _site.Serve(PortalLogonTechnologies.Password);
             }
         }
 
