@@ -3,6 +3,7 @@ Imports System.Net
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text.RegularExpressions
 Imports Fenrirex.Core
+Imports Fenrirex.Stubs
 Imports Xunit
 
 ''' <summary>
@@ -25,7 +26,8 @@ Public Class JobTests
     End Function
 
     ' 020-J10, J5, J1, J7 (PIN changes): PINpass provisioned (its PIN kept), a code sent by mail as
-    ' it is asked for, the code accepted behind the PIN and a wrong one refused; the PINs changed.
+    ' it is asked for, the code accepted behind the PIN and a wrong one refused; a pre-send batch an
+    ' administrator sends (SendToken) kept, so its code is accepted too; the PINs changed.
     <Fact>
     Public Sub ACodeSentByMailIsAcceptedBehindThePinAndAWrongOneRefused()
         Admin("PinPassProvision", "accountName", _site.Member, "PIN", "1357", "PINisADpassword", "false", "OTPcodeLength", "6")
@@ -35,6 +37,10 @@ Public Class JobTests
         Dim code = Regex.Match(RunningSite.Received(_site.Member.Split("\"c)(1) & "@fenrirex.test"), "Pass:\s+(\d{6})").Groups(1).Value
 
         Assert.NotEqual(CStr(CInt(LogonReturnCodes.Succeeded)), _site.Post("AuthenticateUser", Nothing, "accountName", _site.Member, "passcode", "1357" & If(code = "000000", "000001", "000000")).Text)
+        Assert.Equal(CStr(CInt(LogonReturnCodes.Succeeded)), _site.Post("AuthenticateUser", Nothing, "accountName", _site.Member, "passcode", "1357" & code).Text)
+        Admin("SetUserProperty", "accountName", _site.Member, "names", "PinPassQueueType", "values", CStr(CInt(QueueOptions.PreSend)))
+        Admin("SendToken", "accountName", _site.Member)
+        code = Regex.Match(RunningSite.Received(_site.Member.Split("\"c)(1) & "@fenrirex.test"), "Pass:\s+((\d ){5}\d)").Groups(1).Value.Replace(" ", "")
         Assert.Equal(CStr(CInt(LogonReturnCodes.Succeeded)), _site.Post("AuthenticateUser", Nothing, "accountName", _site.Member, "passcode", "1357" & code).Text)
 
         ' The agents' PIN changes need the current PIN.
@@ -182,9 +188,11 @@ Public Class JobTests
     End Sub
 
     ' 020-J11 (devices): a pairing started for the owner gives the relay's parameters; devices and
-    ' credentials the account lacks are refused.
+    ' credentials the account lacks are refused, and so is a push to an unpaired user. Paired with the
+    ' phone stand-in, the user is pushed to, until Core reads the MFA licence's key: there is none, so
+    ' no push goes out, the service is not available, and the event log tells of the failed request.
     <Fact>
-    Public Sub APairingStartsAndUnknownDevicesAndCredentialsAreRefused()
+    Public Sub APairedUserIsPushedToAsFarAsTheLicenceAndUnknownDevicesAreRefused()
         Dim parameters = _site.Post("GetPairKeyParameters", _site.Member, "accountName", _site.Member).Xml
         Dim value = Function(name As String) parameters.Elements().Single(Function(e) e.Name.LocalName = name).Value
         Assert.NotEmpty(value("MessageId"))
@@ -192,8 +200,18 @@ Public Class JobTests
         Assert.Equal(Singleton.Instance().GetGlobalSettingsNoCache().GetPushDomain(), value("Domain"))
         Assert.Equal(HttpStatusCode.InternalServerError, _site.Post("SyncDevice", _site.Member, "accountName", _site.Member, "deviceId", "no-such-device").Status)
         Assert.Equal(HttpStatusCode.InternalServerError, _site.Post("EnableFidoCredential", _site.Member, "accountName", _site.Member, "credentialId", "AAAA", "enabled", "false").Status)
-        Assert.Equal($"{PushLogonReturnCodes.InvalidAccount},", _site.Post("StartPushAuthentication", Nothing, "accountName", _site.Member, "transactionData", "", "description", "Windows Logon",
-            "userAgent", "", "client", "Windows Desktop", "host", "Windows Desktop", "iconUrl", "", "clientIpAddress", "").Text)
+        Dim push = Function() _site.Post("StartPushAuthentication", Nothing, "accountName", _site.Member, "transactionData", "", "description", "Windows Logon",
+            "userAgent", "", "client", "Windows Desktop", "host", "Windows Desktop", "iconUrl", "", "clientIpAddress", "")
+        Assert.Equal($"{PushLogonReturnCodes.InvalidAccount},", push().Text)
+
+        Dim phone As New Phone With {.Relay = value("BaseUrl"), .Domain = value("Domain")}
+        phone.Pair(value("MessageId"), value("ParamK"))
+        Assert.Equal(phone.DeviceId, _site.Post("PairDevice", _site.Member, "accountName", _site.Member, "messageId", value("MessageId"), "tokenType", "Android", "isUpdate", "false", "deviceId", "").Text)
+        Dim since = Date.UtcNow
+        Assert.Equal($"{PushLogonReturnCodes.ServiceNotAvailable},", push().Text)
+        Assert.Contains(Directory.GetFiles(Path.Combine(Environ("FENRIREX_RUN"), "eventlog/Application")).Where(Function(f) File.GetLastWriteTimeUtc(f) >= since).Select(AddressOf File.ReadAllText),
+                        Function(entry) entry.Contains("A push request to a device failed: Object reference not set"))
+        Admin("TokenHardwareRemove", "accountName", _site.Member, "tokenID", phone.DeviceId) ' the member's other logons take no push path
     End Sub
 
     ' 020-J2 (identity provider): an access token the provider issued to the account stands for the
