@@ -8,8 +8,8 @@ Imports Fenrirex.Core
 Public Class ConsoleUser
     Implements IDisposable
 
-    ''' <summary>The member's pattern: the diagonal.</summary>
-    Private Const Pattern = "1,10,19,28,37,46,55,64"
+    ''' <summary>The member's pattern: the diagonal, until a test changes it.</summary>
+    Friend Pattern As String = "1,10,19,28,37,46,55,64"
 
     Friend ReadOnly Site As New RunningSite()
 

@@ -4,8 +4,8 @@ Imports Xunit
 
 ''' <summary>
 ''' The test classes share one collection, so they run one at a time (the service's pipes are one
-''' socket path per machine), and its fixture points the run folder and Mono's machine registry at
-''' folders of this test project before any test reads them.
+''' socket path per machine), and its fixture points the run folder, Mono's machine registry and
+''' event log at folders of this test project before any test reads them.
 ''' </summary>
 <CollectionDefinition("Agent")>
 Public Class AgentCollection
@@ -18,17 +18,20 @@ Public Class TestMachine
         If Directory.Exists(run) Then Directory.Delete(run, True)
         Environment.SetEnvironmentVariable("FENRIREX_RUN", run)
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(run, "registry"))
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(run, "eventlog"))
     End Sub
 End Class
 
 ''' <summary>
-''' The agent service started as the README starts it (wda.sh runs its Sub Main), with the group
-''' policy a test machine has: safe-mode logons enabled and the one Authentication Server at a port where nothing
+''' The agent service started as the README starts it (wda.sh runs its Sub Main), from a shell whose
+''' NIS domain is the machine's own "(none)" as a user's is, with the group policy a test machine
+''' has: safe-mode logons enabled and the one Authentication Server at a port where nothing
 ''' listens. Stopped when the class's tests are done.
 ''' </summary>
 Public Class RunningAgent
     Implements IDisposable
 
+    Friend Shared ReadOnly Checkout As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
     Private ReadOnly _service As Process
 
     Public Sub New()
@@ -42,8 +45,7 @@ Public Class RunningAgent
             policy.SetValue("FenrirexServerPort", serverPort)
             policy.SetValue("EnableOTPinSafeMode", 1)
         End Using
-        Dim checkout = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
-        _service = Process.Start(New ProcessStartInfo("bash", Path.Combine(checkout, "002_FenrirexWDAService/wda.sh")) With {.UseShellExecute = False})
+        _service = Process.Start(New ProcessStartInfo("unshare", $"--uts sh -c ""domainname '(none)' && exec bash {Checkout}/002_FenrirexWDAService/wda.sh""") With {.UseShellExecute = False})
         ' ServiceOperational answers 1 or 2 from the service; the client's own fallback is 0.
         Dim started = Stopwatch.StartNew()
         While New ServiceNamedPipe().ServiceOperational() = 0

@@ -5,8 +5,9 @@ Imports Xunit
 
 ''' <summary>
 ''' The FIDO2 pipe's jobs that reach the server (002-J18, J19, J21), called as the providers call
-''' them (007 registers and removes a key, 003 keeps the password after a key logon and asks
-''' whether the users of its tiles have keys), for users made as the console makes them.
+''' them (007 registers, disables, enables and removes a key, 003 keeps the password after a key
+''' logon and asks whether the users of its tiles have keys, by their domain SIDs), for users made
+''' as the console makes them.
 ''' </summary>
 <Collection("Agent")>
 Public Class SecurityKeyServerTests
@@ -26,7 +27,7 @@ Public Class SecurityKeyServerTests
     End Function
 
     <Fact>
-    Public Sub AKeyIsRegisteredItsPasswordKeptAndItIsRemovedOnTheServer()
+    Public Sub AKeyIsRegisteredItsPasswordKeptDisabledEnabledAndRemovedOnTheServer()
         ' The agent signs in to the server with the password a logon left with it.
         Assert.Equal(CInt(LogonReturnCodes.Succeeded), New ServiceNamedPipe().SaveVaultAdPassword(_site.Member, RunningSite.Password))
         Dim id = Guid.NewGuid().ToByteArray()
@@ -36,6 +37,11 @@ Public Class SecurityKeyServerTests
 
             Assert.True(fido.Proxy.UpdateCredentialPassword(_site.Member, Convert.ToBase64String(id), "sealed-password"))
             Assert.Equal("sealed-password", ServerCredentials(_site.Member).Single().EncryptedPassword)
+
+            For Each enabled In {False, True}
+                Assert.True(fido.Proxy.EnableCredential(_site.Member, Convert.ToBase64String(id), enabled))
+                Assert.Equal(enabled, ServerCredentials(_site.Member).Single().Enabled)
+            Next
 
             Assert.True(fido.Proxy.RemoveCredential(_site.Member, Convert.ToBase64String(id)))
             Assert.Empty(ServerCredentials(_site.Member))
