@@ -31,7 +31,6 @@ End Class
 Public Class RunningAgent
     Implements IDisposable
 
-    Friend Shared ReadOnly Checkout As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
     Private ReadOnly _service As Process
 
     Public Sub New()
@@ -45,7 +44,8 @@ Public Class RunningAgent
             policy.SetValue("FenrirexServerPort", serverPort)
             policy.SetValue("EnableOTPinSafeMode", 1)
         End Using
-        _service = Process.Start(New ProcessStartInfo("unshare", $"--uts sh -c ""domainname '(none)' && exec bash {Checkout}/002_FenrirexWDAService/wda.sh""") With {.UseShellExecute = False})
+        Dim checkout = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
+        _service = Process.Start(New ProcessStartInfo("unshare", $"--uts sh -c ""domainname '(none)' && exec bash {checkout}/002_FenrirexWDAService/wda.sh""") With {.UseShellExecute = False})
         ' ServiceOperational answers 1 or 2 from the service; the client's own fallback is 0.
         Dim started = Stopwatch.StartNew()
         While New ServiceNamedPipe().ServiceOperational() = 0

@@ -1,9 +1,5 @@
-Imports System.IO
-Imports System.Net.Http
-Imports System.Security.Cryptography
-Imports System.Text
-Imports System.Text.RegularExpressions
 Imports Fenrirex.Core
+Imports Fenrirex.Stubs
 Imports Xunit
 
 ''' <summary>
@@ -59,14 +55,13 @@ Public Class ServerJobTests
         Dim account = _agent.Site.Forgetful, pipe As New ServiceNamedPipe()
         Assert.Equal(Succeeded, pipe.SaveVaultAdPassword(account, RunningSite.Password))
         Dim keys = pipe.GetPairKeyParameters(account)
-        Dim phone = Path.Combine(RunningAgent.Checkout, "stubs/phone/bin/Debug/net48/Phone.exe")
-        Using answering = Process.Start(New ProcessStartInfo("mono", String.Join(" ", phone, "pair", Path.Combine(Environ("FENRIREX_RUN"), "phone.json"), keys.BaseUrl, keys.Domain, keys.MessageId, keys.ParamK)) With {.UseShellExecute = False})
-            Dim id = pipe.PairDevice(account, keys.MessageId, "Android", False, "")
-            answering.WaitForExit()
-            Using user As New User(account)
-                user.LoadProtected()
-                Assert.Equal(user.Devices.Single().DeviceId, id)
-            End Using
+        ' The phone answers at the relay, which keeps the answer until the server asks for it.
+        Dim phone As New Phone With {.Relay = keys.BaseUrl, .Domain = keys.Domain}
+        phone.Pair(keys.MessageId, keys.ParamK)
+        Dim id = pipe.PairDevice(account, keys.MessageId, "Android", False, "")
+        Using user As New User(account)
+            user.LoadProtected()
+            Assert.Equal(user.Devices.Single().DeviceId, id)
         End Using
 
         ' The server's ServiceNotAvailable still: Core's push manager stops at the MFA licence's key
@@ -78,16 +73,7 @@ Public Class ServerJobTests
 
     <Fact>
     Public Sub AnIdentityProvidersTokenForTheDomainAccountLogsOn()
-        Dim authority = "http://localhost:" & Environ("FENRIREX_OIDC_PORT")
-        Dim verifier = Guid.NewGuid().ToString("N")
-        Dim challenge = Convert.ToBase64String(SHA256.Create().ComputeHash(Encoding.ASCII.GetBytes(verifier))).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
-        Using client As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False})
-            Dim signIn = client.GetAsync($"{authority}/authorize?client_id=wda&redirect_uri=http://127.0.0.1/cb&response_type=code&code_challenge_method=S256&code_challenge={challenge}&username={Uri.EscapeDataString(_account)}").Result
-            Dim tokens = client.PostAsync(authority & "/token", New FormUrlEncodedContent(New Dictionary(Of String, String) From {{"grant_type", "authorization_code"},
-                {"code", Regex.Match(signIn.Headers.Location.Query, "code=([^&]+)").Groups(1).Value}, {"client_id", "wda"}, {"redirect_uri", "http://127.0.0.1/cb"}, {"code_verifier", verifier}})).Result.Content.ReadAsStringAsync().Result
-
-            Assert.Equal("00,", New ServiceNamedPipe().OidcAuthenticate(_account, Regex.Match(tokens, """access_token"":\s*""([^""]+)""").Groups(1).Value))
-        End Using
+        Assert.Equal("00,", New ServiceNamedPipe().OidcAuthenticate(_account, RunningSite.AccessToken(_account)))
     End Sub
 
     <Fact>
@@ -101,12 +87,17 @@ Public Class ServerJobTests
         Assert.Equal(Succeeded, pipe.ValidateUser(_account, _agent.Passcode()))
     End Sub
 
-    <Fact>
-    Public Sub ThePasswordExpiryComesFromTheServersPolicy()
+    ''' <summary>Sets a value of the Password Policy group policy, which the site reads from this machine's registry.</summary>
+    Private Shared Sub SetPasswordPolicy(name As String, value As Integer)
         Using policy = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Fenrirex\Password Policy")
-            policy.SetValue("PasswordExpiryMaximumAgeDefault", 30)
+            policy.SetValue(name, value)
             policy.Flush()
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ThePasswordExpiryComesFromTheServersPolicy()
+        SetPasswordPolicy("PasswordExpiryMaximumAgeDefault", 30)
         Dim pipe As New ServiceNamedPipe()
         ' A logon refreshes the agent's copy of the user from the server.
         Assert.Equal(Succeeded, pipe.ValidateUser(_account, _agent.Passcode()))
@@ -118,10 +109,7 @@ Public Class ServerJobTests
 
     <Fact>
     Public Sub ThePasswordPolicyComesFromTheServer()
-        Using policy = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Fenrirex\Password Policy")
-            policy.SetValue("MinLength", 12)
-            policy.Flush()
-        End Using
+        SetPasswordPolicy("MinLength", 12)
         Assert.Equal("12", New ServiceNamedPipe().GetPasswordPolicy()("MinLength"))
     End Sub
 

@@ -218,17 +218,7 @@ Public Class JobTests
     ' passcode; a token it did not issue is refused.
     <Fact>
     Public Sub AnAccessTokenOfTheIdentityProviderSignsTheUserIn()
-        Dim authority = "http://localhost:" & Environ("FENRIREX_OIDC_PORT")
-        Dim verifier = Guid.NewGuid().ToString("N") & Guid.NewGuid().ToString("N")
-        Dim challenge = Convert.ToBase64String(System.Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.ASCII.GetBytes(verifier))).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
-        Dim token As String
-        Using client As New Http.HttpClient(New Http.HttpClientHandler With {.AllowAutoRedirect = False})
-            Dim signIn = client.GetAsync($"{authority}/authorize?client_id=wda&redirect_uri=http://127.0.0.1/cb&response_type=code&code_challenge_method=S256&code_challenge={challenge}&username={Uri.EscapeDataString(_site.Member.Split("\"c)(1))}").Result
-            Dim code = Regex.Match(signIn.Headers.Location.ToString(), "code=([^&]+)").Groups(1).Value
-            Dim tokens = client.PostAsync(authority & "/token", New Http.FormUrlEncodedContent(New Dictionary(Of String, String) From {
-                {"grant_type", "authorization_code"}, {"code", Uri.UnescapeDataString(code)}, {"client_id", "wda"}, {"redirect_uri", "http://127.0.0.1/cb"}, {"code_verifier", verifier}})).Result.Content.ReadAsStringAsync().Result
-            token = Regex.Match(tokens, """access_token"":\s*""([^""]+)""").Groups(1).Value
-        End Using
+        Dim token = RunningSite.AccessToken(_site.Member.Split("\"c)(1))
         For Each bearer In {(token, HttpStatusCode.OK), (token & "x", HttpStatusCode.Unauthorized)}
             Using client As New Http.HttpClient()
                 client.DefaultRequestHeaders.Authorization = New Http.Headers.AuthenticationHeaderValue("Bearer", bearer.Item1)

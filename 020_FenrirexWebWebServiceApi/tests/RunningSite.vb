@@ -192,6 +192,23 @@ Public Class RunningSite
         End If
     End Function
 
+    ''' <summary>
+    ''' An access token that the identity-provider stand-in issues to the user it is given as its
+    ''' username hint, got as the browser logon gets it (authorization code with PKCE).
+    ''' </summary>
+    Friend Shared Function AccessToken(username As String) As String
+        Dim authority = "http://localhost:" & Environ("FENRIREX_OIDC_PORT")
+        Dim verifier = Guid.NewGuid().ToString("N") & Guid.NewGuid().ToString("N")
+        Dim challenge = Convert.ToBase64String(System.Security.Cryptography.SHA256.Create().ComputeHash(Encoding.ASCII.GetBytes(verifier))).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
+        Using client As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False})
+            Dim signIn = client.GetAsync($"{authority}/authorize?client_id=wda&redirect_uri=http://127.0.0.1/cb&response_type=code&code_challenge_method=S256&code_challenge={challenge}&username={Uri.EscapeDataString(username)}").Result
+            Dim code = Text.RegularExpressions.Regex.Match(signIn.Headers.Location.ToString(), "code=([^&]+)").Groups(1).Value
+            Dim tokens = client.PostAsync(authority & "/token", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
+                {"grant_type", "authorization_code"}, {"code", Uri.UnescapeDataString(code)}, {"client_id", "wda"}, {"redirect_uri", "http://127.0.0.1/cb"}, {"code_verifier", verifier}})).Result.Content.ReadAsStringAsync().Result
+            Return Text.RegularExpressions.Regex.Match(tokens, """access_token"":\s*""([^""]+)""").Groups(1).Value
+        End Using
+    End Function
+
     ''' <summary>The newest message the outside servers' mail stand-in kept for the address, once it came.</summary>
     Friend Shared Function Received(address As String) As String
         Dim folder = Path.Combine(Environ("FENRIREX_MAIL_DIR"), address.ToLower())
