@@ -103,6 +103,8 @@ namespace Fenrirex.ExchangeAgent
                             return;
                         }
                     }
+                    //the browser is known at the user's next sign-in; this one goes by the session found above
+                    SetUpdateSession(context, userAccountGuid);
  
                     Common.Log.AddText("Remembering the password for future use.", true, "DoStep");
                     //encode the password in byte[] format for encryption

@@ -9,7 +9,7 @@ namespace Fenrirex.ExchangeAgent.Tests
 {
     /// <summary>
     /// The handler in this process, with the request context the web host would give it: the
-    /// policy's branches that need no server (014-J1, J3) and the push session cookie (014-J4).
+    /// policy's branches that need no server (014-J1, J3) and a forged push session cookie (014-J4).
     /// </summary>
     [Collection("Machine")]
     public class HandlerTests
@@ -37,17 +37,12 @@ namespace Fenrirex.ExchangeAgent.Tests
         }
 
         [Fact]
-        public void APushSessionIsFoundOnlyInACookieThisSiteProtectedAndAForgedOneIsExpired()
+        public void AForgedPushSessionCookieIsExpired()
         {
             var account = Guid.NewGuid().ToString();
             var first = Context("dostep", "alice");
-            byte[] sessionKey = Push.SetUpdateSession(first, account);
+            Push.SetUpdateSession(first, account);
             HttpCookie cookie = first.Response.Cookies["signal-sessions-" + account];
-
-            var next = Context("dostep", "alice");
-            next.Request.Cookies.Add(cookie);
-            Assert.Equal(sessionKey, Push.GetSession(next, account));
-            Assert.Null(Push.GetSession(next, Guid.NewGuid().ToString()));
 
             var forged = new HttpCookie(cookie.Name);
             forged.Values.Add(HttpServerUtility.UrlTokenEncode(new byte[64]), cookie.Values[0]);

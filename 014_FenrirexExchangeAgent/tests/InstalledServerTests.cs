@@ -15,7 +15,8 @@ namespace Fenrirex.ExchangeAgent.Tests
     /// The agent's site beside the web service's (/Services), as tools/web.sh serves them, with the
     /// installer's settings (tools/install.sh names the server: this machine's web service), not
     /// MachineRegistry's. The directory is set up as the console does, and holds a new account that
-    /// is a Fenrirex user with a paired phone. The account is deleted and the closed port put back at the end.
+    /// is a Fenrirex user with a paired phone and push on. The account is deleted and the closed port
+    /// put back at the end.
     /// </summary>
     public sealed class InstalledServer : IDisposable
     {
@@ -30,7 +31,7 @@ namespace Fenrirex.ExchangeAgent.Tests
             string run = AppDomain.CurrentDomain.BaseDirectory, apps = Path.Combine(run, "web.apps");
             File.WriteAllText(apps, $"/Services {_checkout}/020_FenrirexWebWebServiceApi/src\n/owa {_checkout}/014_FenrirexExchangeAgent/src\n");
             int port = MachineRegistry.ClosedPort();
-            foreach (var setting in new[] { ("FENRIREX_RUN", run), ("FENRIREX_WEB_APPS", apps), ("FENRIREX_HTTP_PORT", port.ToString()),
+            foreach (var setting in new[] { ("FENRIREX_RUN", run), ("MONO_EVENTLOG_TYPE", "local:" + Path.Combine(run, "eventlog")), ("FENRIREX_WEB_APPS", apps), ("FENRIREX_HTTP_PORT", port.ToString()),
                 ("FENRIREX_HTTPS_PORT", MachineRegistry.ClosedPort().ToString()), ("FENRIREX_FASTCGI_PORT", MachineRegistry.ClosedPort().ToString()) })
                 Environment.SetEnvironmentVariable(setting.Item1, setting.Item2);
             // As on a new machine: the installer names the server.
@@ -57,6 +58,7 @@ namespace Fenrirex.ExchangeAgent.Tests
             {
                 user.AddTokenHardware(new Device { Enabled = true, DeviceType = DeviceTypes.Android, DeviceId = Guid.NewGuid().ToString("N"),
                                                    RegistrationType = TokenRegistrationType.Paired, PairingId = "pairing-" + _name });
+                user.EnablePush();
                 user.Save(true);
             }
             Shell("tools/web.sh start");
@@ -97,19 +99,29 @@ namespace Fenrirex.ExchangeAgent.Tests
             Assert.Contains("\"isMfaUser\":true", _server.Client.GetStringAsync("getsettings?" + Uri.EscapeDataString(_server.Account)).Result);
         }
 
-        string Step(string password) =>
-            _server.Client.PostAsync("dostep?" + Uri.EscapeDataString(_server.Account),
-                new StringContent("{\"flowStep\":\"\", \"flowStepUser\":\"\", \"flowStepData\":\"" + password + "\"}", Encoding.UTF8)).Result.Content.ReadAsStringAsync().Result;
+        /// <summary>Posts a step as the logon page does, with the client's cookies (one browser).</summary>
+        string Step(string flow) =>
+            _server.Client.PostAsync("dostep?" + Uri.EscapeDataString(_server.Account), new StringContent(flow, Encoding.UTF8)).Result.Content.ReadAsStringAsync().Result;
+
+        static string FirstStep(string password) => "{\"flowStep\":\"\", \"flowStepUser\":\"\", \"flowStepData\":\"" + password + "\"}";
 
         /// <summary>
-        /// The push sign-in (014-J4): the first step has the server check the AD password; with no
-        /// push session in the browser it goes on to the one-time code.
+        /// The push sign-in (014-J4): the first step has the server check the AD password. A browser
+        /// with no push session goes on to the one-time code and is given a session; its next sign-in
+        /// goes on to push, which the server starts and which stops at Core's MFA licence key (none here).
         /// </summary>
         [Fact]
-        public void ThePushStepChecksTheAdPasswordAtTheServer()
+        public void TheNextSignInFromTheSameBrowserGoesOnToPush()
         {
-            Assert.Contains("\"flowError\":\"Invalid user or password\"", Step("Not-The-Password-1"));
-            Assert.StartsWith("{\"flowError\":\"\", \"flowStep\":\"otc\"", Step(InstalledServer.Password));
+            Assert.Contains("\"flowError\":\"Invalid user or password\"", Step(FirstStep("Not-The-Password-1")));
+            Assert.StartsWith("{\"flowError\":\"\", \"flowStep\":\"otc\"", Step(FirstStep(InstalledServer.Password)));
+            string push = Step(FirstStep(InstalledServer.Password));
+            Assert.StartsWith("{\"flowError\":\"\", \"flowStep\":\"push\"", push);
+
+            // The page posts the answer back as the next step.
+            Assert.Contains("\"flowError\":\"Invalid password\"", Step(push));
+            var stopped = new System.Diagnostics.EventLog("Application").Entries.Cast<EventLogEntry>().Last(entry => entry.InstanceId == 4071);
+            Assert.Equal("A push request to a device failed: Object reference not set to an instance of an object", stopped.Message);
         }
     }
 }
