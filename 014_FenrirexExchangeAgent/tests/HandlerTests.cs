@@ -46,10 +46,10 @@ namespace Fenrirex.ExchangeAgent.Tests
 
             var forged = new HttpCookie(cookie.Name);
             forged.Values.Add(HttpServerUtility.UrlTokenEncode(new byte[64]), cookie.Values[0]);
-            var third = Context("dostep", "alice");
-            third.Request.Cookies.Add(forged);
-            Assert.Null(Push.GetSession(third, account));
-            Assert.True(third.Response.Cookies[cookie.Name].Expires < DateTime.Now);
+            var next = Context("dostep", "alice");
+            next.Request.Cookies.Add(forged);
+            Assert.Null(Push.GetSession(next, account));
+            Assert.True(next.Response.Cookies[cookie.Name].Expires < DateTime.Now);
         }
     }
 }

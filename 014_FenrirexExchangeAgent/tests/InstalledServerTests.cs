@@ -118,9 +118,10 @@ namespace Fenrirex.ExchangeAgent.Tests
             string push = Step(FirstStep(InstalledServer.Password));
             Assert.StartsWith("{\"flowError\":\"\", \"flowStep\":\"push\"", push);
 
-            // The page posts the answer back as the next step.
+            // The page posts the answer back as the next step. The event is this step's, not one an earlier run left.
+            DateTime since = DateTime.Now;
             Assert.Contains("\"flowError\":\"Invalid password\"", Step(push));
-            var stopped = new System.Diagnostics.EventLog("Application").Entries.Cast<EventLogEntry>().Last(entry => entry.InstanceId == 4071);
+            var stopped = new System.Diagnostics.EventLog("Application").Entries.Cast<EventLogEntry>().Last(entry => entry.InstanceId == 4071 && entry.TimeGenerated >= since);
             Assert.Equal("A push request to a device failed: Object reference not set to an instance of an object", stopped.Message);
         }
     }
