@@ -597,7 +597,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider
         public virtual void ShowDisplayGroup(List<string>? displayGroups, uint? submitAdjacentTo = null, bool setFocus = false)
         {
             Common.Log.AddHeader1("ShowDisplayGroup");
-            Common.Log.AddText($"displayGroups:[{string.Join(", ", displayGroups)}], submitAdjacentTo {submitAdjacentTo}", true,
+            Common.Log.AddText($"displayGroups:[{string.Join(", ", displayGroups ?? new List<string>())}], submitAdjacentTo {submitAdjacentTo}", true,
                 "ShowDisplayGroup");
 
             var events2 = GetCredentialEvents();
