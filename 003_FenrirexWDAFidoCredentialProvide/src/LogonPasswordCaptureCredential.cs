@@ -331,11 +331,12 @@ namespace Fenrirex.WDA.FidoCredentialProvider
 						Common.Log.AddText("Calling UpdateWindowsPassword via named pipe");
 						using (var client = Common.GetFido2NamedPipeClient())
 						{
-							// A false result is only logged and adds no error, so the sign-in
-							// still goes ahead.
+							// A false result is logged and recorded as an error, so the sign-in
+							// does not go ahead.
 							if (!client.Proxy.UpdateWindowsPassword(_fullUsername, oldPassword, newPassword))
 							{
 								Common.Log.AddText("Named piepe reported password update failed.");
+								_errors.Add(Resource.PasswordNotUpdated);
 							}
 
 							Common.Log.AddText("Finished updating password.");
