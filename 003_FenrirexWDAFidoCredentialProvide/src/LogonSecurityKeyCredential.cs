@@ -290,7 +290,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider
                 var tokenSource = new CancellationTokenSource();
 
                 var step = 1;
-                var workTask = AssertKey(tokenSource.Token);
+                var workTask = Task.Run(() => AssertKey(tokenSource.Token));
                 tasks.Add(workTask);
 
                 // Fifteen timers at 1 s, 2 s … 15 s wake the loop once a second so QueryContinue
