@@ -209,7 +209,7 @@ public class RegisterSecurityKeyCredential : CredentialProviderCredential, IConn
         SecurityKeyProvider provider = ((SecurityKeyProvider)View!.Provider);
 
         // For Security Key registration we always return NotComplete, so that it doesn't continue, even if a message is displayed
-        if (!(BiometricOnly && provider.Mode == SecurityKeyProviderMode.PasswordChangeMode) || (!BiometricOnly && HasFields()))
+        if (!(BiometricOnly && provider.Mode == SecurityKeyProviderMode.PasswordChangeMode) && (BiometricOnly || HasFields()))
         {
             // E.g. Display error message
             if (!string.IsNullOrEmpty(_errorMessage))
@@ -244,7 +244,8 @@ public class RegisterSecurityKeyCredential : CredentialProviderCredential, IConn
         else
         {
             Common.Log.AddText("Returing CPGSR_NO_CREDENTIAL_NOT_FINISHED + E_NOTIMPL", true, "GetSerialization");
-            // Reached for the initial biometric tile in password change mode. E_NOTIMPL with
+            // Reached for the initial biometric tile in password change mode, or for a tile that
+            // is not biometric-only with nothing entered (Connect returned early). E_NOTIMPL with
             // NOT_FINISHED makes LogonUI neither log on nor show a message.
             pcpgsr = _CREDENTIAL_PROVIDER_GET_SERIALIZATION_RESPONSE.CPGSR_NO_CREDENTIAL_NOT_FINISHED; // NotComplete + message
             pcpcs = new _CREDENTIAL_PROVIDER_CREDENTIAL_SERIALIZATION();
@@ -364,8 +365,12 @@ public class RegisterSecurityKeyCredential : CredentialProviderCredential, IConn
 
         int step = 1;
 
+        // The failure message is set up front. Every exit except a successful work task leaves it
+        // set: a cancel, a false result, or the 15 s polling window running out.
+        _errorMessage = _remove ? Resource.NotRemoved : Resource.NotRegistered;
+
         // create task to do the key register work
-        var workTask = _remove ? RemoveKey(tokenSource) : RegisterKey(tokenSource);
+        var workTask = _remove ? RemoveKey(tokenSource) : Task.Run(() => RegisterKey(tokenSource));
         tasks.Add(workTask);
 
         // create tasks for delayed poll status updates
@@ -375,10 +380,6 @@ public class RegisterSecurityKeyCredential : CredentialProviderCredential, IConn
             // QueryContinue so a cancel in LogonUI is noticed while the key waits for a touch.
             tasks.Add(Task.Delay(1000 * i, tokenSource.Token));
         }
-
-        // The failure message is set up front. Every exit except a successful work task leaves it
-        // set: a cancel, a false result, or the 15 s polling window running out.
-        _errorMessage = _remove ? Resource.NotRemoved : Resource.NotRegistered;
 
         while (tasks.Count > 0)
         {
