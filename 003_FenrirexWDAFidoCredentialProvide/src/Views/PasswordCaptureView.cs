@@ -13,6 +13,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
     {
         private string _sid = null;
         private bool _update;
+        private int _sidIndex = 0;
 
         /// <summary>
         /// This view shows a single tile, with count 1 and default index 0, for the account given
@@ -26,6 +27,8 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
             DefaultCredential = 0;
             _sid = defaultSid;
             _update = update;
+            int sidIndex = (sids != null && defaultSid != null) ? sids.IndexOf(defaultSid) : -1;
+            if (sidIndex >= 0) _sidIndex = sidIndex;
         }
 
         /// <summary>
@@ -73,9 +76,9 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
             else
             {
                 Common.Log.AddText("Creating LogonPasswordCaptureCredential for sid: " + _sid, true, "CreateCredential");
-                // dwIndex must be a valid index into Usernames. With CredentialCount at 1, only 0
-                // is expected.
-                username = Usernames[dwIndex];
+                // The username is taken at the position of defaultSid in the sid list, since the
+                // single tile always has dwIndex 0.
+                username = Usernames[_sidIndex];
             }
 
             Common.Log.AddText("Adding sid " + (_sid == null ? "(null)" : _sid), true, "CreateCredential");
