@@ -96,9 +96,8 @@ public abstract class CredentialProvider : ICredentialProvider, ICredentialProvi
     public virtual int GetFieldDescriptorCount(out uint pdwCount)
     {
 
-        // _view is only assigned in GetCredentialCount, so that call must come first and must have
-        // produced a non-null view.
-        pdwCount = (uint)_view.DescriptorCount;
+        // _view is only assigned in GetCredentialCount; without a view no descriptors are reported.
+        pdwCount = (uint)(_view?.DescriptorCount ?? 0);
 
         return 0;
     }
@@ -106,7 +105,7 @@ public abstract class CredentialProvider : ICredentialProvider, ICredentialProvi
     public virtual int GetFieldDescriptorAt(uint dwIndex, [Out] nint ppcpfd)
     {
         // E_INVALIDARG is returned for an index the view has no descriptor for.
-        return _view.GetField((int)dwIndex, ppcpfd) ? 0 : unchecked((int)0x80070057);
+        return _view?.GetField((int)dwIndex, ppcpfd) == true ? 0 : unchecked((int)0x80070057);
     }
 
     public virtual int GetFieldOptions(uint dwIndex, out CREDENTIAL_PROVIDER_CREDENTIAL_FIELD_OPTIONS cpcfo)
@@ -115,7 +114,7 @@ public abstract class CredentialProvider : ICredentialProvider, ICredentialProvi
 
         Common.Log.AddText($"dwIndex: {dwIndex}", methodName: "GetFieldOptions");
 
-        cpcfo = _view.GetFieldOptions((int)dwIndex);
+        cpcfo = _view?.GetFieldOptions((int)dwIndex) ?? default;
 
         return 0;
     }
