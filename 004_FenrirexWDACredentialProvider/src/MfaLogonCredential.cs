@@ -622,7 +622,7 @@ namespace Fenrirex.WDA.CredentialProvider
                         
                         Common.Log.AddText($"Got KerbInteractiveUnlockLogonPack shadow result {ret}.", true, nameof(GetSerialization));
                         Common.Log.AddText($"Got shadow buffer: -----, inCredSize: {inCredSize}", true, nameof(GetSerialization));
-                        IntPtr rgbSerialization2 = Marshal.AllocHGlobal((int)inCredSize);
+                        IntPtr rgbSerialization2 = Marshal.AllocCoTaskMem((int)inCredSize);
                         Marshal.Copy(buffer, 0, rgbSerialization2, (int)inCredSize);
 
 
@@ -652,7 +652,7 @@ namespace Fenrirex.WDA.CredentialProvider
                     uint ret2 = SerializationHelper.CredPackAuthenticationBuffer(flagsVal, username, clearPassword, out var buffer3, ref inCredSize3);
                     Common.Log.AddText($"Got CredPackAuthenticationBuffer result {ret2}.", true, nameof(GetSerialization));
                     Common.Log.AddText($"Got buffer: -----, inCredSize3: {inCredSize3}", true, nameof(GetSerialization));
-                    IntPtr rgbSerialization3 = Marshal.AllocHGlobal((int)inCredSize3);
+                    IntPtr rgbSerialization3 = Marshal.AllocCoTaskMem((int)inCredSize3);
                     Marshal.Copy(buffer3, 0, rgbSerialization3, (int)inCredSize3);
 
                     ret2 = SerializationHelper.RetrieveNegotiateAuthPackage(out var authPackage2);
@@ -733,10 +733,19 @@ namespace Fenrirex.WDA.CredentialProvider
                 if(!this._userSettings.DisplayFenrirexControls)
                 {
                     Common.Log.AddText("DisplayFenrirexControls is false. No OTC provided so dont process and return valid.", true, nameof(Connect));
+                    this._errorMessage = null;
                     return HRESULT.S_OK;
                 }
                 Common.Log.AddText("DisplayFenrirexControls is true. Continue.", true, nameof(Connect));
                 Common.Log.AddText("Getting OTC", true, nameof(Connect));
+                if (!results.ContainsKey(otcIndex))
+                {
+                    Common.Log.AddText("OTC value not found.", true, nameof(Connect));
+                    // Without the service the code field is hidden and the password alone signs in,
+                    // as on a listed user's tile.
+                    this._errorMessage = provider.ServiceOperational ? Resource.OtcNotFound : null;
+                    return HRESULT.S_OK;
+                }
                 string otc = results[otcIndex];
 
                 Common.Log.AddText("Calling ConnectAsync", true, nameof(Connect));
