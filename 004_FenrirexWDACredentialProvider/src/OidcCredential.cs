@@ -489,7 +489,7 @@ namespace Fenrirex.WDA.CredentialProvider
                         Common.Log.AddText($"Using username: {username}, password {Logfile.FormatPassword(_password)}, usage: {credentialProviderUsageScenario}", debugOnly: true, caller: nameof(GetSerialization));
 
                         string[] split = username.Split('\\');
-                        string domainName = split[0], usern = split[1];
+                        string domainName = split.Length > 1 ? split[0] : string.Empty, usern = split.Length > 1 ? split[1] : username;
 
                         // Logon and unlock need a Kerberos interactive unlock logon structure.
                         // Only the CredUI scenario takes the generic buffer packed further down.
@@ -519,7 +519,7 @@ namespace Fenrirex.WDA.CredentialProvider
                             // The packed bytes are copied into unmanaged memory because the
                             // serialization struct carries a raw pointer. The size passed here
                             // must equal cbSerialization.
-                            nint inCredBufferPtr = Marshal.AllocHGlobal((int)inCredSize);
+                            nint inCredBufferPtr = Marshal.AllocCoTaskMem((int)inCredSize);
                             Marshal.Copy(inCredBuffer, 0, inCredBufferPtr, (int)inCredSize);
 
                             // The package id from the Negotiate lookup goes into
@@ -559,7 +559,7 @@ namespace Fenrirex.WDA.CredentialProvider
                         Common.Log.AddText($"Got buffer: -----, inCredSize3: {inCredSize3}", debugOnly: true, caller: nameof(GetSerialization));
 
                         // Allocate the buffer against provision made by CredPackAuthenticationBuffer
-                        nint inCredBufferPtr3 = Marshal.AllocHGlobal((int)inCredSize3);
+                        nint inCredBufferPtr3 = Marshal.AllocCoTaskMem((int)inCredSize3);
                         Marshal.Copy(inCredBuffer3, 0, inCredBufferPtr3, (int)inCredSize3);
 
                         result = SerializationHelper.RetrieveNegotiateAuthPackage(out uint packageId2);
