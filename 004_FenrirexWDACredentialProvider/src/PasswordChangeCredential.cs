@@ -435,6 +435,7 @@ namespace Fenrirex.WDA.CredentialProvider {
                 if (result != Common.S_OK) {
                     // Cancel or abort the process
                     Common.Log.AddText("Cancelling from status ....", true, "ConnectAsync");
+                    _error = Resource.PasswordNotUpdated + ".";
                     break;
                 }
 
