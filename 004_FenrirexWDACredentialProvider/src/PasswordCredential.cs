@@ -486,10 +486,10 @@ namespace Fenrirex.WDA.CredentialProvider
                             Common.Log.AddText($"Got buffer: -----, inCredSize3: {credSize}");
 
                             // The packed buffer is copied into unmanaged memory allocated with
-                            // AllocHGlobal because the serialization struct carries a raw pointer
+                            // AllocCoTaskMem because the serialization struct carries a raw pointer
                             // and byte count; credSize from the pack call sets both the allocation
                             // and the copy length.
-                            IntPtr out3 = Marshal.AllocHGlobal((int)credSize);
+                            IntPtr out3 = Marshal.AllocCoTaskMem((int)credSize);
                             Marshal.Copy(retPtr, 0, out3, (int)credSize);
 
                             credSource = SerializationHelper.RetrieveNegotiateAuthPackage(out uint authPackage);
@@ -523,7 +523,7 @@ namespace Fenrirex.WDA.CredentialProvider
                             Common.Log.AddText($"Got KerbInteractiveUnlockLogonPack shadow result {credSource}.");
                             Common.Log.AddText($"Got shadow buffer: -----, inCredSize: {inCredSize}");
 
-                            IntPtr out3 = Marshal.AllocHGlobal((int)inCredSize);
+                            IntPtr out3 = Marshal.AllocCoTaskMem((int)inCredSize);
                             Marshal.Copy(retPtr, 0, out3, (int)inCredSize);
 
                             credSource = SerializationHelper.RetrieveNegotiateAuthPackage(out uint authPackage);
