@@ -834,10 +834,10 @@ namespace Fenrirex.WDA.CredentialProvider
                             Common.Log.AddText($"Got KerbInteractiveUnlockLogonPack shadow result {result}.");
                             Common.Log.AddText($"Got shadow buffer: -----, inCredSize: {inCredSize}");
 
-                            // The buffer is allocated with AllocHGlobal and handed to LogonUI
+                            // The buffer is allocated with AllocCoTaskMem and handed to LogonUI
                             // through pcpcs. This method does not free it, and the result codes
                             // above are only logged.
-                            IntPtr rgbSerialization = Marshal.AllocHGlobal((int)inCredSize);
+                            IntPtr rgbSerialization = Marshal.AllocCoTaskMem((int)inCredSize);
                             Marshal.Copy(bytes, 0, rgbSerialization, (int)inCredSize);
 
                             result = SerializationHelper.RetrieveNegotiateAuthPackage(out var authPackage);
@@ -878,7 +878,7 @@ namespace Fenrirex.WDA.CredentialProvider
                             Common.Log.AddText($"Got CredPackAuthenticationBuffer result {result}.");
                             Common.Log.AddText($"Got buffer: -----, inCredSize3: {credUIinCredSize}");
 
-                            IntPtr rgbSerialization = Marshal.AllocHGlobal((int)credUIinCredSize);
+                            IntPtr rgbSerialization = Marshal.AllocCoTaskMem((int)credUIinCredSize);
                             Marshal.Copy(bytes, 0, rgbSerialization, (int)credUIinCredSize);
 
                             result = SerializationHelper.RetrieveNegotiateAuthPackage(out var authPackage);
