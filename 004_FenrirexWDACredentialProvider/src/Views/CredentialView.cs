@@ -125,7 +125,7 @@ namespace Fenrirex.WDA.CredentialProvider.Views
             }
 
             CredentialField field = _fields[dwIndex];
-            IntPtr intPtr = Marshal.AllocHGlobal(Marshal.SizeOf(field.Descriptor));
+            IntPtr intPtr = Marshal.AllocCoTaskMem(Marshal.SizeOf(field.Descriptor));
             // fDeleteOld is false in both calls because neither target holds anything to free.
             Marshal.StructureToPtr(field.Descriptor, intPtr, false);
             Marshal.StructureToPtr(intPtr, ppcpfd, false);
