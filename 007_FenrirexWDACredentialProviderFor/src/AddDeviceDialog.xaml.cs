@@ -42,8 +42,8 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
         private string _newRemoteSeed;
 
         /// <summary>
-        /// Only the first constructor sets this; the second leaves it false, so OATH is neither
-        /// listed nor given instructions.
+        /// The first constructor sets this from its argument; the second sets it only when opened
+        /// for OATH, so OATH is listed and given instructions only then.
         /// </summary>
         private bool _supportsOath;
         #endregion Private Fields
@@ -200,8 +200,8 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
         }
 
         /// <summary>
-        /// Skips the picker and goes straight to step 2 for the given type; OATH here has no
-        /// instruction entry, so DoNextStep throws on the dictionary lookup.
+        /// Skips the picker and goes straight to step 2 for the given type; OATH here turns on
+        /// OATH support so its instruction entry exists.
         /// </summary>
         public AddDeviceDialog(string accountName, DeviceTypes deviceType)
         {
@@ -211,6 +211,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             InitializeComponent();
             DataContext = this;
             _accountName = accountName;
+            _supportsOath = deviceType == Fenrirex.DeviceTypes.Oath;
             LoadValues(deviceType);
             DoNextStep();
         }
