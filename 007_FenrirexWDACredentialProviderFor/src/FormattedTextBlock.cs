@@ -123,7 +123,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
 
             //get the location of the token indexes.
             startIndex = value.IndexOf("<");
-            int rangle = value.IndexOf(">");
+            int rangle = startIndex < 0 ? -1 : value.IndexOf(">", startIndex);
 
             //the token is invalid as it is missing a bracket <token>
             if (startIndex < 0)
@@ -131,12 +131,12 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             if (rangle < 0)
                 return false;
 
-            // The token runs from the first '<' to the first '>' inclusive. For example, in
+            // The token runs from the first '<' to the first '>' after it, inclusive. For example, in
             // "ab<b>x</b>", startIndex is 2, the '>' is at 4, and the token is "<b>".
             token = value.Substring(startIndex, rangle - (startIndex - 1));
 
             //the token shows there is no end tag required
-            if (token.EndsWith("/>"))
+            if (token.EndsWith("/>") || token.Equals("<br>", StringComparison.OrdinalIgnoreCase))
             {
                 // A self-closing tag ends right after itself, with no content.
                 endIndex = startIndex + token.Length;
