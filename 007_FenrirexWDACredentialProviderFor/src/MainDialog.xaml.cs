@@ -577,10 +577,10 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
                 {
                     Fenrirex.WDA.CredentialProvider.Forms.Common.Log.AddText("Checking for connected yubico devices on the dispatcher");
 
-                    // Only the first key found on this transport is kept. With several keys
+                    // Only the first key found on these transports is kept. With several keys
                     // plugged in, the others are ignored, and the add-key dialog later receives
                     // this one.
-                    _connectedYubiKeyDevice = YubiKeyDevice.FindByTransport(Transport.NfcSmartCard).FirstOrDefault();
+                    _connectedYubiKeyDevice = YubiKeyDevice.FindByTransport(Transport.HidFido | Transport.NfcSmartCard).FirstOrDefault();
 
                     this.ShowAddSecurityKeyButton = _connectedYubiKeyDevice != null;
 
