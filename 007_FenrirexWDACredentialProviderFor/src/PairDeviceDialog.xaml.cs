@@ -212,7 +212,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
                 {
                     Common.Log.AddText("Null response was returned from PairDevice", true, "DoPairing");
                     ErrorText = Resource.PairDeviceError;
-                    qrImage.Source = null;
+                    Dispatcher.Invoke(() => { qrImage.Source = null; });
                     ShowProgress = false;
                     ShowCommands = true;
 
@@ -233,7 +233,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             {
                 Common.Log.AddText($"An exception occurred whilst pairing. {ex}", true, "DoPairing");
                 ErrorText = Resource.AddDeviceInternalError;
-                qrImage.Source = null;
+                Dispatcher.Invoke(() => { qrImage.Source = null; });
                 ShowProgress = false;
                 ShowCommands = true;
             }
