@@ -314,7 +314,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
                 // The pattern is sent as comma-separated 1-based cell numbers, for example
                 // "1,2,3,9,15,21". The service result is read as a ComplexityCheckReturnCodes
                 // value.
-                int patternChangeResult = Common.NamedPipe.PINgridChangePattern(_accountName, 6, String.Join(",", _pattern));
+                int patternChangeResult = Common.NamedPipe.PINgridChangePattern(_accountName, _gridSize == GridSizeEnum.EightByEight ? 8 : 6, String.Join(",", _pattern));
                 ComplexityCheckReturnCodes ret = (ComplexityCheckReturnCodes)patternChangeResult;
 
                 // On success the method returns early, so the result view stays shown and the
