@@ -173,17 +173,19 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
         }
 
         /// <summary>
-        /// The inner Click would also bubble into MainButton. Consumers should subscribe to
-        /// ActionButtonClick to tell the two apart.
+        /// The inner Click is marked handled so it does not bubble into MainButton. Consumers
+        /// should subscribe to ActionButtonClick to tell the two apart.
         /// </summary>
         private void ActionButton_Click(object sender, RoutedEventArgs e)
         {
+            e.Handled = true;
             // Raise our custom event for any consumers watching for it
             RaiseEvent(new RoutedEventArgs(ActionButtonEvent));
         }
 
         private void AlternateActionButton_Click(object sender, RoutedEventArgs e)
         {
+            e.Handled = true;
             // Raise our custom event for any consumers watching for it
             RaiseEvent(new RoutedEventArgs(AlternateActionButtonEvent));
         }
