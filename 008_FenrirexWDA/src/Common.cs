@@ -303,8 +303,7 @@ namespace Fenrirex.WDA
             if (keyPairs.ContainsKey("LocalPasswordBlacklist"))
             {
                 // Both LocalPasswordBlacklist and CustomBlacklist map to DisableCustomBlacklist.
-                // Dictionary.Add throws ArgumentException when a key is added twice, so the input
-                // is expected to hold at most one of them.
+                // When the input holds both, a "false" from either is kept, so a failed check still shows.
                 convertedResults.Add("DisableCustomBlacklist", keyPairs["LocalPasswordBlacklist"]);
             }
             if (keyPairs.ContainsKey("MaxAllowedUsernameCharacters"))
@@ -375,7 +374,10 @@ namespace Fenrirex.WDA
             }
             if (keyPairs.ContainsKey("CustomBlacklist"))
             {
-                convertedResults.Add("DisableCustomBlacklist", keyPairs["CustomBlacklist"]);
+                if (!convertedResults.TryGetValue("DisableCustomBlacklist", out string localResult) || localResult.ToLower() != "false")
+                {
+                    convertedResults["DisableCustomBlacklist"] = keyPairs["CustomBlacklist"];
+                }
             }
 
             Log.AddText($"Returning results. Count {convertedResults.Keys.Count}");
