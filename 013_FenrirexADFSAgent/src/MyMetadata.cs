@@ -66,10 +66,11 @@ namespace Fenrirex.ADFS.Agent
         {
             get
             {
-                // Keyed only by en-us, unlike the two LCIDs that AvailableLcids advertises.
+                // Keyed by the same two LCIDs that AvailableLcids advertises.
                 return new Dictionary<int, string>
                 {
-                    { new CultureInfo("en-us").LCID, "Fenrirex multi-factor authentication agent for ADFS" },
+                    { new CultureInfo("en").LCID, "Fenrirex multi-factor authentication agent for ADFS" },
+                    { CultureInfo.InvariantCulture.LCID, "Fenrirex multi-factor authentication agent for ADFS" },
                 };
             }
         }
