@@ -140,7 +140,7 @@ namespace Fenrirex.ExchangeAgent
                             productFilter = ApplicationProviderLibraries.PinPass;
                         }
                         
-                        string uriRelativePathAndQuery = await Common.AuthenticationServerManager.GetTokenUrlAsync(productFilter, false) + "&" + queryString;
+                        string uriRelativePathAndQuery = await Common.AuthenticationServerManager.GetTokenUrlAsync(productFilter, false) + "&" + context.Request.Url.Query.TrimStart('?');
                         Common.Log.AddText("Getting data from uriRelativePathAndQuery: " + uriRelativePathAndQuery, true, "ProcessRequestAsync");
                         context.Response.Write(await ProxyRequest(uriRelativePathAndQuery, useBase64).ConfigureAwait(false));
                         context.Response.End();
@@ -155,7 +155,7 @@ namespace Fenrirex.ExchangeAgent
                         else if (Common.Policy.AuthenticationTechnology == 2)
                             productId = (int)ApplicationProviderLibraries.PinPass;
 
-                        string uriRelativePathAndQuery = $"SendRealTimeTokenbyProduct?{queryString}&product={productId}";
+                        string uriRelativePathAndQuery = $"SendRealTimeTokenbyProduct?{context.Request.Url.Query.TrimStart('?')}&product={productId}";
                         Common.Log.AddText("Getting data from uriRelativePathAndQuery: " + uriRelativePathAndQuery, true, "ProcessRequestAsync");
                         var result = await Common.AuthenticationServerManager.GetDataFromServerAsync(uriRelativePathAndQuery).ConfigureAwait(false);
                         Common.Log.AddText($"Got SendRealTimeTokenbyProduct result: {result}", true, "ProcessRequestAsync");
