@@ -332,13 +332,13 @@ namespace Fenrirex.PasswordSecurity
                                                 {
                                                     zone = (Zones)(i + 1);
                                                     _log.AddText( $"Matched to: {zone}", true);
-                                                    // TimeSpan.Days truncates toward zero, and the +1
+                                                    // TotalDays is floored, and the +1
                                                     // counts a part day as a whole day. For example,
                                                     // last set 30 days and 2 hours ago with a maximum
-                                                    // age of 90 gives 59 days 22 hours, so Days is 59
+                                                    // age of 90 gives 59 days 22 hours, which floors to 59
                                                     // and daysToExpire is 60. A password 3.5 days
-                                                    // overdue gives -3 + 1 = -2.
-                                                    daysToExpire = ((user.PasswordLastSetAD.AddDays(PasswordExpiryMaximumAgeZone[i].Value)) - currentDate).Days + 1;
+                                                    // overdue gives -4 + 1 = -3.
+                                                    daysToExpire = (int)Math.Floor(((user.PasswordLastSetAD.AddDays(PasswordExpiryMaximumAgeZone[i].Value)) - currentDate).TotalDays) + 1;
                                                     _log.AddText( $"Days to expire: {daysToExpire}", true);
                                                     zoneFound = true;
                                                 }
@@ -373,7 +373,7 @@ namespace Fenrirex.PasswordSecurity
                                     {
                                         zone = Zones.Default;
                                         _log.AddText( $"Using Default Zone Maximum Age value: {PasswordExpiryMaximumAgeDefault.Value}", true);
-                                        daysToExpire = ((user.PasswordLastSetAD.AddDays(PasswordExpiryMaximumAgeDefault.Value)) - currentDate).Days + 1;
+                                        daysToExpire = (int)Math.Floor(((user.PasswordLastSetAD.AddDays(PasswordExpiryMaximumAgeDefault.Value)) - currentDate).TotalDays) + 1;
                                     }
                                     else
                                     {
@@ -381,7 +381,7 @@ namespace Fenrirex.PasswordSecurity
                                         // zone is reported as Ad.
                                         zone = Zones.Ad;
                                         _log.AddText( $"PasswordExpiryMaximumAgeDefault value not set. Using Windows Default value: {42}", true);
-                                        daysToExpire = ((user.PasswordLastSetAD.AddDays(42)) - currentDate).Days + 1;
+                                        daysToExpire = (int)Math.Floor(((user.PasswordLastSetAD.AddDays(42)) - currentDate).TotalDays) + 1;
                                     }
                                 }
 
