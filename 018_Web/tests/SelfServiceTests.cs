@@ -60,7 +60,7 @@ namespace Fenrirex.Web.Tests
                 Assert.Equal(answers, changed.GetPinPhraseAnswers());
 
                 Assert.Throws<HttpRequestException>(() => browser.Call("Default.aspx", "PINpassUpdatePIN", new { pin = "12" }));
-                browser.Call("Default.aspx", "UpdatePINphraseAnswers", new { answers = new[] { "ab" } });
+                Assert.Throws<HttpRequestException>(() => browser.Call("Default.aspx", "UpdatePINphraseAnswers", new { answers = new[] { "ab" } }));
                 changed = PortalSite.Reload(user.AccountName);
                 Assert.Equal("97531", changed.PinPassPIN);
                 Assert.Equal(answers, changed.GetPinPhraseAnswers());

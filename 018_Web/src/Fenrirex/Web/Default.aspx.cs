@@ -389,6 +389,10 @@ namespace Fenrirex.Web
                     user.SetPinPhraseAnswers(answers, false);
                     user.Save(false);
                 }
+                else
+                {
+                    throw new ApplicationException("Each PINphrase answer must contain at least 3 characters.");
+                }
                 _log.AddText("The PINphrase answers for user account " + HttpContext.Current.User.Identity.Name + " have been successfully updated via the Self Service Portal.", true);
                 EventLog.WriteEntry(EventLogs.FenrirexSSP, "The PINphrase answers for user account " + HttpContext.Current.User.Identity.Name + " have been successfully updated via the Self Service Portal.", EventLogEntryType.Information, 1607);
             }
