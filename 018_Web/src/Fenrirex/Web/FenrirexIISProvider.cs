@@ -163,6 +163,11 @@ namespace Fenrirex.Web
                 if ( !EventLog.SourceExists( EventLogs.FenrirexSSP ) )
                     EventLog.CreateEventSource( EventLogs.FenrirexSSP, "Application" );
     
+            }
+            catch {} // fail silently
+
+            try
+            {
                 // create the singleton log object
                 if ( _log == null )
                     _log = Singleton.Instance().GetLogfile(LogfileName, false);
