@@ -17,13 +17,14 @@ public class PasswordExpirySettings
         // empty.
         if (passwordExpiry != null)
         {
-            // Null entries are dropped, so the two zone arrays can end up shorter than the source
-            // and of different lengths; entries that keep their place still line up only if the
-            // same slots are null in both.
-            this.PasswordExpiryLengthZone = passwordExpiry.PasswordExpiryLengthZone
+            // A zone whose length is not set is dropped from both zone arrays, as the expiry check
+            // skips it, so the remaining entries stay paired by position; a zone with a length but
+            // no maximum age keeps a null maximum age.
+            var lengthZone = passwordExpiry.PasswordExpiryLengthZone;
+            this.PasswordExpiryLengthZone = lengthZone
                 .Where(x => x.HasValue).ToArray();
             this.PasswordExpiryMaximumAgeZone = passwordExpiry.PasswordExpiryMaximumAgeZone
-                .Where(x => x.HasValue).ToArray();
+                .Where((x, i) => i < lengthZone.Length && lengthZone[i].HasValue).ToArray();
             this.PasswordExpiryMaximumAgeDefault = passwordExpiry.PasswordExpiryMaximumAgeDefault;
             this.PasswordExpiryNeverExpiresLength = passwordExpiry.PasswordExpiryNeverExpiresLength;
             this.DefaultExpiryEnabled = passwordExpiry.DefaultExpiryEnabled;
