@@ -638,14 +638,18 @@ namespace Fenrirex.Web.Admin
                 user.LoadProtected();
 
                 TokenTypes tt = TokenTypes.AppleiOS;
+                bool found = false;
                 foreach (string s in user.TokenIDs)
                 {
                     string[] tok = s.Split(":".ToCharArray());
                     if (tok[2] == device)
+                    {
                         tt = (TokenTypes)Enum.Parse(typeof(TokenTypes), tok[1]);
+                        found = true;
+                    }
                 }
 
-                if (tt == TokenTypes.AppleiOS)
+                if (!found)
                     throw new System.ApplicationException("An invalid token was specified.");
 
                 string challenge = "";
