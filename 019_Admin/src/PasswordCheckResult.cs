@@ -93,8 +93,7 @@ public class PasswordCheckResult
         if (settings.ContainsKey("MaxSequentialKeyboardChars")) { MaxSequentialKeyBoardChars = Convert.ToBoolean(settings["MaxSequentialKeyboardChars"]); }
         if (settings.ContainsKey("MinLength")) { MinLength = Convert.ToBoolean(settings["MinLength"]); }
         if (settings.ContainsKey("MinLowerCaseChars")) { MinLowerCaseChars = Convert.ToBoolean(settings["MinLowerCaseChars"]); }
-        // MinNumericChars has no key here, so it stays null from this constructor although the
-        // CheckResults path fills it.
+        if (settings.ContainsKey("MinNumericChars")) { MinNumericChars = Convert.ToBoolean(settings["MinNumericChars"]); }
         if (settings.ContainsKey("MinSpecialChars")) { MinSpecialChars = Convert.ToBoolean(settings["MinSpecialChars"]); }
         if (settings.ContainsKey("MinUnicodeChars")) { MinUnicodeChars = Convert.ToBoolean(settings["MinUnicodeChars"]); }
         if (settings.ContainsKey("MinUpperCaseChars")) { MinUpperCaseChars = Convert.ToBoolean(settings["MinUpperCaseChars"]); }
