@@ -374,7 +374,14 @@ public class Service : global::Microsoft.Extensions.Hosting.BackgroundService
             if (_firstRun)
             {
                 // Only perform this once
-                Singleton.Instance().Connection.AddDCAgentServiceConnectionPoint();
+                try
+                {
+                    Singleton.Instance().Connection.AddDCAgentServiceConnectionPoint();
+                }
+                catch (Exception ex)
+                {
+                    Log.AddText($"Error adding the service connection point. {ex}", true, [nameof(ServiceBackgroundCallback)]);
+                }
 
 
                 Log.AddText("Skipping scheduled tasks as the service has only just started.", true, [nameof(ServiceBackgroundCallback)]);
