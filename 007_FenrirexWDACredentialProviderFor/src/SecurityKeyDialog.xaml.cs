@@ -206,9 +206,9 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             InitializeComponent();
             _accountName = accountName;
 
-            // Without a given device, the first key found over NFC is used; if none is found the
+            // Without a given device, the first key found over USB or NFC is used; if none is found the
             // device stays null and LoadValues skips reading it.
-            _fidoDevice = YubiKeyDevice.FindByTransport(Transport.NfcSmartCard).FirstOrDefault();
+            _fidoDevice = YubiKeyDevice.FindByTransport(Transport.HidFido | Transport.NfcSmartCard).FirstOrDefault();
 
             _isModify = false;
             Title = EmbeddedResources.Resource.AddSecurityKey;
