@@ -21,10 +21,11 @@ public class PasswordExpirySettings
 
     public PasswordExpirySettings(DynamicPasswordExpiry passwordExpiry)
     {
-        // Null entries are dropped, so positions in the zone arrays shift; [5, null, 10] becomes
-        // [5, 10] and no longer lines up index for index with an array that lost a different slot.
-        this.PasswordExpiryLengthZone = passwordExpiry.PasswordExpiryLengthZone.Where(x => x.HasValue).ToArray();
-        this.PasswordExpiryMaximumAgeZone = passwordExpiry.PasswordExpiryMaximumAgeZone.Where(x => x.HasValue).ToArray();
+        // A zone whose length is not set is dropped from both arrays, so the remaining entries stay
+        // paired by position; a zone with a length but no maximum age keeps a null maximum age.
+        Int32?[] lengthZone = passwordExpiry.PasswordExpiryLengthZone;
+        this.PasswordExpiryLengthZone = lengthZone.Where(x => x.HasValue).ToArray();
+        this.PasswordExpiryMaximumAgeZone = passwordExpiry.PasswordExpiryMaximumAgeZone.Where((x, i) => i < lengthZone.Length && lengthZone[i].HasValue).ToArray();
         this.PasswordExpiryMaximumAgeDefault = passwordExpiry.PasswordExpiryMaximumAgeDefault;
         this.PasswordExpiryNeverExpiresLength = passwordExpiry.PasswordExpiryNeverExpiresLength;
         this.DefaultExpiryEnabled = passwordExpiry.DefaultExpiryEnabled;
