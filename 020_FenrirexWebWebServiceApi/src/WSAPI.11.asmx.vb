@@ -195,6 +195,8 @@ Partial Public Class WSAPI
                     ' The answers are stored only when BasicAnswerCheck accepts the parsed list.
                     If PasswordCheck.BasicAnswerCheck(checkPin, 3, _log) Then
                         user.SetPinPhraseAnswers(checkPin, False)
+                    Else
+                        Throw New ArgumentException("Each PINphrase answer must contain at least 3 characters.", "PinPhraseAnswers")
                     End If
 
                 Case "PinPhraseTokenLifespan".ToUpper : user.PinPhraseTokenLifespan = CInt(Value)
