@@ -63,8 +63,6 @@ public class PasswordCheckResult
 		if (resultValues.ContainsKey("CustomBlacklist"))
 			this.DisableCustomBlacklist = Convert.ToBoolean(resultValues["CustomBlacklist"]);
 
-		// This string form has no MinNumericChars key, so that field stays null here, unlike the
-		// CheckResults constructor.
 		if (resultValues.ContainsKey("MaxAllowedUsernameCharacters"))
 			this.MaxAllowedUsernameCharacters = Convert.ToBoolean(resultValues["MaxAllowedUsernameCharacters"]);
 
@@ -88,6 +86,9 @@ public class PasswordCheckResult
 
 		if (resultValues.ContainsKey("MinLowerCaseChars"))
 			this.MinLowerCaseChars = Convert.ToBoolean(resultValues["MinLowerCaseChars"]);
+
+		if (resultValues.ContainsKey("MinNumericChars"))
+			this.MinNumericChars = Convert.ToBoolean(resultValues["MinNumericChars"]);
 
 		if (resultValues.ContainsKey("MinSpecialChars"))
 			this.MinSpecialChars = Convert.ToBoolean(resultValues["MinSpecialChars"]);
