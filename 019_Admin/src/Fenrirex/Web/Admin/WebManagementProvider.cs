@@ -103,14 +103,18 @@ namespace Fenrirex.Web.Admin
             // The base call stores the name and description and rejects a null config.
             base.Initialize(name, config);
 
-            // Event source and log setup failures are swallowed, so the provider still loads; _log
-            // can then stay null, and ValidateUser would fail on its first log call.
+            // Event source and log setup failures are swallowed, so the provider still loads; a
+            // failed event source check still leaves the log to be set up.
             try
             {
                 //Verify if the event log exists
                 if (!EventLog.SourceExists(EventLogs.FenrirexWMP))
                     EventLog.CreateEventSource(EventLogs.FenrirexWMP, "Application");
+            }
+            catch { }
 
+            try
+            {
                 if (_log == null)
                     _log = Fenrirex.Core.Singleton.Instance().GetLogfile(Common.LogfileName, false);
 
