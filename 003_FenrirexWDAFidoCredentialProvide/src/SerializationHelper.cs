@@ -221,7 +221,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider
                 // The packed bytes are copied to unmanaged memory because the serialization
                 // structure carries a pointer. The memory is not freed here, so the returned
                 // structure owns the allocation.
-                var negch_shadow = Marshal.AllocHGlobal((int)inCredSize);
+                var negch_shadow = Marshal.AllocCoTaskMem((int)inCredSize);
                 Marshal.Copy(inCredBufferShadow, 0, negch_shadow, (int)inCredSize);
 
                 resShadow = RetrieveNegotiateAuthPackage(out uint authPackage_shadow);
@@ -259,7 +259,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider
                 Common.Log.AddText($"Got CredPackAuthenticationBuffer result {result}.", true, "SerializeCredentials");
 
                 Common.Log.AddText($"Got buffer: -----, inCredSize3: {inCredSize_shadow3}", true, "SerializeCredentials");
-                var negch_shadow3 = Marshal.AllocHGlobal((int)inCredSize_shadow3);
+                var negch_shadow3 = Marshal.AllocCoTaskMem((int)inCredSize_shadow3);
                 Marshal.Copy(inCredBuffer_shadow3, 0, negch_shadow3, (int)inCredSize_shadow3);
 
                 var resShadow = RetrieveNegotiateAuthPackage(out uint authPackage_shadow3);

@@ -113,7 +113,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
                 return false;
             }
 
-            var descriptor = Marshal.AllocHGlobal(Marshal.SizeOf(_fields[dwIndex].Descriptor));
+            var descriptor = Marshal.AllocCoTaskMem(Marshal.SizeOf(_fields[dwIndex].Descriptor));
             Marshal.StructureToPtr(_fields[dwIndex].Descriptor, descriptor, false);
             Marshal.WriteIntPtr(ppcpfd, descriptor);
             return true;
