@@ -129,18 +129,18 @@ namespace Fenrirex.WDA.FidoCredentialProvider
         }
 
         /// <summary>
-        /// The descriptor methods read _view, which is only assigned in GetCredentialCount, so
-        /// Logon UI must call that first.
+        /// The descriptor methods read _view, which is only assigned in GetCredentialCount; without
+        /// a view no descriptors are reported.
         /// </summary>
         public virtual int GetFieldDescriptorCount(out uint pdwCount)
         {
-            pdwCount = (uint)_view.DescriptorCount;
+            pdwCount = (uint)(_view?.DescriptorCount ?? 0);
             return (int)HRESULT.S_OK;
         }
 
         public virtual int GetFieldDescriptorAt(uint dwIndex, [Out] IntPtr ppcpfd)
         {
-            if (_view.GetField((int)dwIndex, ppcpfd) == false)
+            if (_view?.GetField((int)dwIndex, ppcpfd) != true)
                 return (int)HRESULT.E_INVALIDARG;
 
             return (int)HRESULT.S_OK;
@@ -150,7 +150,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider
         {
             Common.Log.AddHeader1("GetFieldOptions");
             Common.Log.AddText($"dwIndex: {dwIndex}", true, "GetFieldOptions");
-            cpcfo = _view.GetFieldOptions((int)dwIndex);
+            cpcfo = _view?.GetFieldOptions((int)dwIndex) ?? default;
             return (int)HRESULT.S_OK;
         }
 
