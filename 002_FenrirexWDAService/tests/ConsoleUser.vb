@@ -22,7 +22,7 @@ Public Class ConsoleUser
         End Using
         Dim domainDn = String.Join(",", Environ("FENRIREX_AD_DOMAIN").Split("."c).Select(Function(part) "DC=" & part))
         Using entry As New DirectoryServices.DirectoryEntry($"LDAP://CN={Site.Member.Split("\"c)(1)},CN=Users,{domainDn}")
-            entry.Properties("accountExpires").Value = Date.Now.AddDays(10.5).ToFileTime().ToString()
+            entry.Properties("accountExpires").Value = Date.Today.AddDays(11).ToFileTime().ToString()
             entry.CommitChanges()
         End Using
     End Sub
