@@ -16,8 +16,11 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Tests
     public class SecurityKeyProviderTests : IClassFixture<RunningAgent>
     {
         private const string AliceSid = "S-1-5-21-1004336348-1177238915-682003330-1104", Alice = AliceSid + @"=FENRIREX\alice";
+        private const string BobSid = "S-1-5-21-1004336348-1177238915-682003330-1001";
         // SecurityKeyLogonView's access code field.
         private const uint AccessCode = 3;
+        // PasswordCaptureView's password, old, new and confirm password fields.
+        private const uint Password = 1, OldPassword = 2, NewPassword = 3, ConfirmPassword = 4;
 
         [Fact]
         public void NoTilesWithoutALicenceNorForCredUi()
@@ -73,6 +76,44 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Tests
                 Assert.Equal("The temporary access code is not valid.", screen.Submit(tile, (AccessCode, "")).Text);
                 Assert.Equal("The temporary access code is not valid.", screen.Submit(tile, (AccessCode, "73914620")).Text);
             }
+        }
+
+        /// <summary>
+        /// After a key sign-in whose stored password was refused, the password is captured for the
+        /// user of that key, not for the first user on the screen.
+        /// </summary>
+        [Fact]
+        public void ThePasswordIsCapturedForTheUserWhoseKeyWasUsed()
+        {
+            var provider = new SecurityKeyProvider();
+            var screen = new LogonScreen(provider);
+            screen.Start(CPUS_LOGON);
+            var view = new PasswordCaptureView(provider, new List<string> { AliceSid, BobSid }, new List<string> { @"FENRIREX\alice", @".\bob" }, BobSid, false);
+            view.AddFields();
+            var tile = view.CreateCredential(0);
+            tile.Advise(screen.Events);
+
+            Assert.Equal(new[] { "2", ".", "bob", "Spring2025!" }, screen.Submit(tile, (Password, "Spring2025!")).Logon);
+        }
+
+        /// <summary>
+        /// A password change the agent could not make (its server does not answer) is shown as not
+        /// made, and the new password is not sent to sign in with.
+        /// </summary>
+        [Fact]
+        public void AFailedPasswordChangeIsShownAndNotSignedInWith()
+        {
+            var provider = new SecurityKeyProvider();
+            var screen = new LogonScreen(provider);
+            screen.Start(CPUS_LOGON);
+            var view = new PasswordCaptureView(provider, new List<string> { AliceSid }, new List<string> { @"FENRIREX\alice" }, AliceSid, true);
+            view.AddFields();
+            var tile = view.CreateCredential(0);
+            tile.Advise(screen.Events);
+
+            var result = screen.Submit(tile, (OldPassword, "Winter2024!"), (NewPassword, "Spring2025!"), (ConfirmPassword, "Spring2025!"));
+            Assert.Equal("The password was not updated." + Environment.NewLine, result.Text);
+            Assert.Null(result.Logon);
         }
     }
 

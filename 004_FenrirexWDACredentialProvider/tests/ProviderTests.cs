@@ -19,7 +19,7 @@ namespace Fenrirex.WDA.CredentialProvider.Tests
         internal const string Alice = @"S-1-5-21-1004336348-1177238915-682003330-1104=FENRIREX\alice";
         private const string LocalBob = @"S-1-5-21-1004336348-1177238915-682003330-1001=.\bob";
         // MfaLogonView's fields.
-        private const uint PinGrid = 1, AccountExpiry = 2, Password = 6, OneTimeCode = 7;
+        private const uint PinGrid = 1, AccountExpiry = 2, TypedUsername = 5, Password = 6, OneTimeCode = 7;
         // PushLogonView's, PasswordChangeView's and PasswordLogonView's.
         private const uint PushPassword = 4, PushCode = 5;
         private const uint OldPassword = 5, NewPassword = 6, ConfirmPassword = 7;
@@ -87,6 +87,11 @@ namespace Fenrirex.WDA.CredentialProvider.Tests
 
             result = screen.Submit(screen.Select(0), (Password, "Winter2024!"));
             Assert.Equal("Please enter your one time code.", result.Text);
+
+            // The same on the tile for another user, whose name is typed.
+            result = screen.Submit(screen.Select(1), (TypedUsername, @"FENRIREX\alice"), (Password, "Winter2024!"));
+            Assert.Equal("Please enter your one time code.", result.Text);
+            Assert.Null(result.Logon);
         }
 
         [Fact]
@@ -143,6 +148,31 @@ namespace Fenrirex.WDA.CredentialProvider.Tests
 
             result = screen.Submit(screen.Select(0), (OldPassword, "Winter2024!"), (NewPassword, "Spring2025!"), (ConfirmPassword, "Spring2025!"));
             Assert.StartsWith("Failed to update password...", result.Text);
+        }
+
+        [Fact]
+        public void APasswordChangeCancelledWhileItIsCheckedIsNotReportedAsMade()
+        {
+            var screen = Licensed(UsageFlags.Mfa, CPUS_CHANGE_PASSWORD, Alice);
+            var tile = screen.Select(0);
+            tile.SetStringValue(OldPassword, "Winter2024!");
+            tile.SetStringValue(NewPassword, "Spring2025!");
+            tile.SetStringValue(ConfirmPassword, "Spring2025!");
+
+            ((IConnectableCredentialProviderCredential)tile).Connect(new Cancelled());
+            tile.GetSerialization(out var response, out _, out var text, out _);
+
+            Assert.Equal(_CREDENTIAL_PROVIDER_GET_SERIALIZATION_RESPONSE.CPGSR_NO_CREDENTIAL_NOT_FINISHED, response);
+            Assert.StartsWith("Failed to update password...", text);
+        }
+
+        /// <summary>
+        /// The user cancels on the status screen.
+        /// </summary>
+        private sealed class Cancelled : IQueryContinueWithStatus
+        {
+            public int QueryContinue() => HRESULT.S_FALSE;
+            public int SetStatusMessage(string psz) => HRESULT.S_OK;
         }
 
         [Fact]

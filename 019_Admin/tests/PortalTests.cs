@@ -152,11 +152,13 @@ namespace Fenrirex.Web.Admin.Tests
             Assert.Empty(AdminSite.Reload(user.AccountName).Devices);
         }
 
-        [Fact]
-        public void APinGridVerificationRowIsGivenOnlyForTheCurrentMinutesParity()
+        [Theory]
+        [InlineData("WindowsDesktop", DeviceTypes.WindowsDesktop)]
+        [InlineData("AppleiOS", DeviceTypes.AppleiOS)]
+        public void APinGridVerificationRowIsGivenOnlyForTheCurrentMinutesParity(string tokenType, DeviceTypes deviceType)
         {
             User user = _site.NewUser("grid");
-            _admin.Call("AddTokenDevice", On(user, new { tokenID = "desk1", enabled = true, tokenType = "WindowsDesktop" }));
+            _admin.Call("AddTokenDevice", On(user, new { tokenID = "desk1", enabled = true, tokenType }));
             JToken row = null;
             for (int attempt = 0; row == null && attempt < 2; attempt++)   // once more if the minute turned in between
             {
@@ -169,7 +171,7 @@ namespace Fenrirex.Web.Admin.Tests
                 }
                 catch (Exception) when (attempt == 0) { }
             }
-            string expected = PinGrid.Engine.GenerateVerificationCode((int)row["Item1"], 6, 0, DeviceTypes.WindowsDesktop, "desk1", "", new Logfile());
+            string expected = PinGrid.Engine.GenerateVerificationCode((int)row["Item1"], 6, 0, deviceType, "desk1", "", new Logfile());
             Assert.Equal(expected, (string)row["Item1"] + "," + (string)row["Item2"]);
             Assert.Matches("^[0-9]{6}$", (string)row["Item2"]);
         }
