@@ -39,7 +39,7 @@ Public Class DesktopAuthenticatorTests
 
 #Region "jobs"
 
-    ' 001-J1: the grid shown is the device code for this minute, drawn at the window's width, and
+    ' The grid shown is the device code for this minute, drawn at the window's width, and
     ' the countdown shows the seconds left in the minute.
     <Fact>
     Public Sub GridShowsTheDeviceCodeOfThisMinuteWithCountdown()
@@ -56,7 +56,7 @@ Public Class DesktopAuthenticatorTests
                    End Sub)
     End Sub
 
-    ' 001-J2: transaction data gives one grid from the transaction seed, then "complete" once the
+    ' Transaction data gives one grid from the transaction seed, then "complete" once the
     ' minute has passed, and the plain device seed again.
     <Fact>
     Public Sub TransactionShowsOneGridFromItsSeedThenCompletes()
@@ -86,7 +86,7 @@ Public Class DesktopAuthenticatorTests
         Assert.Equal("Fenrirex Desktop Authenticator", completeCaption)
     End Sub
 
-    ' 001-J3: a profile added in the editor is stored in HKCU with its seed encrypted, and choosing it
+    ' A profile added in the editor is stored in HKCU with its seed encrypted, and choosing it
     ' draws an 8x8 grid from the device and remote seeds.
     <Fact>
     Public Sub ProfileAddedInEditorIsStoredEncryptedAndDrawsItsGrid()
@@ -106,7 +106,7 @@ Public Class DesktopAuthenticatorTests
                    End Sub)
     End Sub
 
-    ' 001-J4: theme, always-on-top and the options panel are kept between runs.
+    ' Theme, always-on-top and the options panel are kept between runs.
     <Fact>
     Public Sub ThemeOnTopAndOptionsAreKeptBetweenRuns()
         RunProgram(Sub(form)
@@ -124,7 +124,7 @@ Public Class DesktopAuthenticatorTests
                    End Sub)
     End Sub
 
-    ' 001-J5: a double click makes the window a borderless square showing the grid alone; dragging
+    ' A double click makes the window a borderless square showing the grid alone; dragging
     ' it moves it at half opacity.
     <Fact>
     Public Sub DoubleClickMakesItSeeThroughAndDragMovesItAtHalfOpacity()
@@ -146,7 +146,7 @@ Public Class DesktopAuthenticatorTests
                    End Sub)
     End Sub
 
-    ' 001-J6: the hardware ID shown for enrolment is 16 letters and digits, the same at every start.
+    ' The hardware ID shown for enrolment is 16 letters and digits, the same at every start.
     <Fact>
     Public Sub HardwareIdIsSixteenAlphanumericsAndStable()
         Dim shown As String = Nothing

@@ -2,7 +2,7 @@ Imports Xunit
 
 ''' <summary>
 ''' Calls through 008's client (ServiceNamedPipe, the FIDO2 pipe client) to the running service:
-''' start-up (002-J1 to J3) and the logon rules that answer before or without a server (J6, J16).
+''' start-up and the logon rules that answer before or without a server.
 ''' </summary>
 <Collection("Agent")>
 Public Class AgentServiceTests
@@ -49,7 +49,7 @@ Public Class AgentServiceTests
 End Class
 
 ''' <summary>
-''' The client's fixed answers when the service does not answer (008-J3): the logon screen tells a
+''' The client's fixed answers when the service does not answer: the logon screen tells a
 ''' stopped service from a refused passcode by them.
 ''' </summary>
 <Collection("Agent")>

@@ -4,7 +4,7 @@ Imports Fenrirex.Core.Models.Fido2
 Imports Xunit
 
 ''' <summary>
-''' The FIDO2 pipe's jobs that reach the server (002-J18, J19, J21), called as the providers call
+''' The FIDO2 pipe's jobs that reach the server, called as the providers call
 ''' them (007 registers, disables, enables and removes a key, 003 keeps the password after a key
 ''' logon and asks whether the users of its tiles have keys, by their domain SIDs), for users made
 ''' as the console makes them.

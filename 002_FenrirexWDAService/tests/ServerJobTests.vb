@@ -5,7 +5,7 @@ Imports Xunit
 ''' <summary>
 ''' The jobs that need the user's data or an answer from the server, called through 008's client as
 ''' the providers call them, with the agent started by wda.sh against the running web service and
-''' a user the console made (002-J6 to J9, J12 to J15; 011-J1, J2).
+''' a user the console made.
 ''' </summary>
 <Collection("Agent")>
 Public Class ServerJobTests

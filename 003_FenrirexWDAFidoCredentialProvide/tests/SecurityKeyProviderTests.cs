@@ -10,7 +10,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Tests
 {
     /// <summary>
     /// The security-key provider driven as the logon screen drives it, against the running agent
-    /// service, whose server does not answer and which has no key attached (003-J1 to J5).
+    /// service, whose server does not answer and which has no key attached.
     /// </summary>
     [Collection("Agent")]
     public class SecurityKeyProviderTests : IClassFixture<RunningAgent>
@@ -119,7 +119,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Tests
 
     /// <summary>
     /// Without the agent service the scenario fails (through COM, a failed call), and the logon
-    /// screen shows no tile of this provider (003-J1).
+    /// screen shows no tile of this provider.
     /// </summary>
     [Collection("Agent")]
     public class StoppedAgentTests

@@ -9,9 +9,9 @@ namespace Fenrirex.WDA.CredentialProvider.Tests
 {
     /// <summary>
     /// The MFA provider driven as the logon screen drives it, against the running agent service,
-    /// whose server does not answer (004-J1 to J4, J8, J10, J11). The agent offers no usage while
-    /// the server grants no licence, so the tile tests begin behind that check: they give the
-    /// provider the usage flags a licensed agent answers.
+    /// whose server does not answer. The agent offers no usage while the server grants no licence,
+    /// so the tile tests begin behind that check: they give the provider the usage flags a licensed
+    /// agent answers.
     /// </summary>
     [Collection("Agent")]
     public class ProviderTests : IClassFixture<RunningAgent>
@@ -207,7 +207,7 @@ namespace Fenrirex.WDA.CredentialProvider.Tests
     }
 
     /// <summary>
-    /// Without the agent service the provider offers no tiles (004-J1).
+    /// Without the agent service the provider offers no tiles.
     /// </summary>
     [Collection("Agent")]
     public class StoppedAgentTests

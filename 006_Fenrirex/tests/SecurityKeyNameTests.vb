@@ -2,7 +2,7 @@ Imports Xunit
 
 Partial Public Class PlatformTests
 
-    ' 006-J12 as the key settings dialog (007) names a user's key: from the list the library
+    ' As the key settings dialog (007) names a user's key: from the list the library
     ' carries. The list is read once a process, and the test of the lists in files gives it files
     ' of its own (in this class, so not at the same time): this one reads it in a domain of its own.
     <Fact>

@@ -5,7 +5,7 @@ Imports Xunit
 Partial Public Class YubikeyTests
 
     ''' <summary>
-    ''' The online check (006-J5) through the validation client against the Yubico stand-in
+    ''' The online check through the validation client against the Yubico stand-in
     ''' (tools/servers.sh), which is given this key's AES key in its keys file and checks the OTP itself.
     ''' </summary>
     <Fact>

@@ -68,7 +68,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms.Tests
     }
 
     /// <summary>
-    /// Before any dialog shows, Common checks that the agent and both its channels answer (007-J9);
+    /// Before any dialog shows, Common checks that the agent and both its channels answer;
     /// every dialog's buttons follow those two flags.
     /// </summary>
     [Collection("Agent")]
@@ -98,7 +98,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms.Tests
     }
 
     /// <summary>
-    /// The device ID a user types for a phone (007-J5): the add-device dialog enables Save only
+    /// The device ID a user types for a phone: the add-device dialog enables Save only
     /// for 16 digits that pass Common's Luhn check.
     /// </summary>
     [Collection("Agent")]

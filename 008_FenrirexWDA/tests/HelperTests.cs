@@ -15,7 +15,7 @@ namespace Fenrirex.WDA.Tests
             Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "registry"));
     }
 
-    /// <summary>The helpers the agent, its providers and its dialogs share (008-J4, J6).</summary>
+    /// <summary>The helpers the agent, its providers and its dialogs share.</summary>
     public class HelperTests : IClassFixture<TestRegistry>
     {
         [Fact]

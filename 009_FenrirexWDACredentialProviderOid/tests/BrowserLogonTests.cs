@@ -52,8 +52,8 @@ namespace Fenrirex.WDA.CredentialProvider.Oidc.Tests
     }
 
     /// <summary>
-    /// The sign-in at the identity provider that MainWindow does for BrowserLogon.Authenticate
-    /// (009-J2), step by step as MainWindow takes them: its client options and back-channel handler,
+    /// The sign-in at the identity provider that MainWindow does for BrowserLogon.Authenticate,
+    /// step by step as MainWindow takes them: its client options and back-channel handler,
     /// the login prepared with the username, the browser (the DotNetBrowser stand-in) loading the
     /// authorize address, and the first address that begins with http://127.0.0.1 (the redirect to
     /// http://127.0.0.1/pkce) caught at the start of its navigation and handed to

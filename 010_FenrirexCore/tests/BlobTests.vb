@@ -2,7 +2,7 @@ Imports System.Security.Cryptography
 Imports Fenrirex.Core.Models.Identity
 Imports Xunit
 
-''' <summary>The XML blobs the settings and users are stored in (010-J3, J12).</summary>
+''' <summary>The XML blobs the settings and users are stored in.</summary>
 <Collection("Machine")>
 Public Class BlobTests
 

@@ -3,8 +3,8 @@ Imports Fenrirex.Core.Messages
 Imports Xunit
 
 ''' <summary>
-''' The e-mail alerts and letters rendered from the templates in the program folder (010-J21,
-''' J23), and the codeword list beside them.
+''' The e-mail alerts and letters rendered from the templates in the program folder, and the
+''' codeword list beside them.
 ''' </summary>
 <Collection("Machine")>
 Public Class MessageTests

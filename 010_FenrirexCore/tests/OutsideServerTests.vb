@@ -9,8 +9,8 @@ Imports Xunit
 ''' <summary>
 ''' Core's jobs against the outside servers' stand-ins on loopback (tools/servers.sh), through its own
 ''' entry points with the global settings saved in the directory and users made there: codes,
-''' letters and alerts by e-mail and SMS (010-J9, J21, J22, J23), push pairing and approval (J10),
-''' licence downloads (J24). Each test puts back the settings it changes.
+''' letters and alerts by e-mail and SMS, push pairing and approval,
+''' licence downloads. Each test puts back the settings it changes.
 ''' </summary>
 <Collection("Machine")>
 Public Class OutsideServerTests

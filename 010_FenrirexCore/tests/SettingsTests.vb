@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Settings each process reads from the registry (010-J1, J25, J26).</summary>
+''' <summary>Settings each process reads from the registry.</summary>
 <Collection("Machine")>
 Public Class SettingsTests
 

@@ -2,7 +2,7 @@ Imports Fenrirex.Core.Licensing
 Imports Fenrirex.Core.Sms
 Imports Xunit
 
-''' <summary>SMS number parsing with the dialling codes (010-J22) and the licence check (010-J24).</summary>
+''' <summary>SMS number parsing with the dialling codes and the licence check.</summary>
 <Collection("Machine")>
 Public Class SmsAndLicenceTests
 

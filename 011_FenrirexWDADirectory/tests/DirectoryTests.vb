@@ -1,7 +1,7 @@
 Imports Fenrirex.Core
 Imports Xunit
 
-''' <summary>The agent's policy (011-J6), the server's answers (J8) and its cache key (J4, J8).</summary>
+''' <summary>The agent's policy, the server's answers and its cache key.</summary>
 <Collection("Agent")>
 Public Class DirectoryTests
 

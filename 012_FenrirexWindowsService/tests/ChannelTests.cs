@@ -5,7 +5,7 @@ using Xunit;
 
 namespace Fenrirex.WindowsService.Tests
 {
-    /// <summary>The channels Core's clients call, answered over ServiceWire by the running service (012-J1, J2, J3).</summary>
+    /// <summary>The channels Core's clients call, answered over ServiceWire by the running service.</summary>
     [Collection("Machine")]
     public class ChannelTests
     {

@@ -10,7 +10,7 @@ using Xunit;
 namespace Fenrirex.WindowsService.Tests
 {
     /// <summary>
-    /// Password remediation (012-J14, J15). The service runs it only with a PSM licence, which
+    /// Password remediation. The service runs it only with a PSM licence, which
     /// none is here; the tests begin behind that check.
     /// </summary>
     [Collection("Machine")]

@@ -10,7 +10,7 @@ using Xunit;
 
 namespace Fenrirex.WindowsService.Tests
 {
-    /// <summary>The scheduler's pass against the directory (012-J4 to J8, J13), no licence installed.</summary>
+    /// <summary>The scheduler's pass against the directory, no licence installed.</summary>
     [Collection("Machine")]
     public class TimerTests
     {

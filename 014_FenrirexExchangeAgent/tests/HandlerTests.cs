@@ -9,7 +9,7 @@ namespace Fenrirex.ExchangeAgent.Tests
 {
     /// <summary>
     /// The handler in this process, with the request context the web host would give it: the
-    /// policy's branches that need no server (014-J1, J3) and a forged push session cookie (014-J4).
+    /// policy's branches that need no server and a forged push session cookie.
     /// </summary>
     [Collection("Machine")]
     public class HandlerTests

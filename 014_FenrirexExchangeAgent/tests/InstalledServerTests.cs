@@ -92,7 +92,7 @@ namespace Fenrirex.ExchangeAgent.Tests
 
         public InstalledServerTests(InstalledServer server) => _server = server;
 
-        /// <summary>The logon settings of a Fenrirex user (014-J1).</summary>
+        /// <summary>The logon settings of a Fenrirex user.</summary>
         [Fact]
         public void AFenrirexUserIsAnMfaUser()
         {
@@ -106,7 +106,7 @@ namespace Fenrirex.ExchangeAgent.Tests
         static string FirstStep(string password) => "{\"flowStep\":\"\", \"flowStepUser\":\"\", \"flowStepData\":\"" + password + "\"}";
 
         /// <summary>
-        /// The push sign-in (014-J4): the first step has the server check the AD password. A browser
+        /// The push sign-in: the first step has the server check the AD password. A browser
         /// with no push session goes on to the one-time code and is given a session; its next sign-in
         /// goes on to push, which the server starts and which stops at Core's MFA licence key (none here).
         /// </summary>

@@ -60,7 +60,7 @@ namespace Fenrirex.ExchangeAgent.Tests
         }
     }
 
-    /// <summary>Requests to the running handler (014-J1, J2, J3); the server's web API isn't served.</summary>
+    /// <summary>Requests to the running handler; the server's web API isn't served.</summary>
     [Collection("Machine")]
     public class SiteTests : IClassFixture<ExchangeAgentSite>
     {

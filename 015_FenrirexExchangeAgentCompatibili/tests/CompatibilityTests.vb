@@ -3,8 +3,8 @@ Imports System.Net.Sockets
 Imports Xunit
 
 ''' <summary>
-''' The library's own server manager, settings and log files as the Exchange Agent uses them
-''' (015-J1, J2, J4, J7). No authentication server (020) answers here: the calls run to the network.
+''' The library's own server manager, settings and log files as the Exchange Agent uses them.
+''' No authentication server (020) answers here: the calls run to the network.
 ''' </summary>
 <Collection("Machine")>
 Public Class CompatibilityTests

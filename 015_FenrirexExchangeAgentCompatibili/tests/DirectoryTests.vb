@@ -3,7 +3,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The forest as the library finds it through the global catalog the Exchange Agent's settings
-''' name (015-J6), and the authentication servers registered in it (015-J1): the directory
+''' name, and the authentication servers registered in it: the directory
 ''' stand-in that tools/directory.sh starts (the README's test command starts it first).
 ''' </summary>
 <Collection("Machine")>

@@ -4,7 +4,7 @@ Imports Xunit
 <Collection("Console")>
 Public Class LetterTests
 
-    ' 016-J15: the PINgrid wizard provisions a user with a random pattern and e-mails the user the
+    ' The PINgrid wizard provisions a user with a random pattern and e-mails the user the
     ' letter made from the PINgrid template, which marks the pattern's first cell.
     <Fact>
     Public Sub PinGridWizardProvisionsAUserAndMailsTheLetter()
@@ -36,7 +36,7 @@ Public Class LetterTests
         Assert.Contains("1ST", letter)
     End Sub
 
-    ' 016-J17: the PINphrase wizard provisions a user with answers drawn from the dictionary and
+    ' The PINphrase wizard provisions a user with answers drawn from the dictionary and
     ' e-mails the user the letter made from the PINphrase template.
     <Fact>
     Public Sub PinPhraseWizardProvisionsAUserAndMailsTheLetter()

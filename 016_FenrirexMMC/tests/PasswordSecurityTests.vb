@@ -4,7 +4,7 @@ Imports Xunit
 <Collection("Console")>
 Public Class PasswordSecurityTests
 
-    ' 016-J18: the Password Security Management wizard brings a ticked domain under password
+    ' The Password Security Management wizard brings a ticked domain under password
     ' security management and makes its hash database.
     <Fact>
     Public Sub WizardCoversATickedDomainAndMakesItsHashDatabase()

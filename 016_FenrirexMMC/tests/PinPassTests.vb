@@ -4,7 +4,7 @@ Imports Xunit
 <Collection("Console")>
 Public Class PinPassTests
 
-    ' 016-J16: the PINpass wizard a user's "Manage PINpass settings" action opens provisions the user
+    ' The PINpass wizard a user's "Manage PINpass settings" action opens provisions the user
     ' with the PIN the administrator enters, and enables PINpass for it.
     <Fact>
     Public Sub PinPassWizardProvisionsAUserWithTheEnteredPin()

@@ -4,7 +4,7 @@ Imports Xunit
 <Collection("Console")>
 Public Class RealmTests
 
-    ' 016-J7, J8, J14: a realm made in the Realms node (the name asked for), an external user added
+    ' A realm made in the Realms node (the name asked for), an external user added
     ' to it by the Add External User wizard; the realm is refused deletion while it holds the user,
     ' and renamed with its user.
     <Fact>

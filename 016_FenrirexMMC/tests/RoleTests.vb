@@ -5,7 +5,7 @@ Imports Xunit
 <Collection("Console")>
 Public Class RoleTests
 
-    ' 016-J9, J29: in the Roles node's properties a directory group picked for the Operators role
+    ' In the Roles node's properties a directory group picked for the Operators role
     ' is saved to the settings, and its member is then listed in the Operators role.
     <Fact>
     Public Sub GroupPickedForARoleIsSavedAndItsMemberListedInTheRole()

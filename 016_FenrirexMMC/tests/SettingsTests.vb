@@ -6,7 +6,7 @@ Imports Xunit
 <Collection("Console")>
 Public Class SettingsTests
 
-    ' 016-J19 to J28: the root's property pages show the stored settings and save changed values
+    ' The root's property pages show the stored settings and save changed values
     ' with Apply; the pages only a licence opens are opened as the root does with one.
     <Fact>
     Public Sub SettingsPagesShowAndSaveTheGlobalSettings()
@@ -48,7 +48,7 @@ Public Class SettingsTests
                       End Sub)
     End Sub
 
-    ' 016-J26: a from address that is no e-mail address is refused with a message; the page's other
+    ' A from address that is no e-mail address is refused with a message; the page's other
     ' values are saved.
     <Fact>
     Public Sub SmtpPageRefusesABadFromAddressAndSavesTheRest()

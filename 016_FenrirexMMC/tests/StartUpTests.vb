@@ -5,7 +5,7 @@ Imports Xunit
 <Collection("Console")>
 Public Class StartUpTests
 
-    ' 016-J1, J2, J10, J11: at start-up the directory wizard (forced here by the registry flag the wizard
+    ' At start-up the directory wizard (forced here by the registry flag the wizard
     ' clears) initialises the directory; the certificate wizard is forced while no server certificate
     ' is set; without a licence only the Roles node opens, and the root offers the administrator's wizards.
     <Fact>

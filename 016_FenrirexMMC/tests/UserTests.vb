@@ -7,7 +7,7 @@ Imports Xunit
 <Collection("Console")>
 Public Class UserTests
 
-    ' 016-J3, J4, J5, J14: in a domain's node, the Add User wizard makes a user of an account picked
+    ' In a domain's node, the Add User wizard makes a user of an account picked
     ' from the directory; a search finds it, and Disable and Enable change its state in the directory.
     <Fact>
     Public Sub UserPickedFromTheDirectoryIsAddedFoundDisabledAndEnabled()
@@ -46,7 +46,7 @@ Public Class UserTests
                       End Sub)
     End Sub
 
-    ' 016-J4: a search that matches no account lists no rows and reports no error; the search can
+    ' A search that matches no account lists no rows and reports no error; the search can
     ' then be edited or cleared.
     <Fact>
     Public Sub SearchThatMatchesNoAccountListsNothing()
@@ -63,7 +63,7 @@ Public Class UserTests
                       End Sub)
     End Sub
 
-    ' 016-J32: a YubiKey added on a user's Token Devices page (which the licence opens) is saved as
+    ' A YubiKey added on a user's Token Devices page (which the licence opens) is saved as
     ' the user's enabled device, with the user's remote seed once that is turned on.
     <Fact>
     Public Sub TokenDeviceAddedOnTheDevicesPageIsSavedWithTheRemoteSeed()

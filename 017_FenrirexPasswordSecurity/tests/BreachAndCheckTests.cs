@@ -5,7 +5,7 @@ using Xunit;
 
 namespace Fenrirex.PasswordSecurity.Tests
 {
-    /// <summary>The offline breach database (017-J4) and the password check with its licence (017-J7).</summary>
+    /// <summary>The offline breach database and the password check with its licence.</summary>
     [Collection("Machine")]
     public class BreachAndCheckTests : IDisposable
     {

@@ -19,7 +19,7 @@ namespace Fenrirex.PasswordSecurity.Tests
         }
     }
 
-    /// <summary>The password policy and expiry zones read from the policy key (017-J1, J5).</summary>
+    /// <summary>The password policy and expiry zones read from the policy key.</summary>
     [Collection("Machine")]
     public class PolicyTests : IDisposable
     {

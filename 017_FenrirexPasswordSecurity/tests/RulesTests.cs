@@ -3,7 +3,7 @@ using Xunit;
 
 namespace Fenrirex.PasswordSecurity.Tests
 {
-    /// <summary>Each password rule passing and failing (017-J2).</summary>
+    /// <summary>Each password rule passing and failing.</summary>
     public class RulesTests
     {
         private readonly Logfile _log = new Logfile();

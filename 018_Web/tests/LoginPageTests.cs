@@ -7,7 +7,7 @@ using Xunit;
 
 namespace Fenrirex.Web.Tests
 {
-    /// <summary>What the login page asks before a user signs in: its settings and a user's technologies (018-J2), and the challenge images (J11).</summary>
+    /// <summary>What the login page asks before a user signs in: its settings and a user's technologies, and the challenge images.</summary>
     [Collection("Portal")]
     public class LoginPageTests
     {

@@ -9,7 +9,7 @@ using Xunit;
 namespace Fenrirex.Web.Tests
 {
     /// <summary>
-    /// The page methods of the self-service page (018-J4 to J9), each through a signed-in browser
+    /// The page methods of the self-service page, each through a signed-in browser
     /// and read back from the directory. Without a licence the page hides the licensed options;
     /// these tests call the methods behind that check, as the page's script would.
     /// </summary>

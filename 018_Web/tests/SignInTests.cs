@@ -8,7 +8,7 @@ using Xunit;
 
 namespace Fenrirex.Web.Tests
 {
-    /// <summary>Signing in and out (018-J1, J10), from the site's folder address and in Windows mode too, and the password reset by a code (J3), with their error paths.</summary>
+    /// <summary>Signing in and out, from the site's folder address and in Windows mode too, and the password reset by a code, with their error paths.</summary>
     [Collection("Portal")]
     public class SignInTests
     {

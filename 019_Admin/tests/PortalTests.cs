@@ -9,7 +9,7 @@ using Xunit;
 
 namespace Fenrirex.Web.Admin.Tests
 {
-    /// <summary>The portal's jobs for an administrator signed in with the directory password (019-J1, J3 to J13).</summary>
+    /// <summary>The portal's jobs for an administrator signed in with the directory password.</summary>
     [Collection("Admin")]
     public class PortalTests
     {
@@ -109,7 +109,7 @@ namespace Fenrirex.Web.Admin.Tests
             _admin.Call("ValidateUser", On(user, new { OTC = AdminSite.Pin + code }));
         }
 
-        /// <summary>A pre-send batch the portal mails is kept on the user, so its code is accepted (019-J8, J7).</summary>
+        /// <summary>A pre-send batch the portal mails is kept on the user, so its code is accepted.</summary>
         [Fact]
         public void APreSentBatchIsKeptAndItsMailedCodeAccepted()
         {

@@ -6,7 +6,7 @@ using Xunit;
 
 namespace Fenrirex.Web.Admin.Tests
 {
-    /// <summary>Who gets in (019-J1, J2, J12), in both sign-in modes.</summary>
+    /// <summary>Who gets in, in both sign-in modes.</summary>
     [Collection("Admin")]
     public class SignInTests
     {

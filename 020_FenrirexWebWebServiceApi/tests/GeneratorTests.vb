@@ -14,7 +14,7 @@ Public Class GeneratorTests
         _site = site
     End Sub
 
-    ' 020-J10: a random MIP of the settings' length for each grid size, its cells on the grid.
+    ' A random MIP of the settings' length for each grid size, its cells on the grid.
     <Fact>
     Public Sub AMipIsGeneratedForEachGridSize()
         Dim length = Singleton.Instance().GetGlobalSettingsNoCache().PinGridMIPMinLength
@@ -27,7 +27,7 @@ Public Class GeneratorTests
         Next
     End Sub
 
-    ' 020-J5 (024-J7): a batch of PINpass tokens made for an empty buffer and mailed, through the
+    ' A batch of PINpass tokens made for an empty buffer and mailed, through the
     ' SOAP client; a batch the mail server refuses is no batch, and the buffer is left empty.
     <Fact>
     Public Sub PresendTokensAreMadeAndMailed()

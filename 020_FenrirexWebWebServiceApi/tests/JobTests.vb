@@ -7,7 +7,7 @@ Imports Fenrirex.Stubs
 Imports Xunit
 
 ''' <summary>
-''' The web service's jobs (020-J1 to J15), each as its callers use it: form posts to api/&lt;method&gt;
+''' The web service's jobs, each as its callers use it: form posts to api/&lt;method&gt;
 ''' on the running site, signed in where the job asks for rights.
 ''' </summary>
 <Collection("Site")>
@@ -25,7 +25,7 @@ Public Class JobTests
         Return answer.Text
     End Function
 
-    ' 020-J10, J5, J1, J7 (PIN changes): PINpass provisioned (its PIN kept), a code sent by mail as
+    ' PIN changes: PINpass provisioned (its PIN kept), a code sent by mail as
     ' it is asked for, the code accepted behind the PIN and a wrong one refused; a pre-send batch an
     ' administrator sends (SendToken) kept, so its code is accepted too; the PINs changed.
     <Fact>
@@ -51,7 +51,7 @@ Public Class JobTests
         Assert.Equal(HttpStatusCode.Forbidden, _site.Post("YubiKeyOtpChangePin", _site.Member, "accountName", _site.Member, "pin", "1111", "currentPin", "").Status)
     End Sub
 
-    ' 020-J9, J3, J2, J7 (vault): an emergency code opens a RADIUS and a passwordless logon; without
+    ' Vault: an emergency code opens a RADIUS and a passwordless logon; without
     ' a licence the vault keeps no password, so the passwordless answer carries none; the code is
     ' refused once the override is off.
     <Fact>
@@ -71,14 +71,14 @@ Public Class JobTests
         Assert.Equal(CStr(CInt(LogonReturnCodes.InvalidPIN)), _site.Post("AuthenticateUser", Nothing, "accountName", _site.Member, "passcode", "Override-4711").Text)
     End Sub
 
-    ' 020-J4: the signed-in caller's AD password checked against the directory.
+    ' The signed-in caller's AD password checked against the directory.
     <Fact>
     Public Sub AnAdPasswordIsCheckedForTheSignedInCaller()
         Assert.Equal("true", _site.Post("ValidateAdPassword", _site.Member, "accountName", _site.Member, "password", RunningSite.Password).Text)
         Assert.Equal("false", _site.Post("ValidateAdPassword", _site.Member, "accountName", _site.Member, "password", "Not-The-Password-1").Text)
     End Sub
 
-    ' 020-J8: an administrator makes an account a Fenrirex user, reads and changes it, and deletes it.
+    ' An administrator makes an account a Fenrirex user, reads and changes it, and deletes it.
     <Fact>
     Public Sub AnAdministratorMakesAUserReadsAndChangesItAndDeletesIt()
         Admin("CreateUserEx", "accountName", _site.Stranger, "firstName", "", "lastName", "", "mailAddress", "")
@@ -89,7 +89,7 @@ Public Class JobTests
         Assert.Equal("False", Admin("GetUserProperty", "accountName", _site.Stranger, "names", "Exists"))
     End Sub
 
-    ' 020-J11: a hardware token added, disabled and removed, as the user's token list shows.
+    ' A hardware token added, disabled and removed, as the user's token list shows.
     <Fact>
     Public Sub AHardwareTokenIsAddedDisabledAndRemoved()
         Dim token = Function() Admin("GetUserProperty", "accountName", _site.Member, "names", "TokenIDs").Trim(""""c).Split(","c).SingleOrDefault(Function(t) t.EndsWith(":cccccc123456"))
@@ -101,7 +101,7 @@ Public Class JobTests
         Assert.Null(token())
     End Sub
 
-    ' 020-J12: a global setting changed and read back, a PINphrase question added and removed,
+    ' A global setting changed and read back, a PINphrase question added and removed,
     ' the settings' XML for the agents.
     <Fact>
     Public Sub AGlobalSettingAndAPinPhraseQuestionAreChanged()
@@ -118,7 +118,7 @@ Public Class JobTests
         Assert.Contains("<SchemaVersion>", _site.Post("GetGlobalSettings", Nothing).Text)
     End Sub
 
-    ' 020-J13: a realm made, found, renamed and deleted.
+    ' A realm made, found, renamed and deleted.
     <Fact>
     Public Sub ARealmIsMadeFoundRenamedAndDeleted()
         Dim realm = "Realm-" & Guid.NewGuid().ToString("N").Substring(0, 6)
@@ -131,7 +131,7 @@ Public Class JobTests
         Assert.Contains(Environ("FENRIREX_AD_DOMAIN"), Admin("GetDomains"))
     End Sub
 
-    ' 020-J6: the DC agent's hash database, a hash added and found.
+    ' The DC agent's hash database, a hash added and found.
     <Fact>
     Public Sub APasswordHashIsAddedAndFound()
         Dim hash = Guid.NewGuid().ToString("N")
@@ -140,7 +140,7 @@ Public Class JobTests
         Assert.Equal("true", Admin("PasswordHashExists", "md4Hash", hash, "dnsDomain", Environ("FENRIREX_AD_DOMAIN")))
     End Sub
 
-    ' 020-J7 (policy), J14: what needs the server's licence refuses without it: the policy is read,
+    ' What needs the server's licence refuses without it: the policy is read,
     ' but no password check runs, and the server version is not given.
     <Fact>
     Public Sub WithoutALicenceThePolicyIsReadButNoPasswordCheckedAndNoVersionGiven()
@@ -149,7 +149,7 @@ Public Class JobTests
         Assert.Equal(HttpStatusCode.ServiceUnavailable, _site.Post("GetServerVersion", Nothing).Status)
     End Sub
 
-    ' 020-J15: the challenge handlers draw the user's PINgrid.
+    ' The challenge handlers draw the user's PINgrid.
     <Fact>
     Public Sub TheHandlersDrawTheUsersPinGrid()
         Admin("PinGridProvision", "accountName", _site.Member, "gridSize", "6", "MIP", "1,2,3,4,5,6", "OverrideRestrictions", "true")
@@ -163,7 +163,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    ' 020-J11 (authenticator app): the owner enrols an app and its first code is accepted behind the PIN.
+    ' Authenticator app: the owner enrols an app and its first code is accepted behind the PIN.
     <Fact>
     Public Sub AnEnrolledAuthenticatorAppsCodeIsAccepted()
         Admin("PinPassProvision", "accountName", _site.Member, "PIN", "1357", "PINisADpassword", "false", "OTPcodeLength", "6")
@@ -175,7 +175,7 @@ Public Class JobTests
         Assert.Equal(HttpStatusCode.Forbidden, _site.Post("GetOathUrl", _site.Forgetful, "accountName", _site.Member).Status)
     End Sub
 
-    ' 020-J7 (reset): a reset code sent by mail resets the AD password; a wrong code does not.
+    ' Reset: a reset code sent by mail resets the AD password; a wrong code does not.
     <Fact>
     Public Sub AMailedResetCodeResetsTheAdPassword()
         Assert.Equal("true", _site.Post("CreateUserPasswordReset", Nothing, "accountName", _site.Forgetful, "resetOption", PasswordResetTypes.Email.ToString()).Text)
@@ -187,7 +187,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    ' 020-J11 (devices): a pairing started for the owner gives the relay's parameters; devices and
+    ' Devices: a pairing started for the owner gives the relay's parameters; devices and
     ' credentials the account lacks are refused, and so is a push to an unpaired user. Paired with the
     ' phone stand-in, the user is pushed to, until Core reads the MFA licence's key: there is none, so
     ' no push goes out, the service is not available, and the event log tells of the failed request.
@@ -214,7 +214,7 @@ Public Class JobTests
         Admin("TokenHardwareRemove", "accountName", _site.Member, "tokenID", phone.DeviceId) ' the member's other logons take no push path
     End Sub
 
-    ' 020-J2 (identity provider): an access token the provider issued to the account stands for the
+    ' Identity provider: an access token the provider issued to the account stands for the
     ' passcode; a token it did not issue is refused.
     <Fact>
     Public Sub AnAccessTokenOfTheIdentityProviderSignsTheUserIn()

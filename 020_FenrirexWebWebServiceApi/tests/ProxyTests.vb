@@ -12,7 +12,7 @@ Public Class ProxyTests
         _site = site
     End Sub
 
-    ' 024-J7, J8: the proxy calls the service over SOAP, signed in, and its answers come back typed.
+    ' The proxy calls the service over SOAP, signed in, and its answers come back typed.
     <Fact>
     Public Sub TheProxyCallsTheServiceSignedIn()
         Using service As New WSAPI() With {.Url = _site.Address & "WSAPI.asmx", .Credentials = New NetworkCredential(_site.Administrator.Split("\"c)(1), RunningSite.Password, RunningSite.Domain)}

@@ -4,8 +4,8 @@ Imports Xunit
 
 ''' <summary>
 ''' The COM class as its native caller uses it, calling the running service (023) on its endpoint,
-''' which reads the directory itself: the tile and the user read from the directory (021-J3, J4;
-''' 023-J1, J4, J5; 022-J1, J2), and the jobs the server does refused where it does not answer.
+''' which reads the directory itself: the tile and the user read from the directory, and the jobs
+''' the server does refused where it does not answer.
 ''' </summary>
 <Collection("WinDLA")>
 Public Class OnlineTests
@@ -39,7 +39,7 @@ End Class
 
 ''' <summary>
 ''' Logons with no server to ask: the grid and the check from the user the service cached while
-''' online (021-J1, J2; 023-J2, J3; 022-J1, J3), and the error paths.
+''' online, and the error paths.
 ''' </summary>
 <Collection("WinDLA")>
 Public Class OfflineTests

@@ -2,8 +2,8 @@ Imports Xunit
 
 ''' <summary>
 ''' The COM class calling the service (023) that windla.sh points at the running web service, whose
-''' API it reads: a user the console made is read and laid out (021-J4; 023-J5; 022-J1) and logs on
-''' online, passwordless and offline from the cache (021-J1; 023-J2; 022-J3).
+''' API it reads: a user the console made is read and laid out and logs on
+''' online, passwordless and offline from the cache.
 ''' </summary>
 <Collection("WinDLA")>
 Public Class ServerTests

@@ -2,8 +2,8 @@ Imports Fenrirex.Core
 Imports Xunit
 
 ''' <summary>
-''' The agent's policy (022-J4), its cache key (J6, under every offline cache of J1 to J3), and the
-''' readers of the directory's blobs and of the server's answers (J6) that the service's jobs rest on.
+''' The agent's policy, its cache key (under every offline cache), and the
+''' readers of the directory's blobs and of the server's answers that the service's jobs rest on.
 ''' </summary>
 <Collection("Agent")>
 Public Class DirectoryTests

@@ -3,8 +3,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The service as mono-service runs it (windla.sh), called through the COM class: start-up and
-''' stop (023-J1), the safe-mode logon set-up (J7), the directory sync timer (J6) and the installer
-''' (J8).
+''' stop, the safe-mode logon set-up, the directory sync timer and the installer.
 ''' </summary>
 <Collection("WinDLA")>
 Public Class ServiceTests

@@ -8,8 +8,8 @@ namespace Fenrirex.DomainControllerAgent.Service.Tests;
 
 /// <summary>
 /// The timed work against the directory that tools/directory.sh runs: the agent registering itself
-/// on its first timer run (025-J4, J5), as the README's start runs it, and the random reset of the
-/// flagged users' passwords (025-J6), called behind the PSM licence and PDC emulator checks.
+/// on its first timer run, as the README's start runs it, and the random reset of the
+/// flagged users' passwords, called behind the PSM licence and PDC emulator checks.
 /// </summary>
 [Collection("Machine")]
 public class DirectoryJobTests

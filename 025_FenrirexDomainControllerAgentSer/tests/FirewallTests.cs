@@ -5,7 +5,7 @@ using Xunit;
 namespace Fenrirex.DomainControllerAgent.Service.Tests;
 
 /// <summary>
-/// The firewall step of the agent's timer run (025-J4), as the README's start runs it: the servers
+/// The firewall step of the agent's timer run, as the README's start runs it: the servers
 /// its policy names are let through to this machine's event log, in the rules the Windows
 /// Firewall's stand-in keeps in the run folder.
 /// </summary>

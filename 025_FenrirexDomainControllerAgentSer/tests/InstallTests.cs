@@ -5,7 +5,7 @@ using Xunit;
 namespace Fenrirex.DomainControllerAgent.Service.Tests;
 
 /// <summary>
-/// The install and uninstall command (025-J1) through Windows' sc, here the stand-in stubs/sc, which
+/// The install and uninstall command through Windows' sc, here the stand-in stubs/sc, which
 /// keeps its service table and the commands it was asked in a folder of this test.
 /// </summary>
 [Collection("Machine")]

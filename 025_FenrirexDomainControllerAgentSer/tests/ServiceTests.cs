@@ -5,7 +5,7 @@ using Xunit;
 namespace Fenrirex.DomainControllerAgent.Service.Tests;
 
 /// <summary>
-/// The service as the Generic Host runs it (025-J2, J3, J7): started, it loads its policies and
+/// The service as the Generic Host runs it: started, it loads its policies and
 /// opens the DC component's pipe; stopped, it closes it. And the agent's policy it loads.
 /// </summary>
 [Collection("Machine")]
