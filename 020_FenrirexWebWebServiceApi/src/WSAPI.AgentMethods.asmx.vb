@@ -9,7 +9,7 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
-''' The methods the agents (002, 014) call that the pieces above lack: emergency access, push
+''' The methods the agents (002, 014) call that the other pieces lack: emergency access, push
 ''' logons, authenticator enrolment, device pairing, password resets, PIN changes, FIDO
 ''' credentials and the OpenID Connect logon. Each checks the network first, as the others do;
 ''' those that change an account need its owner or an administrator or operator.
