@@ -71,14 +71,9 @@ namespace Fenrirex.WDA.CredentialProvider.Interop
         CPAO_EMPTY_CONNECTED = 0x2
     }
 
-    /// <summary>
-    /// CPFCFO_NONE and Default are the names 003 and 004's views give to CPCFO_NONE.
-    /// </summary>
     public enum CREDENTIAL_PROVIDER_CREDENTIAL_FIELD_OPTIONS
     {
         CPCFO_NONE = 0,
-        CPFCFO_NONE = CPCFO_NONE,
-        Default = CPCFO_NONE,
         CPCFO_ENABLE_PASSWORD_REVEAL = 0x1
     }
 

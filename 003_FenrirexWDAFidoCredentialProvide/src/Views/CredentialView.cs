@@ -65,7 +65,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
         /// </summary>
         public virtual void AddField(_CREDENTIAL_PROVIDER_FIELD_TYPE cpft, string pszLabel,
             _CREDENTIAL_PROVIDER_FIELD_STATE state, _CREDENTIAL_PROVIDER_FIELD_INTERACTIVE_STATE interactiveState, string displayGroup = null, string name = null, string forField = null,
-            object defaultValue = null, List<string> values = null, Guid guidFieldType = new Guid(), CREDENTIAL_PROVIDER_CREDENTIAL_FIELD_OPTIONS options = CREDENTIAL_PROVIDER_CREDENTIAL_FIELD_OPTIONS.CPFCFO_NONE)
+            object defaultValue = null, List<string> values = null, Guid guidFieldType = new Guid(), CREDENTIAL_PROVIDER_CREDENTIAL_FIELD_OPTIONS options = CREDENTIAL_PROVIDER_CREDENTIAL_FIELD_OPTIONS.CPCFO_NONE)
         {
             if (!Active)
             {
