@@ -642,13 +642,11 @@ namespace Fenrirex.WDA.CredentialProvider
                         return HRESULT.S_OK;
                     }
 
-                    int dCps = 2;
-
                     var flags = mfaView.Provider.GetFlags();
-                    int flagsVal = 0 | (flags.HasFlag(CredentialFlag.CREDUIWIN_PACK_32_WOW) ? dCps : 0);
+                    int flagsVal = 0 | (flags.HasFlag(CredentialFlag.CREDUIWIN_PACK_32_WOW) ? (int)CredentialPackFlags.CRED_PACK_WOW_BUFFER : 0);
                     Common.Log.AddText($"Calling CredPackAuthenticationBuffer with flags: {flagsVal}, domainuser: {username}, password {Logfile.FormatPassword(clearPassword, "Windows Desktop Agent")}", true, nameof(GetSerialization));
 
-                    uint inCredSize3 = (uint)0;
+                    uint inCredSize3 = 0;
                     uint ret2 = SerializationHelper.CredPackAuthenticationBuffer(flagsVal, username, clearPassword, out var buffer3, ref inCredSize3);
                     Common.Log.AddText($"Got CredPackAuthenticationBuffer result {ret2}.", true, nameof(GetSerialization));
                     Common.Log.AddText($"Got buffer: -----, inCredSize3: {inCredSize3}", true, nameof(GetSerialization));

@@ -53,7 +53,7 @@ namespace Fenrirex.WDA
         /// <summary>
         /// Salt of 32 zero bytes
         /// </summary>
-        public static readonly byte[] EmptySalt = Enumerable.Repeat<byte>((byte)0, 32).ToArray();
+        public static readonly byte[] EmptySalt = Enumerable.Repeat<byte>(0, 32).ToArray();
 
         /// <summary>
         /// The service log

@@ -342,7 +342,7 @@ Partial Public Class ActiveDirectoryConnection
     ''' <param name="domain">The domain to query.</param>
     Public Function GetUsersLegacySchema(ByVal domain As String) As String(,)
         Log.AddHeader1("GetUsersLegacySchema")
-        Log.AddText("Received Values                domain: " & CStr(domain), True, "GetUsersLegacySchema")
+        Log.AddText("Received Values                domain: " & domain, True, "GetUsersLegacySchema")
         Dim retryRequired As Boolean
         Dim result(,) As String = Nothing
         Try

@@ -76,14 +76,13 @@ Public Structure ServerResponse
     End Function
 
     Public Overrides Function ToString() As String
-        Dim res As String = CType(Me.Result, String)
+        Dim res As String = Me.Result
         ' A 300-character result is cut to 255 characters plus " ...", 259 in all.
         If res IsNot Nothing AndAlso res.Length > 255 Then
             res = String.Format("{0} ...", res.Substring(0, 255))
         End If
         If res Is Nothing Then res = "(Nothing)"
-        Dim result As String = CType(res, String)
-        Return String.Format("Success: {0}, StatusCode: {1}, Result: {2}", Me.Success, Me.StatusCode, result)
+        Return String.Format("Success: {0}, StatusCode: {1}, Result: {2}", Me.Success, Me.StatusCode, res)
     End Function
 
 End Structure

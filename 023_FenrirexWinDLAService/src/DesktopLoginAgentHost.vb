@@ -655,7 +655,7 @@ Public Class DesktopLoginAgentHost
 
         Log.AddText("Returning Phrase", True)
         Log.AddLineBlank()
-        Return CStr(phrase)
+        Return phrase
     End Function
 
     Public Function WorkstationOnLan() As Boolean Implements IFenrirexWinDLA.WorkstationOnLan

@@ -65,7 +65,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
             string username = null;
             // Casting through object compiles for any provider type. It throws
             // InvalidCastException at run time unless Provider is a SecurityKeyProvider.
-            SecurityKeyProvider skp = (SecurityKeyProvider)(object)Provider;
+            SecurityKeyProvider skp = (SecurityKeyProvider)Provider;
             // With no sid, there is no entry in Usernames to use, so the provider's OtherUsername
             // is taken instead.
             if (_sid == null)

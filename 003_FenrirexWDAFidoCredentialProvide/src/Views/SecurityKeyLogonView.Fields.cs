@@ -19,7 +19,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
         /// </summary>
         public bool ForcePasswordOnly { get; private set; }
 
-        private SecurityKeyProvider SecurityKeyProvider => (SecurityKeyProvider)(object)Provider;
+        private SecurityKeyProvider SecurityKeyProvider => (SecurityKeyProvider)Provider;
 
         public override void AddFields()
         {

@@ -41,7 +41,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
         {
             Common.Log.AddHeader1("CreateCredential");
 
-            var provider = (SecurityKeyProvider)(object)Provider;
+            var provider = (SecurityKeyProvider)Provider;
             var sid = dwIndex < Sids.Count ? Sids[dwIndex] : null;
             var username = dwIndex < Usernames.Count ? Usernames[dwIndex] : null;
             var deviceInfo = provider.GetFirstUnregisteredKey(sid);
