@@ -251,7 +251,7 @@ public class RegisterSecurityKeyCredential : CredentialProviderCredential, IConn
             pcpcs = new _CREDENTIAL_PROVIDER_CREDENTIAL_SERIALIZATION();
             ppszOptionalStatusText = string.Empty;
             pcpsiOptionalStatusIcon = _CREDENTIAL_PROVIDER_STATUS_ICON.CPSI_NONE;
-            return unchecked((int)0x80004001); // E_NOTIMPL
+            return HResult.E_NOTIMPL;
         }
     }
 

@@ -35,7 +35,7 @@ public abstract class CredentialProvider : ICredentialProvider, ICredentialProvi
         if (!IsSupported(cpus, _flags))
         {
             // E_NOTIMPL tells the sign-in UI not to use this provider for the scenario.
-            return unchecked((int)0x80004001);
+            return HRESULT.E_NOTIMPL;
         }
 
         Initialize(cpus, _flags);
@@ -105,7 +105,7 @@ public abstract class CredentialProvider : ICredentialProvider, ICredentialProvi
     public virtual int GetFieldDescriptorAt(uint dwIndex, [Out] nint ppcpfd)
     {
         // E_INVALIDARG is returned for an index the view has no descriptor for.
-        return _view?.GetField((int)dwIndex, ppcpfd) == true ? 0 : unchecked((int)0x80070057);
+        return _view?.GetField((int)dwIndex, ppcpfd) == true ? 0 : HRESULT.E_INVALIDARG;
     }
 
     public virtual int GetFieldOptions(uint dwIndex, out CREDENTIAL_PROVIDER_CREDENTIAL_FIELD_OPTIONS cpcfo)
@@ -164,7 +164,7 @@ public abstract class CredentialProvider : ICredentialProvider, ICredentialProvi
 
         // E_NOTIMPL is returned when the view yields no credential for this index.
         if (ppcpc == null)
-            return unchecked((int)0x80004001);
+            return HRESULT.E_NOTIMPL;
 
         return 0;
     }

@@ -52,14 +52,14 @@ namespace Fenrirex.WDA.CredentialProvider
                         break;
 
                     default:
-                        s = unchecked((int)0x80004005); // E_FAIL
+                        s = HRESULT.E_FAIL;
                         break;
                 }
             }
             catch (Exception ex)
             {
                 Common.Log.AddText($"Exception in KerbInteractiveUnlockLogonInit. {ex}", true, "KerbInteractiveUnlockLogonInit");
-                s = unchecked((int)0x80004005);
+                s = HRESULT.E_FAIL;
 
             }
 
@@ -122,7 +122,7 @@ namespace Fenrirex.WDA.CredentialProvider
             {
                 Common.Log.AddText($"Exception in KerbInteractiveUnlockLogonPack. {ex}", true, "KerbInteractiveUnlockLogonPack");
                 prgb = new byte[] { };
-                s = unchecked((int)0x80004005);
+                s = HRESULT.E_FAIL;
             }
             return (uint)s;
         }
@@ -135,7 +135,7 @@ namespace Fenrirex.WDA.CredentialProvider
         {
             Common.Log.AddHeader1("KerbInteractiveUnlockLogonPack");
 
-            int s = unchecked((int)0x80004005);
+            int s = HRESULT.E_FAIL;
 
             try
             {
