@@ -191,8 +191,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider
 
 					pcpgsr = _CREDENTIAL_PROVIDER_GET_SERIALIZATION_RESPONSE.CPGSR_RETURN_CREDENTIAL_FINISHED;
 					var provider = View.Provider;
-					var guidClassId = "00005c42-0000-0000-a080-00005a0a0000";
-					pcpcs = SerializationHelper.SerializeCredentials(_fullUsername, passwordValue, provider.GetCurrentUsage(), guidClassId, provider.GetFlags());
+					pcpcs = SerializationHelper.SerializeCredentials(_fullUsername, passwordValue, provider.GetCurrentUsage(), Common.SecurityKeyProviderComGuid, provider.GetFlags());
 					ppszOptionalStatusText = String.Empty;
 					pcpsiOptionalStatusIcon = _CREDENTIAL_PROVIDER_STATUS_ICON.CPSI_SUCCESS;
 					Common.Log.AddText("Finished serialising Logon Password Credential...");

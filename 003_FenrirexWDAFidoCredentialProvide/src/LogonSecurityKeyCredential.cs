@@ -183,7 +183,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider
                     pcpgsr = _CREDENTIAL_PROVIDER_GET_SERIALIZATION_RESPONSE.CPGSR_RETURN_CREDENTIAL_FINISHED;
                     // Reached with a password decrypted in AssertKey. That password may be empty
                     // if decryption failed.
-                    pcpcs = SerializationHelper.SerializeCredentials(_fullUserName, _securePassword, provider.GetCurrentUsage(), "00005c42-0000-0000-a080-00005a0a0000", provider.GetFlags());
+                    pcpcs = SerializationHelper.SerializeCredentials(_fullUserName, _securePassword, provider.GetCurrentUsage(), Common.SecurityKeyProviderComGuid, provider.GetFlags());
                     ppszOptionalStatusText = string.Empty;
                     pcpsiOptionalStatusIcon = _CREDENTIAL_PROVIDER_STATUS_ICON.CPSI_SUCCESS;
                     Common.Log.AddText("Finished serialising Security Key Credential...");

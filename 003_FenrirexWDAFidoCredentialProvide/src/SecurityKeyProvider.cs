@@ -554,7 +554,7 @@ namespace Fenrirex.WDA.FidoCredentialProvider
             // Passes the remote serialization through unchanged apart from the provider CLSID,
             // which is set to this provider's class GUID.
             pcpcsOut = pcpcsIn;
-            pcpcsOut.clsidCredentialProvider = new Guid("00005c42-0000-0000-a080-00005a0a0000");
+            pcpcsOut.clsidCredentialProvider = new Guid(Common.SecurityKeyProviderComGuid);
 
             return 0; //S_OK
         }

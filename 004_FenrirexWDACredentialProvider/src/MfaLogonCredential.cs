@@ -633,7 +633,7 @@ namespace Fenrirex.WDA.CredentialProvider
                         ppszOptionalStatusText = string.Empty;
                         pcpsiOptionalStatusIcon = _CREDENTIAL_PROVIDER_STATUS_ICON.CPSI_SUCCESS;
 
-                        pcpcs.clsidCredentialProvider = Guid.Parse("00006d49-0000-0000-b090-00006b0b0000");
+                        pcpcs.clsidCredentialProvider = Guid.Parse(Constants.CredentialProviderComGuid);
                         pcpcs.rgbSerialization = rgbSerialization2;
                         pcpcs.cbSerialization = inCredSize;
                         pcpcs.ulAuthenticationPackage = authPackage;
@@ -660,7 +660,7 @@ namespace Fenrirex.WDA.CredentialProvider
                     ppszOptionalStatusText = string.Empty;
                     pcpsiOptionalStatusIcon = _CREDENTIAL_PROVIDER_STATUS_ICON.CPSI_SUCCESS;
 
-                    pcpcs.clsidCredentialProvider = Guid.Parse("00006d49-0000-0000-b090-00006b0b0000");
+                    pcpcs.clsidCredentialProvider = Guid.Parse(Constants.CredentialProviderComGuid);
                     pcpcs.rgbSerialization = rgbSerialization3;
                     pcpcs.cbSerialization = inCredSize3;
                     pcpcs.ulAuthenticationPackage = authPackage2;

@@ -533,7 +533,7 @@ namespace Fenrirex.WDA.CredentialProvider
 
                             // This is the same fixed class id as the CredUI branch. Both
                             // serialization paths must report the same provider.
-                            pcpcs.clsidCredentialProvider = Guid.Parse("00006d49-0000-0000-b090-00006b0b0000");
+                            pcpcs.clsidCredentialProvider = Guid.Parse(Constants.CredentialProviderComGuid);
                             pcpcs.rgbSerialization = inCredBufferPtr;
                             pcpcs.cbSerialization = inCredSize;
                             pcpcs.ulAuthenticationPackage = packageId;
@@ -568,7 +568,7 @@ namespace Fenrirex.WDA.CredentialProvider
                         ppszOptionalStatusText = string.Empty;
                         pcpsiOptionalStatusIcon = _CREDENTIAL_PROVIDER_STATUS_ICON.CPSI_SUCCESS;
 
-                        pcpcs.clsidCredentialProvider = Guid.Parse("00006d49-0000-0000-b090-00006b0b0000");
+                        pcpcs.clsidCredentialProvider = Guid.Parse(Constants.CredentialProviderComGuid);
                         pcpcs.rgbSerialization = inCredBufferPtr3;
                         pcpcs.cbSerialization = inCredSize3;
                         pcpcs.ulAuthenticationPackage = packageId2;

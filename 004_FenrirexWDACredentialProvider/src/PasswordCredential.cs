@@ -499,7 +499,7 @@ namespace Fenrirex.WDA.CredentialProvider
                             ppszOptionalStatusText = string.Empty;
                             pcpsiOptionalStatusIcon = _CREDENTIAL_PROVIDER_STATUS_ICON.CPSI_SUCCESS;
 
-                            pcpcs.clsidCredentialProvider = Guid.Parse("00006d49-0000-0000-b090-00006b0b0000");
+                            pcpcs.clsidCredentialProvider = Guid.Parse(Constants.CredentialProviderComGuid);
                             pcpcs.rgbSerialization = out3;
                             pcpcs.cbSerialization = credSize;
                             pcpcs.ulAuthenticationPackage = authPackage;
@@ -533,7 +533,7 @@ namespace Fenrirex.WDA.CredentialProvider
                             ppszOptionalStatusText = string.Empty;
                             pcpsiOptionalStatusIcon = _CREDENTIAL_PROVIDER_STATUS_ICON.CPSI_SUCCESS;
 
-                            pcpcs.clsidCredentialProvider = Guid.Parse("00006d49-0000-0000-b090-00006b0b0000");
+                            pcpcs.clsidCredentialProvider = Guid.Parse(Constants.CredentialProviderComGuid);
                             pcpcs.rgbSerialization = out3;
                             pcpcs.cbSerialization = inCredSize;
                             pcpcs.ulAuthenticationPackage = authPackage;

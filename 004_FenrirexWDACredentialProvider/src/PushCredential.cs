@@ -850,7 +850,7 @@ namespace Fenrirex.WDA.CredentialProvider
                             // This is the class id the serialization reports as its provider. It
                             // must match the registered provider for LogonUI to accept the
                             // credential.
-                            pcpcs.clsidCredentialProvider = Guid.Parse("00006d49-0000-0000-b090-00006b0b0000");
+                            pcpcs.clsidCredentialProvider = Guid.Parse(Constants.CredentialProviderComGuid);
                             pcpcs.rgbSerialization = rgbSerialization;
                             pcpcs.cbSerialization = inCredSize;
                             pcpcs.ulAuthenticationPackage = authPackage;
@@ -888,7 +888,7 @@ namespace Fenrirex.WDA.CredentialProvider
                             ppszOptionalStatusText = string.Empty;
                             pcpsiOptionalStatusIcon = _CREDENTIAL_PROVIDER_STATUS_ICON.CPSI_SUCCESS;
 
-                            pcpcs.clsidCredentialProvider = Guid.Parse("00006d49-0000-0000-b090-00006b0b0000");
+                            pcpcs.clsidCredentialProvider = Guid.Parse(Constants.CredentialProviderComGuid);
                             pcpcs.rgbSerialization = rgbSerialization;
                             pcpcs.cbSerialization = credUIinCredSize;
                             pcpcs.ulAuthenticationPackage = authPackage;
