@@ -117,7 +117,7 @@ Public Class Service
             ' Each pipe host is created only when its credential provider is registered; otherwise
             ' its fields stay Nothing. Both hosts share one Try, so an error with the first skips
             ' the second.
-            If Common.IsCredentialProviderRegistered("{00006d49-0000-0000-b090-00006b0b0000}") Then
+            If Common.IsCredentialProviderRegistered(Common.FenrirexCredentialProviderRegistryKeyName) Then
                 Service.Log.AddText("Configuring Desktop login agent named pipe hosts.", True, "StartServiceHost")
                 _desktopLoginAgentChannel = New DesktopLoginAgentChannel
                 ' The provider's client must connect to this same pipe name.
@@ -129,7 +129,7 @@ Public Class Service
                 Service.Log.AddText("Fenrirex credential provider not registered. Named pipe will not be opened.", True, "StartServiceHost")
             End If
 
-            If Common.IsCredentialProviderRegistered("{00005c42-0000-0000-a080-00005a0a0000}") Then
+            If Common.IsCredentialProviderRegistered(Common.FidoCredentialProviderRegistryKeyName) Then
                 Service.Log.AddText("Configuring Desktop Fido channel named pipe hosts.", True, "StartServiceHost")
                 _desktopFido2Channel = New Fido2Channel
                 _desktopFido2NamedPipeHost = New NpHost("/Fenrirex/Service/DesktopFido2Channel")

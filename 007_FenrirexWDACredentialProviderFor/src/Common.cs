@@ -211,7 +211,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             {
                 // If the DLA credential provider is not registered, the check stops at once; an
                 // error in this lookup is logged and the polling goes on.
-                if (!Fenrirex.WDA.Common.IsCredentialProviderRegistered("{00006d49-0000-0000-b090-00006b0b0000}"))
+                if (!Fenrirex.WDA.Common.IsCredentialProviderRegistered(Fenrirex.WDA.Common.FenrirexCredentialProviderRegistryKeyName))
                 {
                     return false;
                 }
@@ -256,7 +256,7 @@ namespace Fenrirex.WDA.CredentialProvider.Forms
             Log.AddHeader2(nameof(CheckFidoOperational));
             try
             {
-                if (!Fenrirex.WDA.Common.IsCredentialProviderRegistered("{00005c42-0000-0000-a080-00005a0a0000}"))
+                if (!Fenrirex.WDA.Common.IsCredentialProviderRegistered(Fenrirex.WDA.Common.FidoCredentialProviderRegistryKeyName))
                 {
                     return false;
                 }
