@@ -13,7 +13,6 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
     {
         private string _sid = null;
         private bool _update;
-        private int _sidIndex = 0;
 
         /// <summary>
         /// This view shows a single tile, with count 1 and default index 0, for the account given
@@ -27,8 +26,6 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
             DefaultCredential = 0;
             _sid = defaultSid;
             _update = update;
-            int sidIndex = (sids != null && defaultSid != null) ? sids.IndexOf(defaultSid) : -1;
-            if (sidIndex >= 0) _sidIndex = sidIndex;
         }
 
         /// <summary>
@@ -63,8 +60,8 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
             Common.Log.AddText("Adding sid " + _sid, true, "CreateCredential");
 
             string username = null;
-            // Casting through object compiles for any provider type. It throws
-            // InvalidCastException at run time unless Provider is a SecurityKeyProvider.
+            // The cast throws InvalidCastException at run time unless Provider is a
+            // SecurityKeyProvider.
             SecurityKeyProvider skp = (SecurityKeyProvider)Provider;
             // With no sid, there is no entry in Usernames to use, so the provider's OtherUsername
             // is taken instead.
@@ -76,9 +73,9 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Views
             else
             {
                 Common.Log.AddText("Creating LogonPasswordCaptureCredential for sid: " + _sid, true, "CreateCredential");
-                // The username is taken at the position of defaultSid in the sid list, since the
-                // single tile always has dwIndex 0.
-                username = Usernames[_sidIndex];
+                // The username is taken at the position of defaultSid in the sid list (the first
+                // where it is not listed), since the single tile always has dwIndex 0.
+                username = Usernames[Math.Max(Sids.IndexOf(_sid), 0)];
             }
 
             Common.Log.AddText("Adding sid " + (_sid == null ? "(null)" : _sid), true, "CreateCredential");
