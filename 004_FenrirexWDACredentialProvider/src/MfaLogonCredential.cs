@@ -721,7 +721,7 @@ namespace Fenrirex.WDA.CredentialProvider
                 Common.Log.AddText($"ServiceOperational {provider.ServiceOperational}", true, nameof(Connect));
                 Common.Log.AddText($"DisplayFenrirexControls {this._userSettings.DisplayFenrirexControls}, sid is null: {string.IsNullOrEmpty(this._sid)}", true, nameof(Connect));
                 //Normal logon with mfa.
-                if(provider.ServiceOperational && this._userSettings.DisplayFenrirexControls && this._sid != null && !results.ContainsKey(otcIndex))
+                if(provider.ServiceOperational && this._userSettings.DisplayFenrirexControls && !results.ContainsKey(otcIndex))
                 {
                     Common.Log.AddText("OTC value not found.", true, nameof(Connect));
                     this._errorMessage = Resource.OtcNotFound;
@@ -739,9 +739,9 @@ namespace Fenrirex.WDA.CredentialProvider
                 if (!results.ContainsKey(otcIndex))
                 {
                     Common.Log.AddText("OTC value not found.", true, nameof(Connect));
-                    // Without the service the code field is hidden and the password alone signs in,
-                    // as on a listed user's tile.
-                    this._errorMessage = provider.ServiceOperational ? Resource.OtcNotFound : null;
+                    // Only without the service, which hides the code field: the password alone signs
+                    // in, as on a listed user's tile.
+                    this._errorMessage = null;
                     return HRESULT.S_OK;
                 }
                 string otc = results[otcIndex];
