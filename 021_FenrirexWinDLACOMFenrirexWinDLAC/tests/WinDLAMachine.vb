@@ -151,14 +151,34 @@ Public Class WinDLAMachine
     ''' <summary>
     ''' A call of the COM class, on a new object as each call opens its own channel. Mono's WCF TCP
     ''' listener now and then loses a connection it accepted, and the service never sees that call
-    ''' (the nudge above does not bring it in): a call not answered in 30 seconds is made again.
+    ''' (the nudge above does not bring it in): a call not answered in 30 seconds is made again. So
+    ''' is one whose connection the service reset meanwhile, or whose answer Mono stopped waiting
+    ''' for: the COM class logs that error on the call's thread and answers its own fallback.
     ''' </summary>
     Friend Shared Function Bridge(Of T)(method As Func(Of WinDLACOM, T)) As T
         For attempt = 1 To 3
-            Dim answer = Threading.Tasks.Task.Run(Function() method(New WinDLACOM()))
-            If answer.Wait(30000) Then Return answer.Result
+            Dim answer = Threading.Tasks.Task.Run(Function()
+                                                      Dim logged = If(File.Exists(ComLog()), New FileInfo(ComLog()).Length, 0)
+                                                      Return Tuple.Create(method(New WinDLACOM()), ChannelFailed(logged))
+                                                  End Function)
+            If answer.Wait(30000) AndAlso Not answer.Result.Item2 Then Return answer.Result.Item1
         Next
         Throw New TimeoutException("The WinDLA service answered none of three calls.")
+    End Function
+
+    ''' <summary>The COM class's log of today, in the logging folder windla.sh sets.</summary>
+    Private Shared Function ComLog() As String
+        Return Path.Combine(Environ("FENRIREX_RUN"), "windla", "logs", "WinDLACOM-" & Now.ToString("yyyyMMdd") & ".log")
+    End Function
+
+    ''' <summary>Whether the COM class logged, after offset and on this thread, that its channel failed.</summary>
+    Private Shared Function ChannelFailed(offset As Long) As Boolean
+        Using reader As New StreamReader(New FileStream(ComLog(), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            reader.BaseStream.Seek(offset, SeekOrigin.Begin)
+            Dim failed = $"[{Threading.Thread.CurrentThread.ManagedThreadId}] Error: System."
+            Dim text = reader.ReadToEnd()
+            Return text.Contains(failed & "IO.IOException") OrElse text.Contains(failed & "TimeoutException")
+        End Using
     End Function
 
     Private Shared Function Answers(check As Func(Of WinDLACOM, Boolean)) As Boolean
