@@ -158,22 +158,25 @@ Public Class WinDLAMachine
     Friend Shared Function Bridge(Of T)(method As Func(Of WinDLACOM, T)) As T
         For attempt = 1 To 3
             Dim answer = Threading.Tasks.Task.Run(Function()
-                                                      Dim logged = If(File.Exists(ComLog()), New FileInfo(ComLog()).Length, 0)
-                                                      Return Tuple.Create(method(New WinDLACOM()), ChannelFailed(logged))
+                                                      Dim log As New FileInfo(Path.Combine(Logs, "WinDLACOM-" & Now.ToString("yyyyMMdd") & ".log"))
+                                                      Dim logged = If(log.Exists, log.Length, 0)
+                                                      Return Tuple.Create(method(New WinDLACOM()), ChannelFailed(log.FullName, logged))
                                                   End Function)
             If answer.Wait(30000) AndAlso Not answer.Result.Item2 Then Return answer.Result.Item1
         Next
         Throw New TimeoutException("The WinDLA service answered none of three calls.")
     End Function
 
-    ''' <summary>The COM class's log of today, in the logging folder windla.sh sets.</summary>
-    Private Shared Function ComLog() As String
-        Return Path.Combine(Environ("FENRIREX_RUN"), "windla", "logs", "WinDLACOM-" & Now.ToString("yyyyMMdd") & ".log")
-    End Function
+    ''' <summary>The logging folder of the service and the COM class, which windla.sh sets.</summary>
+    Private Shared ReadOnly Property Logs As String
+        Get
+            Return Path.Combine(Environ("FENRIREX_RUN"), "windla", "logs")
+        End Get
+    End Property
 
-    ''' <summary>Whether the COM class logged, after offset and on this thread, that its channel failed.</summary>
-    Private Shared Function ChannelFailed(offset As Long) As Boolean
-        Using reader As New StreamReader(New FileStream(ComLog(), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+    ''' <summary>Whether the COM class logged in log, after offset and on this thread, that its channel failed.</summary>
+    Private Shared Function ChannelFailed(log As String, offset As Long) As Boolean
+        Using reader As New StreamReader(New FileStream(log, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             reader.BaseStream.Seek(offset, SeekOrigin.Begin)
             Dim failed = $"[{Threading.Thread.CurrentThread.ManagedThreadId}] Error: System."
             Dim text = reader.ReadToEnd()
@@ -187,9 +190,8 @@ Public Class WinDLAMachine
     End Function
 
     Private Shared Function HostOpenings() As Integer
-        Dim logs = Path.Combine(Environ("FENRIREX_RUN"), "windla", "logs")
-        If Not Directory.Exists(logs) Then Return 0
-        Return Directory.GetFiles(logs, "WinDLAService-*.log").Sum(Function(log) File.ReadLines(log).Count(Function(line) line.Contains("ServiceHost opened successfully")))
+        If Not Directory.Exists(Logs) Then Return 0
+        Return Directory.GetFiles(Logs, "WinDLAService-*.log").Sum(Function(log) File.ReadLines(log).Count(Function(line) line.Contains("ServiceHost opened successfully")))
     End Function
 
     Private Sub Shell(command As String)
