@@ -159,7 +159,7 @@ Public Class FIPSCrypto
         myIV = New Byte(15) {121, 241, 10, 1, 132, 74, 11, 39, 255, 91, 45, 78, 14, 211, 22, 62}
         IV = myIV
         Dim ms As MemoryStream = New MemoryStream
-        Dim cs As CryptoStream
+        Dim cs As CryptoStream = Nothing
         ' instantiate the AES algorithm object
         DESalg = New AesCryptoServiceProvider
         ' make sure there are no null characters in the string to be encoded
@@ -167,7 +167,7 @@ Public Class FIPSCrypto
         ' convert the StringToBeEncrypted to a char array and then into a byte array
         ' this is needed because the CryptoStream class only accept byte arrays
         Try
-            inputByteArray = System.Text.Encoding.ASCII.GetBytes(TextToBeEncrypted.ToCharArray)
+            inputByteArray = System.Text.Encoding.UTF8.GetBytes(TextToBeEncrypted.ToCharArray)
         Catch ex As Exception
             Return Nothing
         End Try
@@ -186,6 +186,7 @@ Public Class FIPSCrypto
         Key = System.Text.Encoding.ASCII.GetBytes(EncryptionKey.ToCharArray)
         ' encrypt the inputByteArray into the memory stream using the AES object
         Try
+            DESalg.Clear()
             DESalg = New AesCryptoServiceProvider
             cs = New CryptoStream(ms, DESalg.CreateEncryptor(Key, IV), CryptoStreamMode.Write)
             cs.Write(inputByteArray, 0, inputByteArray.Length)
@@ -200,6 +201,10 @@ Public Class FIPSCrypto
             Return Convert.ToBase64String(outString)
         Catch ex As Exception
             Return Nothing
+        Finally
+            If cs IsNot Nothing Then cs.Dispose()
+            ms.Dispose()
+            DESalg.Clear()
         End Try
     End Function
     Public Shared Function Decrypt(ByVal StringToBeDecrypted As String, ByVal DecryptionKey As String) As String
@@ -243,7 +248,7 @@ Public Class FIPSCrypto
             ms.Close()
             cStream.Close()
             ' return the decrypted string
-            Return StripNullCharacters(System.Text.Encoding.ASCII.GetString(mybyte))
+            Return StripNullCharacters(System.Text.Encoding.UTF8.GetString(mybyte))
         Catch ex As Exception
             Return Nothing
         End Try
@@ -257,7 +262,7 @@ Public Class FIPSCrypto
         Dim s As String = StringWithNulls
 
         Do While p > 0
-            p = InStr(p, StringWithNulls, vbNullChar)
+            p = InStr(p, s, vbNullChar)
             If p > 0 Then
                 s = Left(s, p - 1) & Right(s, Len(s) - p)
             End If
