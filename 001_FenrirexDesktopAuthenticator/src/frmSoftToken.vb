@@ -57,6 +57,7 @@ Public Class frmSoftToken
                 form._registryIO.SetValue("RemoteSeeds", New String() {"-"}, RegistryValueKind.MultiString)
                 form._registryIO.SetValue("CurrentProfile", "Default")
             End If
+            form._systemID = GetSystemID()
             form.cmbActiveProfile.Items.AddRange(form._registryIO.GetValue("ProfileNames"))
             If form.cmbActiveProfile.Items.Contains(form._registryIO.GetValue("CurrentProfile")) Then
                 form.cmbActiveProfile.Text = CStr(form._registryIO.GetValue("CurrentProfile"))
@@ -75,10 +76,10 @@ Public Class frmSoftToken
             form.grbTheme.Visible = form._options
             form.grbProfile.Visible = form._options
             form._matrixSize = form.GetMatrixSize
-            form._systemID = GetSystemID()
         Catch ex As Exception
             MsgBox("An error occurred while starting the " & Application.ProductName & ": " & ex.Message, MsgBoxStyle.Critical, Application.ProductName & " Error")
             Application.Exit()
+            Exit Sub
         End Try
         'Setting up option panel
         form.txtHardwareID.Text = form._systemID
@@ -661,6 +662,7 @@ Public Class frmSoftToken
             _transactionPointInTime = 0
             _transactionData = String.Empty
             _seed = GetSeed()
+            DrawTokenImage()
             tslTransaction.Text = "Transaction"
         End If
     End Sub
