@@ -133,10 +133,15 @@ Partial Public NotInheritable Class Authenticate
 
         Catch ex As Exception
             Log.AddText($"An unexpected error occurred calling Url. {ex.Message}", True, NameOf(ChangePinPassPinAsync))
-            ' Any exception maps to AccountRelatedError with a fixed ServiceConnected status. The
-            ' server status is not queried on this path.
-            Return (ComplexityCheckReturnCodes.AccountRelatedError, AuthenticationServerStatus.ServiceConnected)
         End Try
+        ' Only an exception gets here. It maps to ServerError. The server status is queried again
+        ' on this path, and ServiceConnected is kept only when that query fails as well.
+        Dim status As AuthenticationServerStatus = AuthenticationServerStatus.ServiceConnected
+        Try
+            status = Await Directory.Singleton.Instance().GetAuthenticationServerManager().GetStatusAsync()
+        Catch
+        End Try
+        Return (ComplexityCheckReturnCodes.ServerError, status)
 
     End Function
 
