@@ -16,7 +16,7 @@ Partial Public NotInheritable Class Authenticate
         Dim globalSettings = Directory.Singleton.Instance().GetGlobalSettings()
 
         ' Runs before the user lookup and the post, and lies outside the Try, so a missing
-        ' certificate throws to the caller instead of being logged and swallowed.
+        ' certificate throws to the caller directly.
         If String.IsNullOrEmpty(globalSettings.FenrirexServerCertificate) Then
             Log.AddText("DLASettings.OnlineVaultCertificate: (Null Or Empty).", True, "SetOnlineVaultAdPassword")
             Throw New ApplicationException("No Online Vault Certificate is available in Global Settings.")
@@ -50,8 +50,10 @@ Partial Public NotInheritable Class Authenticate
 
             Dim url = Await authenticationServerManager.PostDataToServerAsync("SetOnlineVaultAdPassword", data, httpClientAccountName, httpClientDomainName, httpClientPassword)
             Log.AddText($"Got data from url: {url}", True, "SetOnlineVaultAdPassword")
+            If Not url.Success Then Throw New ApplicationException($"The server did not set the Online Vault password: {url.Result}")
         Catch ex As Exception
             Log.AddText($"Error: {ex.Message}", True, "SetOnlineVaultAdPassword")
+            Throw
         End Try
     End Function
 
