@@ -98,6 +98,7 @@ Partial Public NotInheritable Class Authenticate
                                                                           Log
                                                                           )
                 Catch ex As Exception
+                    Log.AddText(String.Format("Error generating pseudo PINphrase challenge. {0}", ex), True, "GetPINphraseFromCache")
                     ReDim pseudoQuestions(1)
                     pseudoQuestions(0) = "1234567890Abcd"
                 End Try
