@@ -109,7 +109,7 @@ Partial Public NotInheritable Class Authenticate
 
         Dim values = New Dictionary(Of String, String)
         values.Add("accountName", accountName)
-        values.Add("transactionData", "")
+        values.Add("transactionData", transactionData)
         values.Add("description", "Windows Logon")
         values.Add("userAgent", "")
         values.Add("client", "Windows Desktop")
