@@ -96,6 +96,7 @@ Partial Public Class DesktopLoginAgentChannel
             ' never parsed as a code and one-time code.
             If startPushResult.Item2 = AuthenticationServerStatus.Offline Then
                 Log.AddText("Server is offline. Returning PushLogonReturnCodes.ServiceNotAvailable and empty password.", True, NameOf(StartPushAuthentication))
+                asymCrypt.Dispose()
                 Return WDA.Directory.Common.FormatReturnString(PushLogonReturnCodes.DatabaseRelatedError, "")
             End If
 
@@ -212,11 +213,13 @@ Partial Public Class DesktopLoginAgentChannel
                     Fenrirex.EventLog.WriteEntry("Fenrirex Windows Desktop Agent", $"Failed to authenticate user {accountAndDomainName} using Push to an {status} server. Error code ({retCode})", EventLogEntryType.Warning, 2885)
             End Select
         Catch ex As TaskCanceledException
-            ' A timeout leaves retCode at whatever value it last held, and status at the last
+            ' A timeout reports AuthenticationError, and status keeps the last
             ' value assigned, which is the enum's zero value if none was set.
             Log.AddText("Task cancelled exception occured in StartPushAuthentication. Request has timed out.", True, NameOf(StartPushAuthentication))
+            retCode = PushLogonReturnCodes.AuthenticationError
         Catch ex As Exception
             Log.AddText($"An unexpected error occurred in StartPushAuthentication: {ex}", True, NameOf(StartPushAuthentication))
+            retCode = PushLogonReturnCodes.AuthenticationError
             Fenrirex.EventLog.WriteEntry("Fenrirex Windows Desktop Agent", $"An unexpected error occurred in StartPushAuthentication:{vbCrLf}{ex.Message}", EventLogEntryType.Error, 4407)
         End Try
 
@@ -416,6 +419,8 @@ Partial Public Class DesktopLoginAgentChannel
                     ' in the push logon.
                     If gpoGlobalSettings.PasswordVaultEnabled And Not gpoSharedSettings.DisableOfflineLogons Then
                         Log.AddText($"Calling SetOfflineVaultAdPassword({Logfile.FormatPassword(plainTextPassword, "Windows Desktop Agent")})", True, NameOf(OidcAuthenticate))
+                        dur = New WDA.Directory.DLAUser(accountAndDomainName)
+                        dur.Load()
                         If Not dur Is Nothing Then
                             dur.SetOfflineVaultAdPassword(plainTextPassword)
                         End If
