@@ -87,12 +87,14 @@ Partial Public Class DesktopLoginAgentChannel
 
             If String.IsNullOrEmpty(base64Cert) Then
                 Log.AddText("Base64 certificate not available. Returning DatabaseRelatedError.", True, "ValidateUserAdPasswordless")
+                asymCrypt.Dispose()
                 Log.AddLineBlank()
                 Return Directory.Common.FormatReturnString(LogonReturnCodes.DatabaseRelatedError, "")
             End If
         Catch ex As Exception
             Log.AddText(String.Format("Error: {0}", ex.Message), True, "ValidateUserAdPasswordless")
             Log.AddText("Error loading certificate. Returning DatabaseRelatedError.", True, "ValidateUserAdPasswordless")
+            asymCrypt.Dispose()
             Log.AddLineBlank()
             Return Directory.Common.FormatReturnString(LogonReturnCodes.DatabaseRelatedError, "")
         End Try
@@ -126,6 +128,7 @@ Partial Public Class DesktopLoginAgentChannel
                         Log.AddText($"User {dlaUser} loaded", True, "ValidateUserAdPasswordless")
                     Catch ex As Exception
                         Log.AddText($"Unexpected error occurred loading user. {ex}", True, "ValidateUserAdPasswordless")
+                        asymCrypt.Dispose()
                         Return Directory.Common.FormatReturnString(LogonReturnCodes.AccountRelatedErrors, "")
                     End Try
 
