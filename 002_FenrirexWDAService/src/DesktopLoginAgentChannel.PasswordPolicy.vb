@@ -183,7 +183,7 @@ Partial Public Class DesktopLoginAgentChannel
                 sb.Append($"&ts={If(gs.AppTransactionValidation, "1", "0")}")
                 ' lu and ld go together and only when a logo URL is set. ld may then be empty.
                 If Not String.IsNullOrEmpty(gs.AppLogoUrl) Then
-                    sb.Append($"&lu={gs.AppLogoUrl}&ld={gs.AppLogoDescription}")
+                    sb.Append($"&lu={Uri.EscapeDataString(gs.AppLogoUrl)}&ld={Uri.EscapeDataString(If(gs.AppLogoDescription, ""))}")
                 End If
                 sb.Append($"&sg={If(dlaUser.PinGridEnabled(), "1", "0")}")
                 sb.Append($"&sp={If(dlaUser.PinPassEnabled(), "1", "0")}")
