@@ -51,7 +51,7 @@ Partial Public Class DesktopLoginAgentChannel
             End If
         End If
 
-        Dim currentAuthenticationServerStatus As AuthenticationServerStatus
+        Dim currentAuthenticationServerStatus As AuthenticationServerStatus = Singleton.Instance().GetAuthenticationServerStatus()
 
         Dim directoryDLAUser As DLAUser = Nothing
 
@@ -323,7 +323,7 @@ Partial Public Class DesktopLoginAgentChannel
             End If
         End If
 
-        Dim currentAuthenticationServerStatus As AuthenticationServerStatus
+        Dim currentAuthenticationServerStatus As AuthenticationServerStatus = Singleton.Instance().GetAuthenticationServerStatus()
 
         Dim directoryDLAUser As DLAUser = Nothing
 
