@@ -117,7 +117,7 @@ Public NotInheritable Class Fido2Channel
                 fido.KeyCollector = Function(e)
                                         Select Case e.Request
                                             Case Yubico.YubiKey.KeyEntryRequest.SetFido2Pin
-                                                e.SubmitValue(System.Text.Encoding.ASCII.GetBytes(value.NewPin))
+                                                e.SubmitValue(System.Text.Encoding.UTF8.GetBytes(value.NewPin))
                                                 Return True
                                             Case Else
                                                 Return True
