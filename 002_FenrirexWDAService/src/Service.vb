@@ -65,6 +65,10 @@ Public Class Service
         Service.Log.AddHeader2("OnStop")
 
         Try
+            _syncTimer?.Dispose()
+            _gpoTimer?.Dispose()
+            _desktopLoginAgentNamedPipeHost?.Close()
+            _desktopFido2NamedPipeHost?.Close()
             Service.Log.AddText($"{Service.ProductName} Service has STOPPED.", True, "StopAsync")
         catch ex As Exception
             Service.Log.AddText($"Error stopping service: {ex.Message}", True, "StopAsync")
@@ -254,8 +258,8 @@ Public Class Service
             'Detected to the OTP service needs to run under Safeboot.  Add registry entries
             Try
                 Service.Log.AddText("Creating Fenrirex Credential Provider in SafeBoot", True, "SetCredentialProviderInSafeMode")
-                Microsoft.Win32.Registry.LocalMachine.CreateSubKey($"{minReg}Fenrirex Credential Provider")
-                Microsoft.Win32.Registry.LocalMachine.CreateSubKey($"{nwReg}Fenrirex Credential Provider")
+                Microsoft.Win32.Registry.LocalMachine.CreateSubKey($"{minReg}Fenrirex Credential Provider")?.Dispose()
+                Microsoft.Win32.Registry.LocalMachine.CreateSubKey($"{nwReg}Fenrirex Credential Provider")?.Dispose()
 
                 ' An empty value name writes the key's default value.
                 Microsoft.Win32.Registry.SetValue($"HKEY_LOCAL_MACHINE\{minReg}Fenrirex Credential Provider", "", "Service")
