@@ -86,6 +86,8 @@ Public Class Engine
                 deviceSeed = GetDeviceSeed(seedWindowsPhone, deviceID, remoteSeed)
             Case TokenTypes.WindowsStore
                 deviceSeed = GetDeviceSeed(seedWindowsStore, deviceID, remoteSeed)
+            Case Else
+                Throw New ApplicationException("Token type was not specified.")
         End Select
 
         Return GenerateVerificationCode(row, matrixSize, timeOffSet, deviceSeed, log)
@@ -732,7 +734,7 @@ Public Class Engine
 
         'Build the pattern
         For count = 0 To MIPLength - 1
-            symbolCount = NextRandom(1, (gridSize * gridSize))
+            symbolCount = NextRandom(1, (gridSize * gridSize) + 1)
             strSymbol = symbolCount.ToString
             If Not symbolCollection.Contains(strSymbol) Then
 
@@ -979,7 +981,7 @@ Public Class Engine
         loggingEnabled = (log IsNot Nothing)
 
         Logging(log, "ValidateUserPattern", "Received values : MIPHash              = (hidden)", loggingEnabled)
-        Logging(log, "ValidateUserPattern", "                : Passcode             = " & passcode, loggingEnabled)
+        Logging(log, "ValidateUserPattern", "                : Passcode             = (hidden)", loggingEnabled)
         Logging(log, "ValidateUserPattern", "                : CAP                  = " & CAP, loggingEnabled)
         Logging(log, "ValidateUserPattern", "                : Salt                 = (hidden)", loggingEnabled)
 
