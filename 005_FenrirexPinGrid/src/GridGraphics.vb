@@ -311,11 +311,10 @@ Public Class GridGraphics
         Dim HTMLGrid As String
         Dim cellBorder As Integer = CInt(cellSize / 4)
         Dim matrixSize As Integer
-        ' The square root is rounded, so 36 gives 6. A 33-character CAP also rounds to 6 and
-        ' leaves the last three cells empty. A 42-character CAP rounds to 6 as well, and its 37th
-        ' character indexes past the array. An empty CAP leaves the size at 0, which
-        ' PlotMatrixLocations rejects.
-        If CAP.Length > 0 Then matrixSize = CInt(Math.Sqrt(CAP.Length))
+        ' The square root is rounded up to an even size, so 36 gives 6. A 33-character CAP also
+        ' gives 6 and leaves the last three cells empty. A 42- or 49-character CAP gives 8. An
+        ' empty CAP leaves the size at 0, which PlotMatrixLocations rejects.
+        If CAP.Length > 0 Then matrixSize = CInt(Math.Ceiling(Math.Sqrt(CAP.Length) / 2)) * 2
         Dim startRow, endRow As String
         Dim startCell, endCell As String
 
@@ -552,6 +551,7 @@ Public Class GridGraphics
 
         Dim rectangleShape = New Rectangle(xCoord, yCoord, _matrixCellSize - gap, _matrixCellSize - gap)
 
+        brush.Dispose()
         Select Case quadrant
             Case 1
                 brush = New SolidBrush(Me._quadrant1Colour)
@@ -566,6 +566,8 @@ Public Class GridGraphics
         End Select
 
         graphics.FillRectangle(brush, rectangleShape)
+        brush.Dispose()
+        pen.Dispose()
 
         Return rectangleShape
     End Function
@@ -667,9 +669,10 @@ Public Class GridGraphics
         Dim gridEnd As Integer = matrixSize - 1
         matrixHalfSize = matrixSize \ 2
 
+        Dim bmp As Bitmap = Nothing
         Try
             ' The DPI value is used directly as the pixel width and height of the image.
-            Dim bmp As New Bitmap(dpiSetting, dpiSetting)
+            bmp = New Bitmap(dpiSetting, dpiSetting)
             Using graphics As Graphics = System.Drawing.Graphics.FromImage(bmp)
                 'Set backcolour.
                 Dim rect As New Rectangle(0, 0, dpiSetting, dpiSetting)
@@ -749,9 +752,8 @@ Public Class GridGraphics
                 Return bmp
             End Using
         Catch ex As Exception
-            ' Any failure while drawing yields Nothing rather than an exception, so callers must
-            ' check the result.
-            Return Nothing
+            If bmp IsNot Nothing Then bmp.Dispose()
+            Throw
         End Try
 
     End Function
