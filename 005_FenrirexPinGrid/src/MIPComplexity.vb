@@ -50,7 +50,7 @@ Public Class MIPComplexity
         ' gives x 2, y 1.
         _curX = Asc(Left(coord, 1)) - 65
         _curY = CInt(Right(coord, coord.Length - 1)) - 1
-        If position + 1 <= _coords.Count Then
+        If position + 1 < _coords.Count Then
             coord = _coords.Item(position + 1)
             _nextX = Asc(Left(coord, 1)) - 65
             _nextY = CInt(Right(coord, coord.Length - 1)) - 1
@@ -154,7 +154,9 @@ Public Class MIPComplexity
                     adjacentCount += 1
                     previousDirection = DetermineNextDirection(intPosition)
                 Else
-                    adjacentCount = 1
+                    ' The touching step in a new direction starts a run of two cells.
+                    adjacentCount = 2
+                    previousDirection = DetermineNextDirection(intPosition)
                 End If
             Else
                 previousDirection = Directions.None
@@ -653,10 +655,10 @@ Public Class MIPComplexity
                     row = Fix((matrixCounter - 1) / _matrixSize)
                     col = matrixCounter - (row * _matrixSize)
                     _coords.Add(Chr(col + 64) & (row + 1))
-                    patternCounter += 1
                     Exit For
                 End If
             Next matrixCounter
+            patternCounter += 1
         Loop
 
     End Sub
@@ -682,6 +684,7 @@ Public Class MIPComplexity
             coordinateList = New Collection(Of String)
             For Each coord In coordinates.Split(","c)
                 _arrayMatrix(CInt(Right(coord, coord.Length - 1)) - 1, Asc(Left(coord, 1)) - 65) += 1
+                coordinateList.Add(coord)
             Next
         Catch ex As Exception
             Return False
@@ -694,6 +697,7 @@ Public Class MIPComplexity
         Catch ex As Exception
             Return False
         End Try
+        Return True
     End Function
 
     Private Sub MovePosition(ByVal intX As Integer, ByVal intY As Integer)
@@ -784,7 +788,7 @@ Public Class MIPComplexity
     ''' of its eight neighbours is used.
     ''' </summary>
     Private Function CellUnhinged(ByVal cell1X As Integer, ByVal cell1Y As Integer) As Boolean
-        If _arrayMatrix(cell1X, cell1Y) > 1 Then Return False
+        If _arrayMatrix(cell1Y, cell1X) > 1 Then Return False
         ' Up to UpLeft covers all eight values of Directions in turn.
         For direction As Directions = Directions.Up To Directions.UpLeft
             If AdjacentCellUsed(cell1X, cell1Y, direction) Then Return False
