@@ -96,7 +96,7 @@ Public MustInherit Class AbstractEngine
 
                     Case PinPositions.Right
 
-                        If InStrIntI = enteredChars.Length - PIN.Length + 1 Then
+                        If InStrRev(enteredChars, PIN, -1, CompareMethod.Binary) = enteredChars.Length - PIN.Length + 1 Then
                             log.AddText("PinPosition is Set to Right Test Passed", True, "ValidateStaticPIN")
                         Else
                             log.AddText("PinPosition is Set to Right Test Failed", True, "ValidateStaticPIN")
@@ -332,9 +332,11 @@ Public MustInherit Class AbstractEngine
                 log.AddText("path: " & path, True, "ValidateAdCredentials")
 
                 entry = New DirectoryEntry(path, userAccount, password, AuthenticationTypes.Secure)
-                Dim obj As Object
-                obj = entry.NativeObject
-                log.AddText("NativeObject Complete", True, "ValidateAdCredentials")
+                Using entry
+                    Dim obj As Object
+                    obj = entry.NativeObject
+                    log.AddText("NativeObject Complete", True, "ValidateAdCredentials")
+                End Using
 
                 validateCredentialResult = ValidateCredentialResults.Success
 
@@ -359,7 +361,8 @@ Public MustInherit Class AbstractEngine
 
                             Else
 
-                                validateCredentialResult = CType(CInt(extendedError), ValidateCredentialResults)
+                                Dim errorCode As Integer
+                                If Integer.TryParse(extendedError, errorCode) Then validateCredentialResult = CType(errorCode, ValidateCredentialResults)
                                 Exit For
 
                             End If
