@@ -153,7 +153,7 @@ Public Class AsymmetricCrypto
         End Using
 
         'Make sure that there was a certficate found
-        If Certificate Is Nothing Then
+        If Not _IsCertificateInStore Then
             Throw New IndexOutOfRangeException(String.Format("No certificate with the friendly name ({0}) was found.", friendlyName))
         End If
 
@@ -284,8 +284,8 @@ Public Class AsymmetricCrypto
     End Function
 
     ''' <summary>
-    ''' True when the root's thumbprint appears anywhere in the built chain, including at the
-    ''' certificate itself; the Build result is not consulted.
+    ''' True when the chain builds successfully and the root's thumbprint appears anywhere in it,
+    ''' including at the certificate itself.
     ''' </summary>
     Public Function IsCertificateInValidChain(ByVal rootCertBase64 As String) As Boolean
 
@@ -302,9 +302,9 @@ Public Class AsymmetricCrypto
         'Compare the certificate chain elements to the root certificate.
         Using chain As New X509Chain(True)
             ' Revocation status is fetched online during Build, which can take network time; the
-            ' answer below depends only on the chain elements.
+            ' answer below depends on the Build result and the chain elements.
             chain.ChainPolicy.RevocationMode = X509RevocationMode.Online
-            chain.Build(Certificate)
+            If Not chain.Build(Certificate) Then Return False
 
             ' Compare each element in the chain to the master CA certificate
             For Each element In chain.ChainElements
@@ -405,11 +405,14 @@ Public Class AsymmetricCrypto
 
     ''' <summary>
     ''' Must run after ProcessPrivateKey: it reads RSA and is the only place that sets Loaded and
-    ''' HasPrivateKey. A key under the minimum throws before either flag is updated.
+    ''' HasPrivateKey. A key under the minimum clears Loaded and throws before HasPrivateKey is updated.
     ''' </summary>
     Public Sub VerifyKeySize()
         ' checks the key meets the minimum acceptable strength
-        If RSA.KeySize < MinRSAkeySize Then Throw New CryptographicException(String.Format("The RSA Key size is {0} however at least {1} is required.", RSA.KeySize, MinRSAkeySize))
+        If RSA.KeySize < MinRSAkeySize Then
+            _Loaded = False
+            Throw New CryptographicException(String.Format("The RSA Key size is {0} however at least {1} is required.", RSA.KeySize, MinRSAkeySize))
+        End If
         _HasPrivateKey = Certificate.HasPrivateKey
         _Loaded = RSA.KeySize > 0
     End Sub
