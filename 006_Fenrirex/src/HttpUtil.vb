@@ -50,7 +50,9 @@ Public Class HttpUtil
 
         SyncLock _lock
             For Each instance In _instances
-                If instance._useCompression = useCompression AndAlso instance._preAuthenticate = preAuthenticate Then
+                If instance._useCompression = useCompression AndAlso instance._preAuthenticate = preAuthenticate AndAlso
+                   String.IsNullOrEmpty(instance._proxyServerHost) AndAlso Not instance._useSystemProxy AndAlso
+                   Not instance._useDefaultCredentialsProxy AndAlso String.IsNullOrEmpty(instance._httpAccountName) Then
                     Return instance
                 End If
             Next
@@ -87,7 +89,9 @@ Public Class HttpUtil
                 If instance._useSystemProxy = useSystemProxy AndAlso
                    instance._useDefaultCredentialsProxy = useDefaultCredentialsProxy AndAlso
                    instance._useCompression = useCompression AndAlso
-                   instance._preAuthenticate = preAuthenticate Then
+                   instance._preAuthenticate = preAuthenticate AndAlso
+                   String.IsNullOrEmpty(instance._proxyServerHost) AndAlso
+                   String.IsNullOrEmpty(instance._httpAccountName) Then
                     Return instance
                 End If
             Next
@@ -143,7 +147,9 @@ Public Class HttpUtil
 
         SyncLock _lock
             For Each instance In _instances
-                If Not instance._useCompression AndAlso instance._preAuthenticate = preAuthenticate Then
+                If Not instance._useCompression AndAlso instance._preAuthenticate = preAuthenticate AndAlso
+                   String.IsNullOrEmpty(instance._proxyServerHost) AndAlso Not instance._useSystemProxy AndAlso
+                   Not instance._useDefaultCredentialsProxy AndAlso String.IsNullOrEmpty(instance._httpAccountName) Then
                     Return instance
                 End If
             Next
@@ -339,19 +345,21 @@ Public Class HttpUtil
         Dim key As String = String.Format("{0}({1})", threadId, tag)
         Dim client As HttpClient = Nothing
 
-        _httpClients.TryGetValue(key, client)
+        SyncLock _httpClients
+            _httpClients.TryGetValue(key, client)
 
-        If recreate AndAlso client IsNot Nothing Then
-            _log.AddText($"Disposing existing HttpClient object on thread {threadId}.", True, "GetHttpClient")
-            client.Dispose()
-            _httpClients.Remove(key)
-        End If
+            If recreate AndAlso client IsNot Nothing Then
+                _log.AddText($"Disposing existing HttpClient object on thread {threadId}.", True, "GetHttpClient")
+                client.Dispose()
+                _httpClients.Remove(key)
+            End If
 
-        If client Is Nothing OrElse recreate Then
-            _log.AddText($"Creating new HttpClient object on thread {threadId}.", True, "GetHttpClient")
-            client = CreateHttpClient(timeout, accessKey, _log)
-            _httpClients.Add(key, client)
-        End If
+            If client Is Nothing OrElse recreate Then
+                _log.AddText($"Creating new HttpClient object on thread {threadId}.", True, "GetHttpClient")
+                client = CreateHttpClient(timeout, accessKey, _log)
+                _httpClients.Add(key, client)
+            End If
+        End SyncLock
 
         Return client
     End Function
@@ -439,8 +447,8 @@ Public Class HttpUtil
             End If
         Next
 
-        'Default return true for compatibililty with applications that do not need or want certificate checking.
-        Return True
+        'Other hostnames fall back to the standard certificate validation result.
+        Return sslPolicyErrors = SslPolicyErrors.None
 
     End Function
 
@@ -460,9 +468,9 @@ Public Class HttpUtil
             End If
         Next
 
-        'Default return true for compatibililty with applications that do not need or want certificate checking.
-        _log.AddText($"Hostname {hostname} not in secure domain list. Returning true.", True, "ValidateCertificate2")
-        Return True
+        'Other hostnames fall back to the standard certificate validation result.
+        _log.AddText($"Hostname {hostname} not in secure domain list. Policy errors: {sslPolicyErrors}", True, "ValidateCertificate2")
+        Return sslPolicyErrors = SslPolicyErrors.None
 
     End Function
 
