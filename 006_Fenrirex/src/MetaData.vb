@@ -13,6 +13,7 @@ Public Class MetaData
         ' changes are not seen until restart.
         If _keys Is Nothing Then
             _keys = New List(Of SecurityKey)
+            Try
             Dim embedded = GetEmbeddedMetadata()
             ' floating file with specific commit
             Dim downloaded = ReadMetadataFromFile(FidoMetadataFileName, log)
@@ -35,6 +36,10 @@ Public Class MetaData
 
             ' Sorting goes through CompareTo, so keys are ordered by their displayed label.
             _keys.Sort()
+            Catch
+                _keys = Nothing
+                Throw
+            End Try
         End If
 
         Return _keys
