@@ -45,6 +45,7 @@ Public Class Engine
 				deviceSeed = GetDeviceSeed("85ED3E52-34B6-46F4-8C23-35BBFBFE50096FA5C327-8C3C-4472-888C-650F469E5212", deviceID, remoteSeed)
 			Case Else
 				deviceSeed = Nothing
+				Throw New ApplicationException("An invalid Token type was specified.")
 		End Select
 
 		Return GenerateVerificationCode(row, matrixSize, timeOffSet, deviceSeed, log)
@@ -395,6 +396,7 @@ Public Class Engine
 				End If
 
 			Catch e As Exception
+				log.AddText("An unexpected error occurred validating a seed. " & e.ToString(), True, "ValidatePasscode")
 
 			End Try
 
@@ -800,6 +802,8 @@ Public Class Engine
 			Loop
 
 			validMIP = True
+			strMIP = ""
+			cellCnt = 0
 
 			' Go through the segments and randomly put a pattern together
 			For Each vMIPCell As String In lineStarts
@@ -1000,12 +1004,13 @@ leave_loop:
 		Dim row As Integer = Math.DivRem(cell, matrixSize, column) + 1
 
 		If column = 0 Then
-			row = row + 1
+			row = row - 1
+			column = matrixSize
 		End If
 
 		Dim fitsGrid As Boolean = row <= matrixSize - len + 1 And column <= matrixSize - len + 1
 
-		Return cell
+		Return If(fitsGrid, cell, 0)
 	End Function
 
 	''' <summary>
@@ -1219,10 +1224,10 @@ leave_loop:
   ByVal lastLoginAttempt As String, ByRef lastLogins As String(), ByVal toleranceLevel As Integer, ByVal tolerancePeriod As Integer, ByVal salt As String, ByVal splitPositions As Integer, ByVal log As Logfile) As Boolean
 
 		log.AddHeader2("ValidateUserPattern")
-		log.AddText("Received values : MIPHash              = " & MIPHash, True, "ValidateUserPattern")
+		log.AddText("Received values : MIPHash              = (not logged)", True, "ValidateUserPattern")
 		log.AddText("                : Passcode             = (not logged)", True, "ValidateUserPattern")
-		log.AddText("                : CAP                  = " & CAP, True, "ValidateUserPattern")
-		log.AddText("                : Salt                 = " & salt, True, "ValidateUserPattern")
+		log.AddText("                : CAP                  = (not logged)", True, "ValidateUserPattern")
+		log.AddText("                : Salt                 = (not logged)", True, "ValidateUserPattern")
 
 		'Validate parameter values.
 		'Verify that information exist in the Passcode
@@ -1301,12 +1306,6 @@ leave_loop:
 				' the original hash value or the combination is exhausted
 				If MatchHash(strKey, intPositions, plainTextMiphash, intLength, SHA, salt) Then
 					log.AddText("Result of MatchHash = True", True, "ValidateUserPattern")
-					If lastLogins IsNot Nothing Then
-						log.AddText("Setting user lastloginattempt = " & lastLoginAttempt, True, "ValidateUserPattern")
-						' Append the new last Login attempt to the last login collection, remove unused or out of scope
-						' times and return the new last login array
-						AppendLastLogin(toleranceLevel, tolerancePeriod, lastLoginAttempt, lastLogins, log)
-					End If
 
 				Else
 					log.AddText("Result of MatchHash = False", True, "ValidateUserPattern")
@@ -1314,6 +1313,13 @@ leave_loop:
 				End If
 
 			Next cnt
+
+			If lastLogins IsNot Nothing Then
+				log.AddText("Setting user lastloginattempt = " & lastLoginAttempt, True, "ValidateUserPattern")
+				' Append the new last Login attempt to the last login collection, remove unused or out of scope
+				' times and return the new last login array
+				AppendLastLogin(toleranceLevel, tolerancePeriod, lastLoginAttempt, lastLogins, log)
+			End If
 
 		Catch ex As Exception
 			log.AddText("An unexpected error occurred in ValidateUserPattern. " & ex.Message, True, "ValidateUserPattern")
@@ -2110,7 +2116,7 @@ leave_loop:
 
 		strTokenIdentifierAsBytes = asciiCoding1.GetBytes(tokenIdentifier)
 
-		remoteSeedArray = asciiCoding1.GetBytes(remoteSeed)
+		remoteSeedArray = asciiCoding1.GetBytes(If(remoteSeed, ""))
 
 		listDeviceSeed.AddRange(strTokenIdentifierAsBytes)
 		listDeviceSeed.AddRange(remoteSeedArray)
