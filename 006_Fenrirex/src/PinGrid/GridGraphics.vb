@@ -32,6 +32,7 @@ Public Class GridGraphics
     Private Shared _sharedFont As Font
     Private Shared _sharedFontCollection As PrivateFontCollection
     Private Shared _sharedFontSize As Integer
+    Private Shared _sharedFontMemory As IntPtr
 
     Public Shared Property MatrixColourQuadrant1Default As Integer = Color.FromArgb(236, 83, 32).ToArgb()
     Public Shared Property MatrixColourQuadrant2Default As Integer = Color.FromArgb(245, 185, 14).ToArgb()
@@ -350,7 +351,15 @@ Public Class GridGraphics
     Private Function LoadSharedFont(fontName As String, size As Integer, style As FontStyle) As Font
         ' The cache is keyed on size alone and shared by every instance: a different font name or
         ' style at the same size returns the cached font.
-        If size <> _sharedFontSize Then _sharedFont = Nothing
+        If size <> _sharedFontSize AndAlso _sharedFont IsNot Nothing Then
+            _sharedFont.Dispose()
+            _sharedFont = Nothing
+            If _sharedFontCollection IsNot Nothing Then _sharedFontCollection.Dispose()
+            If _sharedFontMemory <> IntPtr.Zero Then
+                Runtime.InteropServices.Marshal.FreeCoTaskMem(_sharedFontMemory)
+                _sharedFontMemory = IntPtr.Zero
+            End If
+        End If
         If _sharedFont Is Nothing Then
             _sharedFontCollection = New PrivateFontCollection()
             _sharedFont = LoadFont(fontName, size, style)
@@ -371,9 +380,9 @@ Public Class GridGraphics
                 Dim fontBuffer As Byte() = New Byte(fontStream.Length) {}
                 fontStream.Read(fontBuffer, 0, fontStream.Length)
                 Dim pointer As IntPtr = Runtime.InteropServices.Marshal.AllocCoTaskMem(fontBuffer.Length)
+                _sharedFontMemory = pointer
                 Runtime.InteropServices.Marshal.Copy(fontBuffer, 0, pointer, fontBuffer.Length)
                 _sharedFontCollection.AddMemoryFont(pointer, fontBuffer.Length)
-                Runtime.InteropServices.Marshal.FreeCoTaskMem(pointer)
             End Using
 
             Dim font As New Font(_sharedFontCollection.Families(0), size, style, GraphicsUnit.Pixel)
@@ -708,7 +717,7 @@ Public Class GridGraphics
             End Using
         Catch ex As Exception
             log.AddText("Main Try Error: " & ex.ToString, True, "MakeChallengeMatrix")
-            Return Nothing
+            Throw
         Finally
             If fontColour IsNot Nothing Then fontColour.Dispose()
             If stringFormat IsNot Nothing Then stringFormat.Dispose()
