@@ -359,7 +359,9 @@ Public Class MIPComplexity
 
                 Else
 
-                    adjacencyCount = 1
+                    adjacencyCount = 2
+
+                    currentDirection = DetermineNextDirection(i)
 
                 End If
 
