@@ -601,6 +601,7 @@ Public Class Engine
             ' A new HMAC object is made on every pass of the loop, with the same seed.
             hmaccryptoOBJ = New HMACSHA256(bytSeed)
             bytHash = hmaccryptoOBJ.ComputeHash(bytMessage)
+            hmaccryptoOBJ.Dispose()
 
             ' GOtp algorithm
             octr = bytHash(bytHash.Length - 1) And &HF
@@ -623,7 +624,7 @@ Public Class Engine
                 ' is altered here and hashed again until a full-length code comes out. The retry
                 ' depends only on message and seed, so the same inputs always give the same code.
                 Dim p As Integer = DetermineLastCharOccurencePosition(time, "0")
-                time = PadString(((System.Convert.ToInt64(time.Substring(0, p)) + 1)).ToString, p, "0") & time.Substring(p)
+                time = PadString(((System.Convert.ToInt64(time.Substring(0, p), 16) + 1)).ToString("X"), p, "0") & time.Substring(p)
 
             End If
             ' If numeric got too long then prune
@@ -668,6 +669,7 @@ Public Class Engine
             bytMessage = ConvertHEXStringToByteArray(time)
             hmaccryptoOBJ = New HMACSHA512(bytSeed)
             bytHash = hmaccryptoOBJ.ComputeHash(bytMessage)
+            hmaccryptoOBJ.Dispose()
 
             ' Google Authenticator algorithm
             octr = bytHash(bytHash.Length - 1) And &HF
@@ -683,7 +685,7 @@ Public Class Engine
                 Dim i As Integer = time.LastIndexOf("0"c) + 1
                 ' The part of time up to and including its last "0" is read as a number, increased
                 ' by one and padded back through PadString before retrying.
-                time = PadString((CLng(time.Substring(0, i)) + 1).ToString, i, "0") & time.Substring(i)
+                time = PadString((System.Convert.ToInt64(time.Substring(0, i), 16) + 1).ToString("X"), i, "0") & time.Substring(i)
             End If
             ' If numeric got too long then prune
             If fobOutput.Length > digits Then
