@@ -104,11 +104,12 @@ Public Class Engine
                     Return True
                 End If
 
-                ' Adds one to the caller's starting value for each seed that completes without
-                ' matching.
+                ' Adds one to the caller's starting value for each seed that does not match, also
+                ' when its validation throws.
                 validTokenPosition += 1
             Catch ex As Exception
                 log.AddText($"Exception performing validation. {ex}", True, "ValidateOTP")
+                validTokenPosition += 1
             End Try
         Next
 
@@ -244,7 +245,7 @@ Public Structure PairResult
     Public Function IsValid() As Boolean
         If DeviceId Is Nothing Then Return False
         ' SharedKey must be exactly 32 bytes.
-        If SharedKey.Length <> 32 Then Return False
+        If SharedKey Is Nothing OrElse SharedKey.Length <> 32 Then Return False
         Return True
     End Function
 End Structure
