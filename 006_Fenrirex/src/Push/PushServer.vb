@@ -143,7 +143,7 @@ Namespace Push
                     End If
 
                     ' Now send the silent push notification.
-                    _log.AddText(String.Format("PingDevice sending silent notification with tag: {0}, accessKey: {1}", tag, accessKey), True, "PingDevice")
+                    _log.AddText(String.Format("PingDevice sending silent notification with tag: {0}", tag), True, "PingDevice")
                     ' The silent notification gets its own client with PushWebProxyTimeout, not
                     ' the ping timeout. SendNotificationValues turns its timeouts into
                     ' ApplicationException, so a stalled notification makes PingDevice throw
@@ -224,7 +224,7 @@ Namespace Push
                     ' The relay expects tags as an array, so a single tag is sent as an array of
                     ' one.
                     notificationValues.Add("tags", New String() {tag})
-                    _log.AddText(String.Format("UpdateDevice sending the notification values with accessKey: {0}, silent: {1}", accessKey, silent), True, "UpdateDevice")
+                    _log.AddText(String.Format("UpdateDevice sending the notification values with silent: {0}", silent), True, "UpdateDevice")
                     Await SendNotificationValues(host, notificationValues, accessKey)
 
                     ' Finally, get the result from that code generation
@@ -305,7 +305,7 @@ Namespace Push
                             notificationValues.Add("action", "authenticate")
                             notificationValues.Add("tags", New String() {tag})                          ' our transmission here is an array of tags.
                             Try
-                                _log.AddText(String.Format("AuthenticatePush sending the notification values with accessKey: {0}, silent: {1}", accessKey, silent), True, "AuthenticatePush")
+                                _log.AddText(String.Format("AuthenticatePush sending the notification values with silent: {0}", silent), True, "AuthenticatePush")
                                 Await SendNotificationValues(host, notificationValues, accessKey)
                             Catch ex As Exception
                                 ' A failed notification is logged and ignored, so the wait for the
@@ -358,6 +358,9 @@ Namespace Push
                 End Using
             Catch tx As TaskCanceledException
                 _log.AddText("Timeout or task cancelled occurred during authenticate push (TaskCanceledException).", True, "AuthenticatePush")
+                If cancellationToken.IsCancellationRequested Then
+                    Return New PushAuthenticationResult() With {.Cancelled = True, .MessageId = messageId}
+                End If
                 Return New PushAuthenticationResult() With {.TimedOut = True, .MessageId = messageId}
             Catch ex As Exception
                 _log.AddText(String.Format("Exception authenticating device.{0}{1}", Environment.NewLine, ex), True, "AuthenticatePush")
