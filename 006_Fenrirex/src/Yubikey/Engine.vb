@@ -192,7 +192,7 @@ Public Class Engine
 
             'Process response
             Try
-                Dim yubiResponse As IYubicoResponse = Task.Run(Function() Verifier.VerifyAsync(otp).Result).Result
+                Dim yubiResponse As IYubicoResponse = Task.Run(Function() Verifier.VerifyAsync(otp)).GetAwaiter().GetResult()
 
                 'No response
                 If IsNothing(yubiResponse) Then
@@ -385,7 +385,7 @@ Public Class Engine
 
         Dim tempMessage As String = ""
 
-        If IsDate(DateAdd(DateInterval.Second, Val("&H" & message), New Date(1970, 1, 1, 0, 0, 0))) Then
+        If Val("&H" & message) * timeStep <= (Date.MaxValue - New Date(1970, 1, 1, 0, 0, 0)).TotalSeconds AndAlso Val("&H" & message) * timeStep >= (Date.MinValue - New Date(1970, 1, 1, 0, 0, 0)).TotalSeconds Then
             tempMessage = DateAdd(DateInterval.Second, (Val("&H" & message) * timeStep), New Date(1970, 1, 1, 0, 0, 0)).ToString("yyyyMMddHHmm") & "0000"
         End If
 
