@@ -494,6 +494,7 @@ Partial Public Class ActiveDirectoryConnection
             directoryEntry.Properties(attributeName).Value = Guid.NewGuid().ToString()
             Log.AddText("Write complete", True, "CurrentContextHasRoleRights")
         Catch ex As Exception
+            If directoryEntry IsNot Nothing Then directoryEntry.Dispose()
             EventLog.WriteEntry(EventLogs.FenrirexAD, String.Format("Unable to access connection point ({0}).{1}{2}", CInt(role), vbCrLf, ex.Message), EventLogEntryType.Warning, 2818)
             Log.AddText(String.Format("Error: {0}", ex), True, "CurrentContextHasRoleRights")
             Log.AddText("Return False", True, "CurrentContextHasRoleRights")
@@ -538,9 +539,10 @@ Partial Public Class ActiveDirectoryConnection
                 entry.Invoke("Add", New Object() {directPath})
                 Log.AddText("Invoke complete", True, "AddAccountToRole")
             Catch ex As Exception
-                ' A failed Add is only logged. The method still returns normally, so callers
-                ' cannot tell success from failure.
+                ' A failed Add is logged and then reported to the caller as an
+                ' ApplicationException.
                 Log.AddText(String.Format("Error: {0}", ex), True, "AddAccountToRole")
+                Throw New ApplicationException(ex.Message, ex)
             End Try
         End Using
     End Sub
@@ -558,7 +560,9 @@ Partial Public Class ActiveDirectoryConnection
 
         Dim inGroup As Boolean = False
 
-        Dim memberDistinguishedName As String = memberDirectPath.Remove(0, 7).Split("/"c)(1)
+        Dim memberPath As String = memberDirectPath.Remove(0, 7)
+        Dim hostEnd As Integer = memberPath.IndexOf("/"c)
+        Dim memberDistinguishedName As String = If(hostEnd >= 0 AndAlso memberPath.IndexOf("="c) > hostEnd, memberPath.Substring(hostEnd + 1), memberPath)
         Log.AddText(String.Format("memberDistinguishedName: {0}", memberDistinguishedName), True, "IsDirectPathInRole")
         Log.AddText("Calling GetRoleDirectorySearcher", True, "IsDirectPathInRole")
         Using searcher As DirectorySearcher = GetRoleDirectorySearcher(role)
