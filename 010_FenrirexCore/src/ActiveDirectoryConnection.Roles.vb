@@ -231,14 +231,22 @@ Partial Public Class ActiveDirectoryConnection
         If role = Roles.EnterpriseDomainControllers Then
             result = New SecurityIdentifier(WellKnownSidType.EnterpriseControllersSid, Nothing)
         Else
-            ' GetRoleDirectorySearcher is used here without the Nothing check made in
+            ' A role with no searcher is reported as an error here, unlike
             ' GetDistinguishedNamesInRole.
             Dim searcher As DirectorySearcher = GetRoleDirectorySearcher(role)
+            If searcher Is Nothing Then
+                Log.AddText("No searcher was found", True, "GetRoleSID")
+                Throw New ActiveDirectoryOperationException("Unable to find the group for role " & role.ToString & " in Active Directory.")
+            End If
             ' The attribute must be added before FindOne, or objectSid is not loaded into the
             ' result.
             searcher.PropertiesToLoad.Add("objectSid")
             Log.AddText("Performing search for group", True, "GetRoleSID")
             Dim searchResult As SearchResult = searcher.FindOne()
+            If searchResult Is Nothing Then
+                Log.AddText("No group was found", True, "GetRoleSID")
+                Throw New ActiveDirectoryOperationException("Unable to find the group for role " & role.ToString & " in Active Directory.")
+            End If
             Log.AddText("Getting objectSid", True, "GetRoleSID")
             ' Only the first value of objectSid is used. The binary SID is converted to its string
             ' form so that SecurityIdentifier can be built from a string.
