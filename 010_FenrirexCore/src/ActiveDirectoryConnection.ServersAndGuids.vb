@@ -129,11 +129,15 @@ Partial Public Class ActiveDirectoryConnection
                 End If
                 Try
                     Log.AddText($"Finding serviceConnectionPoint", True, "AddComputerToServersGroupAD")
+                    If connectionPoint IsNot Nothing Then connectionPoint.Dispose()
+                    connectionPoint = Nothing
                     connectionPoint = entry.Children.Find("CN=FenrirexServer", "serviceConnectionPoint")
                     Log.AddText($"Setting properties", True, "AddComputerToServersGroupAD")
-                    ' Vendor and keywords are added to the found entry without clearing first,
-                    ' unlike description.
+                    ' Vendor and keywords are cleared on the found entry before adding, like
+                    ' description.
+                    connectionPoint.Properties("vendor").Clear()
                     connectionPoint.Properties("vendor").Add("Fenrirex")
+                    connectionPoint.Properties("keywords").Clear()
                     connectionPoint.Properties("keywords").Add(FenrirexServerServiceConnectionPointGuid)
                     ' Description is cleared before adding so it holds one value, the current
                     ' version. The legacy search reads description(0).
@@ -204,8 +208,11 @@ Partial Public Class ActiveDirectoryConnection
 
         Log.AddText($"Version: {productVersion}", True, "AddDCAgentServiceConnectionPoint")
 
-        ' This needs server from the search above. If the computer was not found, this call is
-        ' outside any Try and the exception leaves the method.
+        ' This needs server from the search above. If the computer was not found, the
+        ' connection point is not added.
+        If server Is Nothing Then
+            Return
+        End If
         Using entry = server.GetDirectoryEntry()
             Dim connectionPoint As DirectoryEntry = Nothing
 
@@ -232,7 +239,9 @@ Partial Public Class ActiveDirectoryConnection
                     Log.AddText($"Finding serviceConnectionPoint", True, "AddDCAgentServiceConnectionPoint")
                     connectionPoint = entry.Children.Find("CN=FenrirexDCAgent", "serviceConnectionPoint")
                     Log.AddText($"Setting properties", True, "AddDCAgentServiceConnectionPoint")
+                    connectionPoint.Properties("vendor").Clear()
                     connectionPoint.Properties("vendor").Add("Fenrirex")
+                    connectionPoint.Properties("keywords").Clear()
                     connectionPoint.Properties("keywords").Add(FenrirexDcAgentServiceConnectionPointGuid)
                     connectionPoint.Properties("description").Clear()
                     connectionPoint.Properties("description").Add(productVersion)
@@ -266,6 +275,7 @@ Partial Public Class ActiveDirectoryConnection
             Log.AddText($"Error checking DirectoryConfigured: {ex}", True, "DirectoryConfigured")
         End Try
         DirectoryConfigured = (ResourcesDirectoryEntry IsNot Nothing)
+        If ResourcesDirectoryEntry IsNot Nothing Then ResourcesDirectoryEntry.Dispose()
         Log.AddText($"Returning: {DirectoryConfigured}", True, "DirectoryConfigured")
     End Function
 
