@@ -170,12 +170,15 @@ Partial Public Class ActiveDirectoryConnection
                 memberSearcher.PropertiesToLoad.Add("sAMAccountName")
                 ' mail is the email address. You may also consider using userPrincipalName for an alternate email address. But userPrincipalName probably isn't going to contain an email address, e.g. service accounts.
                 memberSearcher.PropertiesToLoad.Add("mail")
+            ElseIf includeTypes = MemberTypes.Emails Then
+                memberSearcher.PropertiesToLoad.Add("mail")
             End If
 
             Log.AddText("Finding all members", True, "GetGroupMembers")
             Using groupMembers As SearchResultCollection = memberSearcher.FindAll
                 Try
                     For Each member As SearchResult In groupMembers
+                        Try
 
                         Dim groupTypeDescription As String = String.Empty
                         Dim userName As String = String.Empty
@@ -236,7 +239,10 @@ Partial Public Class ActiveDirectoryConnection
                                         ' matches a DN with the same casing and escaping.
                                         If Not String.IsNullOrEmpty(filterDN) AndAlso processed.Contains(filterDN) Then
                                             Log.AddText(String.Format("Skipping the nested group {0} as the target DN has already been found.", distinguishedName), True, "GetGroupMembers")
+                                        ElseIf processed.Contains(distinguishedName) Then
+                                            Log.AddText(String.Format("Nested group already processed: {0}", distinguishedName), True, "GetGroupMembers")
                                         Else
+                                            processed.Add(distinguishedName)
                                             Using nestedMembers As DirectoryEntry = member.GetDirectoryEntry
                                                 Log.AddText(String.Format("Calling nested GetGroupMembers for nested group: {0}", distinguishedName), True, "GetGroupMembers")
                                                 ' The same processed list instance is passed down,
@@ -262,7 +268,7 @@ Partial Public Class ActiveDirectoryConnection
                                 Log.AddText(String.Format("Processing member: {0}", distinguishedName), True, "GetGroupMembers")
                                 ' check if the item is a user
                                 If (includeTypes = MemberTypes.UsersAndComputers OrElse includeTypes = MemberTypes.Users OrElse includeTypes = MemberTypes.Emails) AndAlso
-                                    member.Properties("objectClass").Contains("user") Then
+                                    member.Properties("objectClass").Contains("user") AndAlso (includeTypes = MemberTypes.Emails OrElse Not member.Properties("objectClass").Contains("computer")) Then
                                     If userDetails Then
                                         gDsPath = String.Format("LDAP://{0}/{1}", _domainControllerManager.GetDCname(GetDNSdomainFromLDAPpath(distinguishedName)), distinguishedName)
                                         userName = member.Properties("sAMAccountName")(0).ToString
@@ -342,7 +348,7 @@ Partial Public Class ActiveDirectoryConnection
                                 If Not String.IsNullOrEmpty(gDsPath) Then
                                     ' In Emails mode, only members that have an e-mail address
                                     ' are returned.
-                                    If includeTypes <> MemberTypes.Emails OrElse (includeTypes = MemberTypes.Emails AndAlso Not String.IsNullOrEmpty(emailAddress)) Then
+                                    If includeTypes <> MemberTypes.Emails OrElse (includeTypes = MemberTypes.Emails AndAlso member.Properties.Contains("mail")) Then
                                         members.Add(Tuple.Create(userName, emailAddress, domainName, groupTypeDescription, gDsPath))
                                     End If
                                 End If
@@ -353,6 +359,9 @@ Partial Public Class ActiveDirectoryConnection
                         End If
 
 
+                        Catch ex As Exception
+                            Log.AddText($"Error processing SearchResult: {ex}", True, "GetGroupMembers")
+                        End Try
                     Next
                 Catch ex As Exception
                     Log.AddText($"Error processing SearchResult: {ex}", True, "GetGroupMembers")
@@ -428,9 +437,9 @@ Partial Public Class ActiveDirectoryConnection
                 memberSearcher.PropertiesToLoad.Add("mail")
             End If
 
-            ' Only Users, Computers and UsersAndComputers set a filter here.
+            ' Only Users, Emails, Computers and UsersAndComputers set a filter here.
             Select Case includeTypes
-                Case MemberTypes.Users
+                Case MemberTypes.Users, MemberTypes.Emails
                     memberSearcher.Filter = String.Format("(&(objectCategory=person)(objectClass=user)(primaryGroupID={0}))", primaryGroupToken)
                 Case MemberTypes.Computers
                     memberSearcher.Filter = String.Format("(&(objectCategory=computer)(objectClass=computer)(primaryGroupID={0}))", primaryGroupToken)
