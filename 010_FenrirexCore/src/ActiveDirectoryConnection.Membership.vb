@@ -101,9 +101,11 @@ Partial Public Class ActiveDirectoryConnection
             Log.AddText("Including Users and Computers in results.", True, "IsMemberInGroup")
         End If
 
+        Dim myAccountDirectorySearcher As DirectorySearcher = Nothing
+        Dim myGroupDirectorySearcher As DirectorySearcher = Nothing
+
         Try
 
-            Dim myAccountDirectorySearcher As DirectorySearcher
             ' In "DOMAIN\name" form only that domain is searched. A bare name goes to the global
             ' catalog, which covers the whole forest. Only the first two parts of the split are
             ' used, so "a\b\c" looks up "b" in domain "a".
@@ -151,7 +153,6 @@ Partial Public Class ActiveDirectoryConnection
                 Dim accountDN As String = accountResult.Properties("distinguishedName")(0).ToString
 
 
-                Dim myGroupDirectorySearcher As DirectorySearcher
                 ' The group name gets the same domain-or-global-catalog choice as the account
                 ' name.
                 If groupName.Contains("\") Then
@@ -194,6 +195,9 @@ Partial Public Class ActiveDirectoryConnection
         Catch ex As Exception
             Log.AddText(String.Format("Error: {0}", ex), True, "IsMemberInGroup")
             Return False
+        Finally
+            If myAccountDirectorySearcher IsNot Nothing Then myAccountDirectorySearcher.Dispose()
+            If myGroupDirectorySearcher IsNot Nothing Then myGroupDirectorySearcher.Dispose()
         End Try
 
 
@@ -577,6 +581,8 @@ Partial Public Class ActiveDirectoryConnection
             End Try
 
         End If
+
+        If SystemContainer IsNot Nothing Then SystemContainer.Dispose()
 
         Log.AddText(String.Format("Return: {0}", result), True, "TestDomainDirectoryAdminUnhandled")
 
