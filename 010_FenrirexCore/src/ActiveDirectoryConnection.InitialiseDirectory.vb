@@ -499,7 +499,9 @@ Partial Public Class ActiveDirectoryConnection
 					If Not (adsSearchResult Is Nothing) Then
 						' The domain group is added by its LDAP path, unlike the WinNT path used
 						' for the local group.
-						adsSearchResult.GetDirectoryEntry.Invoke("Add", New Object() {adsFenrirexAdministratorsGroup.Path})
+						Using adsBuiltinAdministrators As DirectoryEntry = adsSearchResult.GetDirectoryEntry
+							adsBuiltinAdministrators.Invoke("Add", New Object() {adsFenrirexAdministratorsGroup.Path})
+						End Using
 						outputLog.AppendLine(String.Format("  {0}  {1} Done.", domain, DirectoryGroups.Administrators))
 						Log.AddText(String.Format("{0}  {1} Done.", domain, DirectoryGroups.Administrators), True, "InitialiseDirectory")
 						boolAdded = True
@@ -547,7 +549,9 @@ Partial Public Class ActiveDirectoryConnection
 			While Not boolAdded AndAlso Not (adsSearchResult Is Nothing)
 				Try
 					If Not (adsSearchResult Is Nothing) Then
-						adsSearchResult.GetDirectoryEntry.Invoke("Add", New Object() {adsAuthenticationServersGroup.Path})
+						Using adsBuiltinAdministrators As DirectoryEntry = adsSearchResult.GetDirectoryEntry
+							adsBuiltinAdministrators.Invoke("Add", New Object() {adsAuthenticationServersGroup.Path})
+						End Using
 						outputLog.AppendLine(String.Format("  {0}  {1} Done.", domain, DirectoryGroups.Servers))
 						Log.AddText(String.Format("{0}  {1} Done.", domain, DirectoryGroups.Servers), True, "InitialiseDirectory")
 						boolAdded = True
