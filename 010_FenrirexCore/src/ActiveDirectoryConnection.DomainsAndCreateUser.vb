@@ -32,6 +32,9 @@ Partial Public Class ActiveDirectoryConnection
         Dim domainController As DirectoryEntry
         If path.Contains("LDAP://") Then
             domainController = New DirectoryEntry(path, Nothing, Nothing, AuthenticationTypes.ServerBind)
+            Using domainController
+                Return _domainControllerManager.GetContainers(domainController)
+            End Using
 
         ElseIf path.Contains(".") Then
             domainController = _domainControllerManager.GetDCdirectoryEntry(path)
@@ -273,7 +276,7 @@ Partial Public Class ActiveDirectoryConnection
                 Log.AddText("AccountDomainAdminsSid has been cached", True, "GetWellKnownSid")
                 ' Dictionary.Add throws on a duplicate key. The ContainsKey check above
                 ' ensures the key is absent whenever this line is reached.
-                _sidDomainAdmins.Add(domain, result)
+                If result IsNot Nothing Then _sidDomainAdmins.Add(domain, result)
 
             Case WellKnownSidType.AccountEnterpriseAdminsSid
 
