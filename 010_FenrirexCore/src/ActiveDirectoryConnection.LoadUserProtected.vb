@@ -116,7 +116,7 @@ Partial Public Class ActiveDirectoryConnection
                 user.EmergencyOverrideUses = pgu.EmergencyOverrideUses
                 Log.AddText(String.Format("EmergencyOverrideUses set to: {0}", user.EmergencyOverrideUses), True, "LoadUserProtected")
                 user.OnlineVaultAdPassword = pgu.OnlineVaultAdPassword
-                Log.AddTextLength(String.Format("OnlineVaultAdPassword set to: {0} characters", 0), user.OnlineVaultAdPassword, True)
+                Log.AddTextLength("OnlineVaultAdPassword set to: {0} characters", user.OnlineVaultAdPassword, True)
                 user.PasswordLengthAD = pgu.PasswordLengthAD
                 Log.AddText(String.Format("PasswordLengthAD set to: {0}", user.PasswordLengthAD), True, "LoadUserProtected")
                 user.RadiusAccessChallengeSet = pgu.RadiusAccessChallengeSet
@@ -136,7 +136,7 @@ Partial Public Class ActiveDirectoryConnection
                 If Not pgu.TokenIDs Is Nothing AndAlso pgu.TokenIDs.Length > 0 AndAlso user.Devices.Count = 0 Then
                     ' Legacy device that needs to be migrated to the enhanced Fenrirex Mobile
                     Dim userRemoteSeed As String = SymmetricCrypto.GetRemoteSeedHash(user.UserSeed)
-                    Log.AddText(String.Format("Legacy userRemoteSeed: {0}", userRemoteSeed), True, "LoadUserProtected")
+                    Log.AddTextLength("Legacy userRemoteSeed: {0} characters", userRemoteSeed, True)
                     Dim deviceNumber As Integer = 1
                     For Each tokenId As String In pgu.TokenIDs
                         ' Each token ID is "enabled:type:id" once spaces are removed, e.g. "1
@@ -193,8 +193,8 @@ Partial Public Class ActiveDirectoryConnection
             End Try
 
             ' The error check that throws sits inside this block. For a PsmOnly user, a core
-            ' blob failure collected in sb is never written to the event log or thrown: the
-            ' user is marked loaded with the defaults and may still be saved.
+            ' blob failure collected in sb is checked after this block and thrown before the
+            ' user is marked loaded or saved.
             If Not user.PsmOnly Then
 
                 ' Get the PINgrid User Profile protected XML blob
@@ -385,6 +385,14 @@ Partial Public Class ActiveDirectoryConnection
                     Throw New ApplicationException(sb.ToString)
                 End If
 
+            End If
+
+            If sb.Length > 0 Then
+                ' An error occurred loading a XML blob
+                sb.Append(String.Format("{0}Unable to load the user account.", vbCrLf))
+                EventLog.WriteEntry(EventLogs.FenrirexAD, String.Format("One or more errors occurred loading protected user information.{0}{1}", vbCrLf, sb), EventLogEntryType.Warning, 2806)
+                Log.AddText("Throwing ApplicationException", True, "LoadUserProtected")
+                Throw New ApplicationException(sb.ToString)
             End If
 
             Log.AddText("LoadedProtected = True", True, "LoadUserProtected")
