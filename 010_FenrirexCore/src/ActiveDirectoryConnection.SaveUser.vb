@@ -943,7 +943,7 @@ Partial Public Class ActiveDirectoryConnection
                             'myXMLblob.OathLastLogins
                             myXMLblob.OathLastLogins = user.OathLastLogins
 
-                            Log.AddText(String.Format("XML OathLastLogins set to: {0} entries", myXMLblob.OathLastLogins), True, "SaveUser")
+                            Log.AddText("XML OathLastLogins set to: {0} entries", myXMLblob.OathLastLogins, True, "SaveUser")
 
                             Log.AddText(String.Format("myXMLblob Modified: {0}", myXMLblob.Modified), True, "SaveUser")
 
