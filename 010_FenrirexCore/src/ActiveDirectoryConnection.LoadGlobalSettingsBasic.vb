@@ -38,11 +38,13 @@ Partial Public Class ActiveDirectoryConnection
                     ' The old path must be captured before the field is reassigned on the next
                     ' lines, or the warning could not report it.
                     Dim oldPath As String = _globalsettingsDirectoryEntry.Path
+                    Dim oldEntry As DirectoryEntry = _globalsettingsDirectoryEntry
                     Log.AddText($"oldPath: {oldPath}", True, "LoadGlobalSettingsBasic")
                     Log.AddText("Get Global Settings Directory Entry", True, "LoadGlobalSettingsBasic")
                     ' If this lookup also fails, the exception leaves the inner handler and is
                     ' reported by the outer one as event 3815.
                     _globalsettingsDirectoryEntry = GetResourceDirectoryEntry(Resources.GlobalSettings)
+                    oldEntry.Dispose()
                     Dim newPath As String = _globalsettingsDirectoryEntry.Path
                     Log.AddText($"newPath: {newPath}", True, "LoadGlobalSettingsBasic")
                     EventLog.WriteEntry(EventLogs.FenrirexAD, $"The Global Settings location ({oldPath}) is no longer available. A refreshed path ({newPath}) will be used.", EventLogEntryType.Warning, 2822)
