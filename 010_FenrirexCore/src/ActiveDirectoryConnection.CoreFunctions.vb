@@ -347,13 +347,15 @@ Partial Public Class ActiveDirectoryConnection
 
 
         Catch ex As Exception
-            ' Failures while building or encrypting the protected settings are only logged and
-            ' written to the event log, never thrown. The method then returns normally without
-            ' committing, because modified stays False unless the SetDataInAttribute call
+            ' Failures while building or encrypting the protected settings are logged, written
+            ' to the event log and thrown as an ApplicationException. Nothing is committed in
+            ' that case, because modified stays False unless the SetDataInAttribute call
             ' completed.
             EventLog.WriteEntry(EventLogs.FenrirexAD, String.Format("Unable to save Protected Global Settings information.{0}{1}", vbNewLine, ex.Message), EventLogEntryType.Error, EventLogs.Events.Use.ADfenrirexGlobalSettingsSaveProtectedXMLFail1)
             Log.AddText("Unable to save Protected Global Settings information.", True, "SaveGlobalSettings")
             Log.AddText(String.Format("Error: {0}", ex), True, "SaveGlobalSettings")
+            Log.AddText("Throwing ApplicationException", True, "SaveGlobalSettings")
+            Throw New ApplicationException(String.Format("Unable to save Protected Global Settings information:{0}{1}", vbNewLine, ex.Message))
         End Try
         Log.AddText("Modified: " & modified.ToString, True, "SaveGlobalSettings")
 
