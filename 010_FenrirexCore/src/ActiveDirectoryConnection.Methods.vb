@@ -128,6 +128,7 @@ Partial Public Class ActiveDirectoryConnection
                                                 EventLogEntryType.Warning, &HAF1, user.AccountSid)
                             Log.AddText($"An error occurred locating the user object {user.UPN} via UPN." & ControlChars.NewLine & ex.ToString, True,
                                "GetUserDirectoryEntryUnhandled")
+                            If searcher IsNot Nothing Then searcher.Dispose()
                             Throw ex
                         End Try
                         ' The administrator fallback applies only when the UPN contains
@@ -161,6 +162,7 @@ Partial Public Class ActiveDirectoryConnection
                                     Dim obj As DirectoryEntry = GetUserDirectoryEntryUnhandled(user, attribute, value)
                                     Log.AddText("Returning the administrator user directory entry", True,
                                            "GetUserDirectoryEntryUnhandled")
+                                    If searcher IsNot Nothing Then searcher.Dispose()
                                     Return obj
                                 End If
                             End If
@@ -241,6 +243,7 @@ Partial Public Class ActiveDirectoryConnection
                             ' cleared and the loop stops, so the adminDisplayName search below
                             ' runs.
                             For Each result As SearchResult In searchResultCollection
+                                searcher.Dispose()
                                 searcher = New DirectorySearcher(result.GetDirectoryEntry)
                                 searcher.PropertyNamesOnly = True
                                 searcher.Filter = $"(&(objectCategory=person)(objectClass=person)(CN={EscapeLdapFilterValue(user.AccountName)}))"
@@ -248,12 +251,13 @@ Partial Public Class ActiveDirectoryConnection
                            "GetUserDirectoryEntryUnhandled")
                                 Log.AddText("Searching for external user", True,
                                            "GetUserDirectoryEntryUnhandled")
-                                searchResult = searcher.FindOne
+                                Dim containerResult As SearchResult = searcher.FindOne
                                 Log.AddText("Search for user in Realm complete", True,
                            "GetUserDirectoryEntryUnhandled")
-                                If searchResult IsNot Nothing Then
+                                If containerResult IsNot Nothing Then
                                     If firstpass = True Then
                                         firstpass = False
+                                        searchResult = containerResult
                                         'Multiple domains may have external users configured with the same user name
                                     Else
                                         searchResult = Nothing
@@ -261,12 +265,14 @@ Partial Public Class ActiveDirectoryConnection
                                     End If
                                 End If
                             Next
+                            searchResultCollection.Dispose()
                             ' This search needs exactly one match across all realms. Zero or
                             ' several matches leave the result empty.
                             If searchResult Is Nothing Then
                                 Log.AddText($"Account not found in a Realm container {user.Realm}", True,
                            "GetUserDirectoryEntryUnhandled")
                                 'The user may have been invited from the forest root to another directory
+                                searcher.Dispose()
                                 searcher = New DirectorySearcher(realmContainer)
                                 searcher.PropertyNamesOnly = True
                                 searcher.SearchScope = SearchScope.Subtree
@@ -350,6 +356,7 @@ Partial Public Class ActiveDirectoryConnection
                            "GetUserDirectoryEntryUnhandled")
                         Log.AddText("Creating searcher", True,
                            "GetUserDirectoryEntryUnhandled")
+                        If searcher IsNot Nothing Then searcher.Dispose()
                         searcher = _domainControllerManager.GetDomainSearcher(searchdomain, "")
                         Log.AddText($"Domain Searcher created for domain: {searchdomain}", True,
                        "GetUserDirectoryEntryUnhandled")
@@ -371,6 +378,7 @@ Partial Public Class ActiveDirectoryConnection
                         searcher.PropertiesToLoad.Add("objectClass")
                         Log.AddText("Searching for user(s)", True,
                                        "GetUserDirectoryEntryUnhandled")
+                        If searchResults IsNot Nothing Then searchResults.Dispose()
                         searchResults = searcher.FindAll
                         Log.AddText($"Number of results: {searchResults.Count}", True,
                            "GetUserDirectoryEntryUnhandled")
@@ -577,6 +585,7 @@ Partial Public Class ActiveDirectoryConnection
                 Else
                     Log.AddText("Returning nothing", True,
                        "GetUserDirectoryEntryUnhandled")
+                    userDirectoryEntry.Dispose()
                     Return Nothing
                 End If
 
