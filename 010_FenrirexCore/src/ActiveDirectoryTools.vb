@@ -42,13 +42,15 @@ Public Class ActiveDirectoryTools
         ' runs at a time.
         SyncLock _lock
             de = New DirectoryEntry(String.Format("WinNT://{0},computer", GetComputerNetBiosName))
-            If groupName.Contains("\") Then
-                ' Only the text after the first backslash is used. Example:
-                ' "BUILTIN\Administrators" looks up "Administrators".
-                Return de.Children.Find(groupName.Split("\")(1), schemaClassName)
-            End If
+            Using de
+                If groupName.Contains("\") Then
+                    ' Only the text after the first backslash is used. Example:
+                    ' "BUILTIN\Administrators" looks up "Administrators".
+                    Return de.Children.Find(groupName.Split("\")(1), schemaClassName)
+                End If
 
-            Return de.Children.Find(groupName, schemaClassName)
+                Return de.Children.Find(groupName, schemaClassName)
+            End Using
         End SyncLock
     End Function
 
@@ -222,15 +224,18 @@ Public Class ActiveDirectoryTools
             strRealmName = String.Empty
             ' A path that does not exist yields an empty realm name.
             If DirectoryEntry.Exists(LDAPPath) Then
-                Dim de As New DirectoryEntry(LDAPPath)
+                Using de As New DirectoryEntry(LDAPPath)
 
-                ' For a person the realm is the parent container. Any other entry is taken to
-                ' be the realm itself.
-                If de.SchemaClassName = "person" Then
-                    strRealmName = de.Parent.Name.Replace("CN=", "")
-                Else
-                    strRealmName = de.Name.Replace("CN=", "")
-                End If
+                    ' For a person the realm is the parent container. Any other entry is taken to
+                    ' be the realm itself.
+                    If de.SchemaClassName = "person" Then
+                        Using parentEntry As DirectoryEntry = de.Parent
+                            strRealmName = parentEntry.Name.Replace("CN=", "")
+                        End Using
+                    Else
+                        strRealmName = de.Name.Replace("CN=", "")
+                    End If
+                End Using
 
             End If
 
@@ -449,21 +454,21 @@ Public Class ActiveDirectoryTools
         Try
             ' Add SID revision.
             strSid.Append(sidBytes(0).ToString())
-            ' Next six bytes are SID authority value.
-            If sidBytes(6) <> 0 OrElse sidBytes(5) <> 0 Then
-                Dim strAuth As String = String.Format("0x{0:2x}{1:2x}{2:2x}{3:2x}{4:2x}{5:2x}", CShort(sidBytes(1)), CShort(sidBytes(2)), CShort(sidBytes(3)), CShort(sidBytes(4)), CShort(sidBytes(5)), CShort(sidBytes(6)))
+            ' Bytes 2 to 7 are the SID authority value.
+            If sidBytes(2) <> 0 OrElse sidBytes(3) <> 0 Then
+                Dim strAuth As String = String.Format("0x{0:x2}{1:x2}{2:x2}{3:x2}{4:x2}{5:x2}", CShort(sidBytes(2)), CShort(sidBytes(3)), CShort(sidBytes(4)), CShort(sidBytes(5)), CShort(sidBytes(6)), CShort(sidBytes(7)))
 
                 strSid.Append("-")
                 strSid.Append(strAuth)
             Else
 
-                Dim authority As Long = CLng((sidBytes(1) + ((CInt(sidBytes(2))) << 8) + ((CInt(sidBytes(3))) << 16) + ((CInt(sidBytes(4))) << 24)))
+                Dim authority As Long = CLng(sidBytes(7)) + (CLng(sidBytes(6)) << 8) + (CLng(sidBytes(5)) << 16) + (CLng(sidBytes(4)) << 24)
                 strSid.Append("-")
                 strSid.Append(authority.ToString())
             End If
 
-            ' Skip revision and authority value (seven bytes).
-            Dim dwSubAuthorities As Integer = Convert.ToInt32(sidBytes(7))
+            ' Byte 1 holds the number of subauthorities.
+            Dim dwSubAuthorities As Integer = Convert.ToInt32(sidBytes(1))
             Dim dwSidIndex As Integer = 0
 
             ' Add SID subauthorities.
@@ -500,9 +505,10 @@ Public Class ActiveDirectoryTools
             Using deLocalSAM As New DirectoryEntry("WinNT://./" & GroupName & ",group")
                 ' Loop through all of the members
                 For Each objMember As Object In DirectCast(deLocalSAM.Invoke("Members"), System.Collections.IEnumerable)
-                    Dim deMember As New DirectoryEntry(objMember)
-                    ' Only each member's Name is returned, without any domain part.
-                    retVal.Add(deMember.Name)
+                    Using deMember As New DirectoryEntry(objMember)
+                        ' Only each member's Name is returned, without any domain part.
+                        retVal.Add(deMember.Name)
+                    End Using
                 Next
             End Using
         End SyncLock
@@ -560,11 +566,18 @@ Public Class ActiveDirectoryTools
     ''' <returns>Returns a Tuple Include the Domain Controller, and a Boolean indicating if the current server is the PDC Emulator.</returns>
     Public Shared Function CurrentDomainControllerPdcEmulatorStatus() As Tuple(Of DomainController, Boolean)
         Dim PdcEmulator As DomainController = Nothing
-        Dim domainControllers As DomainControllerCollection = Domain.GetCurrentDomain.DomainControllers
+        Dim domainControllers As DomainControllerCollection
+        Using currentDomain As Domain = Domain.GetCurrentDomain
+            domainControllers = currentDomain.DomainControllers
+        End Using
 
         For Each dc As DomainController In domainControllers
             ' If several controllers report the PDC role, the last one is kept.
             If dc.Roles.Contains(ActiveDirectoryRole.PdcRole) Then PdcEmulator = dc
+        Next
+
+        For Each dc As DomainController In domainControllers
+            If dc IsNot PdcEmulator Then dc.Dispose()
         Next
 
         If PdcEmulator Is Nothing Then

@@ -45,13 +45,15 @@ namespace System.DirectoryServices.ActiveDirectory
         }
     }
 
-    public class Domain
+    public class Domain : IDisposable
     {
         private readonly string _dn;
 
         private Domain(string dn) { _dn = dn; }
 
         public static Domain GetCurrentDomain() => new Domain(Discovery.RootDse("defaultNamingContext"));
+
+        public void Dispose() { }
 
         public string Name => Discovery.DnsName(_dn);
 
@@ -75,7 +77,7 @@ namespace System.DirectoryServices.ActiveDirectory
 
     public enum ActiveDirectoryRole { PdcRole = 2 }
 
-    public class DomainController
+    public class DomainController : IDisposable
     {
         private readonly Domain _domain;
         private readonly bool _pdc;
@@ -89,6 +91,7 @@ namespace System.DirectoryServices.ActiveDirectory
 
         public string Name { get; }
         public Domain Domain => _domain ?? Domain.GetCurrentDomain();
+        public void Dispose() { }
         public ActiveDirectoryRoleCollection Roles => new ActiveDirectoryRoleCollection(_pdc ? new[] { ActiveDirectoryRole.PdcRole } : new ActiveDirectoryRole[0]);
     }
 
@@ -185,6 +188,7 @@ namespace System.DirectoryServices.ActiveDirectory
 
     public class ActiveDirectoryOperationException : Exception
     {
+        public ActiveDirectoryOperationException(string message) : base(message) { }
         public ActiveDirectoryOperationException(string message, Exception inner) : base(message, inner) { }
     }
 
