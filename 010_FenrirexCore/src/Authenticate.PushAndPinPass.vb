@@ -159,10 +159,12 @@ Partial Public Class Authenticate
                 _log.AddText($"Real Time tokenLifeSpanInMinutes: {tokenLifeSpanInMinutes}", True, "PinPassLogin")
             End If
 
-            _log.AddText($"PinPassTokenBuffer length: {authUser.PinPassTokenBuffer.Length}", True, "PinPassLogin")
-            For Each token In authUser.PinPassTokenBuffer
-                _log.AddText(token, True, "PinPassLogin")
-            Next
+            _log.AddText($"PinPassTokenBuffer length: {authUser.PinPassTokenBuffer?.Length}", True, "PinPassLogin")
+            If authUser.PinPassTokenBuffer IsNot Nothing Then
+                For Each token In authUser.PinPassTokenBuffer
+                    _log.AddText(Logfile.FormatPassword(token), True, "PinPassLogin")
+                Next
+            End If
 
             If bytSeed Is Nothing Then
                 _log.AddText("bytSeed: Nothing", True, "PinPassLogin")
