@@ -86,7 +86,7 @@ Partial Public Class Authenticate
                     _log.AddText($"validTokenPosition: {TotalTOTP}", True, "PinPhraseTransactionLogin")
 
                     'Find device used
-                    Dim deviceInfo As (String, Boolean, Device) = GetFenrirexAuthenticatorDeviceInfo(authUser, tokens(TotalTOTP), "")
+                    Dim deviceInfo As (String, Boolean, Device) = GetFenrirexAuthenticatorDeviceInfo(authUser, tokens(TotalTOTP), transactionData)
 
                     _log.AddText($"User biometric required: {authUser.RequireBiometricSeed}, device info result: {deviceInfo.Item2}", True, "PinPhraseTransactionLogin")
                     _log.AddText($"deviceText: {deviceInfo.Item1}", True, "PinPhraseTransactionLogin")
@@ -229,7 +229,7 @@ Partial Public Class Authenticate
                     _log.AddText($"validTokenPosition: {TotalTOTP}", True, "PinGridTransactionLogin")
 
                     'Find device used
-                    Dim deviceInfo As (String, Boolean, Device) = GetFenrirexAuthenticatorDeviceInfo(authUser, tokens(TotalTOTP), "")
+                    Dim deviceInfo As (String, Boolean, Device) = GetFenrirexAuthenticatorDeviceInfo(authUser, tokens(TotalTOTP), transactionData)
 
                     _log.AddText($"User biometric required: {authUser.RequireBiometricSeed}, device info result: {deviceInfo.Item2}", True, "PinGridTransactionLogin")
                     _log.AddText($"deviceText: {deviceInfo.Item1}", True, "PinGridTransactionLogin")
@@ -511,7 +511,7 @@ Partial Public Class Authenticate
                     'In the case of Twilio, this expiration time would normally be 1 minute but as the retry queue is checked before the previous token is
                     'flushed from authUser.PinPhraseTokenBuffer, then we allow for two minutes instead.
 
-                    If Common.PerformMessageDelivery(product, DeliveryMethods.SMS, _globalSettings, authUser.MobileNumber, messageHeader, messageBody, _log) = True And Common.TokenSendLimitAvailable(authUser.SMSRetryQueue, _globalSettings.SMSSendLimit, delivery) Then
+                    If Common.TokenSendLimitAvailable(authUser.SMSRetryQueue, _globalSettings.SMSSendLimit, delivery) AndAlso Common.PerformMessageDelivery(product, DeliveryMethods.SMS, _globalSettings, authUser.MobileNumber, messageHeader, messageBody, _log) = True Then
 
                         _log.AddText("Message succesfully delivered via SMS.", True, "PreSendTokens")
                         EventLog.WriteEntry(EventLogs.FenrirexCore, $"{Common.NormaliseProductName(product)} token successfully delivered to {authUser.AccountName} via SMS.", EventLogEntryType.Information, 1519)
