@@ -66,7 +66,7 @@ Partial Public Class Authenticate
     ' Every early return below sends this default, so any missing input or failed check ends as
     ' AccessReject with an empty AdPassword.
     Dim returnData = New RadiusReturnData With {.RadiusReturnCode = RadiusRfcCodes.AccessReject, .AdPassword = String.Empty}
-    Dim radiusUser As User
+    Dim radiusUser As User = Nothing
 
     If String.IsNullOrEmpty(accountName) Then
       _log.AddText($"Accountname is nothing. Returning {returnData.RadiusReturnCode}", True, "AuthenticateRadiusAccount")
@@ -99,6 +99,7 @@ Partial Public Class Authenticate
       ' An exception yields StatusServer rather than AccessReject, so an internal failure is not
       ' reported as a denied login.
       returnData.RadiusReturnCode = RadiusRfcCodes.StatusServer
+      radiusUser?.Dispose()
       _log.AddLineBlank()
       Return returnData
     End Try
