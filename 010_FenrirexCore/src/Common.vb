@@ -29,7 +29,7 @@ Public Class Common
       ' S-1-5-32-544 is the well-known SID of the built-in Administrators group. Mono's identity
       ' carries no group claims; its principal answers the role (root holds it).
       Return WP.Claims.
-          Any(Function(c) c.Value = "S-1-5-32-544") OrElse WP.IsInRole(System.Security.Principal.WindowsBuiltInRole.Administrator)
+          Any(Function(c) c.Type = System.Security.Claims.ClaimTypes.GroupSid AndAlso c.Value = "S-1-5-32-544") OrElse WP.IsInRole(System.Security.Principal.WindowsBuiltInRole.Administrator)
 
     Catch ex As UnauthorizedAccessException
       Return False
@@ -611,7 +611,7 @@ Public Class Common
           If IsArray(array2(index)) Then
             Return False
           ElseIf array1(index) Is Nothing Then
-            Return array2(index) Is Nothing
+            If array2(index) IsNot Nothing Then Return False
           ElseIf array2(index) Is Nothing Then
             Return False
           ElseIf array1(index).Equals(array2(index)) = False Then
