@@ -125,8 +125,16 @@ Public Class Device
             Case YubiKeyDescription
                 Return DeviceTypes.YubiKey
 
-            ' Only the names matched above are accepted. Any other text throws, including
-            ' names that DeviceTypeToString can return.
+            Case OathAuthenticatorDescription
+                Return DeviceTypes.OathAuthenticator
+
+            Case SecurityKeyDescription
+                Return DeviceTypes.SecurityKey
+
+            Case SyncedPasskeyDescription
+                Return DeviceTypes.MobileDevice
+
+            ' Only the names matched above are accepted. Any other text throws.
             Case Else
                 Throw New ApplicationException("An invalid device type was specified.")
         End Select
