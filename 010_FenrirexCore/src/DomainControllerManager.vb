@@ -830,7 +830,7 @@ Public Class DomainControllerManager
         End If
 
         _log.AddText($"Calling GetRootPartitionSearcher", True, NameOf(LoadForestDomainNames))
-        Using configPartitionSearcher As DirectorySearcher = GetConfigurationPartitionSearcher()
+        Using configPartitionSearcher As DirectorySearcher = GetConfigurationPartitionSearcher(), configPartitionSearchRoot As DirectoryEntry = configPartitionSearcher.SearchRoot
             configPartitionSearcher.SearchScope = SearchScope.Subtree
             configPartitionSearcher.PropertiesToLoad.Add("nETBIOSName")
 
@@ -838,6 +838,7 @@ Public Class DomainControllerManager
             ' _DomainDnsNames, so the NetBIOS name at index i belongs to the DNS name at index i.
             ' When no crossRef with a NetBIOS name exists, the DNS name fills the slot so the
             ' alignment holds.
+            _DomainNetBiosNames.Clear()
             For Each relativeDnsDomainName In DomainDnsNames
                 configPartitionSearcher.Filter = $"(&(objectcategory=Crossref)(dnsRoot={relativeDnsDomainName})(nETBIOSName=*))"
                 _log.AddText($"Filter: {configPartitionSearcher.Filter}", True, NameOf(LoadForestDomainNames))
@@ -1195,9 +1196,9 @@ Public Class DomainControllerManager
                     _log.AddText($"Using Domain Controller: {targetDCname}", True, NameOf(GetDomainSearcher))
                     Dim ldapPath As String = $"LDAP://{targetDCname}/{searchRootPath},{ActiveDirectoryTools.GetDistinguishedNameFromDNSdomain(targetDomainDnsName)}"
                     _log.AddText($"Connecting to path: {ldapPath}", True, NameOf(GetDomainSearcher))
-                    Using adEntry As New DirectoryEntry(ldapPath, Nothing, Nothing, AuthenticationTypes.ServerBind)
-                        dcSearcher = New DirectorySearcher(adEntry)
-                    End Using
+                    Dim adEntry As New DirectoryEntry(ldapPath, Nothing, Nothing, AuthenticationTypes.ServerBind)
+                    dcSearcher = New DirectorySearcher(adEntry)
+                    AddHandler dcSearcher.Disposed, Sub(sender As Object, e As EventArgs) adEntry.Dispose()
                     _log.AddText($"Searcher created", True, NameOf(GetDomainSearcher))
                 End If
 
@@ -1653,20 +1654,23 @@ Public Class DomainControllerManager
                     ' Escapes the LDAP filter special characters. Backslash goes first, or the
                     ' backslashes added for *, ( and ) would be escaped a second time.
                     Dim escapedComputerName As String = computerName.Replace("\", "\5c").Replace("*", "\2a").Replace("(", "\28").Replace(")", "\29").Replace(ChrW(0), "\00")
-                    Dim adSearcher As DirectorySearcher = GetGlobalCatalogSearcher()
-                    adSearcher.SearchScope = SearchScope.Subtree
-                    adSearcher.Filter = $"(&(objectClass=computer)(cn={escapedComputerName}))"
-                    adSearcher.PropertyNamesOnly = True
-                    adSearcher.FindAll()
+                    Using adSearcher As DirectorySearcher = GetGlobalCatalogSearcher()
+                        If adSearcher IsNot Nothing Then
+                            adSearcher.SearchScope = SearchScope.Subtree
+                            adSearcher.Filter = $"(&(objectClass=computer)(cn={escapedComputerName}))"
+                            adSearcher.PropertyNamesOnly = True
+                            adSearcher.FindAll()
 
-                    Using mySearchResultCollection As SearchResultCollection = adSearcher.FindAll
-                        _log.AddText($"mySearchResultCollection.Count: {mySearchResultCollection.Count}", True, NameOf(GetDnsDomainNameFromComputerName))
-                        ' Only a single match is used. Zero matches, or several same-named
-                        ' computers across the forest, give an empty result.
-                        If mySearchResultCollection.Count = 1 Then
-                            Dim dn As String = mySearchResultCollection(0).Path
-                            _log.AddText($"dn: {dn}", True, NameOf(GetDnsDomainNameFromComputerName))
-                            domainName = ActiveDirectoryTools.GetDNSdomainFromLDAPpath(dn)
+                            Using mySearchResultCollection As SearchResultCollection = adSearcher.FindAll
+                                _log.AddText($"mySearchResultCollection.Count: {mySearchResultCollection.Count}", True, NameOf(GetDnsDomainNameFromComputerName))
+                                ' Only a single match is used. Zero matches, or several same-named
+                                ' computers across the forest, give an empty result.
+                                If mySearchResultCollection.Count = 1 Then
+                                    Dim dn As String = mySearchResultCollection(0).Path
+                                    _log.AddText($"dn: {dn}", True, NameOf(GetDnsDomainNameFromComputerName))
+                                    domainName = ActiveDirectoryTools.GetDNSdomainFromLDAPpath(dn)
+                                End If
+                            End Using
                         End If
                     End Using
                 End If

@@ -18,6 +18,7 @@ namespace System.DirectoryServices
             _searchRoot = searchRoot;
         }
 
+        public DirectoryEntry SearchRoot => _searchRoot;
         public string Filter { get; set; } = "(objectClass=*)";
         public SearchScope SearchScope { get; set; } = SearchScope.Subtree;
         public StringCollection PropertiesToLoad { get; } = new StringCollection();
