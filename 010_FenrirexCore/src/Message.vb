@@ -456,8 +456,8 @@ Try
 log.AddText("Attempting to send Email using primary SMTP server.", True, "SmtpClientSend")
 smtpClient.Send(mailMessage)
 log.AddText("Primary email send successful.", True, "SmtpClientSend")
-' The message is disposed only after a successful send. On failure it must stay
-' usable for the retry on the secondary server.
+' On success the message is disposed here. On failure it must stay usable for the
+' retry on the secondary server.
 mailMessage.Dispose()
 SmtpClientSend = True
 Catch ex As Exception
@@ -499,6 +499,8 @@ End Try
 Finally
 ' This runs on success and on both throwing paths.
 log.AddText("SmtpClientSend complete.", True, "SmtpClientSend")
+smtpClient.Dispose()
+mailMessage.Dispose()
 
 End Try
 
