@@ -99,7 +99,7 @@ Namespace Messages
             Dim startPos As Integer = InStr(HtmlBody, startComment, CompareMethod.Text)
             Dim endPos As Integer = InStr(HtmlBody, endComment, CompareMethod.Text)
             If startPos > 0 And endPos > 0 Then
-                HtmlBody = HtmlBody.Remove(startPos - 1, (1 + endPos - startPos) + endComment.Length)
+                HtmlBody = HtmlBody.Remove(startPos - 1, (endPos - startPos) + endComment.Length)
             End If
         End Sub
 
