@@ -63,8 +63,8 @@ Namespace Messages
                             ClearCommentTag("<!-- MustChangeAtNextLogonStart -->")
                             ClearCommentTag("<!-- MustChangeAtNextLogonEnd -->")
                         End If
-                        ClearCommentTag("<!-- ShowSSPLoginStart-->")
-                        ClearCommentTag("<!-- ShowSSPLoginEnd-->")
+                        ClearCommentTag("<!-- ShowSSPLoginStart -->")
+                        ClearCommentTag("<!-- ShowSSPLoginEnd -->")
                     Case AccountAction.DisableAccount
                         RemoveBetweenComments("<!-- MustChangeAtNextLogonStart -->", "<!-- MustChangeAtNextLogonEnd -->")
                         RemoveBetweenComments("<!-- PasswordNeverExpiresStart -->", "<!-- PasswordNeverExpiresEnd -->")
