@@ -192,6 +192,10 @@ Public Class OneTimeCodeDatabase
             ' Removes the root with every container and code entry beneath it, covering all
             ' container names, not only this instance's Container.
             dirEntry.DeleteTree()
+            If _databaseContainerDirectoryEntry IsNot Nothing Then
+              _databaseContainerDirectoryEntry.Dispose()
+              _databaseContainerDirectoryEntry = Nothing
+            End If
 
             _log.AddText("Setting result = True", True, "DeleteDatabaseRoot")
 
@@ -229,6 +233,8 @@ Public Class OneTimeCodeDatabase
           _log.AddText("Calling DeleteTree.", True, "DeleteDatabaseContainer")
 
           _databaseContainerDirectoryEntry.DeleteTree()
+          _databaseContainerDirectoryEntry.Dispose()
+          _databaseContainerDirectoryEntry = Nothing
 
           _log.AddText("Setting result = True", True, "DeleteDatabaseContainer")
           result = True
@@ -274,7 +280,7 @@ Public Class OneTimeCodeDatabase
 
       ' Find and bind to the System container
       ' CN=System,DC=Windows,DC=Tld
-      Dim searcher As DirectorySearcher
+      Dim searcher As DirectorySearcher = Nothing
       Dim searchResult As SearchResult
       Dim parent, fenriRex As DirectoryEntry
 
@@ -296,6 +302,10 @@ Public Class OneTimeCodeDatabase
         _log.AddLineBlank()
         Throw New ApplicationException("Unable to locate the System container.", ex)
 
+      Finally
+        If searcher IsNot Nothing Then
+          searcher.Dispose()
+        End If
       End Try
 
       Try
@@ -476,7 +486,7 @@ Public Class OneTimeCodeDatabase
 
     SyncLock _lock
 
-      Dim userOtcEntry As DirectoryEntry
+      Dim userOtcEntry As DirectoryEntry = Nothing
 
       Try
         ' Entries are named by the account GUID, so each user has at most one code. A second
@@ -511,6 +521,10 @@ Public Class OneTimeCodeDatabase
 
         End If
 
+        If userOtcEntry IsNot Nothing Then
+          userOtcEntry.Dispose()
+        End If
+
         Try
           userOtcEntry = Me._databaseContainerDirectoryEntry.Children.Find("CN=" & user.AccountGuid)
           userOtcEntry.Properties("displayName").Value = pwHash
@@ -531,7 +545,11 @@ Public Class OneTimeCodeDatabase
       _log.AddText("Setting ACL on """ + userOtcEntry.Path + """ OU", True, "CreateOneTimeCode")
       ' The ACL is applied after the entry is committed, because the entry must exist before its
       ' security descriptor can be written. This runs for new and overwritten entries alike.
-      Me.SetDatabaseACL(userOtcEntry)
+      Try
+        Me.SetDatabaseACL(userOtcEntry)
+      Finally
+        userOtcEntry.Dispose()
+      End Try
 
     End SyncLock
 
@@ -564,7 +582,7 @@ Public Class OneTimeCodeDatabase
 
     SyncLock _lock
 
-      Dim userOTC As DirectoryEntry
+      Dim userOTC As DirectoryEntry = Nothing
 
       Try
         userOTC = Me._databaseContainerDirectoryEntry.Children.Find("CN=" & user.AccountGuid)
@@ -612,6 +630,10 @@ Public Class OneTimeCodeDatabase
 
       Catch ex As Exception
         _log.AddText("Unable to access OTC entry for user " & user.ToString & ". Error: " & ex.ToString, True, "CheckOneTimeCode")
+      Finally
+        If userOTC IsNot Nothing Then
+          userOTC.Dispose()
+        End If
       End Try
     End SyncLock
 
@@ -649,11 +671,15 @@ Public Class OneTimeCodeDatabase
         ' changed while it is being enumerated. An error part way through ends the scan quietly,
         ' and entries already collected are still removed.
         For Each dirEntry As DirectoryEntry In _databaseContainerDirectoryEntry.Children
-          If Common.GetDateFromString(dirEntry.Properties("wWWHomePage").Value.ToString) <= now Then
-            ' The cn value is the account GUID, because entries are created as "CN=" plus
-            ' AccountGuid. The private RemoveEntry adds the "CN=" prefix back.
-            expiredCodeList.Add(dirEntry.Properties("cn").Value.ToString)
-          End If
+          Try
+            If Common.GetDateFromString(dirEntry.Properties("wWWHomePage").Value.ToString) <= now Then
+              ' The cn value is the account GUID, because entries are created as "CN=" plus
+              ' AccountGuid. The private RemoveEntry adds the "CN=" prefix back.
+              expiredCodeList.Add(dirEntry.Properties("cn").Value.ToString)
+            End If
+          Finally
+            dirEntry.Dispose()
+          End Try
         Next
       Catch ex As Exception
       End Try
