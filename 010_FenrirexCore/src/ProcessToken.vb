@@ -204,6 +204,9 @@ Public Class ProcessToken
                             tmpCap = Engine.GenerateCAP(tmpCoreSetting.PinGridMatrixMinNumberOfSquares, Engine.GetMessage(Now, tmpUser.PinGridLastLogins), UTF8.GetBytes(externalUser))
                             log.AddText($"strCAP: {tmpCap}", True)
                             grph_Grid = New GridGraphics(GetMatrixTheme(tmpCoreSetting.PinGridMatrixTheme), DetermineGridResolution(resolution, tmpCoreSetting.PinGridMatrixBitmapSizeDPI), q1Color, q2Color, q3Color, q4Color)
+                            If userBgColorProvided Then
+                                grph_Grid.BackgroundColour = userBgColor.ToArgb
+                            End If
                             bitmap_Out = grph_Grid.GenerateMatrix(tmpCap)
                         End If
                         If bitmap_Out IsNot Nothing Then
@@ -304,6 +307,9 @@ Public Class ProcessToken
             Catch excUSR As Exception
                 log.AddText($"Event log: Error Loading User.{vbNewLine}{excUSR}{vbNewLine}ID: 4122", True)
                 System.Diagnostics.EventLog.WriteEntry(EventLogs.FenrirexCore, $"Error Loading User{vbNewLine}{excUSR.Message}", EventLogEntryType.Error, 4122)
+                context.Response.Write("")
+                context.Response.Flush()
+                Exit Sub
             End Try
             If tmpCoreSetting IsNot Nothing AndAlso tmpCoreSetting.LoadedProtected Then
                 log.AddText($"coreSettings.Loaded: True", True)
@@ -453,6 +459,9 @@ Public Class ProcessToken
             Catch excUSR As Exception
                 log.AddText($"Event log: Error Loading User.{vbNewLine}{excUSR}{vbNewLine}ID: 4119", True)
                 System.Diagnostics.EventLog.WriteEntry(EventLogs.FenrirexCore, $"Error Loading User{vbNewLine}{excUSR.Message}", EventLogEntryType.Error, 4119)
+                context.Response.Write(DefaultResponse)
+                context.Response.Flush()
+                Exit Sub
             End Try
             If tmpCoreSetting IsNot Nothing AndAlso tmpCoreSetting.LoadedProtected Then
                 log.AddText($"coreSettings.Loaded: True", True)
