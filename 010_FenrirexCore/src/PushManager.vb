@@ -341,10 +341,15 @@ Public Class PushManager
                     authenticationTasks.Add(AuthenticateInternalAsync(pushServer, device, pushDomain, mfaLicenceDetails.LicenceKey, values, silent, taskCancellationSource))
                 Next
 
-                ' WhenAny also returns a task that faulted or was cancelled. Reading Result on
-                ' such a task throws an AggregateException, which is handled by the first
-                ' Catch below.
+                ' WhenAny also returns a task that faulted or was cancelled, so such tasks are
+                ' skipped while other devices are still pending. If every task fails, reading
+                ' Result on the last one throws an AggregateException, which is handled by the
+                ' first Catch below.
                 Dim completedTask = Await Task.WhenAny(authenticationTasks.ToArray()).ConfigureAwait(False)
+                Do While completedTask.Status <> TaskStatus.RanToCompletion AndAlso authenticationTasks.Count > 1
+                    authenticationTasks.Remove(completedTask)
+                    completedTask = Await Task.WhenAny(authenticationTasks.ToArray()).ConfigureAwait(False)
+                Loop
                 authenticationTasks.Remove(completedTask)
                 _log.AddText($"A push authentication task completed with result {completedTask.Result}.", True, "AuthenticatePushAllAsync")
                 ' Clearing the list only drops the references. The other device requests keep
@@ -423,7 +428,11 @@ Public Class PushManager
                     _log.AddText($"AuthenticateInternalAsync is cancelling existing request for key: {queryKey}", True, "AuthenticateInternalAsync")
 
                     If Not cancellation.IsCancellationRequested Then
-                        cancellation.Cancel()
+                        Try
+                            cancellation.Cancel()
+                        Catch disposedException As ObjectDisposedException
+                            _log.AddText($"Existing request for key {queryKey} had already finished.", True, "AuthenticateInternalAsync")
+                        End Try
                     End If
                 End If
 
@@ -447,7 +456,12 @@ Public Class PushManager
             ' for the same device still finds that entry and cancels it.
             If Not result.TimedOut Then
                 _log.AddText($"Removing cancellation for result: {result}", True, "AuthenticateInternalAsync")
-                _cancellations.Remove(queryKey)
+                SyncLock _cancellationLock
+                    Dim registered As CancellationTokenSource = Nothing
+                    If _cancellations.TryGetValue(queryKey, registered) AndAlso registered Is cancellationTokenSource Then
+                        _cancellations.Remove(queryKey)
+                    End If
+                End SyncLock
             End If
 
             _log.AddText($"Returning AuthenticatePush result: {result}", True, "AuthenticateInternalAsync")
