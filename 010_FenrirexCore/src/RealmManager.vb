@@ -325,7 +325,9 @@ Public Class RealmManager
         ' Each created or existing entry becomes the parent of the next name. The first
         ' failure stops the chain, and levels created before it stay in place.
         For Each realm In realms
-            realmsContainerEntry = CreateChild(realm, realmsContainerEntry)
+            Dim parentEntry As DirectoryEntry = realmsContainerEntry
+            realmsContainerEntry = CreateChild(realm, parentEntry)
+            parentEntry.Dispose()
             If realmsContainerEntry Is Nothing Then
                 Exit For
             End If
@@ -362,16 +364,18 @@ Public Class RealmManager
 
                 ' Purging strips every access rule for these two SIDs from the new container.
                 ' The second CommitChanges writes the changed descriptor. If any part of this
-                ' step fails, the realm is still returned with its inherited permissions.
+                ' step fails, the new realm is removed again and Nothing is returned.
                 childRealmDirectory.ObjectSecurity.PurgeAccessRules(authenticatedUsersSid)
                 childRealmDirectory.ObjectSecurity.PurgeAccessRules(domainUsersSid)
                 childRealmDirectory.CommitChanges()
 
             Catch ex As Exception
-
+                container.Children.Remove(childRealmDirectory)
+                Throw
             End Try
 
         Catch ex As Exception
+            childRealmDirectory.Dispose()
             Return Nothing
         End Try
 
@@ -419,6 +423,9 @@ Public Class RealmManager
         _log.AddHeader1("Delete")
 
         ' An empty list resolves to the realms root itself, not to a realm inside it.
+        If realms IsNot Nothing AndAlso realms.Count = 0 Then
+            Throw New ApplicationException("No Realm name was specified.")
+        End If
         Dim path As String = GetContainerPathFromList(realms)
         Return Delete(path)
 
@@ -574,24 +581,27 @@ Public Class RealmManager
             Dim realmRootDirectorySearcher As DirectorySearcher = New DirectorySearcher(entry)
             realmRootDirectorySearcher.PropertyNamesOnly = True
             realmRootDirectorySearcher.Filter = $"(&(objectCategory=container)(objectClass=container)(CN={realmName}))"
-            ' Subtree searches the whole realm tree. Base examines only the realms root entry
-            ' itself.
-            realmRootDirectorySearcher.SearchScope = If(searchSubTree, SearchScope.Subtree, SearchScope.Base)
+            ' Subtree searches the whole realm tree. OneLevel examines only the direct children
+            ' of the realms root.
+            realmRootDirectorySearcher.SearchScope = If(searchSubTree, SearchScope.Subtree, SearchScope.OneLevel)
 
             searchResults = realmRootDirectorySearcher.FindAll
+            realmRootDirectorySearcher.Dispose()
         End Using
 
         ' The results were fetched before the entry was disposed, so reading Count here does
         ' not need the entry.
-        Select Case searchResults.Count
-            Case Is = 0
-                Return Nothing
-            Case Is = 1
-                Return searchResults(0)
-            Case Else
-                'Multiple
-                Return Nothing
-        End Select
+        Using searchResults
+            Select Case searchResults.Count
+                Case Is = 0
+                    Return Nothing
+                Case Is = 1
+                    Return searchResults(0)
+                Case Else
+                    'Multiple
+                    Return Nothing
+            End Select
+        End Using
     End Function
 
     Public Shared Function GetRootPath() As String
