@@ -36,7 +36,11 @@ Public Class Services
 		Dim ServiceList As ManagementObjectCollection = Searcher.Get()
 
 		' An empty result throws ApplicationException here, outside the wrapping Try.
-		If ServiceList.Count = 0 Then Throw New ApplicationException(String.Format("The {0} service was not found on the system.", ServiceName))
+		If ServiceList.Count = 0 Then
+			ServiceList.Dispose()
+			Searcher.Dispose()
+			Throw New ApplicationException(String.Format("The {0} service was not found on the system.", ServiceName))
+		End If
 
 		Try
 			For Each Ele As Management.ManagementObject In ServiceList
@@ -80,6 +84,7 @@ Public Class Services
 			Throw New Exception("Unable to query local services.", ex)
 		End Try
 
+		Try
 		ServiceList = Searcher.Get()
 
 		' When no service matches, the loop ends without a change or an error.
@@ -113,6 +118,10 @@ Public Class Services
 				End If
 			End If
 		Next
+		Finally
+			If Not ServiceList Is Nothing Then ServiceList.Dispose()
+			If Not Searcher Is Nothing Then Searcher.Dispose()
+		End Try
 
 		ServiceList = Nothing
 		Searcher = Nothing
