@@ -31,6 +31,11 @@ Public Class Singleton
     Private Shared ReadOnly _pushManagerLock As New Object()
 
     Public Sub New(ByVal processSettings As ProcessSettings)
+        ' _lastUpdate is Shared, so a new instance also marks the settings of earlier
+        ' instances as stale.
+        _lastUpdate = DateTime.MinValue
+        _processSettings = processSettings
+
         Try
             ' Creating an event source needs administrator rights. Failures are caught and written
             ' to the event log, so construction always returns.
@@ -42,11 +47,6 @@ Public Class Singleton
             If _developmentMode Then
                 EventLog.WriteEntry(EventLogs.FenrirexCore, "Fenrirex is running in development mode.", EventLogEntryType.Warning, 2527)
             End If
-
-            ' _lastUpdate is Shared, so a new instance also marks the settings of earlier
-            ' instances as stale.
-            _lastUpdate = DateTime.MinValue
-            _processSettings = processSettings
 
         Catch ex As Exception
             EventLog.WriteEntry(EventLogs.FenrirexCore, $"An exception occurred initialising shared memory.{Environment.NewLine}{ex}", EventLogEntryType.Error, 3537)
