@@ -588,7 +588,7 @@ Public Class SmsProvider
                 If Left(output, 1) = "0" Then
                     output = _defaultInternationalDialingCode & output.Substring(1)
 
-                ElseIf output.StartsWith(_defaultInternationalDialingCode.Substring(1)) Then
+                ElseIf Not String.IsNullOrEmpty(_defaultInternationalDialingCode) AndAlso output.StartsWith(_defaultInternationalDialingCode.Substring(1)) Then
                     ' e.g. 0044 removed becomes 44xxxxxxxx, add + to the start
                     output = "+" & output
 
