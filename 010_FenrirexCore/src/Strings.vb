@@ -433,6 +433,7 @@ Public Class CloudConnectionPoint
           ' With 16 segments the interval is 16. Byte 0 gives 1 \ 16 + 1 = 1, byte 15 gives 16 \
           ' 16 + 1 = 2, and byte 254 gives 255 \ 16 + 1 = 16.
           Dim intervalBucket As Integer = (hashCode + 1) \ intervalLength + 1
+          If intervalBucket > segmentLengthValue Then intervalBucket = segmentLengthValue
 
           ' Get segment number string (padded eg 01 to segmentLengthValue)
           Dim padLength As Integer = 0
