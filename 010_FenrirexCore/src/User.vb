@@ -1900,8 +1900,8 @@ Public Class User
                     If convertedEntry = dtEpoch Then
                         ' Not MFA - Skip.
                     Else
-                        _log.AddText("Adding converted PushLastLogins message: " & encryptedEntry & " for entry: " & encryptedEntry, True, "GetLastLogins")
-                        resultCollection.Add(encryptedEntry)
+                        _log.AddText("Adding converted PushLastLogins message: " & convertedEntry & " for entry: " & encryptedEntry, True, "GetLastLogins")
+                        resultCollection.Add(convertedEntry)
                     End If
                 End If
             Next
@@ -1927,12 +1927,12 @@ Public Class User
             _log.AddText("resultCollection count after Oath: " & resultCollection.Count, True, "GetLastLogins")
         End If
 
-        resultCollection.Reverse()
+        Dim sortedEntries As String() = resultCollection.OrderByDescending(Function(entry) entry, StringComparer.Ordinal).ToArray
 
         _log.AddText("Returning merged list size: " & resultCollection.Count, True, "GetLastLogins")
         _log.AddLineBlank()
 
-        Return resultCollection.ToArray
+        Return sortedEntries
 
     End Function
 
@@ -2037,9 +2037,9 @@ Public Class User
             Else
                 _log.AddText("Reverse sorting entries", True, "GetLastLogonMfa")
 
-                resultCollection.Reverse()
+                Dim sortedEntries As List(Of String) = resultCollection.OrderByDescending(Function(entry) entry, StringComparer.Ordinal).ToList
 
-                Dim mostRecentEntry As String = resultCollection.ElementAtOrDefault(0)
+                Dim mostRecentEntry As String = sortedEntries.ElementAtOrDefault(0)
                 _log.AddText(String.Format("Most recent PINgrid MFA logon entry: {0}", mostRecentEntry), True, "GetLastLogonMfa")
 
                 mfaDate = New DateTime(Left(mostRecentEntry, 4), Mid(mostRecentEntry, 5, 2), Mid(mostRecentEntry, 7, 2), Mid(mostRecentEntry, 9, 2), Mid(mostRecentEntry, 11, 2), 0)
@@ -2875,7 +2875,7 @@ Public Class User
                     lisBadLogins.Clear()
                 Else
                     _log.AddText("Removing list entry", True, "RecordBadLogin")
-                    lisBadLogins.RemoveRange(_globalsettings.LockoutThreshold - 1, lisBadLogins.Count - _globalsettings.LockoutThreshold)
+                    lisBadLogins.RemoveRange(_globalsettings.LockoutThreshold, lisBadLogins.Count - _globalsettings.LockoutThreshold)
                     _log.AddText("lisBadLogins Count: " & lisBadLogins.Count, True, "RecordBadLogin")
                 End If
             Else
@@ -3989,8 +3989,9 @@ Public Class User
                 Try
                     ' Check if user account is disabled, expired or locked out.
                     Dim ADserverUrl As String = Singleton.Instance.GetDomainControllerManager.GetDCname(Me.Realm)
-                    Dim rootDirectory As New DirectoryEntry(String.Format("LDAP://{0}", ADserverUrl), Me.ToAdFormat, password, AuthenticationTypes.ServerBind)
-                    Dim directoryUnawareOfAuthType As Object = rootDirectory.NativeObject
+                    Using rootDirectory As New DirectoryEntry(String.Format("LDAP://{0}", ADserverUrl), Me.ToAdFormat, password, AuthenticationTypes.Secure Or AuthenticationTypes.ServerBind)
+                        Dim directoryUnawareOfAuthType As Object = rootDirectory.NativeObject
+                    End Using
                     _log.AddText("NativeObject Complete", True, "ValidateADPassword")
                     ValidateADPassword = AbstractEngine.ValidateCredentialResults.ValidCredentials
                 Catch ex As DirectoryServicesCOMException
