@@ -108,7 +108,7 @@ Public Class XMLBlobCoreUserProtected
             Return _keySetupParameters
         End Get
         Set(value As KeySetupParameters)
-            If (Not value.Equals(_keySetupParameters)) Then
+            If (Not Object.Equals(value, _keySetupParameters)) Then
                 _keySetupParameters = value
                 Modified = True
             End If
