@@ -110,7 +110,7 @@ Friend Class XmlBlobCoreUserProtected
                 Return
             End If
 
-            If Common.IsArraySame(value, _devices) = False Then
+            If value Is _devices OrElse Common.IsArraySame(value, _devices) = False Then
                 _devices = value
                 _Modified = True
             End If
@@ -144,7 +144,7 @@ Friend Class XmlBlobCoreUserProtected
             Return _keySetupParameters
         End Get
         Set(value As KeySetupParameters)
-            If Not value.Equals(_keySetupParameters) Then
+            If Not Object.Equals(value, _keySetupParameters) Then
                 _keySetupParameters = value
                 _Modified = True
             End If
@@ -156,7 +156,7 @@ Friend Class XmlBlobCoreUserProtected
             Return _credentialOptions
         End Get
         Set(value As CredentialOptions)
-            If Not value.Equals(_credentialOptions) Then
+            If Not Object.Equals(value, _credentialOptions) Then
                 _credentialOptions = value
                 _Modified = True
             End If
