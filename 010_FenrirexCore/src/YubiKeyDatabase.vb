@@ -352,6 +352,7 @@ Public Class YubiKeyDatabase
         End If
 
         SyncLock _lock
+            Try
 
             Dim searcher As DirectorySearcher = Nothing
 
@@ -407,6 +408,7 @@ Public Class YubiKeyDatabase
                 End Try
             End Try
 
+            systemDirectoryEntry.Dispose()
             systemDirectoryEntry = introductionDirectoryEntry
 
             Try
@@ -431,6 +433,7 @@ Public Class YubiKeyDatabase
                 End Try
             End Try
 
+            systemDirectoryEntry.Dispose()
             systemDirectoryEntry = introductionDirectoryEntry
 
             Try
@@ -500,25 +503,37 @@ Public Class YubiKeyDatabase
             ' and commits the key onto it.
             CreateDatabasePartition(KeyStoreName)
 
-            ' A fresh key is generated on every run that gets this far. If the Key Store already
-            ' held a key, SaveSymmetricKey replaces it, and records encrypted under the old key
-            ' can no longer be decrypted.
-            _symmetricKey = SymmetricCrypto.CreateEncryptionKeyString()
+            ' A fresh key is generated only when the Key Store holds none. A key already stored
+            ' there is shared by every container under the root, so it is loaded instead.
+            Dim keyStoreHasKey As Boolean
+            Using keyStoreDirectoryEntry As DirectoryEntry = GetKeyStoreDirectoryEntry()
+                keyStoreHasKey = keyStoreDirectoryEntry.Properties("serviceBindingInformation").Count > 0
+            End Using
 
-            SaveSymmetricKey(_globalSettings.FenrirexServerCertificate)
+            If keyStoreHasKey Then
+                If Not LoadSymmetricKey() Then
+                    Throw New ApplicationException("Unable to read the existing symmetric key from the Key Store.")
+                End If
+            Else
+                _symmetricKey = SymmetricCrypto.CreateEncryptionKeyString()
+
+                SaveSymmetricKey(_globalSettings.FenrirexServerCertificate)
+            End If
 
             _Loaded = True
             _log.AddText("Loaded set to true.", True, "CreateDatabase")
 
+            Finally
+            If systemDirectoryEntry IsNot Nothing Then
+                systemDirectoryEntry.Dispose()
+            End If
+
+            If introductionDirectoryEntry IsNot Nothing Then
+                introductionDirectoryEntry.Dispose()
+            End If
+            End Try
+
         End SyncLock
-
-        If systemDirectoryEntry IsNot Nothing Then
-            systemDirectoryEntry.Dispose()
-        End If
-
-        If introductionDirectoryEntry IsNot Nothing Then
-            introductionDirectoryEntry.Dispose()
-        End If
 
         _log.AddText(String.Format("Database for container {0} created successfully. Returning true.", Me.Container), True, "CreateDatabase")
 
@@ -753,13 +768,14 @@ Public Class YubiKeyDatabase
 
                 ' The counters are stored as strings and narrowed on read. A session counter must
                 ' fit 0–65535, a timestamp must fit UInt32, and a use counter must fit 0–255, or
-                ' the conversion throws and the failure is only logged.
+                ' the conversion throws and the record is returned as Nothing.
                 result.SessionCounter = CUShort(de.Properties("objectVersion").Value)
                 result.TimeStamp = CUInt(de.Properties("wWWHomePage").Value)
                 result.UseCounter = CByte(de.Properties("revision").Value)
 
             Catch ex As Exception
                 _log.AddText(String.Format("Unable to access YubiKey entry for {0}. Error: {1}", searchKey, ex.Message), True, "GetYubiKey")
+                result = Nothing
             Finally
                 If de IsNot Nothing Then
                     de.Dispose()
@@ -1027,7 +1043,7 @@ Public Class YubiKeyDatabase
 
         ' Null credentials bind as the process identity, which must pass the ACL that
         ' SetDatabaseACL placed on the Key Store.
-        Return New DirectoryEntry(keyStoreDirectoryEntryPath, Nothing, Nothing, AuthenticationTypes.ServerBind)
+        Return New DirectoryEntry(keyStoreDirectoryEntryPath, Nothing, Nothing, AuthenticationTypes.Secure Or AuthenticationTypes.ServerBind)
 
     End Function
 
@@ -1131,7 +1147,7 @@ Public Class YubiKeyDatabase
     End Sub
 
     ''' <summary>
-    '''  Disposes of the database container directory entry.
+    '''  Disposes of the database container and root directory entries.
     ''' </summary> 
     Public Sub Dispose() _
         Implements IDisposable.Dispose
@@ -1139,11 +1155,15 @@ Public Class YubiKeyDatabase
         _log.AddHeader1("Dispose")
         If _disposedValue = False Then
 
-            ' Only the container entry is disposed here, and the flag makes later calls do
+            ' The container and root entries are disposed here, and the flag makes later calls do
             ' nothing.
             If _databaseContainerDirectoryEntry IsNot Nothing Then
                 _log.AddText("Disposing Directory Entry object", True, "Dispose")
                 _databaseContainerDirectoryEntry.Dispose()
+            End If
+
+            If _databaseRootDirectoryEntry IsNot Nothing Then
+                _databaseRootDirectoryEntry.Dispose()
             End If
 
         End If
