@@ -68,7 +68,7 @@ Public Class Common
 
     ''' <summary>
     ''' Only exceptions that escape reach the catch. LoadCertFromFriendlyName catches its own,
-    ''' so that branch reports True whenever it returns.
+    ''' so that branch checks IsCertificateInStore after it returns.
     ''' </summary>
     Public Shared Function OfflineVaultCertExists() As Boolean
         Log.AddHeader1("OfflineVaultCertExists")
@@ -82,6 +82,7 @@ Public Class Common
                 If string.IsNullOrEmpty(globalSettings.FenrirexServerTrustedRootCertificate) Then
                     log.AddText("Online Vault Trusted Root Certificate NOT specified", true, "OfflineVaultCertExists")
                     LoadCertFromFriendlyName(ac)
+                    If Not ac.IsCertificateInStore Then Throw New Exception("Windows Desktop Agent Certificate not found in store")
                 Else
                     log.AddText("Online Vault Trusted Root Certificate IS specified", true, "OfflineVaultCertExists")
                     ac.FromBase64RootCertChain(globalSettings.FenrirexServerTrustedRootCertificate)
@@ -391,7 +392,7 @@ Public Class Common
             Log.AddText("GetComplexityReturnCode returning InvalidLength", True, "GetComplexityReturnCode")
             Log.AddLineBlank()
             Return ComplexityCheckReturnCodes.InvalidLength
-        ElseIf pattern.Contains("sequential straight lines") Then
+        ElseIf pattern.Contains("single plane") Then
             Log.AddText("GetComplexityReturnCode returning BlockSinglePlane", True, "GetComplexityReturnCode")
             Log.AddLineBlank()
             Return ComplexityCheckReturnCodes.BlockSinglePlane
@@ -601,11 +602,10 @@ Public Class Common
 
         Try
             Log.AddText("Loading Cache Registry Values", true, "GetEncryptionKey")
-            ' Both values share one Try. If reading CacheKeyCypher throws (for example
-            ' ToString on a missing value), ClearTextCacheEnabled is never read and stays
-            ' False.
-            cacheKeyCypher = fenrirexSettings.GetValue("CacheKeyCypher", Microsoft.Win32.RegistryValueKind.String, Nothing).ToString()
+            ' Both values share one Try. ClearTextCacheEnabled is read first, so it is kept
+            ' even if reading CacheKeyCypher throws (for example ToString on a missing value).
             clearTextCacheEnabled = CBool(fenrirexSettings.GetValue("ClearTextCacheEnabled", Microsoft.Win32.RegistryValueKind.DWord, Nothing))
+            cacheKeyCypher = fenrirexSettings.GetValue("CacheKeyCypher", Microsoft.Win32.RegistryValueKind.String, Nothing).ToString()
             Log.AddText("Load Cache Registry Values done", true, "GetEncryptionKey")
         Catch ex As Exception
             Log.AddText($"Error loading cacheKeyCypher: {ex.Message}", true, "GetEncryptionKey")
