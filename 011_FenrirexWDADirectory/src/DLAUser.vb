@@ -956,7 +956,7 @@ Public Class DLAUser
                 logonHourIndicator += 8
                 monday12amTo8am = True
             End If
-            If logonHourIndicator < 251 Then
+            If logonHourIndicator < 252 Then
                 logonHourIndicator += 4
                 sunday4pmTo12pm = True
             End If
@@ -1076,7 +1076,7 @@ Public Class DLAUser
             Log.AddText("An Account has Not been specified in the New.", True, "Load")
         End If
 
-        If String.IsNullOrEmpty(_programFolder) AndAlso Not System.IO.Directory.Exists(_programFolder) Then
+        If String.IsNullOrEmpty(_programFolder) OrElse Not System.IO.Directory.Exists(_programFolder) Then
             Log.AddText($"The Program Folder folder does Not exist Or cannot be accessed: {_programFolder}", True, "Load")
             EventLog.WriteEntry("Fenrirex Windows Desktop Agent",
                                 $"The Program Folder folder does Not exist Or cannot be accessed: {_programFolder}" & vbNewLine &
@@ -2507,9 +2507,9 @@ Public Class DLAUser
 
                     _YubiKeyOtpPin = row("YubiKeyOtpPin").ToString
                     Log.AddText($"YubiKeyOtpPin Length: {YubiKeyOtpPin.Length}", True, "LoadUserFromCache")
-                    _YubiKeyOtpPinMustChange = CType(row("YubiKeyOtpPinMustChange"), Boolean)
+                    _YubiKeyOtpPinMustChange = Not IsDBNull(row("YubiKeyOtpPinMustChange")) AndAlso CType(row("YubiKeyOtpPinMustChange"), Boolean)
                     Log.AddText($"YubiKeyOtpPinMustChange: {YubiKeyOtpPinMustChange}", True, "LoadUserFromCache")
-                    _YubiKeyOtpPinIsAdPassword = CType(row("YubiKeyOtpPinIsAdPassword"), Boolean)
+                    _YubiKeyOtpPinIsAdPassword = Not IsDBNull(row("YubiKeyOtpPinIsAdPassword")) AndAlso CType(row("YubiKeyOtpPinIsAdPassword"), Boolean)
                     Log.AddText($"YubiKeyOtpPinIsAdPassword: {YubiKeyOtpPinIsAdPassword}", True, "LoadUserFromCache")
 
                     Log.AddText("Cached user properties load complete. Setting Loaded = True", True, "LoadUserFromCache")
@@ -3018,7 +3018,7 @@ Public Class DLAUser
 
         Dim base64Cert As String = String.Empty
 
-        Dim crypto As New AsymmetricCrypto
+        Using crypto As New AsymmetricCrypto
 
         Log.AddText("Fetching global settings from singleton.", True, "LoadUserFromWebAPI")
         Dim dlaSettings As DLAGlobalSettings = Singleton.Instance().GetGlobalSettings()
@@ -3125,6 +3125,8 @@ Public Class DLAUser
             _Loaded = False
             Exit Function
         End If
+
+        End Using
 
     End Function
 
