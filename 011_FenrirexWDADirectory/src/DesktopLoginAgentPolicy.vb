@@ -15,8 +15,8 @@ Public Class DesktopLoginAgentPolicy
     ''' </summary>
     Private Const WindowsServer2016Version As String = "10.0.14393.0"
     ''' <summary>
-    ''' Sticky: it is set True at the first differing value and never cleared in this class.
-    ''' After one detected change, every later Load also reports True.
+    ''' Cleared at the start of each Load and set True at the first differing value, so it
+    ''' reports only the changes found by the latest Load.
     ''' </summary>
     Private _PolicyChanged As Boolean
     'OS Policy
@@ -403,6 +403,7 @@ Public Class DesktopLoginAgentPolicy
 
     Private Sub ReadRegistryKeys()
         Log.AddHeader2("ReadRegistryKeys")
+        _PolicyChanged = False
         ' Every read up to the OS policy block comes from this key. reg is pointed at a
         ' different key later, so agent policies must be read before that point.
         Dim reg As New Registry("HKEY_LOCAL_MACHINE\SOFTWARE\Policies\Fenrirex\Windows Desktop Agent")
@@ -1057,7 +1058,7 @@ Public Class DesktopLoginAgentPolicy
             ' because the OS block uses only oldValueTimeSpan.
             _PolicyChanged = oldValueString <> MspUniqueIdKeyValue
         End If
-        ' Reports the cumulative flag, which stays True if an earlier Load already set it.
+        ' Reports whether this Load found any changed value.
         Log.AddText($"Policy Changed: {PolicyChanged}", True, NameOf(ReadRegistryKeys))
     End Sub
 
