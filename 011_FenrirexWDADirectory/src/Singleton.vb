@@ -84,10 +84,10 @@ Public Class Singleton
             Else
                 Common.Log.AddText("Using existing AuthenticationServerManager", True, "GetAuthenticationServerManager")
             End If
-        End SyncLock
-        Common.Log.AddLineBlank()
+            Common.Log.AddLineBlank()
 
-        Return _authenticationServerManager
+            Return _authenticationServerManager
+        End SyncLock
     End Function
 
     Public Function HasAuthenticationServerManager() As Boolean
@@ -176,7 +176,7 @@ Public Class Singleton
     Public Function GetAuthenticationServerStatus() As AuthenticationServerStatus
         Common.Log.AddHeader1("GetAuthenticationServerStatus")
         Common.Log.AddText("Calling GetAuthenticationServerManager()", True, "GetAuthenticationServerStatus")
-        GetAuthenticationServerManager()
+        Dim manager As AuthenticationServerManager = GetAuthenticationServerManager()
         Dim serverStatus As AuthenticationServerStatus = Nothing
 
         Try
@@ -184,7 +184,7 @@ Public Class Singleton
             ' GetResult blocks until the status is available and rethrows the task's own
             ' exception rather than an AggregateException. On failure the error is logged and
             ' Nothing is returned.
-            serverStatus = _authenticationServerManager.GetStatusAsync().GetAwaiter().GetResult()
+            serverStatus = manager.GetStatusAsync().GetAwaiter().GetResult()
         Catch ex As Exception
             Common.Log.AddText($"Unexpected error getting Authentication Server Status: {ex.ToString}", True, "GetAuthenticationServerStatus")
             EventLog.WriteEntry("Fenrirex Windows Desktop Agent", $"Unable to get Authentication Server Status.{vbNewLine}Error message: {ex.Message}.", EventLogEntryType.Error, 3856)
