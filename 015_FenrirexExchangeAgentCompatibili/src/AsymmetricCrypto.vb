@@ -116,7 +116,7 @@ Public Class AsymmetricCrypto
             Next
         End Using
 
-        If IsNothing(Certificate) Then
+        If Not _IsCertificateInStore Then
             Throw New IndexOutOfRangeException($"No certificate with the friendly name ({friendlyName}) was found.")
         End If
 
@@ -189,7 +189,7 @@ Public Class AsymmetricCrypto
     End Function
 
     ''' <summary>
-    ''' Returns True when the root's thumbprint appears anywhere in the built chain. Revocation
+    ''' Returns True when the chain builds and the root's thumbprint appears anywhere in it. Revocation
     ''' is checked online, so building the chain may need network access.
     ''' </summary>
     Public Function IsCertificateInValidChain(rootCertBase64 As String) As Boolean
@@ -200,7 +200,7 @@ Public Class AsymmetricCrypto
 
         Using chain As New X509Chain(True)
             chain.ChainPolicy.RevocationMode = X509RevocationMode.Online
-            chain.Build(Certificate)
+            If Not chain.Build(Certificate) Then Return False
             For Each cc In chain.ChainElements
                 If cc.Certificate.Thumbprint = cert.Thumbprint Then Return True
             Next
@@ -274,7 +274,8 @@ attemptPublicKey:
     End Sub
 
     Public Sub VerifyKeySize()
-        ' Loaded and HasPrivateKey are updated only after the size check passes.
+        ' Loaded is cleared first. Loaded and HasPrivateKey are set only after the size check passes.
+        _Loaded = False
         If _RSA.KeySize < MinRSAkeySize Then Throw New CryptographicException($"The RSA Key size is {_RSA.KeySize} however at least {MinRSAkeySize} is required.")
         _HasPrivateKey = Certificate.HasPrivateKey
         _Loaded = RSA.KeySize > 0
