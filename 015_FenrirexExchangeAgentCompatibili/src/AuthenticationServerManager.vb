@@ -40,6 +40,7 @@ Public Class AuthenticationServerManager
   Private _targetFenrirexServerRefreshTime As TimeSpan = TimeSpan.FromHours(24)
   Private _lastTargetFenrirexServerNamesRefresh As Date = Date.MinValue
   Private Shared ReadOnly _lock As New Object
+  Private ReadOnly _resetLock As New Object
 #End Region
 
 #Region "Bearer token"
@@ -236,12 +237,14 @@ Public Class AuthenticationServerManager
   ''' </summary>
   Public Sub Reset()
     _log.AddHeader1("Reset")
-    _CurrentFenrirexServer = String.Empty
-    _lastTargetFenrirexServerNamesRefresh = Date.MinValue
-    _lastStatusUpdate = Date.MinValue
-    _status = AuthenticationServerStatus.Offline
+    SyncLock _resetLock
+      _CurrentFenrirexServer = String.Empty
+      _lastTargetFenrirexServerNamesRefresh = Date.MinValue
+      _lastStatusUpdate = Date.MinValue
+      _status = AuthenticationServerStatus.Offline
 
-    UpdateFenrirexServerStatusAsync().GetAwaiter.GetResult()
+      UpdateFenrirexServerStatusAsync().GetAwaiter.GetResult()
+    End SyncLock
 
         _log.AddText("Reset Completed", True, "Reset")
         _log.AddLineBlank()
@@ -466,13 +469,13 @@ Public Class AuthenticationServerManager
                 End If
 
                 If AsmPolicy.FenrirexServerDisableSsl Then
-                    If String.IsNullOrEmpty(port) OrElse port = ConnectionConstants.HttpPort Then
+                    If port = 0 OrElse port = ConnectionConstants.HttpPort Then
                         serviceAddress = $"http://{serverName}/"
                     Else
                         serviceAddress = $"http://{serverName}:{port}/"
                     End If
                 Else
-                    If String.IsNullOrEmpty(port) OrElse port = ConnectionConstants.HttpsPort Then
+                    If port = 0 OrElse port = ConnectionConstants.HttpsPort Then
                         serviceAddress = $"https://{serverName}/"
                     Else
                         serviceAddress = $"https://{serverName}:{port}/"
@@ -749,7 +752,7 @@ Public Class AuthenticationServerManager
         ' afterwards.
         Dim status = Await GetStatusAsync()
         Dim tokenUrl As String
-        Dim serverVersion = New Version(CurrentFenrirexServerVersion)
+        Dim serverVersion = If(String.IsNullOrEmpty(CurrentFenrirexServerVersion), New Version(), New Version(CurrentFenrirexServerVersion))
         _log.AddText($"Server version is: {serverVersion} and status is: {status}.", True, "GetTokenUrlAsync")
 
         Dim restApiVersion = New Version(MinimumRestApiVersion)
@@ -1407,9 +1410,9 @@ Public Class AuthenticationServerManager
     parameterData.Add("grant_type", "client_credentials")
     parameterData.Add("scope", targetServer)
 
-    Dim parameterContent As New FormUrlEncodedContent(parameterData)
+    Using parameterContent As New FormUrlEncodedContent(parameterData)
 
-    Dim response As HttpResponseMessage = Await client.PostAsync(url, parameterContent).ConfigureAwait(False)
+    Using response As HttpResponseMessage = Await client.PostAsync(url, parameterContent).ConfigureAwait(False)
 
     _log.AddText($"IsSuccessStatusCode: {response.IsSuccessStatusCode}", True, "GetIdentityServerBearerToken")
 
@@ -1422,6 +1425,8 @@ Public Class AuthenticationServerManager
     Else
       Throw New Exception($"Unable to authenticate. Got status code: {response.StatusCode}")
     End If
+    End Using
+    End Using
 
   End Function
 
