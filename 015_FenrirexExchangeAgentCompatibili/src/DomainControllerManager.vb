@@ -17,6 +17,7 @@ Public Class DomainControllerManager
     ''' </summary>
     Private Shared ReadOnly _lock As New Object
     Private _directoryId As String
+    Private _resetInProgress As Boolean
     Private _targetGlobalCatalogNames As New List(Of String)
     ''' <summary>
     ''' Target GC names are rediscovered at most once per 24 hours unless the list is empty.
@@ -246,6 +247,7 @@ Public Class DomainControllerManager
     ''' </summary>
     Public Sub Reset()
         _log.AddHeader2("Reset")
+        If _resetInProgress Then Throw New ActiveDirectoryOperationException("Active Directory could not be reached after a reset.")
 
         ' Emptying the list makes the next LoadTargetGlobalCatalogServerNames rebuild it even
         ' though it has not expired.
@@ -272,7 +274,12 @@ Public Class DomainControllerManager
         _log.AddText("Online = False", True, "Reset")
 
         _log.AddText("Calling Load()", True, "Reset")
-        Call Me.Load()
+        _resetInProgress = True
+        Try
+            Call Me.Load()
+        Finally
+            _resetInProgress = False
+        End Try
 
         _log.AddText("Domain Controller Manager Reset Complete", True, "Reset")
         _log.AddLineBlank()
@@ -768,7 +775,7 @@ Public Class DomainControllerManager
         Try
             _log.AddText("Calling GetDnsDomainNamesUnhandled", True, "LoadForestDomainNames")
             ' _DomainDnsNames is replaced by a new list here, while _DomainNetBiosNames is
-            ' appended to in the loop below.
+            ' cleared and refilled in the loop below.
             _DomainDnsNames = GetDnsDomainNamesUnhandled()
 
         Catch ex As COMException
@@ -803,6 +810,7 @@ Public Class DomainControllerManager
             mySearcher.SearchScope = SearchScope.Subtree
             mySearcher.PropertiesToLoad.Add("nETBIOSName")
 
+            _DomainNetBiosNames.Clear()
             For Each myDnsRootDomainName In DomainDnsNames
                 ' Matches the crossRef whose dnsRoot is this domain and which has a NetBIOS name.
                 mySearcher.Filter = $"(&(objectcategory=Crossref)(dnsRoot={myDnsRootDomainName})(nETBIOSName=*))"
@@ -984,7 +992,7 @@ Public Class DomainControllerManager
             _log.AddText("Calling GetDCname()", True, "GetDCdirectoryEntry")
             ' GetDCname also puts this domain's key into _currentDomainControllers, and the
             ' indexer below needs it.
-            If String.IsNullOrEmpty(Me.GetDCname(dnsDomainName)) Then
+            If String.IsNullOrEmpty(dnsDomainName) OrElse String.IsNullOrEmpty(Me.GetDCname(dnsDomainName)) Then
                 _log.AddText("No DC was found", True, "GetDCdirectoryEntry")
                 _log.AddText("Returning Nothing", True, "GetDCdirectoryEntry")
                 _log.AddLineBlank()
@@ -1149,9 +1157,9 @@ Public Class DomainControllerManager
                     _log.AddText($"Using Domain Controller: {dcName}", True, "GetDomainSearcher")
                     Dim dcPath As String = $"LDAP://{dcName}/{searchRootPath},{ActiveDirectoryTools.GetDistinguishedNameFromDNSdomain(dnsDomainName)}"
                     _log.AddText($"Connecting to path: {dcPath}", True, "GetDomainSearcher")
-                    Using de As New DirectoryEntry(dcPath, Nothing, Nothing, AuthenticationTypes.ServerBind)
-                        result = New DirectorySearcher(de)
-                    End Using
+                    Dim de As New DirectoryEntry(dcPath, Nothing, Nothing, AuthenticationTypes.ServerBind)
+                    result = New DirectorySearcher(de)
+                    AddHandler result.Disposed, Sub(sender As Object, e As EventArgs) de.Dispose()
                     _log.AddText("Searcher created", True, "GetDomainSearcher")
                 End If
                 ' A zero or negative timeout leaves the searcher's default ClientTimeout.
@@ -1185,6 +1193,7 @@ Public Class DomainControllerManager
         Dim result As New List(Of Tuple(Of String, String, String))
 
         For Each childEntry As DirectoryEntry In entry.Children
+            Using childEntry
             Select Case childEntry.SchemaClassName
 
                 Case "container"
@@ -1216,6 +1225,7 @@ Public Class DomainControllerManager
                     result.Add(Tuple.Create(GetDisplayNameFromLdapName(childEntry.Name), childEntry.Path, childEntry.SchemaClassName))
 
             End Select
+            End Using
         Next
 
         Return result
@@ -1354,8 +1364,10 @@ Public Class DomainControllerManager
         ' The GUID is cached for the lifetime of the instance. Reset does not clear it.
         If String.IsNullOrEmpty(_directoryId) Then
             Using directoryEntry As DirectoryEntry = GetConfigurationDirectoryEntry()
-                _log.AddText($"directoryEntry Path: {directoryEntry.Path}", True, "GetForestConfigurationGuid")
-                _directoryId = directoryEntry.Guid.ToString
+                If directoryEntry IsNot Nothing Then
+                    _log.AddText($"directoryEntry Path: {directoryEntry.Path}", True, "GetForestConfigurationGuid")
+                    _directoryId = directoryEntry.Guid.ToString
+                End If
             End Using
         Else
             _log.AddText("DirectoryID already exists.", True, "GetForestConfigurationGuid")
@@ -1457,7 +1469,9 @@ Public Class DomainControllerManager
             Try
                 _log.AddText("Calling GetConfigurationPartitionDirectoryEntry", True, "GetConfigurationPartitionSearcher")
                 ' The searcher is rooted at the Partitions container under the current GC.
-                mySearcher = New DirectorySearcher(GetConfigurationPartitionDirectoryEntry())
+                Dim searchRoot As DirectoryEntry = GetConfigurationPartitionDirectoryEntry()
+                mySearcher = New DirectorySearcher(searchRoot)
+                AddHandler mySearcher.Disposed, Sub(sender As Object, e As EventArgs) searchRoot?.Dispose()
                 _log.AddText("Searcher created", True, "GetConfigurationPartitionSearcher")
 
                 If _DomainAccessTimeout.TotalSeconds > 0 Then
@@ -1524,7 +1538,8 @@ Public Class DomainControllerManager
                 _log.AddText($"serverFQDN: {serverFQDN}", True, "GetLdapPathWithServerFqdn")
 
                 Dim resourcePath As String = LDAPPath.Replace("LDAP://", "")
-                If resourcePath.Contains("/") Then resourcePath = resourcePath.Split("/"c)(1)
+                Dim slashIndex As Integer = resourcePath.IndexOf("/"c)
+                If slashIndex > 0 AndAlso resourcePath(slashIndex - 1) <> "\"c Then resourcePath = resourcePath.Substring(slashIndex + 1)
                 result = $"LDAP://{serverFQDN}/{resourcePath}"
 
             ElseIf InStr(LDAPPath, "GC://", CompareMethod.Text) <> 0 Then

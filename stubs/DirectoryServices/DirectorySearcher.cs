@@ -9,7 +9,7 @@ using Novell.Directory.Ldap;
 
 namespace System.DirectoryServices
 {
-    public class DirectorySearcher : IDisposable
+    public class DirectorySearcher : ComponentModel.Component
     {
         private readonly DirectoryEntry _searchRoot;
 
@@ -34,8 +34,6 @@ namespace System.DirectoryServices
         }
 
         public SearchResultCollection FindAll() => new SearchResultCollection(Run(0));
-
-        public void Dispose() { }
 
         private List<SearchResult> Run(int sizeLimit)
         {
