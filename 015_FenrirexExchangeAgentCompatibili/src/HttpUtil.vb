@@ -79,11 +79,11 @@ Public Class HttpUtil
 
     Public Shared Function Create(useCompression As Boolean, preAuthenticate As Boolean, Optional log As Logfile = Nothing) As HttpUtil
         SyncLock (_lock)
-            ' Reuse compares only compression and preAuthenticate, so an existing instance with a
-            ' proxy or credentials can be returned here. The log argument is ignored when an
+            ' Reuse requires an instance with no proxy and no explicit account, built with the same
+            ' compression and preAuthenticate. The log argument is ignored when an
             ' instance is reused.
             For Each httpUtil2 In _instances
-                If httpUtil2._useCompression = useCompression AndAlso httpUtil2._preAuthenticate = preAuthenticate Then
+                If httpUtil2._useCompression = useCompression AndAlso httpUtil2._preAuthenticate = preAuthenticate AndAlso httpUtil2._useDefaultCredentials = preAuthenticate AndAlso httpUtil2._proxyServerHost = "" AndAlso httpUtil2._proxyServerPort = 0 AndAlso Not httpUtil2._useSystemProxy AndAlso Not httpUtil2._useDefaultCredentialsProxy AndAlso httpUtil2._httpAccountName = "" AndAlso httpUtil2._httpDomain = "" AndAlso httpUtil2._httpPassword = "" Then
                     Return httpUtil2
                 End If
             Next
@@ -330,6 +330,7 @@ Public Class HttpUtil
             _log.AddText($"timeout: {timeout}", True, "GetHttpClient")
         End If
 
+        SyncLock _httpClients
         Dim configurationHasChanged As Boolean = False
         ' _httpTimeout starts at TimeSpan.Zero, so the first call with a non-zero timeout counts
         ' as a change.
@@ -371,6 +372,7 @@ Public Class HttpUtil
         End If
 
         Return client
+        End SyncLock
     End Function
 
     Public Function CreateHttpClient(timeout As TimeSpan, Optional log As Logfile = Nothing) As HttpClient
@@ -389,10 +391,9 @@ Public Class HttpUtil
         If Not String.IsNullOrEmpty(accessKey) Then
             client.DefaultRequestHeaders.Add("access-key", accessKey)
         End If
-        ' This tests the stored _httpTimeout, not the timeout argument. A stored value of zero or
-        ' less gives an infinite timeout; for example, after GetHttpClient(TimeSpan.Zero) every
-        ' new client waits forever.
-        If _httpTimeout.TotalMilliseconds <= 0 Then
+        ' A timeout argument of zero or less gives an infinite timeout; for example,
+        ' GetHttpClient(TimeSpan.Zero) gives a client that waits forever.
+        If timeout.TotalMilliseconds <= 0 Then
             client.Timeout = Threading.Timeout.InfiniteTimeSpan
         Else
             client.Timeout = timeout
