@@ -134,7 +134,7 @@ Public Class ProcessSettings
 		Dim reg As New Registry(path)
 
 		Try
-			Dim temp = reg.GetValue("LoggingFolder", Microsoft.Win32.RegistryValueKind.String, Nothing).ToString()
+			Dim temp = reg.GetValue("LoggingFolder", Microsoft.Win32.RegistryValueKind.String, Nothing)?.ToString()
 
 			If String.IsNullOrEmpty(temp) = False Then LoggingFolder = temp
 
@@ -199,7 +199,7 @@ Public Class ProcessSettings
 				Dim tempList As New List(Of String)
 
 				For Each dns In temp.Split(","c)
-					Dim item = dns.Trim()
+					Dim item = dns.Trim().ToLower()
 
 					If String.IsNullOrEmpty(item) = False AndAlso tempList.Contains(item) = False Then
 						If Common.IsValidDnsName(item) Then
