@@ -8,6 +8,7 @@ Public Class Singleton
 	Private _processSettings As ProcessSettings
 
 	Public Sub New(processSettings As ProcessSettings)
+		_processSettings = processSettings
 		Try
 			If EventLog.SourceExists(EventLogs.FenrirexCore) = False Then
 				EventLog.CreateEventSource(EventLogs.FenrirexCore, "Application")
@@ -21,7 +22,6 @@ Public Class Singleton
 			End If
 
 			_lastUpdate = Nothing
-			_processSettings = processSettings
 
 		Catch exp As Exception
 			EventLog.WriteEntry(EventLogs.FenrirexCore, $"An exception occurred initialising shared memory.{Environment.NewLine}{exp}",
