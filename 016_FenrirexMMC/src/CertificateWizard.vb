@@ -477,6 +477,7 @@ Public Class CertificateWizard
                                     Catch ex As Exception
                                         _log.AddText(String.Format("Error: {0}", ex))
                                         AddToProgress(String.Format("  Error: {0}", ex.Message))
+                                        errorsFound = True
                                     End Try
                                     ThreadSafe.PerformStepAsync(prbProgress)
                                 Next
@@ -581,13 +582,14 @@ Public Class CertificateWizard
 
         AddToProgress("- Migrating global key...", False)
         _log.AddText(String.Format("Old SecuredSymmetricKey: {0}", _globalSettings.SecuredSymmetricKey))
-        If String.IsNullOrEmpty(_globalSettings.SecuredSymmetricKey) Then
-            'There is no secured symmetricKey, Create a new one
+        If String.IsNullOrEmpty(_globalSettings.SecuredSymmetricKey) OrElse _oldCrypto.Certificate Is Nothing Then
+            'There is no secured symmetricKey that can be decrypted, Create a new one
             symmetricKey = SymmetricCrypto.CreateEncryptionKeyString()
             _log.AddText(String.Format("New symmetricKey length: {0}", symmetricKey.Length))
         Else
             ' The existing global key is decrypted with the old certificate so the same key
-            ' survives the change. A new key is only generated when none is stored.
+            ' survives the change. A new key is only generated when none is stored or no old
+            ' certificate remains to decrypt it.
             symmetricKey = _oldCrypto.DecryptString(_globalSettings.SecuredSymmetricKey)
             _log.AddText(String.Format("Existing symmetricKey length: {0}", symmetricKey.Length))
         End If
@@ -828,13 +830,15 @@ Public Class CertificateWizard
 
     Private Sub cmdSelect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSelect.Click
         Try
-            Me._newCrypto.FromUI(StoreName.My, "Certificate Selection", "Select a Certificate to use for the Fenrirex Server.")
+            Dim selectedCrypto As New AsymmetricCrypto()
+            selectedCrypto.FromUI(StoreName.My, "Certificate Selection", "Select a Certificate to use for the Fenrirex Server.")
             ' Choosing the certificate already in use is refused, and the displayed fields are
             ' left as they were.
-            If Me._oldCrypto.Certificate IsNot Nothing AndAlso Me._newCrypto.Certificate.Thumbprint = Me._oldCrypto.Certificate.Thumbprint Then
+            If Me._oldCrypto.Certificate IsNot Nothing AndAlso selectedCrypto.Certificate.Thumbprint = Me._oldCrypto.Certificate.Thumbprint Then
                 ThreadSafe.MmcMessageBox("The selected certificate is already in use.", MessageBoxIcon.Error, "Duplicate Certificate", Me)
                 Return
             End If
+            Me._newCrypto = selectedCrypto
             Me.txtFriendlyName.Text = Me._newCrypto.Certificate.FriendlyName
             Me.txtSubjectName.Text = Me._newCrypto.Certificate.Subject
             Me.txtThumbprint.Text = Me._newCrypto.Certificate.Thumbprint
