@@ -695,6 +695,8 @@ Public Class FenrirexRealmUserListView
 
             End If
 
+        Else
+            If _user IsNot Nothing Then _user.Dispose()
         End If
 
     End Sub
