@@ -216,7 +216,7 @@ Public Class FenrirexRootScopeNode
 
                     l.ShowDialog()
                 Catch ex As Exception
-                    MsgBox(String.Format("An error occurred while running the YubiKey Configuration Wizard.{0}{1}", vbCrLf, ex.InnerException.Message), MsgBoxStyle.Critical, "YubiKey Configuration Wizard")
+                    MsgBox(String.Format("An error occurred while running the YubiKey Configuration Wizard.{0}{1}", vbCrLf, If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ex.Message)), MsgBoxStyle.Critical, "YubiKey Configuration Wizard")
 
                     Return
                 End Try
