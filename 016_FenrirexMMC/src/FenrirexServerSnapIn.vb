@@ -163,7 +163,7 @@ Public Class FenrirexServerSnapIn
                 oWizard.ApplicationProductName = "Fenrirex Directory Configuration Wizard"
                 oWizard.ShowDialog()
             Catch ex As Exception
-                MsgBox(String.Format("An error occurred while running the Fenrirex Directory Configuration Wizard.{0}{1}", vbNewLine, ex.InnerException.Message), vbCritical, "Fenrirex Directory Configuration Wizard")
+                MsgBox(String.Format("An error occurred while running the Fenrirex Directory Configuration Wizard.{0}{1}", vbNewLine, If(ex.InnerException, ex).Message), vbCritical, "Fenrirex Directory Configuration Wizard")
                 Exit Sub
             End Try
             ' Cancelling the wizard ends loading before any tree is built.
