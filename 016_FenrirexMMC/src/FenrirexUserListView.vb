@@ -711,6 +711,8 @@ Public Class FenrirexUserListView
                 End Try
 
             End If
+        Else
+            User.Dispose()
         End If
 
     End Sub
