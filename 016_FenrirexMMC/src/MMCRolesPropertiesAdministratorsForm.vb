@@ -108,10 +108,11 @@ Public Class MMCRolesPropertiesAdministratorsForm
         If String.IsNullOrEmpty(selectedADPath) Then
             Return Nothing
         Else
-            Dim selectentry As New DirectoryEntry(selectedADPath)
-            ' The group is stored by GUID string, which the refresh code parses back with New
-            ' Guid.
-            Return selectentry.Guid.ToString
+            Using selectentry As New DirectoryEntry(selectedADPath)
+                ' The group is stored by GUID string, which the refresh code parses back with New
+                ' Guid.
+                Return selectentry.Guid.ToString
+            End Using
         End If
 
     End Function
