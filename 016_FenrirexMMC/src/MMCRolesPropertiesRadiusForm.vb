@@ -118,8 +118,9 @@ Public Class MMCRolesPropertiesRadiusForm
 
             ' The group is bound by its LDAP path to read its GUID, which is what the settings
             ' store.
-            Dim ldapCompatibleDirectoryEntry As New DirectoryEntry(selectedGroupADPath)
-            Return ldapCompatibleDirectoryEntry.Guid.ToString
+            Using ldapCompatibleDirectoryEntry As New DirectoryEntry(selectedGroupADPath)
+                Return ldapCompatibleDirectoryEntry.Guid.ToString
+            End Using
 
         End If
     End Function
