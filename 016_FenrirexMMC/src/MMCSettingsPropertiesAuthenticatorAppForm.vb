@@ -99,9 +99,9 @@ Public Class MMCSettingsPropertiesAuthenticatorAppForm
     End Sub
 
     Private Sub txtLogoUrl_TextChanged(sender As Object, e As EventArgs) Handles txtLogoUrl.TextChanged
-        ' Only a non-empty, well-formed absolute URL marks the page dirty. Clearing the field or
-        ' typing a partial address does not.
-        If txtLogoUrl.TextLength > 0 AndAlso Uri.IsWellFormedUriString(txtLogoUrl.Text, UriKind.Absolute) Then
+        ' An empty field or a well-formed absolute URL marks the page dirty. Typing a partial
+        ' address does not.
+        If txtLogoUrl.TextLength = 0 OrElse Uri.IsWellFormedUriString(txtLogoUrl.Text, UriKind.Absolute) Then
             _propertyPage.Dirty = True
         End If
     End Sub
