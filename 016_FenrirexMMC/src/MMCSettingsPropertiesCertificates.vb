@@ -136,7 +136,7 @@ Public Class MMCSettingsPropertiesCertificates
             ' no longer in what UpdateData saves.
             _globalSettings = Core.Singleton.Instance.GetGlobalSettingsNoCache
         Catch ex As Exception
-            ThreadSafe.MmcMessageBox(String.Format("An error occurred while running the Fenrirex Server Certificate Configuration Wizard.{0}{1}", vbNewLine, ex.InnerException.Message), MessageBoxIcon.Hand, "Fenrirex Server Certificate Configuration Wizard", Me)
+            ThreadSafe.MmcMessageBox(String.Format("An error occurred while running the Fenrirex Server Certificate Configuration Wizard.{0}{1}", vbNewLine, If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ex.Message)), MessageBoxIcon.Hand, "Fenrirex Server Certificate Configuration Wizard", Me)
             Exit Sub
         End Try
 
