@@ -48,6 +48,9 @@ Public Class MMCSettingsPropertiesGeneralForm
         Catch ex As Exception
 
         End Try
+        If Me.nudAccountLockoutDuration.Value <> 0 Then
+            Me.nudAccountLockoutReset.Maximum = Me.nudAccountLockoutDuration.Value
+        End If
         Try
             Me.nudAccountLockoutThreshold.Value = _globalSettings.LockoutThreshold
         Catch ex As Exception
