@@ -140,9 +140,10 @@ Public Class MMCSettingsPropertiesRadiusForm
             Return Nothing
         End If
 
-        Dim ldapConnection As New DirectoryServices.DirectoryEntry(strResult)
-        ' The stored value is the group's directory GUID in string form, not its path or name.
-        Return ldapConnection.Guid.ToString
+        Using ldapConnection As New DirectoryServices.DirectoryEntry(strResult)
+            ' The stored value is the group's directory GUID in string form, not its path or name.
+            Return ldapConnection.Guid.ToString
+        End Using
     End Function
 
     Private Sub llbNPS_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles llbNPS.LinkClicked
