@@ -130,8 +130,9 @@ Public Class MMCSettingsPropertiesRemediation
         End If
 
         ' Setting Value, SelectedIndex and Text above fires the change handlers, which all mark
-        ' the page dirty; this clears that so loading alone never counts as an edit.
-        _propertyPage.Dirty = False
+        ' the page dirty; this clears that so loading alone never counts as an edit, unless the
+        ' stored exclusion group could not be found and the filter was turned off above.
+        _propertyPage.Dirty = (_globalSettings.PsmRemediationAndAlertsExclusionGroupEnabled AndAlso Not chkEnableExclusionFilter.Checked)
     End Sub
 
     ''' <summary>
@@ -188,12 +189,16 @@ Public Class MMCSettingsPropertiesRemediation
             _propertyPage.Dirty = True
         End If
 
-        ' Runs even when nothing was picked, re-reading the name of the stored group; any failure
-        ' leaves the text box unchanged.
+        ' Runs even when nothing was picked, re-reading the name of the stored group; a failure
+        ' after a new pick clears the text box and is reported.
         Try
             txtRemediationExclusionGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRemediationAndAlertsExclusion), ActiveDirectoryConnection.TargetScope.PrimaryDomain)
         Catch ex As Exception
             ' Do nothing usually initial load when enabled but no feature is configured
+            If String.IsNullOrEmpty(groupGUID) = False Then
+                txtRemediationExclusionGroup.Text = String.Empty
+                MmcMessageBox("Unable to read the name of the selected group." & vbCrLf & ex.Message, MessageBoxIcon.Warning, Me)
+            End If
         End Try
     End Sub
 
@@ -224,8 +229,9 @@ Public Class MMCSettingsPropertiesRemediation
         End If
         ' The picker returns an LDAP path; binding to it gives the group's object GUID, which is
         ' what the settings store.
-        Dim groupDirectory As New DirectoryEntry(targetFQDN)
-        Return groupDirectory.Guid.ToString
+        Using groupDirectory As New DirectoryEntry(targetFQDN)
+            Return groupDirectory.Guid.ToString
+        End Using
 
     End Function
 
