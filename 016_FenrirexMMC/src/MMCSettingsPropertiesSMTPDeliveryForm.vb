@@ -191,8 +191,11 @@ Partial Public Class MMCSettingsPropertiesSMTPDeliveryForm
     End Sub
 
     Private Sub cmdSendTestEmail_Click(sender As Object, e As EventArgs) Handles cmdSendTestEmail.Click
-        ' Cancel returns an empty string, which is passed on as the recipient.
+        ' Cancel returns an empty string, which aborts the send.
         Dim SendTo As String = InputBox("Enter the address to send the test email message to:", "Fenrirex SMTP Test")
+        If String.IsNullOrEmpty(SendTo) Then
+            Exit Sub
+        End If
 
         Try
             ' Attempt to send a test message
