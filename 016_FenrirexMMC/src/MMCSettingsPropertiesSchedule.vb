@@ -150,8 +150,15 @@ Public Class MMCSettingsPropertiesSchedule
 
       ' Run Now overwrites the stored start with the pending marker and saves at once, without
       ' waiting for Apply.
+      Dim previousStart As Date = _globalSettings.PsmScheduleStart
       _globalSettings.PsmScheduleStart = Date.MinValue.AddMinutes(1)
-      _globalSettings.Save()
+      Try
+        _globalSettings.Save()
+      Catch ex As Exception
+        _globalSettings.PsmScheduleStart = previousStart
+        ThreadSafe.MmcMessageBox(String.Format("An error occurred committing the changes.{0}{1}", Constants.vbCrLf, ex.Message), System.Windows.Forms.MessageBoxIcon.Error, Me)
+        Return
+      End Try
 
       Me.lblScheduleRun.Text = "Within 15 mins"
       ' Matches the pending-run rule used in RefreshData.
