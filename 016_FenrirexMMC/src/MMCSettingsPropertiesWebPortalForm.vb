@@ -310,19 +310,20 @@ Partial Public Class MMCSettingsPropertiesWebPortalForm
 #Region "Private subs"
     Private Sub RestartService()
         Try
-            Dim service = New ServiceController("AuthenticationServerService")
-            ' Only a running service is stopped, and only a stopped one is started. A paused or
-            ' pending service is left as it is. WaitForStatus throws if the state is not reached
-            ' within 15 seconds, and the Catch reports that error.
-            If service.Status = ServiceControllerStatus.Running Then
-                service.Stop()
-                service.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(15))
-            End If
+            Using service = New ServiceController("AuthenticationServerService")
+                ' Only a running service is stopped, and only a stopped one is started. A paused or
+                ' pending service is left as it is. WaitForStatus throws if the state is not reached
+                ' within 15 seconds, and the Catch reports that error.
+                If service.Status = ServiceControllerStatus.Running Then
+                    service.Stop()
+                    service.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(15))
+                End If
 
-            If service.Status = ServiceControllerStatus.Stopped Then
-                service.Start()
-                service.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(15))
-            End If
+                If service.Status = ServiceControllerStatus.Stopped Then
+                    service.Start()
+                    service.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(15))
+                End If
+            End Using
         Catch ex As Exception
             ThreadSafe.MmcMessageBox($"The {EventLogs.FenrirexServerService} failed to restart automatically. Error: {ex.Message}{vbNewLine}Please check the service status and Event Log for further information.", MessageBoxIcon.Error, "Fenrirex Licence Manager", Me)
         End Try
