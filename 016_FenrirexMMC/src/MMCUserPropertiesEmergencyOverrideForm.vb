@@ -119,14 +119,7 @@ Public Class MMCUserPropertiesEmergencyOverrideForm
 
     Public Sub UpdateData()
         Try
-            ' If the account has just been enabled...
-            If _user.EmergencyOverrideEnabled = False And chkEmergencyOverrideEnabled.Checked = True Then
-                EventLog.WriteEntry(Fenrirex.Core.EventLogs.FenrirexCore, String.Format("EMERGENCY OVERRIDE ACCESS has been enabled on the user account {0}.", _user), EventLogEntryType.Information, 1701, _user.AccountSid)
-
-                ' If the account has just been disabled...
-            ElseIf _user.EmergencyOverrideEnabled = True And chkEmergencyOverrideEnabled.Checked = False Then
-                EventLog.WriteEntry(Fenrirex.Core.EventLogs.FenrirexCore, String.Format("EMERGENCY OVERRIDE ACCESS has been disabled on the user account {0}.", _user), EventLogEntryType.Information, 1702, _user.AccountSid)
-            End If
+            Dim wasEnabled As Boolean = _user.EmergencyOverrideEnabled
 
             If chkEmergencyOverrideEnabled.Checked = True Then
                 _user.EmergencyOverrideEnabled = True
@@ -174,6 +167,16 @@ Public Class MMCUserPropertiesEmergencyOverrideForm
             End If
 
             _user.Save(False)
+
+            ' If the account has just been enabled...
+            If wasEnabled = False And _user.EmergencyOverrideEnabled = True Then
+                EventLog.WriteEntry(Fenrirex.Core.EventLogs.FenrirexCore, String.Format("EMERGENCY OVERRIDE ACCESS has been enabled on the user account {0}.", _user), EventLogEntryType.Information, 1701, _user.AccountSid)
+
+                ' If the account has just been disabled...
+            ElseIf wasEnabled = True And _user.EmergencyOverrideEnabled = False Then
+                EventLog.WriteEntry(Fenrirex.Core.EventLogs.FenrirexCore, String.Format("EMERGENCY OVERRIDE ACCESS has been disabled on the user account {0}.", _user), EventLogEntryType.Information, 1702, _user.AccountSid)
+            End If
+
             _propertyPage.Dirty = False
 
             'Unknown error
