@@ -45,7 +45,7 @@ Public Class MMCUserPropertiesPinGridForm
         chkEnable2FA.Checked = _user.PinGridEnable2FA
         chkRequire2FA.Checked = _user.PinGridRequire2FA
 
-        cmbDelivery.SelectedIndex = _user.PinGridDelivery
+        cmbDelivery.SelectedIndex = If(_user.PinGridDelivery < cmbDelivery.Items.Count, _user.PinGridDelivery, -1)
         ' Stored queue type is 1-based and the combo index 0-based: stored 2 selects index 1,
         ' "Pre-Send". This must follow the delivery line, because the queue handler reads the
         ' delivery index to set the label.
@@ -159,9 +159,9 @@ Public Class MMCUserPropertiesPinGridForm
     Private Sub chkEnable2FA_CheckedChanged(sender As Object, e As EventArgs) Handles chkEnable2FA.CheckedChanged
         chkRequire2FA.Enabled = (chkEnable2FA.Enabled And chkEnable2FA.Checked)
 
-        cmbDelivery.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked
-        cmbQueueType.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked And (cmbDelivery.SelectedIndex > 0)
-        nudTokenLifespan.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked And cmbQueueType.SelectedIndex = 1 And cmbDelivery.SelectedIndex > 0
+        cmbDelivery.Enabled = chkPinGridEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked
+        cmbQueueType.Enabled = chkPinGridEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked And (cmbDelivery.SelectedIndex > 0)
+        nudTokenLifespan.Enabled = chkPinGridEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked And cmbQueueType.SelectedIndex = 1 And cmbDelivery.SelectedIndex > 0
 
         ' Unchecking multi-factor also clears the requirement, so it is never saved as required
         ' while disabled.
@@ -236,6 +236,7 @@ Public Class MMCUserPropertiesPinGridForm
             End Select
         End If
 
+        cmbQueueType_SelectedIndexChanged(cmbQueueType, EventArgs.Empty)
         cmbQueueType.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked And (cmbDelivery.SelectedIndex > 0)
         nudTokenLifespan.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked And cmbQueueType.SelectedIndex = 1 And cmbDelivery.SelectedIndex > 0
         _propertyPage.Dirty = True
