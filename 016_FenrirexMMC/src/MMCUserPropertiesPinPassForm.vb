@@ -249,7 +249,7 @@ Public Class MMCUserPropertiesPinPassForm
             newPIN = InputBox("Enter the new PIN.", title)
             If String.IsNullOrEmpty(newPIN) Then Exit Sub
             If newPIN.Length >= _globalSettings.PinPassPINMinLength Then
-                If Not IsNumeric(newPIN) Then
+                If newPIN Like "*[!0-9]*" Then
                     ThreadSafe.MmcMessageBox("The PIN may only contain digits from 0 to 9, please try again.", MessageBoxIcon.Warning, title, Me)
                     newPIN = String.Empty
                 End If
