@@ -36,7 +36,7 @@ Public Class MMCUserPropertiesPinPhraseForm
         ' The code length must stay below the shortest answer. For example, a shortest answer of 8
         ' gives a maximum of 7. If the shortest answer is over 10, the maximum stays at 10.
         If ShortAnswerLength <= 10 Then
-            If ShortAnswerLength - 1 > 3 Then
+            If ShortAnswerLength - 1 >= 3 Then
                 nudCodeLength.Maximum = ShortAnswerLength - 1
             Else ' If this number is too small, Disable PinPhrase for this user
                 ' This runs before PinPhraseEnabled is read below, so the checkbox shows the
