@@ -58,10 +58,9 @@ Public Module ThreadSafe
         If control.InvokeRequired Then
             Return control.Invoke(Function() MmcMessageBox(text, icon, buttons, defaultButton, caption, control))
         Else
-            ' Invoke from the owning thread runs the delegate synchronously. Passing control as
-            ' the owner makes the box modal to that control's window. The DialogResult comes back
-            ' boxed and is converted by Visual Basic on return.
-            Return control.Invoke(Function() MessageBox.Show(control, text, caption, buttons, icon, defaultButton))
+            ' The box is shown directly on the calling thread. Passing control as the owner makes
+            ' the box modal to that control's window.
+            Return MessageBox.Show(control, text, caption, buttons, icon, defaultButton)
         End If
     End Function
 
