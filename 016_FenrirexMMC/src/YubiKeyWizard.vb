@@ -174,7 +174,7 @@ Public Class YubiKeyWizard
     End Sub
 
     Private Sub DoPageWork(intPageNumber As Integer)
-        gpbLineBottom.BackColor = Me.BackColor
+        If intPageNumber <> 1 Then gpbLineBottom.BackColor = Me.BackColor
         Select Case intPageNumber
             Case 1
                 lblWelcome.Text = "Welcome to the " & ApplicationProductName
