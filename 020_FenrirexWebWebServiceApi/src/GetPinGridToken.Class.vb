@@ -39,7 +39,11 @@ Public Class GetPinGridToken
         Try
 
             'setup an event log
-            If EventLog.SourceExists(Core.EventLogs.FenrirexWebServiceAPI) = False Then EventLog.CreateEventSource(Core.EventLogs.FenrirexWebServiceAPI, "Application")
+            Try
+                If EventLog.SourceExists(Core.EventLogs.FenrirexWebServiceAPI) = False Then EventLog.CreateEventSource(Core.EventLogs.FenrirexWebServiceAPI, "Application")
+            Catch
+                ' Event source setup is optional; carry on so the logfile is still created.
+            End Try
 
             ' The log is created once per application domain because _log is Shared across all
             ' instances.
