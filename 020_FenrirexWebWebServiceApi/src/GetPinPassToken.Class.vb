@@ -38,8 +38,13 @@ Public Class GetPinPassToken
         ' carries on.
         Try
 
-            'setup an event log
-            If EventLog.SourceExists(Core.EventLogs.FenrirexWebServiceAPI) = False Then EventLog.CreateEventSource(Core.EventLogs.FenrirexWebServiceAPI, "Application")
+            'setup an event log. A failure here is kept and written to the logfile once it exists.
+            Dim sourceError As Exception = Nothing
+            Try
+                If EventLog.SourceExists(Core.EventLogs.FenrirexWebServiceAPI) = False Then EventLog.CreateEventSource(Core.EventLogs.FenrirexWebServiceAPI, "Application")
+            Catch ex As Exception
+                sourceError = ex
+            End Try
 
             ' The log is created once per application domain because _log is Shared across all
             ' instances.
@@ -58,6 +63,10 @@ Public Class GetPinPassToken
                 _log.AddLineBlank()
                 _log.AddLineBlank()
 
+            End If
+
+            If sourceError IsNot Nothing AndAlso _log IsNot Nothing Then
+                _log.AddText("Event log source setup failed: " & sourceError.Message, True)
             End If
 
         Catch ex As Exception
