@@ -35,12 +35,9 @@ Public Class GetPinPhraseToken
 
     Private Sub InitialiseLog()
 
-        ' Setup errors go to the event log with id 3509 and are swallowed, so the request
-        ' carries on.
+        ' Setup errors go to the log file if it exists, otherwise to the event log with id 3509,
+        ' and are swallowed, so the request carries on.
         Try
-
-            'setup an event log
-            If EventLog.SourceExists(Core.EventLogs.FenrirexWebServiceAPI) = False Then EventLog.CreateEventSource(Core.EventLogs.FenrirexWebServiceAPI, "Application")
 
             If _log Is Nothing Then
 
@@ -59,9 +56,16 @@ Public Class GetPinPhraseToken
 
             End If
 
+            'setup an event log
+            If EventLog.SourceExists(Core.EventLogs.FenrirexWebServiceAPI) = False Then EventLog.CreateEventSource(Core.EventLogs.FenrirexWebServiceAPI, "Application")
+
         Catch ex As Exception
-            'need to deal with this here because normal error handler depends on log file to exist - which it doesnt any more.
-            EventLog.WriteEntry(Core.EventLogs.FenrirexWebServiceAPI, "An unexpected error occurred initialising the log files." & vbCrLf & ex.Message, EventLogEntryType.Error, 3509)
+            'need to deal with this here because normal error handler depends on log file to exist - which it may not.
+            If _log IsNot Nothing Then
+                _log.AddText("An unexpected error occurred initialising the log files." & vbCrLf & ex.Message, True)
+            Else
+                EventLog.WriteEntry(Core.EventLogs.FenrirexWebServiceAPI, "An unexpected error occurred initialising the log files." & vbCrLf & ex.Message, EventLogEntryType.Error, 3509)
+            End If
 
         End Try
 
