@@ -14,8 +14,8 @@ Public Class GetToken
     Private Shared _log As Logfile  'Logger 
 
     ''' <summary>
-    ''' InitialiseLog must run first. If it fails, _log stays Nothing and the header call below
-    ''' throws.
+    ''' InitialiseLog must run first. If it fails, its error is rethrown and the request ends
+    ''' before the header call below.
     ''' </summary>
     Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
 
@@ -57,11 +57,15 @@ Public Class GetToken
 
     Private Sub InitialiseLog()
 
-        ' Failures are written to the event log with id 3509 and not rethrown.
+        ' Failures are written to the event log with id 3509 and then rethrown.
         Try
 
             'setup an event log
-            If EventLog.SourceExists(Core.EventLogs.FenrirexWebServiceAPI) = False Then EventLog.CreateEventSource(Core.EventLogs.FenrirexWebServiceAPI, "Application")
+            Try
+                If EventLog.SourceExists(Core.EventLogs.FenrirexWebServiceAPI) = False Then EventLog.CreateEventSource(Core.EventLogs.FenrirexWebServiceAPI, "Application")
+            Catch
+                ' Event source setup is optional; carry on so the logfile is still created.
+            End Try
 
             ' _log is Shared, so the file and its opening trace are set up once per
             ' application domain, not once per request.
@@ -87,6 +91,7 @@ Public Class GetToken
         Catch ex As Exception
             'need to deal with this here because normal error handler depends on log file to exist - which it doesnt any more.
             EventLog.WriteEntry(Core.EventLogs.FenrirexWebServiceAPI, "An unexpected error occurred initialising the log files." & vbCrLf & ex.Message, EventLogEntryType.Error, 3509)
+            Throw
 
         End Try
 
