@@ -250,8 +250,9 @@ Partial Public Class WSAPI
                             outVal = $"{outVal}{answer},"
                         End If
                     Next
-                    ' Drops the comma added after the last answer.
-                    value = outVal.Remove(outVal.Length - 1, 1)
+                    ' Drops the comma added after the last answer. No answers give an empty
+                    ' string.
+                    value = If(outVal.Length = 0, String.Empty, outVal.Remove(outVal.Length - 1, 1))
 
                 Case "PinPhraseTokenLifespan".ToUpper
                     value = CType(user.PinPhraseTokenLifespan, Integer).ToString
@@ -384,7 +385,7 @@ Partial Public Class WSAPI
                     ' keeps Substring from reading past it.
                     While str.Substring(nxt_quote, 1) = """"
                         nxt_quote = InStr(nxt_quote + 2, str, """")
-                        If nxt_quote = str.Length() Then
+                        If nxt_quote = 0 OrElse nxt_quote = str.Length() Then
                             Exit While
                         End If
                     End While
@@ -440,7 +441,7 @@ Partial Public Class WSAPI
                         nxt_quote = InStr(next_begin + 2, str, """")
 
                         ' Skip over any following pairs
-                        While nxt_quote < str.Length AndAlso str.Substring(nxt_quote, 1) = """"
+                        While nxt_quote > 0 AndAlso nxt_quote < str.Length AndAlso str.Substring(nxt_quote, 1) = """"
                             nxt_quote = InStr(nxt_quote + 2, str, """")
                             If nxt_quote = str.Length Then
                                 Exit While
@@ -451,6 +452,7 @@ Partial Public Class WSAPI
                         ' Otherwise, parse and add the embedded string
                         If nxt_quote = 0 Then
                             sl.Add(str.Substring(next_begin + 1))
+                            nxt_quote = str.Length
                         Else
                             ' next_begin is the 0-based index of the opening quote, so the
                             ' text inside runs from next_begin + 1 for nxt_quote - next_begin
