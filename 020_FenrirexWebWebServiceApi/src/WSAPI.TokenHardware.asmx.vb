@@ -28,20 +28,20 @@ Partial Public Class WSAPI
         InitialiseLog()
         _log.AddHeader1("SendPresendToken")
         _log.AddText("Received Values               product: " & product.ToString, True)
-        _log.AddText("                   tokenBuffer length: " & tokenBuffer.Length, True)
-        _log.AddText("                  templateName length: " & lastLogins.Length, True)
+        _log.AddText("                   tokenBuffer length: " & If(tokenBuffer Is Nothing, "null", tokenBuffer.Length.ToString), True)
+        _log.AddText("                  templateName length: " & If(lastLogins Is Nothing, "null", lastLogins.Length.ToString), True)
         _log.AddText("                     tokensPerMessage: " & tokensPerMessage, True)
         _log.AddText("                           codeLength: " & codeLength, True)
-        _log.AddText("                          seed length: " & seed.Length, True)
-        _log.AddText("                 SMSRetryQueue length: " & SMSRetryQueue.Length, True)
+        _log.AddText("                          seed length: " & If(seed Is Nothing, "null", seed.Length.ToString), True)
+        _log.AddText("                 SMSRetryQueue length: " & If(SMSRetryQueue Is Nothing, "null", SMSRetryQueue.Length.ToString), True)
         _log.AddText("                             delivery: " & delivery.ToString, True)
         _log.AddText("                            toAddress: " & toAddress, True)
-        _log.AddText("              PinPhraseAnswers length: " & PinPhraseAnswers.Length, True)
+        _log.AddText("              PinPhraseAnswers length: " & If(PinPhraseAnswers Is Nothing, "null", PinPhraseAnswers.Length.ToString), True)
 
         If VerifyNetworkConnection() = False Then Return Nothing
 
         Try
-            If String.IsNullOrEmpty(toAddress) Then Throw New ArgumentNullException("Value cannot be empty", "toAddress")
+            If String.IsNullOrEmpty(toAddress) Then Throw New ArgumentNullException("toAddress", "Value cannot be empty")
 
             _log.AddText("Getting Global Settings", True)
             Dim gss As GlobalSettings = GetCoreGlobalSettings()
@@ -77,7 +77,7 @@ Partial Public Class WSAPI
 
         If VerifyNetworkConnection() = False Then Return Nothing
 
-        If String.IsNullOrEmpty(question) Then Throw New ArgumentNullException("Value cannot be empty", "question")
+        If String.IsNullOrEmpty(question) Then Throw New ArgumentNullException("question", "Value cannot be empty")
 
         _log.AddText("Identity.Name: " & HttpContext.Current.User.Identity.Name, True)
         _log.AddText("Identity.IsAuthenticated: " & HttpContext.Current.User.Identity.IsAuthenticated, True)
@@ -132,8 +132,8 @@ Partial Public Class WSAPI
 
         If VerifyNetworkConnection() = False Then Return Nothing
 
-        If String.IsNullOrEmpty(oldQuestion) Then Throw New ArgumentNullException("Value cannot be empty", "oldQuestion")
-        If String.IsNullOrEmpty(newQuestion) Then Throw New ArgumentNullException("Value cannot be empty", "newQuestion")
+        If String.IsNullOrEmpty(oldQuestion) Then Throw New ArgumentNullException("oldQuestion", "Value cannot be empty")
+        If String.IsNullOrEmpty(newQuestion) Then Throw New ArgumentNullException("newQuestion", "Value cannot be empty")
 
         _log.AddText("Identity.Name: " & HttpContext.Current.User.Identity.Name, True)
         _log.AddText("Identity.IsAuthenticated: " & HttpContext.Current.User.Identity.IsAuthenticated, True)
@@ -204,7 +204,7 @@ Partial Public Class WSAPI
         _log.AddText("Authentication OK", True)
 
         Try
-            If String.IsNullOrEmpty(question) Then Throw New ArgumentNullException("Value cannot be empty", "question")
+            If String.IsNullOrEmpty(question) Then Throw New ArgumentNullException("question", "Value cannot be empty")
 
             _log.AddText("Getting Global Settings", True)
             Dim gss As GlobalSettings = GetCoreGlobalSettings()
@@ -276,7 +276,7 @@ Partial Public Class WSAPI
 
         Try
             If String.IsNullOrEmpty(accountName) Then Throw New ArgumentNullException("accountName", "Value cannot be empty")
-            If String.IsNullOrEmpty(tokenId) Then Throw New ArgumentNullException("Value cannot be empty", "tokenId")
+            If String.IsNullOrEmpty(tokenId) Then Throw New ArgumentNullException("tokenId", "Value cannot be empty")
             If tokenType = Nothing Then Throw New ArgumentException("An invalid value was provided for tokenType.", "tokenType")
 
             _log.AddText("Getting user", True)
@@ -350,7 +350,7 @@ Partial Public Class WSAPI
 
         Try
             If String.IsNullOrEmpty(accountName) Then Throw New ArgumentNullException("accountName", "Value cannot be empty")
-            If String.IsNullOrEmpty(tokenID) Then Throw New ArgumentNullException("Value cannot be empty", "tokenId")
+            If String.IsNullOrEmpty(tokenID) Then Throw New ArgumentNullException("tokenId", "Value cannot be empty")
 
             _log.AddText("Getting user", True)
             Using user As User = GetCoreUserProtected(accountName)
@@ -418,7 +418,7 @@ Partial Public Class WSAPI
 
         Try
             If String.IsNullOrEmpty(accountName) Then Throw New ArgumentNullException("accountName", "Value cannot be empty")
-            If String.IsNullOrEmpty(tokenID) Then Throw New ArgumentNullException("Value cannot be empty", "tokenId")
+            If String.IsNullOrEmpty(tokenID) Then Throw New ArgumentNullException("tokenId", "Value cannot be empty")
 
             _log.AddText("Getting user", True)
             Using user As User = GetCoreUserProtected(accountName)
