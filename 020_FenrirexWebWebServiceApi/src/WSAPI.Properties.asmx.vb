@@ -348,6 +348,20 @@ Partial Public Class WSAPI
             Return Nothing
         End If
 
+        _log.AddText($"Identity.Name: {HttpContext.Current.User.Identity.Name}", True)
+        _log.AddText($"Identity.IsAuthenticated: {HttpContext.Current.User.Identity.IsAuthenticated}", True)
+        If HttpContext.Current.User.Identity.IsAuthenticated Then
+            If Not AdminRights(False) Then
+                ReturnHTTPStatusCode403("SetSettingsProperty")
+                Return Nothing
+            End If
+        Else
+            ReturnHTTPStatusCode(401, $"Anonymous connections are not permitted.")
+            Return Nothing
+        End If
+        ' We are now authenticated AND authorised
+        _log.AddText("Authentication OK", True)
+
         Dim results As String = String.Empty
 
         Try
