@@ -111,8 +111,7 @@ Partial Public Class WSAPI
   End Function
 
   ''' <summary>
-  ''' Same pattern as EnterpriseDomainControllerRights, but for the Administrator role, and with
-  ''' no check for a missing identity.
+  ''' Same pattern as EnterpriseDomainControllerRights, but for the Administrator role.
   ''' </summary>
   Private Shared Function AdminRights(Optional ByVal logevent As Boolean = False) As Boolean
 
@@ -120,6 +119,11 @@ Partial Public Class WSAPI
     _log.AddText("Received Values              logevent: " & logevent.ToString(), True)
 
     Dim id As IIdentity = GetCurrentIdentity()
+    If (id Is Nothing) Then
+      _log.AddText("Returning False", True)
+      _log.AddLineBlank()
+      Return False
+    End If
     _log.AddText(String.Format("identity: {0}", id.Name), True)
 
     Dim isAdmin As Boolean
@@ -153,6 +157,11 @@ Partial Public Class WSAPI
     _log.AddText("Received Values              logevent: " & logevent.ToString(), True)
 
     Dim id As IIdentity = GetCurrentIdentity()
+    If (id Is Nothing) Then
+      _log.AddText("Returning False", True)
+      _log.AddLineBlank()
+      Return False
+    End If
     _log.AddText(String.Format("identity: {0}", id.Name), True)
 
     Dim isOperator As Boolean
@@ -184,6 +193,11 @@ Partial Public Class WSAPI
     _log.AddHeader2("AdminOrOperatorRights")
 
     Dim id As IIdentity = GetCurrentIdentity()
+    If (id Is Nothing) Then
+      _log.AddText("Returning False", True)
+      _log.AddLineBlank()
+      Return False
+    End If
     _log.AddText(String.Format("identity: {0}", id.Name), True)
 
     Try
