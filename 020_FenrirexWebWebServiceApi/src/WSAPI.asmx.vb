@@ -95,7 +95,7 @@ Partial Public Class WSAPI
                 ' Yes, continue.
                 _log.AddText("Domain is enabled for PSM", True)
                 _log.AddText("Creating HashDatabase", True)
-                Dim hashDatabase As New Fenrirex.Core.HashDatabase(dnsDomain, _log)
+                Using hashDatabase As New Fenrirex.Core.HashDatabase(dnsDomain, _log)
                 If hashDatabase.DatabaseExists() Then
                     ' The database exists, load it.
                     _log.AddText("Exists, Loading database", True)
@@ -115,6 +115,7 @@ Partial Public Class WSAPI
                     _log.AddText("Hash database does not exist.", True)
                     result = False
                 End If
+                End Using
 
                 _log.AddText(String.Format("The identity {0} queried a hash entry in the domain {1}.", GetCurrentIdentityName(), dnsDomain), True)
                 EventLog.WriteEntry(EventLogs.FenrirexWebServiceAPI, String.Format("The identity {0} queried a hash entry in the domain {1}.", GetCurrentIdentityName(), dnsDomain), EventLogEntryType.Information, 1653)
@@ -322,7 +323,7 @@ Partial Public Class WSAPI
             ' Get the current Core.User, but forget the workstationID. We will detect and set this
             ' ourselves based on the currently authenicated windows security identity.
             _log.AddText("Getting user", True)
-            Dim accountUser As User = GetCoreUserBasic(accountName)
+            Using accountUser As User = GetCoreUserBasic(accountName)
 
             If accountUser.ExistsAD Then
                 _log.AddText(String.Format("Calling user.ValidateADPassword({0})", Logfile.FormatPassword(password, "")), True)
@@ -330,6 +331,7 @@ Partial Public Class WSAPI
             Else
                 _log.AddText("The specified account does not exist in Active Directory.", True)
             End If
+            End Using
             _log.AddText(String.Format("validPassword: {0}", result), True)
             _log.AddLineBlank()
 
