@@ -198,7 +198,7 @@ Partial Public Class WSAPI
                             str = $"{str}{question},"
                         End If
                     Next
-                    result = str.Remove(str.Length - 1, 1)
+                    result = If(str.Length > 0, str.Remove(str.Length - 1, 1), str)
                 Case "PinPhraseMessagePrefix".ToUpper : result = settingsCurrent.PinPhraseMessagePrefix
                 Case "PinPhraseUseMultipleQuestionsPerLogin".ToUpper : result = settingsCurrent.PinPhraseUseMultipleQuestionsPerLogin.ToString
                 Case "PinPassMessagePrefix".ToUpper : result = settingsCurrent.PinPassMessagePrefix
