@@ -330,6 +330,7 @@ Public Class Common
                 ' The name is compared again without regard to case. If no service matches, or
                 ' its StartMode is none of the five listed values, the loop ends without a
                 ' Return and the enum's default value is returned.
+                Using objService
                 If objService("Name").ToString.ToUpper = ServiceName.ToUpper Then
                     Select Case objService("StartMode").ToString
                         Case "Boot"
@@ -344,11 +345,14 @@ Public Class Common
                             Return ServiceStartupStatus.Disabled
                     End Select
                 End If
+                End Using
             Next
         Catch ex As Exception
             Throw New Exception("Unable to access properties of the service """ & ServiceName & """. (" & Err.Number & "): " & ex.Message)
         Finally
+            If objCol IsNot Nothing Then objCol.Dispose()
             objCol = Nothing
+            If objSearcher IsNot Nothing Then objSearcher.Dispose()
             objSearcher = Nothing
         End Try
     End Function
@@ -469,11 +473,11 @@ Public Class Common
 
         Dim clearTextCacheEnabled As Boolean = False
         Dim deleteDatabaseAndAttemptReconnect As Boolean
-        ' Both reads share one Try, so if the CacheKeyCypher read throws,
-        ' ClearTextCacheEnabled is never read and clearTextCacheEnabled stays False.
+        ' Both reads share one Try. A missing CacheKeyCypher reads as an empty string, so
+        ' ClearTextCacheEnabled is still read.
         Try
             Log.AddText("Loading Cache Registry Values", True)
-            cacheKeyCyphertext = Registry.GetValue("CacheKeyCypher", Microsoft.Win32.RegistryValueKind.String, Nothing).ToString
+            cacheKeyCyphertext = Convert.ToString(Registry.GetValue("CacheKeyCypher", Microsoft.Win32.RegistryValueKind.String, Nothing))
             clearTextCacheEnabled = CBool(Registry.GetValue("ClearTextCacheEnabled", Microsoft.Win32.RegistryValueKind.DWord, Nothing))
             Log.AddText("Load Cache Registry Values done", True)
         Catch ex As Exception
