@@ -533,7 +533,7 @@ Public Class DLAUser
         End If
 
         ' Check to see if any of the previous logins fall outside of the tolerance period and remove them if so
-        For Each lastlogin In _lastLogins
+        For Each lastlogin In If(_lastLogins, New String() {})
             If String.IsNullOrEmpty(lastlogin) Then
                 Continue For
             End If
@@ -721,6 +721,9 @@ Public Class DLAUser
 
                 ' Process tokens data
                 Log.AddText("tokenIDentry: " & tID, True)
+                If String.IsNullOrEmpty(tID) Then
+                    Continue For
+                End If
                 ' Entries have the form enabled:type:serial. Spaces are removed before splitting,
                 ' and any nonzero enabled value counts as enabled.
                 tID = tID.Replace(" ", "")
@@ -1078,7 +1081,7 @@ Public Class DLAUser
             If hourValue < 224 Then hourValue += 32 : f = True
             If hourValue < 240 Then hourValue += 16 : th = True
             If hourValue < 248 Then hourValue += 8 : w = True
-            If hourValue < 251 Then hourValue += 4 : t = True
+            If hourValue < 252 Then hourValue += 4 : t = True
             If hourValue < 254 Then hourValue += 2 : m = True
             If hourValue < 255 Then hourValue += 1 : hr0 = True
 
@@ -3321,7 +3324,7 @@ Public Class DLAUser
         _Loaded = False
 
         Dim base64cert As String = String.Empty
-        Dim aSymetricCrypt As New AsymmetricCrypto()
+        Using aSymetricCrypt As New AsymmetricCrypto()
 
         'get global settings from singleton
         Log.AddText("Fetching global settings from singleton.", True)
@@ -3414,6 +3417,8 @@ Public Class DLAUser
             Log.AddText("User Loaded = False", True)
             _Loaded = False
         End If
+
+        End Using
 
         Log.AddLineBlank()
 
