@@ -11,8 +11,8 @@ Public Class DesktopLoginAgentPolicy
 	#Region "Properties"
 
 	''' <summary>
-	''' Once set to True this flag is never set back to False anywhere in this class, so after one
-	''' change every later Load on the same instance also reports PolicyChanged as True.
+	''' This flag is cleared at the start of each read, so PolicyChanged reports only changes
+	''' found by the latest Load on this instance.
 	''' </summary>
 	Private _PolicyChanged As Boolean
 
@@ -380,6 +380,7 @@ Public Class DesktopLoginAgentPolicy
 		' the default or the limit, then fold any difference into _PolicyChanged. On a first run
 		' the "current" values are the field defaults (0, False, Nothing, TimeSpan.Zero).
 		Common.Log.AddHeader2("ReadRegistryKeys")
+		_PolicyChanged = False
 
 		' Every setting except GroupPolicyRefreshTime is read from this one policy key.
 		Dim policyRegistry As New Registry("HKEY_LOCAL_MACHINE\SOFTWARE\Policies\Fenrirex\WinDLA")
@@ -848,8 +849,7 @@ Public Class DesktopLoginAgentPolicy
 		End Try
 		If Not _PolicyChanged Then _PolicyChanged = Not oldTimeSpan = Me.GroupPolicyRefreshTime
 
-		' This reports the combined result of every comparison above, together with any True kept
-		' from earlier loads.
+		' This reports the combined result of every comparison above.
 		Common.Log.AddText(String.Format("Policy Changed: {0}", Me.PolicyChanged), True)
 		Common.Log.AddLineBlank()
 	End Sub
