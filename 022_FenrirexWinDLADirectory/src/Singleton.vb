@@ -70,6 +70,7 @@ Public Class Singleton
 
         ' This uses the same lock as the other getters. SyncLock is re-entrant on one thread, so
         ' the nested calls below do not block.
+        Dim manager As AuthenticationServerManager
         SyncLock _lock
             If _authenticationServerManager Is Nothing Then
                 Common.Log.AddText("AuthenticationServerManager is nothing", True)
@@ -88,10 +89,11 @@ Public Class Singleton
             Else
                 Common.Log.AddText("Using existing AuthenticationServerManager", True)
             End If
+            manager = _authenticationServerManager
         End SyncLock
         Common.Log.AddLineBlank()
 
-        Return _authenticationServerManager
+        Return manager
 
     End Function
 
@@ -186,7 +188,7 @@ Public Class Singleton
     Public Function GetAuthenticationServerStatus() As AuthenticationServerStatus
         Common.Log.AddHeader1("GetAuthenticationServerStatus")
         Common.Log.AddText("Calling GetAuthenticationServerManager()", True)
-        GetAuthenticationServerManager()
+        Dim manager As AuthenticationServerManager = GetAuthenticationServerManager()
 
         Dim serverStatus As AuthenticationServerStatus = Nothing
 
@@ -194,7 +196,7 @@ Public Class Singleton
             Common.Log.AddText("Getting Authentication Server Status", True)
             ' This blocks the calling thread until the status arrives. On any failure it logs,
             ' writes event 3856 and returns Nothing.
-            serverStatus = _authenticationServerManager.GetStatusAsync().GetAwaiter().GetResult()
+            serverStatus = manager.GetStatusAsync().GetAwaiter().GetResult()
         Catch ex As Exception
             Common.Log.AddText(String.Format("Unexpected error getting Authentication Server Status: {0}", ex), True)
 
