@@ -786,7 +786,7 @@ Public Class Authenticate
                     Service.Log.AddText("GenerateGrid complete.", True)
                     Service.Log.AddLineBlank()
 
-                    GridImage = imageStream.GetBuffer
+                    GridImage = imageStream.ToArray()
                 End If
             End Using
         Catch ex As Exception
@@ -1227,7 +1227,7 @@ Public Class Authenticate
         Service.Log.AddHeader2("ChangeUserPatternAsync")
         Service.Log.AddText($"                accountAndDomainName: {accountAndDomainName}", True)
         Service.Log.AddText($"                          matrixSize: {matrixSize}", True)
-        Service.Log.AddText($"                             pattern: {pattern}", True)
+        Service.Log.AddText($"                             pattern: {Logfile.FormatPassword(pattern, "WinDLA")}", True)
 
         'Replace any spaces in pattern with nothing.
         pattern = pattern.Replace(" ", "")
