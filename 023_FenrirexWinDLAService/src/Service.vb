@@ -69,6 +69,25 @@ Public Class Service
         Try
             Log.AddText("Fenrirex Windows Desktop Logon Agent Service is STOPPING.", True)
 
+            If _syncTimer IsNot Nothing Then
+                _syncTimer.Dispose()
+                _syncTimer = Nothing
+            End If
+
+            If _gpoTimer IsNot Nothing Then
+                _gpoTimer.Dispose()
+                _gpoTimer = Nothing
+            End If
+
+            If _serviceHostFenrirex IsNot Nothing Then
+                Try
+                    _serviceHostFenrirex.Close()
+                Catch
+                    _serviceHostFenrirex.Abort()
+                End Try
+                _serviceHostFenrirex = Nothing
+            End If
+
             MyBase.OnStop()
 
             Log.AddText("Fenrirex Windows Desktop Logon Agent Service has STOPPED.", True)
@@ -268,6 +287,9 @@ Public Class Service
 
                 Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\System\CurrentControlSet\Control\Safeboot\Minimal\WinDLA", "", "Service")
                 Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\System\CurrentControlSet\Control\Safeboot\Network\WinDLA", "", "Service")
+
+                m_Key_Minimal.Close()
+                m_Key_Network.Close()
 
                 Log.AddText("Creating WinDLA in SafeBoot complete", True)
 
