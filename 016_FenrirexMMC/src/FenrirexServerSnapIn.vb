@@ -282,7 +282,7 @@ Public Class FenrirexServerSnapIn
                 oWizard.ShowDialog()
                 objGlobal.Reset()
             Catch ex As Exception
-                MsgBox(String.Format("An error occurred while running the Fenrirex Server Certificate Configuration Wizard.{0}{1}", vbNewLine, ex.InnerException.Message), vbCritical, "Fenrirex Server Certificate Configuration Wizard")
+                MsgBox(String.Format("An error occurred while running the Fenrirex Server Certificate Configuration Wizard.{0}{1}", vbNewLine, If(ex.InnerException, ex).Message), vbCritical, "Fenrirex Server Certificate Configuration Wizard")
             End Try
         End If
 
@@ -310,7 +310,7 @@ Public Class FenrirexServerSnapIn
                 oWizard.ApplicationProductName = "Password Security Management Wizard"
                 oWizard.ShowDialog()
             Catch ex As Exception
-                MsgBox(String.Format("An error occurred while running the Password Security Management Wizard.{0}{1}", vbNewLine, ex.InnerException.Message), vbCritical, "Password Security Management Wizard")
+                MsgBox(String.Format("An error occurred while running the Password Security Management Wizard.{0}{1}", vbNewLine, If(ex.InnerException, ex).Message), vbCritical, "Password Security Management Wizard")
             End Try
         End If
 
