@@ -152,11 +152,12 @@ Public Class MMCRolesPropertiesPsmForm
             If String.IsNullOrEmpty(SelectedADPath) Then
                 Return Nothing
             Else
-                Dim GroupEntry As New DirectoryEntry(SelectedADPath)
-                ' Guid.ToString gives the hyphenated 36-character form, for example 8-4-4-4-12 hex
-                ' digits. The browse handlers compare it as a string with the stored GUID, so both
-                ' must use this form.
-                Return GroupEntry.Guid.ToString()
+                Using GroupEntry As New DirectoryEntry(SelectedADPath)
+                    ' Guid.ToString gives the hyphenated 36-character form, for example 8-4-4-4-12 hex
+                    ' digits. The browse handlers compare it as a string with the stored GUID, so both
+                    ' must use this form.
+                    Return GroupEntry.Guid.ToString()
+                End Using
             End If
         End Function
 
