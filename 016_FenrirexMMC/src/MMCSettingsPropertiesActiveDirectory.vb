@@ -225,7 +225,9 @@ Public Class MMCSettingsPropertiesActiveDirectory
             Return Nothing
         Else
             ' The GUID is stored as a string in the 8-4-4-4-12 hex format.
-            Return (New DirectoryServices.DirectoryEntry(adpath)).Guid.ToString
+            Using groupEntry As New DirectoryServices.DirectoryEntry(adpath)
+                Return groupEntry.Guid.ToString
+            End Using
         End If
 
     End Function
