@@ -225,7 +225,7 @@ Public Class CertificateWizard
     End Sub
 
     Private Sub DoPageWork(ByVal intPageNumber As Integer)
-        gpbLineBottom.BackColor = Me.BackColor
+        If intPageNumber <> 1 Then gpbLineBottom.BackColor = Me.BackColor
 
         ' This sub has a select case and for every page that ActivatePage handles
         ' there is some code to deal with that page
