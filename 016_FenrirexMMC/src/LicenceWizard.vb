@@ -256,7 +256,7 @@ Public Class LicenceWizard
 
     Private Sub DoPageWork(ByVal intPageNumber As Integer)
 
-        Me.gpbLineBottom.BackColor = Me.BackColor
+        If intPageNumber <> 1 Then Me.gpbLineBottom.BackColor = Me.BackColor
 
         Select Case intPageNumber
 
