@@ -285,7 +285,7 @@ Public Class ManagePinGridWizard
     ''' </summary>
     Private Sub DoPageWork(ByVal intPageNumber As Integer)
 
-        gpbLineBottom.BackColor = Me.BackColor
+        If intPageNumber <> 1 Then gpbLineBottom.BackColor = Me.BackColor
         Select Case intPageNumber
             Case 1
                 lblWelcome.Text = "Welcome to the " & ApplicationProductName
