@@ -403,7 +403,7 @@ Public Class ManagePinPassWizard
 
     ' Do the work for the page that's being shown next.
     Private Sub DoPageWork(ByVal intPageNumber As Integer)
-        gpbLineBottom.BackColor = Me.BackColor
+        If intPageNumber <> 1 Then gpbLineBottom.BackColor = Me.BackColor
 
         Select Case intPageNumber
             Case 1
