@@ -338,7 +338,7 @@ Public Class ManagePinPhraseWizard
     End Sub
 
     Private Sub DoPageWork(ByVal intPageNumber As Integer)
-        gpbLineBottom.BackColor = Me.BackColor
+        If intPageNumber <> 1 Then gpbLineBottom.BackColor = Me.BackColor
 
         Select Case intPageNumber
             Case 1
