@@ -332,7 +332,7 @@ Public Class ManageUserWizard
     End Sub
 
     Private Sub DoPageWork(ByVal intPageNumber As Integer)
-        gpbLineBottom.BackColor = Me.BackColor
+        If intPageNumber <> 1 Then gpbLineBottom.BackColor = Me.BackColor
         Select Case intPageNumber
             Case 1
                 lblWelcome.Text = String.Format("Welcome to the {0}", _ApplicationProductName)
