@@ -217,7 +217,7 @@ Public Class FenrirexServerSnapIn
                 oWizard.ShowDialog()
                 objGlobal.Reset()
             Catch ex As Exception
-                MsgBox(String.Format("An error occurred while running the Fenrirex Licence Configuration Wizard.{0}{1}", vbNewLine, ex.InnerException.Message), vbCritical, "Fenrirex Licence Configuration Wizard")
+                MsgBox(String.Format("An error occurred while running the Fenrirex Licence Configuration Wizard.{0}{1}", vbNewLine, If(ex.InnerException, ex).Message), vbCritical, "Fenrirex Licence Configuration Wizard")
                 Exit Sub
             End Try
         End If
