@@ -183,7 +183,7 @@ Public Class FenrirexRootScopeNode
                     l.ShowDialog()
 
                 Catch ex As Exception
-                    MsgBox(String.Format("An error occurred while running the Fenrirex Licence Configuration Wizard.{0}{1}", vbCrLf, ex.InnerException.Message), MsgBoxStyle.Critical, "Fenrirex Licence Configuration Wizard")
+                    MsgBox(String.Format("An error occurred while running the Fenrirex Licence Configuration Wizard.{0}{1}", vbCrLf, If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ex.Message)), MsgBoxStyle.Critical, "Fenrirex Licence Configuration Wizard")
 
                     Return
                 End Try
