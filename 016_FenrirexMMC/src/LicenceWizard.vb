@@ -729,17 +729,18 @@ Public Class LicenceWizard
         'Restart the service
         Try
             AddToProgress("- Restarting Fenrirex Authentication Server Service...", False)
-            Dim srv As New ServiceController("AuthenticationServerService")
-            ' Each wait is bounded at 15 seconds, and WaitForStatus throws on timeout, which lands
-            ' in the Catch. A service in a pending state is neither stopped nor started here.
-            If srv.Status = ServiceControllerStatus.Running Then
-                srv.Stop()
-                srv.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(15))
-            End If
-            If srv.Status = ServiceControllerStatus.Stopped Then
-                srv.Start()
-                srv.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(15))
-            End If
+            Using srv As New ServiceController("AuthenticationServerService")
+                ' Each wait is bounded at 15 seconds, and WaitForStatus throws on timeout, which lands
+                ' in the Catch. A service in a pending state is neither stopped nor started here.
+                If srv.Status = ServiceControllerStatus.Running Then
+                    srv.Stop()
+                    srv.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(15))
+                End If
+                If srv.Status = ServiceControllerStatus.Stopped Then
+                    srv.Start()
+                    srv.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(15))
+                End If
+            End Using
             AddToProgress("Done.")
         Catch ex As Exception
             ' A failed restart is only reported in the progress text. The run still completes and
