@@ -456,19 +456,20 @@ Public Class MMCSettingsPropertiesLicenceForm
     ''' </summary>
     Private Sub RestartService()
         Try
-            Dim processController As New ServiceController("AuthenticationServerService")
+            Using processController As New ServiceController("AuthenticationServerService")
 
-            ' Stop service
-            If processController.Status = ServiceControllerStatus.Running Then
-                processController.Stop()
-                processController.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(15))
-            End If
+                ' Stop service
+                If processController.Status = ServiceControllerStatus.Running Then
+                    processController.Stop()
+                    processController.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(15))
+                End If
 
-            ' Start service
-            If processController.Status = ServiceControllerStatus.Stopped Then
-                processController.Start()
-                processController.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(15))
-            End If
+                ' Start service
+                If processController.Status = ServiceControllerStatus.Stopped Then
+                    processController.Start()
+                    processController.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(15))
+                End If
+            End Using
         Catch ex As Exception
             ThreadSafe.MmcMessageBox(String.Format("The {0} failed to restart automatically. Error: {1}{2}Please check the service status and Event Log for further information.", EventLogs.FenrirexServerService, ex.Message, vbCrLf), MessageBoxIcon.Error, "Fenrirex Licence Manager", Me)
         End Try
