@@ -124,12 +124,12 @@ Public Class ManagePinPhraseWizard
                 chkEnable2FA.Checked = _user.PinPhraseEnable2FA
                 chkRequire2FA.Checked = _user.PinPhraseRequire2FA
                 ' The OTP length is kept below the shortest stored answer. Example: a shortest
-                ' answer of 7 allows at most 6 digits. A shortest answer of 4 or less leaves no
-                ' room above the minimum of 3, so the account is shown as disabled. Above 10 the
+                ' answer of 7 allows at most 6 digits. A shortest answer of 3 or less leaves no
+                ' room for the minimum of 3, so the account is shown as disabled. Above 10 the
                 ' maximum stays 10.
                 Dim shortestAnswerLength As Integer = PinPhrase.Engine.GetShortestAnswerLength(_user.PinPhraseAnswers)
                 If shortestAnswerLength <= 10 Then
-                    If shortestAnswerLength - 1 > 3 Then
+                    If shortestAnswerLength - 1 >= 3 Then
                         nudCodeLength.Maximum = shortestAnswerLength - 1
                     Else
                         chkPinPhraseEnabled.Checked = False
@@ -1259,7 +1259,7 @@ Public Class ManagePinPhraseWizard
             newCodeLengthMax = userAnswerList.Min(Function(s) s.Length)
         End If
         If newCodeLengthMax <= 10 Then
-            If newCodeLengthMax - 1 > 3 Then
+            If newCodeLengthMax - 1 >= 3 Then
                 nudCodeLength.Maximum = newCodeLengthMax - 1
             Else
                 chkPinPhraseEnabled.Checked = False
