@@ -1324,13 +1324,13 @@ Public Class ManagePinPassWizard
     ' Returns True when the PIN is incorrect.
     Private Function PINError() As Boolean
         ' Reports an error for an empty PIN when the policy enforces one, a length from 1 to
-        ' minimum-1, or text that IsNumeric rejects. For example, with a minimum of 4, "12" and
-        ' "12a4" fail and "1234" passes.
+        ' minimum-1, or text that IsNumeric rejects or that holds a character other than 0 to 9.
+        ' For example, with a minimum of 4, "12", "12a4" and "12.5" fail and "1234" passes.
         If txtPIN1.Text.Length = 0 And _globalSettings.PinPassPINEnforced Then 'error with blank PIN
             Return True
         ElseIf txtPIN1.Text.Length > 0 And txtPIN1.Text.Length < _globalSettings.PinPassPINMinLength Then  '<- error when too few characters
             Return True
-        ElseIf Not IsNumeric(txtPIN1.Text) Then 'error with PIN not being a number
+        ElseIf Not IsNumeric(txtPIN1.Text) OrElse txtPIN1.Text Like "*[!0-9]*" Then 'error with PIN not being a number
             Return True
         Else
             Return False
