@@ -305,8 +305,14 @@ Public Class MMCSettingsPropertiesActiveDirectory
         If MmcMessageBox("Are you sure you want to schedule a randomise AD password operation now?", MessageBoxIcon.Question, MessageBoxButtons.YesNo, MessageBoxDefaultButton.Button2, "AD Password Randomisation", Me) = Windows.Forms.DialogResult.Yes Then
             ' The 2000-01-01 date is the marker for a requested run. RefreshData disables Run Now
             ' while it is present, and Save is called here at once rather than waiting for Apply.
+            Dim previousLastRun As Date = _globalSettings.RandomiseAdPasswordLastRun
             _globalSettings.RandomiseAdPasswordLastRun = New Date(2000, 1, 1)
-            _globalSettings.Save()
+            Try
+                _globalSettings.Save()
+            Catch ex As Exception
+                _globalSettings.RandomiseAdPasswordLastRun = previousLastRun
+                MmcMessageBox("An error occurred committing the changes." & vbNewLine & ex.Message, MessageBoxIcon.Error, Me)
+            End Try
         End If
     End Sub
 
