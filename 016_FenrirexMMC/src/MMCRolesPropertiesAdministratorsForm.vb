@@ -61,7 +61,11 @@ Public Class MMCRolesPropertiesAdministratorsForm
         ' This runs even when nothing was picked, so the box shows the stored group again.
         Try
             Me.txtAdministrators.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(Me._globalSettings.GUIDAdministrators), CType(0, Core.ActiveDirectoryConnection.TargetScope))
-        Catch
+        Catch ex As Exception
+            If Not String.IsNullOrEmpty(changedGroupGUID) Then
+                Me.txtAdministrators.Text = String.Empty
+                ThreadSafe.MmcMessageBox("Unable to read the name of the selected group." & vbCrLf & ex.Message, MessageBoxIcon.Warning, Me)
+            End If
         End Try
 
     End Sub
@@ -75,7 +79,11 @@ Public Class MMCRolesPropertiesAdministratorsForm
 
         Try
             Me.txtOperators.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(Me._globalSettings.GUIDOperators), CType(0, Core.ActiveDirectoryConnection.TargetScope))
-        Catch
+        Catch ex As Exception
+            If Not String.IsNullOrEmpty(changedGroupGUID) Then
+                Me.txtOperators.Text = String.Empty
+                ThreadSafe.MmcMessageBox("Unable to read the name of the selected group." & vbCrLf & ex.Message, MessageBoxIcon.Warning, Me)
+            End If
         End Try
 
     End Sub
