@@ -119,7 +119,10 @@ Public Class MMCRolesPropertiesPsmForm
                     ' contents.
                     txtRemediationAndAlertsExclusionGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRemediationAndAlertsExclusion), ActiveDirectoryConnection.TargetScope.GC)
             Catch ex As Exception
-                'Silent catch
+                If Not String.IsNullOrEmpty(AddedGroupGUID) Then
+                    txtRemediationAndAlertsExclusionGroup.Text = String.Empty
+                    MmcMessageBox("Unable to read the name of the selected group." & vbCrLf & ex.Message, MessageBoxIcon.Warning, Me)
+                End If
             End Try
     End Sub
 
@@ -193,7 +196,10 @@ Public Class MMCRolesPropertiesPsmForm
                 Try
                     txtPsmUsersGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDPsmUsers), ActiveDirectoryConnection.TargetScope.GC)
                 Catch ex As Exception
-                    'Silent catch
+                    If Not String.IsNullOrEmpty(AddedGroupGUID) Then
+                        txtPsmUsersGroup.Text = String.Empty
+                        MmcMessageBox("Unable to read the name of the selected group." & vbCrLf & ex.Message, MessageBoxIcon.Warning, Me)
+                    End If
                 End Try
     End Sub
 
