@@ -82,7 +82,10 @@ Public Class MMCRolesPropertiesRadiusForm
             ' nothing new was picked.
             txtRadiusGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRadius), ActiveDirectoryConnection.TargetScope.CurrentDomain)
         Catch ex As Exception
-            'Do nothing
+            If Not String.IsNullOrEmpty(selectedGUID) Then
+                txtRadiusGroup.Text = String.Empty
+                ThreadSafe.MmcMessageBox("Unable to read the name of the selected group." & vbCrLf & ex.Message, MessageBoxIcon.Warning, Me)
+            End If
         End Try
 
     End Sub
