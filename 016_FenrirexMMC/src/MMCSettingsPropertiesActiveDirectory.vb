@@ -179,10 +179,14 @@ Public Class MMCSettingsPropertiesActiveDirectory
         'Load Active Directory Passthrough group
         Try
             ' The name is looked up again even when the GUID is unchanged. If the lookup fails,
-            ' the text box keeps its previous value.
+            ' the text box keeps its previous value, or is cleared after a new pick.
             Me.txtADPassthrough.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDADPassthrough), ActiveDirectoryConnection.TargetScope.PrimaryDomain)
         Catch ex As Exception
             'Most probably access denied.... ignore
+            If Not String.IsNullOrEmpty(newGroupGUID) Then
+                Me.txtADPassthrough.Text = String.Empty
+                MmcMessageBox("Unable to read the name of the selected group." & vbCrLf & ex.Message, MessageBoxIcon.Warning, Me)
+            End If
         End Try
 
     End Sub
