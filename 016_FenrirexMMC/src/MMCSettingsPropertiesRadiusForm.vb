@@ -107,9 +107,13 @@ Public Class MMCSettingsPropertiesRadiusForm
 
         Try
             ' This runs even when the pick was cancelled, showing the current group's name; a
-            ' failed lookup leaves the text unchanged.
+            ' failed lookup after a new pick clears the text and is reported.
             txtRadiusGroup.Text = _activeDirectoryConnection.GetSamGroupNameFromGUID(New Guid(_globalSettings.GUIDRadius), Core.ActiveDirectoryConnection.TargetScope.PrimaryDomain)
         Catch ex As Exception
+            If Not String.IsNullOrEmpty(GroupGuidString) Then
+                txtRadiusGroup.Text = String.Empty
+                ThreadSafe.MmcMessageBox("Unable to read the name of the selected group." & vbCrLf & ex.Message, MessageBoxIcon.Warning, Me)
+            End If
         End Try
     End Sub
 
