@@ -70,6 +70,33 @@ Public Class SettingsTests
                       End Sub)
     End Sub
 
+    ' A logo URL cleared on the Authenticator App page, which the page allows, is saved
+    ' with Apply.
+    <Fact>
+    Public Sub ClearedLogoUrlIsSaved()
+        RunOnUiThread(Sub()
+                          StartConsole()
+                          Dim g = Singleton.Instance().GetGlobalSettings()
+                          g.AppLogoUrl = "https://logo.example/logo.png"
+                          g.Save()
+                          Dim sheet As New PropertySheetWindow("Fenrirex Properties", New PropertyPageCollection From {New FenrirexSettingsPropertiesAuthenticatorApp(g)})
+                          sheet.Show()
+                          Page(Of MMCSettingsPropertiesAuthenticatorAppForm)(sheet).txtLogoUrl.Text = ""
+                          Assert.True(sheet.Apply())
+                          Assert.True(String.IsNullOrEmpty(Singleton.Instance().GetGlobalSettingsNoCache().AppLogoUrl))
+                      End Sub)
+    End Sub
+
+    ' A page's message shown while its sheet opens, before the page's control has a window,
+    ' is shown and answered.
+    <Fact>
+    Public Sub MessageOfAPageWithoutAWindowIsShown()
+        RunOnUiThread(Sub()
+                          WhenMessage(DialogResult.OK, "no window yet")
+                          Assert.Equal(DialogResult.OK, ThreadSafe.MmcMessageBox("no window yet", MessageBoxIcon.Information, New UserControl))
+                      End Sub)
+    End Sub
+
     ''' <summary>The page's control, on its tab brought to the front as the administrator does.</summary>
     Private Shared Function Page(Of T As Control)(sheet As PropertySheetWindow) As T
         Dim control = sheet.Pages.Select(Function(p) p.Control).OfType(Of T).Single()
