@@ -56,7 +56,7 @@ Public Class MMCUserPropertiesPinPhraseForm
         chkRequire2FA.Checked = _user.PinPhraseRequire2FA
 
         '' Set up Delivery Method
-        cmbDelivery.SelectedIndex = _user.PinPhraseDelivery
+        cmbDelivery.SelectedIndex = If(_user.PinPhraseDelivery < cmbDelivery.Items.Count, _user.PinPhraseDelivery, -1)
 
         '' Set up Codelength
         If (_user.PinPhraseCodeLength = 0) Then
