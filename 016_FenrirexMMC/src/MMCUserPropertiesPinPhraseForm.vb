@@ -186,9 +186,9 @@ Public Class MMCUserPropertiesPinPhraseForm
 
     Private Sub chkEnable2FA_CheckedChanged(sender As Object, e As EventArgs) Handles chkEnable2FA.CheckedChanged
         chkRequire2FA.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked And cmbDelivery.SelectedIndex <> 0
-        cmbDelivery.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked
-        cmbQueueType.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked And (cmbDelivery.SelectedIndex > 0)
-        nudTokenLifespan.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked And cmbQueueType.SelectedIndex = 1 And (cmbDelivery.SelectedIndex > 0)
+        cmbDelivery.Enabled = chkPinPhraseEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked
+        cmbQueueType.Enabled = chkPinPhraseEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked And (cmbDelivery.SelectedIndex > 0)
+        nudTokenLifespan.Enabled = chkPinPhraseEnabled.Checked And chkEnable2FA.Enabled And chkEnable2FA.Checked And cmbQueueType.SelectedIndex = 1 And (cmbDelivery.SelectedIndex > 0)
         ' Unchecking 2FA also clears the dependent checkbox, so it is never saved as set without
         ' 2FA.
         If Not chkEnable2FA.Checked Then
