@@ -282,6 +282,7 @@ Public Class MMCUserPropertiesPinPhraseForm
             End Select
         End If
 
+        cmbQueueType_SelectedIndexChanged(cmbQueueType, EventArgs.Empty)
         cmbQueueType.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked And (cmbDelivery.SelectedIndex > 0)
         nudTokenLifespan.Enabled = chkEnable2FA.Enabled And chkEnable2FA.Checked And cmbQueueType.SelectedIndex = 1 And (cmbDelivery.SelectedIndex > 0)
 
