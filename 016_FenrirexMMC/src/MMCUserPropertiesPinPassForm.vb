@@ -45,7 +45,7 @@ Public Class MMCUserPropertiesPinPassForm
         chkUserMustChangePIN.Checked = _user.PinPassPINMustChange
         ' The stored delivery value is the item index: 0 is none or soft token, 1 is SMS and 2 is
         ' email.
-        cmbDelivery.SelectedIndex = _user.PinPassDelivery
+        cmbDelivery.SelectedIndex = If(_user.PinPassDelivery < cmbDelivery.Items.Count, _user.PinPassDelivery, -1)
 
         Try
             nudCodeLength.Value = _user.PinPassOTPLength
