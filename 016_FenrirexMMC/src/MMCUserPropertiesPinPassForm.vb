@@ -169,6 +169,7 @@ Public Class MMCUserPropertiesPinPassForm
             End Select
         End If
         ' The enabled states are worked out after any fallback to index 0 above.
+        cmbQueueType_SelectedIndexChanged(cmbQueueType, EventArgs.Empty)
         cmbQueueType.Enabled = chkPinPassEnabled.Checked And cmbDelivery.SelectedIndex > 0
         nudTokenLifespan.Enabled = chkPinPassEnabled.Checked And cmbQueueType.SelectedIndex = 1 And cmbDelivery.SelectedIndex > 0
         nudTokensPerMessage.Enabled = chkPinPassEnabled.Checked And cmbQueueType.SelectedIndex = 1 And cmbDelivery.SelectedIndex > 0
