@@ -1548,7 +1548,8 @@ Public Class DomainControllerManager
                 _log.AddText($"serverFQDN: {serverFQDN}", True, "GetLdapPathWithServerFqdn")
 
                 Dim resourcePath As String = LDAPPath.Replace("GC://", "")
-                If resourcePath.Contains("/") Then resourcePath = resourcePath.Split("/"c)(1)
+                Dim slashIndex As Integer = resourcePath.IndexOf("/"c)
+                If slashIndex > 0 AndAlso resourcePath(slashIndex - 1) <> "\"c Then resourcePath = resourcePath.Substring(slashIndex + 1)
                 result = $"GC://{serverFQDN}/{resourcePath}"
             Else
                 result = String.Empty
