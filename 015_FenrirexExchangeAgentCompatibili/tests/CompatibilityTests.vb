@@ -51,6 +51,18 @@ Public Class CompatibilityTests
         Assert.Equal(HttpStatusCode.NoContent, response.StatusCode)
     End Function
 
+    ' Offline, the challenge's address is the older handler's; a policy without a port gives a
+    ' server its scheme's default port.
+    <Fact>
+    Public Async Function OfflineTheTokenUrlIsTheHandlersAndNoPortMeansTheDefaultOne() As Task
+        Dim policy As New AuthenticationServerManagerPolicy(New Logfile()) With {
+            .FenrirexServerNames = {$"localhost:{ClosedPort()}"}, .FenrirexServerAccessTimeout = TimeSpan.FromSeconds(5), .ExternalAccessServerAddress = ""}
+        Dim manager As New AuthenticationServerManager(policy, Nothing)
+
+        Assert.Equal("GetToken.ashx?type=pinpass", Await manager.GetTokenUrlAsync(ApplicationProviderLibraries.PinPass, False))
+        Assert.Equal("https://fenrirex.test/Services/", manager.GetServiceAddress(AuthenticationServerType.WebService, "fenrirex.test"))
+    End Function
+
     <Fact>
     Public Sub ServerResponseReadsTheServersXmlAnswer()
         Dim answer = "<?xml version=""1.0"" encoding=""utf-8""?><string xmlns=""http://tempuri.org/"">{0}</string>"

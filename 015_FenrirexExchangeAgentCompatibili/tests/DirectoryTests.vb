@@ -30,6 +30,20 @@ Public Class DirectoryTests
         End Using
     End Sub
 
+    ' A reset reads the forest again, without doubling its NetBIOS names; a NetBIOS name the
+    ' forest lacks has no domain controller.
+    <Fact>
+    Public Sub AResetReadsTheSameForestAndAnUnknownDomainHasNoController()
+        Using Settings()
+            Dim manager As New DomainControllerManager(New ProcessSettings(ProcessType.ExchangeAgent))
+            manager.Load()
+            manager.Reset()
+
+            Assert.Equal({Environment.GetEnvironmentVariable("FENRIREX_AD_NETBIOS")}, manager.DomainNetBiosNames)
+            Assert.Null(manager.GetDCdirectoryEntry("NOSUCHDOMAIN"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub WithoutServerNamesInThePolicyTheServersRegisteredInTheDirectoryAreTheTargets()
         Using Settings()
