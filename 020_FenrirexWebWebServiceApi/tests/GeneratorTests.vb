@@ -47,4 +47,14 @@ Public Class GeneratorTests
         End Using
     End Sub
 
+    ' A batch by mail has no SMS retry queue and no PINphrase answers, and the client may send none.
+    <Fact>
+    Public Sub APresendBatchByMailNeedsNoRetryQueueOrAnswers()
+        Dim buffer As String() = {}, retries As Date() = Nothing
+        Using service As New WSAPI() With {.Url = _site.Address & "WSAPI.asmx"}
+            Assert.Equal(3, service.SendPresendToken(AuthRad.wsFenrirex.ApplicationProviderLibraries.PinPass, buffer, {}, 3, 6, New Byte(31) {}, retries,
+                AuthRad.wsFenrirex.DeliveryMethods.Email, $"presend-{Guid.NewGuid().ToString("N").Substring(0, 6)}@fenrirex.test", Nothing).Length)
+        End Using
+    End Sub
+
 End Class
