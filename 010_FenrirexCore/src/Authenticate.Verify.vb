@@ -442,7 +442,7 @@ Partial Public Class Authenticate
                 Case DeliveryMethods.SMS
 
                     _log.AddText("Delivering message via SMS", True, "SendPresendToken")
-                    If Common.PerformMessageDelivery(product, delivery, _globalSettings, toAddress, subjectMessage, message, _log) And Common.TokenSendLimitAvailable(SMSRetryQueue, _globalSettings.SMSSendLimit, delivery) Then
+                    If Common.TokenSendLimitAvailable(SMSRetryQueue, _globalSettings.SMSSendLimit, delivery) AndAlso Common.PerformMessageDelivery(product, delivery, _globalSettings, toAddress, subjectMessage, message, _log) Then
                         _log.AddText("Message succesfully delivered via SMS.", True, "SendPresendToken")
                         EventLog.WriteEntry(EventLogs.FenrirexCore, Common.NormaliseProductName(product) & " tokens successfully sent via SMS to " & toAddress, EventLogEntryType.Information, 1515)
 
