@@ -434,7 +434,7 @@ Partial Public Class Authenticate
                     _log.AddText($"validTimeOffset: {validTimeOffset}", True, "PinPassTransactionLogin")
                     _log.AddText($"validTokenPosition: {validTokenPosition}", True, "PinPassTransactionLogin")
 
-                    Dim deviceInfo = GetFenrirexAuthenticatorDeviceInfo(authUser, arrMobileDeviceTokens(validTokenPosition))
+                    Dim deviceInfo = GetFenrirexAuthenticatorDeviceInfo(authUser, arrMobileDeviceTokens(validTokenPosition), transactionData)
 
                     _log.AddText($"User biometric required: {authUser.RequireBiometricSeed}, device info result: {deviceInfo.Item2}", True, "PinPassTransactionLogin")
                     _log.AddText($"deviceText: {deviceInfo.Item1}", True, "PinPassTransactionLogin")
