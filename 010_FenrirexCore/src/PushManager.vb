@@ -248,8 +248,12 @@ Public Class PushManager
                         _log.AddText($"CancelPushAll is cancelling existing request for key: {queryKey}", True, "CancelPushAll")
 
                         If Not cancellation.IsCancellationRequested Then
-                            cancellation.Cancel()
-                            success = True
+                            Try
+                                cancellation.Cancel()
+                                success = True
+                            Catch disposedException As ObjectDisposedException
+                                _log.AddText($"Existing request for key {queryKey} had already finished.", True, "CancelPushAll")
+                            End Try
                         End If
                     End If
                 End SyncLock
