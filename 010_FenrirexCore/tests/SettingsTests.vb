@@ -51,6 +51,11 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub APushGoesToOneOfTheCloudConnectionPointsSubdomains()
+        Assert.Equal("ccp10.example.com", CloudConnectionPoint.GetCcpProxyHost("message-75", "ccp{10}.example.com"))
+    End Sub
+
+    <Fact>
     Public Sub DynamicPasswordExpiryLoadsTheZonesThatAreSet()
         Dim expiry As New PasswordSecurity.DynamicPasswordExpiry(New Logfile())
         Using passwordPolicy As New RegistryValues("SOFTWARE\Policies\Fenrirex\Password Policy",
