@@ -1012,7 +1012,7 @@ Public Class DLAUser
             Return False
         End If
 
-        If String.IsNullOrEmpty(_programFolder) AndAlso Not System.IO.Directory.Exists(_programFolder) Then
+        If String.IsNullOrEmpty(_programFolder) OrElse Not System.IO.Directory.Exists(_programFolder) Then
             Log.AddText($"The Program Folder folder does Not exist Or cannot be accessed: {_programFolder}. Returning false.", True, "ExistsInCache")
             Return False
         End If
