@@ -129,9 +129,9 @@ Public Class Singleton
 
 
             End If
+            Common.Log.AddLineBlank()
+            Return _domainControllerManager
         End SyncLock
-        Common.Log.AddLineBlank()
-        Return _domainControllerManager
 
     End Function
 
