@@ -117,10 +117,10 @@ Public Class Singleton
                     _domainControllerManager = Nothing
                 End If
             End If
-        End SyncLock
-        Common.Log.AddLineBlank()
+            Common.Log.AddLineBlank()
 
-        Return _domainControllerManager
+            Return _domainControllerManager
+        End SyncLock
     End Function
 
     Public Function HasDomainControllerManager() As Boolean
