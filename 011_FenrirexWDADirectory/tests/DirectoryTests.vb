@@ -30,6 +30,16 @@ Public Class DirectoryTests
     End Sub
 
     <Fact>
+    Public Sub APolicyLoadedAgainUnchangedReportsNoChange()
+        Dim policy As New DesktopLoginAgentPolicy()
+        policy.Load()
+
+        policy.Load()
+
+        Assert.False(policy.PolicyChanged)
+    End Sub
+
+    <Fact>
     Public Sub ServerAnswersAreReadInTheirOldAndNewForms()
         Assert.Equal(LogonReturnCodes.InvalidPIN, Common.GetReturnCode("<?xml version=""1.0""?><code>2</code>"))
         Assert.Equal(LogonReturnCodes.Succeeded, Common.GetReturnCode("00,secret"))
@@ -37,6 +47,7 @@ Public Class DirectoryTests
         Assert.Equal(LogonReturnCodes.SystemError, Common.GetReturnCode("not a code"))
         Assert.Equal(CInt(LogonReturnCodes.UserNotRegistered), CInt(Common.GetPushReturnCode("not a code")))
         Assert.Equal("05,pw", Common.FormatReturnString(LogonReturnCodes.AccountExpired, "pw"))
+        Assert.Equal(ComplexityCheckReturnCodes.BlockSinglePlane, Common.GetComplexityReturnCode("The Pattern policy does not allow the use of single plane."))
     End Sub
 
     <Fact>
