@@ -28,6 +28,26 @@ Public Class DirectoryTests
     End Sub
 
     <Fact>
+    Public Sub APolicyLoadedAgainUnchangedReportsNoChange()
+        Dim policy As New DesktopLoginAgentPolicy()
+        policy.Load()
+
+        policy.Load()
+
+        Assert.False(policy.PolicyChanged)
+    End Sub
+
+    <Fact>
+    Public Sub AValidLoginIsRecordedForAUserWithNoneBefore()
+        Dim user As New DLAUser("FENRIREX
+obody")
+
+        user.RecordValidLogin("202401010000abcd")
+
+        Assert.Equal({"202401010000abcd"}, user.LastLogins)
+    End Sub
+
+    <Fact>
     Public Sub TheCacheKeyIsKeptEncryptedUnderTheAgentCertificate()
         Dim key = Common.GetCacheKey()
 
