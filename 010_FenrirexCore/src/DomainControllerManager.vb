@@ -18,6 +18,7 @@ Public Class DomainControllerManager
     Private Shared ReadOnly _lock As New Object
     Private _log As Logfile
     Private _directoryId As String
+    Private _resetInProgress As Boolean
     Private _targetGlobalCatalogNames As New List(Of String)
     ''' <summary>
     ''' Fixed 24-hour lifetime for the candidate GC list, independent of
@@ -278,6 +279,7 @@ Public Class DomainControllerManager
     ''' </summary>
     Public Sub Reset()
         _log.AddHeader2(NameOf(Reset))
+        If _resetInProgress Then Throw New ActiveDirectoryOperationException("Active Directory could not be reached after a reset.")
         ' Emptying the candidate list makes LoadTargetGlobalCatalogServerNames rediscover servers
         ' even inside its 24-hour window.
         _targetGlobalCatalogNames.Clear()
@@ -297,7 +299,12 @@ Public Class DomainControllerManager
         _Online = False
         _log.AddText("Online = False", True, NameOf(Reset))
         _log.AddText("Calling Load()", True, NameOf(Reset))
-        Load()
+        _resetInProgress = True
+        Try
+            Load()
+        Finally
+            _resetInProgress = False
+        End Try
         _log.AddText("Domain Controller Manager Reset Complete", True, NameOf(Reset))
         _log.AddLineBlank()
     End Sub
