@@ -1036,7 +1036,7 @@ Public Class DomainControllerManager
 
             _log.AddText($"Using DNS Domain Name: {targetDomainDnsName}", True, NameOf(GetDCdirectoryEntry))
             _log.AddText("Calling GetDCname()", True, NameOf(GetDCdirectoryEntry))
-            If String.IsNullOrEmpty(GetDCname(targetDomainDnsName)) Then
+            If String.IsNullOrEmpty(targetDomainDnsName) OrElse String.IsNullOrEmpty(GetDCname(targetDomainDnsName)) Then
                 _log.AddText("No DC was found", True, NameOf(GetDCdirectoryEntry))
                 _log.AddText("Returning Nothing", True, NameOf(GetDCdirectoryEntry))
                 _log.AddLineBlank()
