@@ -1238,6 +1238,7 @@ Public Class DomainControllerManager
         Dim containers As New List(Of Tuple(Of String, String, String))
 
         For Each child As DirectoryEntry In entry.Children
+            Using child
             Dim schemaClassName As String = child.SchemaClassName
             Select Case schemaClassName
                 Case "container"
@@ -1263,6 +1264,7 @@ Public Class DomainControllerManager
                     containers.Add(System.Tuple.Create(GetDisplayNameFromLdapName(child.Name), child.Path, child.SchemaClassName))
 
             End Select
+            End Using
         Next
 
         Return containers
