@@ -1574,10 +1574,11 @@ Public Class DomainControllerManager
                 _log.AddText($"serverFQDN: {serverFQDN}", True, NameOf(GetLdapPathWithServerFqdn))
 
                 Dim ldapServerOU As String = LDAPPath.Replace("LDAP://", "")
-                ' A serverless path has no '/' after the prefix and is kept whole. Otherwise only
-                ' the text after the first '/' survives.
-                If ldapServerOU.Contains("/") Then
-                    ldapServerOU = ldapServerOU.Split("/"c)(1)
+                ' A serverless path has no unescaped '/' after the prefix and is kept whole.
+                ' Otherwise the text after the first '/' survives.
+                Dim slashIndex As Integer = ldapServerOU.IndexOf("/"c)
+                If slashIndex > 0 AndAlso ldapServerOU(slashIndex - 1) <> "\"c Then
+                    ldapServerOU = ldapServerOU.Substring(slashIndex + 1)
                 End If
 
                 newLDAPpath = $"LDAP://{serverFQDN}/{ldapServerOU}"
@@ -1586,8 +1587,9 @@ Public Class DomainControllerManager
                 _log.AddText($"serverFQDN: {serverFQDN}", True, NameOf(GetLdapPathWithServerFqdn))
 
                 Dim ldapServerOU As String = LDAPPath.Replace("GC://", "")
-                If ldapServerOU.Contains("/") Then
-                    ldapServerOU = ldapServerOU.Split("/"c)(1)
+                Dim slashIndex As Integer = ldapServerOU.IndexOf("/"c)
+                If slashIndex > 0 AndAlso ldapServerOU(slashIndex - 1) <> "\"c Then
+                    ldapServerOU = ldapServerOU.Substring(slashIndex + 1)
                 End If
 
                 newLDAPpath = $"GC://{serverFQDN}/{ldapServerOU}"
