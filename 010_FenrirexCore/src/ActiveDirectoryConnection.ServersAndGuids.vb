@@ -237,6 +237,7 @@ Partial Public Class ActiveDirectoryConnection
                 End If
                 Try
                     Log.AddText($"Finding serviceConnectionPoint", True, "AddDCAgentServiceConnectionPoint")
+                    If connectionPoint IsNot Nothing Then connectionPoint.Dispose()
                     connectionPoint = entry.Children.Find("CN=FenrirexDCAgent", "serviceConnectionPoint")
                     Log.AddText($"Setting properties", True, "AddDCAgentServiceConnectionPoint")
                     connectionPoint.Properties("vendor").Clear()
