@@ -269,6 +269,7 @@ Partial Public Class ActiveDirectoryConnection
                     Log.AddText(String.Format("Error: {0}", ex), True, "SaveGlobalSettings")
 
                     Dim oldPath As String = _globalsettingsDirectoryEntry.Path
+                    Dim oldEntry As DirectoryEntry = _globalsettingsDirectoryEntry
                     Log.AddText("oldPath: " & oldPath, True, "SaveGlobalSettings")
 
                     Log.AddText("Get Global Settings Directory Entry", True, "SaveGlobalSettings")
@@ -276,6 +277,7 @@ Partial Public Class ActiveDirectoryConnection
                     ' event and throws an ApplicationException. Nothing has been written to
                     ' the attribute at that point.
                     _globalsettingsDirectoryEntry = GetResourceDirectoryEntry(Resources.GlobalSettings)
+                    oldEntry.Dispose()
 
                     EventLog.WriteEntry(EventLogs.FenrirexAD, String.Format("The Global Application settings location ({0}) is no longer available. A refreshed path ({1}) will be used.", oldPath, _globalsettingsDirectoryEntry.Path), EventLogEntryType.Warning, EventLogs.Events.Use.ADfenrirexGlobalsSpecificDCcanNolongerbeFound)
                 End Try
