@@ -58,6 +58,7 @@ Partial Public Class ActiveDirectoryConnection
                     ' The old path is captured before the field is replaced so the warning event
                     ' (2822) can report both the old and the refreshed location.
                     Dim oldPath As String = _globalsettingsDirectoryEntry.Path
+                    Dim oldEntry As DirectoryEntry = _globalsettingsDirectoryEntry
                     Log.AddText(String.Format("oldPath: {0}", oldPath), True, "SaveGlobalSettingsBasic")
 
                     Log.AddText("Get Global Settings Directory Entry", True, "SaveGlobalSettingsBasic")
@@ -65,6 +66,7 @@ Partial Public Class ActiveDirectoryConnection
                     ' outer handler. That handler turns it into an ApplicationException with event
                     ' 3813.
                     _globalsettingsDirectoryEntry = GetResourceDirectoryEntry(Resources.GlobalSettings)
+                    oldEntry.Dispose()
                     EventLog.WriteEntry(EventLogs.FenrirexAD, _
                         String.Format("The Global Application settings location ({0}) is no longer available. A refreshed path ({1}) will be used.", oldPath, _globalsettingsDirectoryEntry.Path), _
                         EventLogEntryType.Warning, 2822)
