@@ -266,6 +266,10 @@ Public Class YubiKeyDatabase
 
                         _log.AddText("Calling DeleteTree.", True, "DeleteDatabaseRoot")
                         de.DeleteTree()
+                        If _databaseContainerDirectoryEntry IsNot Nothing Then
+                            _databaseContainerDirectoryEntry.Dispose()
+                            _databaseContainerDirectoryEntry = Nothing
+                        End If
                         _log.AddText("Setting result = True", True, "DeleteDatabaseRoot")
                         result = True
 
@@ -308,6 +312,8 @@ Public Class YubiKeyDatabase
 
                     _log.AddText("Calling DeleteTree.", True, "DeleteDatabaseContainer")
                     _databaseContainerDirectoryEntry.DeleteTree()
+                    _databaseContainerDirectoryEntry.Dispose()
+                    _databaseContainerDirectoryEntry = Nothing
                     _log.AddText("Setting result = True", True, "DeleteDatabaseContainer")
                     result = True
 
