@@ -68,15 +68,17 @@ Public Class ActiveDirectoryTools
             ' Remove first, to avoid possible dupes.
             If LDAPPath.Contains("LDAP://") Then
                 strServerDNS = LDAPPath.Replace("LDAP://", "")
-                If strServerDNS.Contains("/") Then
-                    strServerDNS = strServerDNS.Split("/")(1)
+                Dim slashIndex As Integer = strServerDNS.IndexOf("/"c)
+                If slashIndex > 0 AndAlso strServerDNS(slashIndex - 1) <> "\"c Then
+                    strServerDNS = strServerDNS.Substring(slashIndex + 1)
                 End If
                 strServerDNS = "LDAP://" & strServerDNS
 
             ElseIf LDAPPath.Contains("GC://") Then
                 strServerDNS = LDAPPath.Replace("GC://", "")
-                If strServerDNS.Contains("/") Then
-                    strServerDNS = strServerDNS.Split("/")(1)
+                Dim slashIndex As Integer = strServerDNS.IndexOf("/"c)
+                If slashIndex > 0 AndAlso strServerDNS(slashIndex - 1) <> "\"c Then
+                    strServerDNS = strServerDNS.Substring(slashIndex + 1)
                 End If
 
                 strServerDNS = "GC://" & strServerDNS
@@ -151,8 +153,9 @@ Public Class ActiveDirectoryTools
 
             strServerDN = LDAPPath.Replace("LDAP://", "")
             strServerDN = strServerDN.Replace("GC://", "")
-            If strServerDN.Contains("/") Then
-                strServerDN = strServerDN.Split("/")(1)
+            Dim slashIndex As Integer = strServerDN.IndexOf("/"c)
+            If slashIndex > 0 AndAlso strServerDN(slashIndex - 1) <> "\"c Then
+                strServerDN = strServerDN.Substring(slashIndex + 1)
             End If
 
             Return strServerDN
