@@ -108,7 +108,7 @@ Public Class ProcessSettings
     Private Sub LoadLoggingSettings(path As String)
         Dim reg As New Registry(path)
         Try
-            Dim value = reg.GetValue("LoggingFolder", Microsoft.Win32.RegistryValueKind.String, Nothing).ToString
+            Dim value = reg.GetValue("LoggingFolder", Microsoft.Win32.RegistryValueKind.String, Nothing)?.ToString
             ' An empty value never clears a folder set by an earlier call.
             If Not String.IsNullOrEmpty(value) Then
                 LoggingFolder = value
@@ -164,7 +164,7 @@ Public Class ProcessSettings
             Dim dnsList As New List(Of String)
             Dim dnsStrings = value.Split(","c)
             For Each str As String In dnsStrings
-                Dim dns = str.Trim
+                Dim dns = str.Trim.ToLower
                 If Not String.IsNullOrEmpty(dns) AndAlso Not dnsList.Contains(dns) Then
                     If Common.IsValidDnsName(dns) Then
                         dnsList.Add(dns.ToLower)
