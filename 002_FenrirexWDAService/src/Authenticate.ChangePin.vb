@@ -228,7 +228,7 @@ Partial Public NotInheritable Class Authenticate
 
         Catch ex As Exception
             Log.AddText($"An unexpected error occurred calling Url in YubiKeyOtpChangePin. {ex.Message}", True, NameOf(YubiKeyOtpChangePin))
-            Return (ComplexityCheckReturnCodes.AccountRelatedError, AuthenticationServerStatus.ServiceConnected)
+            Return (ComplexityCheckReturnCodes.ServerError, AuthenticationServerStatus.Unknown)
         End Try
     End Function
 
