@@ -60,12 +60,14 @@ Partial Public Class DesktopLoginAgentChannel
 
             If String.IsNullOrEmpty(base64Cert) Then
                 Log.AddText("Base64 certificate not available. Returning DatabaseRelatedError.", True, NameOf(StartPushAuthentication))
+                asymCrypt.Dispose()
                 Log.AddLineBlank()
                 Return String.Format("{0},", PushLogonReturnCodes.DatabaseRelatedError)
             End If
         Catch ex As Exception
             Log.AddText(String.Format("Error: {0}", ex.Message), True, NameOf(StartPushAuthentication))
             Log.AddText("Error loading certificate. Returning DatabaseRelatedError.", True, NameOf(StartPushAuthentication))
+            asymCrypt.Dispose()
             Log.AddLineBlank()
             Return String.Format("{0},", PushLogonReturnCodes.DatabaseRelatedError)
         End Try
@@ -333,12 +335,14 @@ Partial Public Class DesktopLoginAgentChannel
 
             If String.IsNullOrEmpty(base64Cert) Then
                 Log.AddText("Base64 certificate not available. Returning DatabaseRelatedError.", True, NameOf(OidcAuthenticate))
+                asymCrypt.Dispose()
                 Log.AddLineBlank()
                 Return String.Format("{0},", LogonReturnCodes.DatabaseRelatedError)
             End If
         Catch ex As Exception
             Log.AddText(String.Format("Error: {0}", ex.Message), True, NameOf(OidcAuthenticate))
             Log.AddText("Error loading certificate. Returning DatabaseRelatedError.", True, NameOf(OidcAuthenticate))
+            asymCrypt.Dispose()
             Log.AddLineBlank()
             Return String.Format("{0},", LogonReturnCodes.DatabaseRelatedError)
         End Try
