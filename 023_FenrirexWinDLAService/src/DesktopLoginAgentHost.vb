@@ -769,12 +769,14 @@ Public Class DesktopLoginAgentHost
 
             If String.IsNullOrEmpty(base64certificate) Then
                 Log.AddText("Base64 certificate not available. Returning DatabaseRelatedError.", True)
+                rsaEngine.Dispose()
                 Log.AddLineBlank()
                 Return Directory.Common.FormatReturnString(ExtendedRadiusReturnCodes.DatabaseRelatedError, "")
             End If
         Catch ex As Exception
             Log.AddText($"Error: {ex.Message}", True)
             Log.AddText("Error loading certificate. Returning DatabaseRelatedError.", True)
+            rsaEngine.Dispose()
             Log.AddLineBlank()
             Return Directory.Common.FormatReturnString(ExtendedRadiusReturnCodes.DatabaseRelatedError, "")
         End Try
@@ -802,6 +804,7 @@ Public Class DesktopLoginAgentHost
 
                     Catch ex As Exception
                         Log.AddText($"Unexpected error occurred loading user. {ex}", True)
+                        rsaEngine.Dispose()
                         Return Directory.Common.FormatReturnString(ExtendedRadiusReturnCodes.AccountRelatedErrors, "")
                     End Try
 
