@@ -973,6 +973,7 @@ Public Class Authenticate
                     returnPhrase = "What is " & PinPhrase.Engine.GenerateChallengeMessage(DivisibleByThreeIterations, PinPhrase.Engine.GetMessage(Now, dlUser.LastLogins, Service.Log), accountAndDomainName, globalSettings.PinPhraseQuestions, pseudoQuestions, globalSettings.PinPhraseUseMultipleQuestionsPerLogin)
                 Catch ex As Exception
                     ' If generation fails here, returnPhrase stays empty.
+                    Service.Log.AddText("Error generating pseudo PINphrase challenge. " & ex.ToString, True)
                     ReDim pseudoQuestions(1)
                     pseudoQuestions(0) = "1234567890Abcd"
                 End Try
