@@ -1338,9 +1338,9 @@ Public Class Authenticate
 
 #Region "SetServerOtp"
     ''' <summary>
-    ''' With the vault enabled, this returns Succeeded even when the online or offline store failed
-    ''' inside. An exception from SetOnlineVaultAdPassword, such as a missing certificate, skips
-    ''' both the memory cache and the offline vault and reaches the caller. With the vault disabled,
+    ''' With the vault enabled, this returns Succeeded even when the offline store failed inside.
+    ''' An exception from SetOnlineVaultAdPassword, such as a missing certificate or a failed post,
+    ''' skips both the memory cache and the offline vault and reaches the caller. With the vault disabled,
     ''' the credentials go only to the memory cache and ServiceNotAvailable is returned.
     ''' </summary>
     Public Async Function StoreAdPassword(accountAndDomainName As String, plainTextPassword As String) As Task(Of Core.RadiusReturnCodes)
@@ -1396,7 +1396,7 @@ Public Class Authenticate
     Private Async Function SetOnlineVaultAdPassword(accountAndDomainName As String, plainTextPassword As String) As Task
         ' The server certificate is required even for schema 8 and later, where it is not used to
         ' encrypt here. The account's own password is sent as the HTTP credentials. Errors from
-        ' the post are logged and not rethrown.
+        ' the post are logged and rethrown.
         Service.Log.AddHeader2("SetOnlineVaultAdPassword")
         Service.Log.AddText("Received Values     accountName: " & accountAndDomainName, True)
         Service.Log.AddText("              plainTextPassword: " & Logfile.FormatPassword(plainTextPassword, "WinDLA"), True)
@@ -1467,8 +1467,10 @@ Public Class Authenticate
 
             Service.Log.AddText($"Got data from url: {response}", True)
             Service.Log.AddLineBlank()
+            If Not response.Success Then Throw New ApplicationException($"The server did not set the Online Vault password: {response.Result}")
         Catch ex As Exception
             Service.Log.AddText("Error: " & ex.Message, True)
+            Throw
         End Try
     End Function
 
