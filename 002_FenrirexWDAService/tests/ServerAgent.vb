@@ -8,8 +8,11 @@ Public Class ServerAgent
 
     Private _agent As RunningAgent
 
+    ''' <summary>The app's logo as the console sets it, for the phone's enrolment link.</summary>
+    Friend Const Logo = "https://logo.example/fenrirex.png?size=64", LogoDescription = "Fenrirex & Co"
+
     Public Sub New()
-        Site.ChangeSettings(New Dictionary(Of String, Object) From {{"PasswordVaultEnabled", False}})
+        Site.ChangeSettings(New Dictionary(Of String, Object) From {{"PasswordVaultEnabled", False}, {"AppLogoUrl", Logo}, {"AppLogoDescription", LogoDescription}})
         Start(True)
     End Sub
 

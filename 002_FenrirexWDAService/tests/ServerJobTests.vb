@@ -72,6 +72,14 @@ Public Class ServerJobTests
     End Sub
 
     <Fact>
+    Public Sub ThePhonesEnrolmentLinkCarriesTheLogoAsSet()
+        Dim link = New ServiceNamedPipe().GetQrCodeUrl(_account, DeviceTypes.Android, 1)(0)
+        Dim query = New Uri(link).Query.TrimStart("?"c).Split("&"c).Select(Function(pair) pair.Split("="c)).ToDictionary(Function(pair) pair(0), Function(pair) Uri.UnescapeDataString(pair(1)))
+        Assert.Equal(ServerAgent.Logo, query("lu"))
+        Assert.Equal(ServerAgent.LogoDescription, query("ld"))
+    End Sub
+
+    <Fact>
     Public Sub AnIdentityProvidersTokenForTheDomainAccountLogsOn()
         Assert.Equal("00,", New ServiceNamedPipe().OidcAuthenticate(_account, RunningSite.AccessToken(_account)))
     End Sub
