@@ -113,7 +113,7 @@ Public Class HttpUtil
     Public Shared Function Create(useSystemProxy As Boolean, useDefaultCredentialsProxy As Boolean, useCompression As Boolean, preAuthenticate As Boolean, Optional log As Logfile = Nothing) As HttpUtil
         SyncLock (_lock)
             For Each httpUtil2 In _instances
-                If httpUtil2._useSystemProxy = useSystemProxy AndAlso httpUtil2._useDefaultCredentialsProxy = useDefaultCredentialsProxy AndAlso httpUtil2._useCompression = useCompression AndAlso httpUtil2._preAuthenticate = preAuthenticate Then
+                If httpUtil2._useSystemProxy = useSystemProxy AndAlso httpUtil2._useDefaultCredentialsProxy = useDefaultCredentialsProxy AndAlso httpUtil2._useCompression = useCompression AndAlso httpUtil2._preAuthenticate = preAuthenticate AndAlso httpUtil2._proxyServerHost = "" AndAlso httpUtil2._httpAccountName = "" Then
                     Return httpUtil2
                 End If
             Next
@@ -162,9 +162,8 @@ Public Class HttpUtil
     Public Shared Function Create(preAuthenticate As Boolean, log As Logfile) As HttpUtil
         SyncLock (_lock)
             For Each httpUtil2 In _instances
-                ' Proxy and credential settings are not compared, so any instance with compression
-                ' off and the same preAuthenticate is reused.
-                If Not httpUtil2._useCompression AndAlso httpUtil2._preAuthenticate = preAuthenticate Then
+                ' Only an instance with compression off, no proxy and no explicit account is reused.
+                If Not httpUtil2._useCompression AndAlso httpUtil2._preAuthenticate = preAuthenticate AndAlso httpUtil2._proxyServerHost = "" AndAlso Not httpUtil2._useSystemProxy AndAlso Not httpUtil2._useDefaultCredentialsProxy AndAlso httpUtil2._httpAccountName = "" Then
                     Return httpUtil2
                 End If
             Next
