@@ -22,6 +22,17 @@ Public Class PinPassTests
         Assert.Equal("The Static PIN for alice was incorrect.", reason)
     End Sub
 
+    <Fact>
+    Public Sub PinOnTheRightIsFoundAfterATimeCodeHoldingItsDigits()
+        Dim seed = SymmetricCrypto.GetRandomBytes(32)
+        Dim code = PinPass.Engine.GetTOTPToken(seed, PinPass.Engine.GetMessage(60, Nothing, Log), 6)
+        Dim pin = code.Substring(1, 4)
+        Dim lastLogins As String() = {}
+        Dim offset, position As Integer
+        Dim reason As String = Nothing
+        Assert.True(PinPass.Engine.ValidatePasscode(6, code & pin, lastLogins, {seed}, 60, 1, 1, Nothing, 0, PinPositions.Right, False, pin, "alice", offset, position, reason, Log))
+    End Sub
+
     <Theory>
     <InlineData("", False, PinPositions.Left, "The Static PIN for alice was incorrect.")>
     <InlineData("12345", True, PinPositions.Left, "The passcode entered was too short.")>
