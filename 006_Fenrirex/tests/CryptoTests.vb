@@ -98,4 +98,22 @@ Public Class CryptoTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AFailedLoadLeavesNoCertificateInUse()
+        Using crypto As New AsymmetricCrypto()
+            crypto.FromX509Cert(New X509Certificate2(MakePfx(2048), "pw"))
+            Assert.Throws(Of IndexOutOfRangeException)(Sub() crypto.FromFriendlyName("No Such Fenrirex Certificate"))
+            Assert.Throws(Of CryptographicException)(Sub() crypto.FromX509Cert(New X509Certificate2(MakePfx(1024), "pw")))
+            Assert.Throws(Of MethodAccessException)(Function() crypto.EncryptString("shared secret"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnUntrustedSelfSignedCertificateIsNotInAValidChain()
+        Using crypto As New AsymmetricCrypto()
+            crypto.FromX509Cert(New X509Certificate2(MakePfx(2048), "pw"))
+            Assert.False(crypto.IsCertificateInValidChain(crypto.GetBase64Cert(X509ContentType.Cert)))
+        End Using
+    End Sub
+
 End Class
