@@ -28,6 +28,12 @@ Public Class PlatformTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub APlainClientFactoryIsNeverAProxiedOne()
+        Dim proxied = HttpUtil.Create("proxy.fenrirex.test", 8080, True, True)
+        Assert.NotSame(proxied, HttpUtil.Create(True, True))
+    End Sub
+
     Private Shared Function Entry(aaguid As String, description As String) As String
         Return $"{{""aaguid"": ""{aaguid}"", ""metadataStatement"": {{""description"": ""{description}""}}}}"
     End Function
