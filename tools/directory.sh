@@ -69,12 +69,7 @@ start)
       -addext "subjectAltName=DNS:localhost" -keyout "$dir/tls/key.pem" -out "$dir/tls/cert.pem" 2>/dev/null
     chmod 600 "$dir/tls/key.pem"
   fi
-  trust="${XDG_CONFIG_HOME:-${HOME:-~}/.config}/.mono/new-certs/Trust"
-  mkdir -p "$trust"
-  # Each checkout's certificate has the same subject hash: keep the others', take the first free .N.
-  hash=$(openssl x509 -hash -noout -in "$dir/tls/cert.pem"); n=0
-  until [ ! -f "$trust/$hash.$n" ] || cmp -s "$dir/tls/cert.pem" "$trust/$hash.$n"; do n=$((n+1)); done
-  cp "$dir/tls/cert.pem" "$trust/$hash.$n"
+  trust_certificate "$dir/tls/cert.pem"
   if [ "$(cat "$dir/provisioned" 2>/dev/null)" != "$settings" ]; then provision; fi
   samba -s "$conf" -D
   for i in $(seq 300); do

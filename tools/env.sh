@@ -17,3 +17,12 @@ export FENRIREX_OIDC_PORT=8090
 export FENRIREX_YUBICO_KEYS="$FENRIREX_RUN/yubikeys.txt" FENRIREX_YUBICO_CLIENTS="YOUR_YUBICO_CLIENT_ID"
 export no_proxy="${no_proxy:+$no_proxy,}127.0.0.1,localhost,licencing.fenrirex.example,licencing.vendor.example,bulksms.vsms.net,www.bulksms.co.uk,usa.bulksms.com,bulksms.2way.co.za"
 source "$(dirname "${BASH_SOURCE[0]}")/directory.env"
+# Trusts a certificate ($1) as a real server's would be, in the current user's Mono (BTLS) trust
+# store. Each checkout's certificate has the same subject hash: keep the others', take the first free .N.
+trust_certificate() {
+  local trust="${XDG_CONFIG_HOME:-${HOME:-~}/.config}/.mono/new-certs/Trust" hash n=0
+  mkdir -p "$trust"
+  hash=$(openssl x509 -hash -noout -in "$1")
+  until [ ! -f "$trust/$hash.$n" ] || cmp -s "$1" "$trust/$hash.$n"; do n=$((n+1)); done
+  cp "$1" "$trust/$hash.$n"
+}

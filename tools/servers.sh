@@ -36,13 +36,7 @@ start)
     openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=localhost" \
       -addext "subjectAltName=DNS:localhost,IP:127.0.0.1,DNS:127.0.0.1$(printf ',DNS:%s' $names)" -keyout "$dir/tls.key" -out "$dir/tls.crt" 2>/dev/null
   fi
-  # Trusted as a real server's certificate would be, in the current user's Mono (BTLS) trust store,
-  # as tools/directory.sh does; each checkout's has the same subject hash: take the first free .N.
-  trust="${XDG_CONFIG_HOME:-${HOME:-~}/.config}/.mono/new-certs/Trust"
-  mkdir -p "$trust"
-  hash=$(openssl x509 -hash -noout -in "$dir/tls.crt"); n=0
-  until [ ! -f "$trust/$hash.$n" ] || cmp -s "$dir/tls.crt" "$trust/$hash.$n"; do n=$((n+1)); done
-  cp "$dir/tls.crt" "$trust/$hash.$n"
+  trust_certificate "$dir/tls.crt"
   tls=(--cert "$dir/tls.crt" --key "$dir/tls.key")
   run mailserver "${FENRIREX_SMTP_PORT:-2525}" stubs/mailserver/mailserver.py --store "$mail_dir"
   run smsgateway "${FENRIREX_SMS_PORT:-8441}" stubs/smsgateway/smsgateway.py --store "$sms_dir" --account "$sms_account" "${tls[@]}"

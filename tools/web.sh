@@ -42,13 +42,7 @@ start() {
   [ ${#apps[@]} -gt 0 ] || { echo "web.sh: no site to serve in $apps_file" >&2; exit 1; }
   [ -f "$web/cert.pem" ] || openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=localhost \
     -addext "subjectAltName=DNS:localhost,IP:127.0.0.1" -keyout "$web/key.pem" -out "$web/cert.pem" 2>/dev/null
-  # Trusted as a real site's certificate would be, in the current user's Mono (BTLS) trust store,
-  # as tools/directory.sh does; each run folder's has the same subject hash: take the first free .N.
-  trust="${XDG_CONFIG_HOME:-${HOME:-~}/.config}/.mono/new-certs/Trust"
-  mkdir -p "$trust"
-  hash=$(openssl x509 -hash -noout -in "$web/cert.pem"); n=0
-  until [ ! -f "$trust/$hash.$n" ] || cmp -s "$web/cert.pem" "$trust/$hash.$n"; do n=$((n+1)); done
-  cp "$web/cert.pem" "$trust/$hash.$n"
+  trust_certificate "$web/cert.pem"
   sed -e "s|@WEB@|$web|g" -e "s|@HTTP_PORT@|$http_port|g" -e "s|@HTTPS_PORT@|$https_port|g" \
     -e "s|@FASTCGI_PORT@|$fastcgi_port|g" tools/nginx.conf.template > "$web/nginx.conf"
   tools/install.sh
