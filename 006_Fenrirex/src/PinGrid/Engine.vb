@@ -856,7 +856,7 @@ leave_loop:
 
 		For i = 0 To MIPLength - 1
 
-			lngValue = SymmetricCrypto.NextRandom(1, gridSize * gridSize)
+			lngValue = SymmetricCrypto.NextRandom(1, gridSize * gridSize + 1)
 
 			mipCell = lngValue.ToString()
 
