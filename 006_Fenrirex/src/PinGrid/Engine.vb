@@ -211,14 +211,14 @@ Public Class Engine
 
 		log.AddHeader1("ValidatePasscode")
 		log.AddText("Received values : matrixSize   = " & gridSize, True, "ValidatePasscode")
-		log.AddText("                  MIP   = " & MIP, True, "ValidatePasscode")
+		log.AddText("                  MIP   = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  Passcode = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  lastLogins   = " & If(lastLogins Is Nothing, 0, lastLogins.Count), True, "ValidatePasscode")
 		log.AddText("                  Token = " & token.ToString(), True, "ValidatePasscode")
 		log.AddText("                  remoteSeed = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  toleranceLevel = " & toleranceLevel, True, "ValidatePasscode")
 		log.AddText("                  tolerancePeriod = " & tolerancePeriod, True, "ValidatePasscode")
-		log.AddText("                  salt = " & salt, True, "ValidatePasscode")
+		log.AddText("                  salt = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  splitPositions = " & splitPositions, True, "ValidatePasscode")
 
 		Dim listSeeds As New List(Of Byte())
@@ -261,13 +261,13 @@ Public Class Engine
 
 		log.AddHeader1("ValidatePasscode")
 		log.AddText("Received values : gridSize   = " & gridSize, True, "ValidatePasscode")
-		log.AddText("                  MIP   = " & MIP, True, "ValidatePasscode")
+		log.AddText("                  MIP   = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  passcode = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  lastLogins   = " & If(lastLogins Is Nothing, 0, lastLogins.Count), True, "ValidatePasscode")
 		log.AddText("                  seed = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  toleranceLevel = " & toleranceLevel, True, "ValidatePasscode")
 		log.AddText("                  tolerancePeriod = " & tolerancePeriod, True, "ValidatePasscode")
-		log.AddText("                  salt = " & salt, True, "ValidatePasscode")
+		log.AddText("                  salt = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  splitPositions = " & splitPositions, True, "ValidatePasscode")
 
 		If seed IsNot Nothing AndAlso seed.Length > 0 Then
@@ -319,13 +319,13 @@ Public Class Engine
 
 		log.AddHeader1("ValidatePasscode")
 		log.AddText("Received values : gridSize   = " & gridSize, True, "ValidatePasscode")
-		log.AddText("                  MIP   = " & MIP, True, "ValidatePasscode")
+		log.AddText("                  MIP   = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  passcode = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  lastLogins   = " & If(lastLogins Is Nothing, 0, lastLogins.Count), True, "ValidatePasscode")
 		log.AddText("                  tokenSeeds = " & If(tokenSeeds Is Nothing, 0, tokenSeeds.Length), True, "ValidatePasscode")
 		log.AddText("                  toleranceLevel = " & MIPToleranceLevel, True, "ValidatePasscode")
 		log.AddText("                  tolerancePeriod = " & TolerancePeriod, True, "ValidatePasscode")
-		log.AddText("                  salt = " & salt, True, "ValidatePasscode")
+		log.AddText("                  salt = (not logged)", True, "ValidatePasscode")
 		log.AddText("                  splitPositions = " & splitPositions, True, "ValidatePasscode")
 
 		If (String.IsNullOrEmpty(passcode)) Then
