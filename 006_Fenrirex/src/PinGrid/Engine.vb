@@ -369,6 +369,7 @@ Public Class Engine
 								End If
 
 							Catch e As Exception
+								log.AddText("An unexpected error occurred validating a seed. " & e.ToString(), True, "ValidatePasscode")
 							End Try
 						Next
 					Else
