@@ -690,6 +690,8 @@ Public Class Engine
             Loop
 
             blnComplexOK = True
+            strReturn = ""
+            count = 0
             For Each strValue As String In objCol
                 If CInt(strValue) > (gridSize * gridSize) Then
                     blnComplexOK = False
