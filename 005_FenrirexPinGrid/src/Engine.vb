@@ -1057,12 +1057,6 @@ Public Class Engine
 
                 If MatchHash(sPincode, arrPositions, strUserEncoded, intCAPRowSize, sha1, salt) Then
                     Logging(log, "ValidateUserPattern", "Result of MatchHash = True", loggingEnabled)
-                    If Not lastLogins Is Nothing Then
-                        'Set a time offset based on MIPToleranceLevel. Set last login stats based on account name only.
-                        'Check if the OTP has already been previously used then exit the validation process
-                        Logging(log, "ValidateUserPattern", "Setting user lastloginattempt = " & lastLoginAttempt, loggingEnabled)
-                        AppendLastLogin(MIPToleranceLevel, MIPTolerancePeriod, lastLoginAttempt, lastLogins)
-                    End If
                 Else
                     Logging(log, "ValidateUserPattern", "Result of MatchHash = False", loggingEnabled)
                     'Entire combination match not found, return false
@@ -1070,6 +1064,13 @@ Public Class Engine
                 End If
 
             Next
+
+            If Not lastLogins Is Nothing Then
+                'Set a time offset based on MIPToleranceLevel. Set last login stats based on account name only.
+                'Check if the OTP has already been previously used then exit the validation process
+                Logging(log, "ValidateUserPattern", "Setting user lastloginattempt = " & lastLoginAttempt, loggingEnabled)
+                AppendLastLogin(MIPToleranceLevel, MIPTolerancePeriod, lastLoginAttempt, lastLogins)
+            End If
 
         Catch ex As Exception
 
