@@ -232,7 +232,7 @@ Public Class Engine
         Logging(log, "", "--------------------------------ValidatePasscode start 1---------------------------------", loggingEnabled)
         Logging(log, "ValidatePasscode", "Received values : matrixSize   = " & gridSize, loggingEnabled)
         Logging(log, "ValidatePasscode", "                  MIP   = (hidden)", loggingEnabled)
-        Logging(log, "ValidatePasscode", "                  Passcode = " & passcode, loggingEnabled)
+        Logging(log, "ValidatePasscode", "                  Passcode = (hidden)", loggingEnabled)
         Logging(log, "ValidatePasscode", "                  lastLogins   = " & If(lastLogins Is Nothing, 0, lastLogins.Count), loggingEnabled)
         Logging(log, "ValidatePasscode", "                  Token = " & token.ToString, loggingEnabled)
         Logging(log, "ValidatePasscode", "                  remoteSeed = (hidden)", loggingEnabled)
@@ -264,7 +264,7 @@ Public Class Engine
         Logging(log, "", "--------------------------------ValidatePasscode start 2---------------------------------", loggingEnabled)
         Logging(log, "ValidatePasscode", "Received values : gridSize   = " & gridSize, loggingEnabled)
         Logging(log, "ValidatePasscode", "                  MIP   = (hidden)", loggingEnabled)
-        Logging(log, "ValidatePasscode", "                  Passcode = " & passcode, loggingEnabled)
+        Logging(log, "ValidatePasscode", "                  Passcode = (hidden)", loggingEnabled)
         Logging(log, "ValidatePasscode", "                  lastLogins   = " & If(lastLogins Is Nothing, 0, lastLogins.Count), loggingEnabled)
         Logging(log, "ValidatePasscode", "                  Seed = (hidden)", loggingEnabled)
         Logging(log, "ValidatePasscode", "                  MIPToleranceLevel = " & MIPToleranceLevel, loggingEnabled)
@@ -306,7 +306,7 @@ Public Class Engine
         Logging(log, "", "--------------------------------ValidatePasscode start 3---------------------------------", loggingEnabled)
         Logging(log, "ValidatePasscode", "Received values : gridSize   = " & gridSize, loggingEnabled)
         Logging(log, "ValidatePasscode", "                  MIP   = (hidden)", loggingEnabled)
-        Logging(log, "ValidatePasscode", "                  Passcode = " & passcode, loggingEnabled)
+        Logging(log, "ValidatePasscode", "                  Passcode = (hidden)", loggingEnabled)
         Logging(log, "ValidatePasscode", "                  lastLogins   = " & If(lastLogins Is Nothing, 0, lastLogins.Count), loggingEnabled)
         Logging(log, "ValidatePasscode", "                  tokenSeeds = " & If(tokenSeeds Is Nothing, 0, tokenSeeds.Length), loggingEnabled)
         Logging(log, "ValidatePasscode", "                  MIPToleranceLevel = " & MIPToleranceLevel, loggingEnabled)
@@ -429,7 +429,7 @@ Public Class Engine
         loggingEnabled = (log IsNot Nothing)
 
         Logging(log, "", "--------------------------------ValidatePasscode start 1---------------------------------", loggingEnabled)
-        Logging(log, "ValidatePasscode", "Received values : Passcode = " & passcode, loggingEnabled)
+        Logging(log, "ValidatePasscode", "Received values : Passcode = (hidden)", loggingEnabled)
 
         'Check if the Passcode is empty.
         If String.IsNullOrEmpty(passcode) Then
@@ -1034,7 +1034,7 @@ Public Class Engine
                 'Declare the array
                 ReDim arrPositions(Len(strUserPasscode) - 1, intCAPRowSize - 1)
                 Logging(log, "ValidateUserPattern", "***********Array declared at " & Len(strUserPasscode) - 1 & " " & intCAPRowSize, loggingEnabled)
-                Logging(log, "ValidateUserPattern", "***********" & strUserPasscode & "***********", loggingEnabled)
+                Logging(log, "ValidateUserPattern", "***********(hidden)***********", loggingEnabled)
 
                 intPinCellCount = 0
                 sPincode = ""
