@@ -359,6 +359,7 @@ Public Class Engine
                                     Return True
                                 End If
                             Catch ex As Exception
+                                Logging(log, "ValidatePasscode", "An unexpected error occurred validating a seed. " & ex.Message, loggingEnabled)
                                 'Catch any errors. No table lookups must be performed therefore failure of the validateOTP procedure would 
                                 'be through mathematical errors and faulty data.
                                 'Operation shoud continue though to evaluate all other tokens
@@ -397,6 +398,7 @@ Public Class Engine
                         Return True
                     End If
                 Catch ex As Exception
+                    Logging(log, "ValidatePasscode", "An unexpected error occurred validating a seed. " & ex.Message, loggingEnabled)
                     'Catch any errors. No table lookups must be performed therefore failure of the validateOTP procedure would be through mathematical errors
                     'Operation should continue to try other keys for the pattern.
                 End Try
