@@ -678,6 +678,7 @@ Public Class GridGraphics
                 Dim rect As New Rectangle(0, 0, dpiSetting, dpiSetting)
                 brush = New SolidBrush(MyClass._backColour)
                 graphics.FillRectangle(brush, rect)
+                brush.Dispose()
 
                 pen = New Pen(Me._matrixBarColour, 3)
                 brush = New SolidBrush(Me._matrixBarColour)
@@ -747,6 +748,8 @@ Public Class GridGraphics
                         Next
                     Next
                 End Using
+                brush.Dispose()
+                pen.Dispose()
                 ' Returning inside the Using disposes the Graphics but not the bitmap, which the
                 ' caller then owns.
                 Return bmp
