@@ -238,10 +238,10 @@ Public Class GridGraphics
         Dim matrixSize As Integer
         Dim fontHeight As Integer = cellSize / 4
         If CAP.Length > 0 Then
-            ' Math.Sqrt is rounded to Integer, so the length must be a perfect square. An empty
-            ' CAP leaves the size at 0 and PlotMatrixLocations throws. A length such as 40 gives
-            ' size 6 and overruns the 36-cell array.
-            matrixSize = Math.Sqrt(CAP.Length)
+            ' The square root is rounded up to an even size, so 36 gives 6 and a length such as 40
+            ' or 49 gives 8, leaving the cells past the CAP empty. An empty CAP leaves the size at 0
+            ' and PlotMatrixLocations throws.
+            matrixSize = CInt(Math.Ceiling(Math.Sqrt(CAP.Length) / 2)) * 2
         End If
 
         Dim rowString As String = "<tr>" & vbCrLf
