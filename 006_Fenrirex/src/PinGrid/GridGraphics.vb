@@ -618,7 +618,7 @@ Public Class GridGraphics
         log.AddText("_quadrantGap: " & _quadrantGap, True, "MakeChallengeMatrix")
         log.AddText("_matrixSizeDPI: " & _matrixSizeDPI, True, "MakeChallengeMatrix")
 
-        Dim returnBitmap As Bitmap
+        Dim returnBitmap As Bitmap = Nothing
         Dim fontColour As SolidBrush = Nothing
         Dim rectangleText As RectangleF
         Dim xPos, yPos As Integer
@@ -717,6 +717,7 @@ Public Class GridGraphics
             End Using
         Catch ex As Exception
             log.AddText("Main Try Error: " & ex.ToString, True, "MakeChallengeMatrix")
+            If returnBitmap IsNot Nothing Then returnBitmap.Dispose()
             Throw
         Finally
             If fontColour IsNot Nothing Then fontColour.Dispose()
