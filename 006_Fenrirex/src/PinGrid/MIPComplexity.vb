@@ -1185,13 +1185,13 @@ Public Class MIPComplexity
 
                     Me._coords.Add(Chr(64 + int) & intDivisionary + 1)
 
-                    usrC += 1
-
                     Exit For
 
                 End If
 
             Next
+
+            usrC += 1
 
         Loop
 
