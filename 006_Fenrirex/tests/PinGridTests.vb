@@ -42,6 +42,19 @@ Public Class PinGridTests
         Assert.True(PinGrid.Engine.ValidatePasscode(6, hash, passcode, Nothing, seed, "pepper", 3, message, Log))
     End Sub
 
+    <Fact>
+    Public Sub RefusedSplitPasscodeRecordsNoLogin()
+        Dim seed = SymmetricCrypto.GetRandomBytes(32)
+        Dim message = "2024050112300000"
+        Const mip = "3,9,16,24,31,33"
+        Dim passcode = ReadPattern(PinGrid.Engine.GenerateCAP(6, message, seed, Log), mip)
+        ' The first field matches, the second does not.
+        Dim wrongSecondHalf = passcode.Substring(0, 4) & (CInt(passcode.Substring(4, 1)) + 1) Mod 6 & passcode.Substring(5)
+        Dim lastLogins As String() = {}
+        Assert.False(PinGrid.Engine.ValidatePasscode(6, PinGrid.Engine.GetMIPHash(mip, "pepper", 3, Log), wrongSecondHalf, lastLogins, seed, "pepper", 3, message, Log))
+        Assert.Empty(lastLogins)
+    End Sub
+
     <Theory>
     <InlineData("1,2,3,4", PinGrid.MIPComplexity.ComplexityChecks.BlockSequentialStraightLines, 0, False)>
     <InlineData("1,2,9,10", PinGrid.MIPComplexity.ComplexityChecks.BlockSequentialStraightLines, 0, True)>
@@ -51,6 +64,7 @@ Public Class PinGridTests
     <InlineData("1,2,8", PinGrid.MIPComplexity.ComplexityChecks.RestrictCellUsageInstances, 1, True)>
     <InlineData("1,2,3", PinGrid.MIPComplexity.ComplexityChecks.RestrictSequentialLinearAdjacencies, 2, False)>
     <InlineData("1,2,9", PinGrid.MIPComplexity.ComplexityChecks.RestrictSequentialLinearAdjacencies, 2, True)>
+    <InlineData("1,2,8,14,20", PinGrid.MIPComplexity.ComplexityChecks.RestrictSequentialLinearAdjacencies, 3, False)>
     <InlineData("1,2,8", PinGrid.MIPComplexity.ComplexityChecks.RestrictQuadrantUsage, 2, False)>
     <InlineData("1,6", PinGrid.MIPComplexity.ComplexityChecks.RestrictQuadrantUsage, 2, True)>
     <InlineData("1,2,3", PinGrid.MIPComplexity.ComplexityChecks.None, 0, True)>
