@@ -68,6 +68,7 @@ Public Class PinGridTests
     <InlineData("1,2,8", MIPComplexity.ComplexityChecks.RestrictCellRepeatUsage, 0, True)>
     <InlineData("1,2,3", MIPComplexity.ComplexityChecks.RestrictSequentialLinearAdjacencies, 2, False)>
     <InlineData("1,2,9", MIPComplexity.ComplexityChecks.RestrictSequentialLinearAdjacencies, 2, True)>
+    <InlineData("1,2,8,14,20", MIPComplexity.ComplexityChecks.RestrictSequentialLinearAdjacencies, 3, False)>
     Public Sub PatternComplexityRules(mip As String, rule As MIPComplexity.ComplexityChecks, value As Integer, acceptable As Boolean)
         Assert.Equal(acceptable, Engine.CheckPatternComplexity(mip, 6, rule, value))
     End Sub
@@ -78,6 +79,13 @@ Public Class PinGridTests
         Assert.Equal(6, mip.Split(","c).Distinct().Count())
         Assert.True(Engine.CheckPatternComplexity(mip, 6, MIPComplexity.ComplexityChecks.BlockSinglePlane))
         Assert.Equal(84, Engine.GetMIPHash(mip, "", 2).Length)
+    End Sub
+
+    <Fact>
+    Public Sub RandomPatternCanUseEveryCell()
+        Dim draw = Task.Run(Function() Engine.GenerateRandomMIP(6, 36))
+        Assert.True(draw.Wait(10000))
+        Assert.Equal(Enumerable.Range(1, 36), draw.Result.Split(","c).Select(AddressOf Integer.Parse).OrderBy(Function(cell) cell))
     End Sub
 
     <Fact>
