@@ -222,6 +222,20 @@ Public Class DesktopAuthenticatorTests
     End Sub
 
     <Fact>
+    Public Sub CancellingAVerificationRedrawsTheDeviceGrid()
+        RunProgram(Sub(form)
+                       WhenDialogOpens(Sub(box)
+                                           box.Controls.OfType(Of TextBox).Single.Text = "PAY 100 TO 12345678"
+                                           box.AcceptButton.PerformClick()
+                                       End Sub)
+                       form.tslTransaction.PerformClick()
+                       Pump(1200)
+                       form.tslTransaction.PerformClick()
+                       Assert.Equal(Engine.GenerateCAP(6, Field(form, "_message"), DeviceSeed(form, ""), Nothing), Field(form, "_CAP"))
+                   End Sub)
+    End Sub
+
+    <Fact>
     Public Sub DeviceIdDropsVMwareAndPunctuationAndKeepsSixteen()
         Dim parse = GetType(frmSoftToken).GetMethod("ParseDeviceID", BindingFlags.NonPublic Or BindingFlags.Static)
         Assert.Equal("564d12ab34cd56ef", parse.Invoke(Nothing, {"VMware-56 4d 12 ab 34 cd 56 ef-78 90"}))
