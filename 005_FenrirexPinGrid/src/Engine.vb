@@ -1725,14 +1725,15 @@ Public Class Engine
 
         'Added to shift the start point backwards
         If Col = 0 Then
-            Row = Row + 1
+            Row = Row - 1
+            Col = matrixSize
         End If
 
         If Row <= (matrixSize - length + 1) And Col <= (matrixSize - length + 1) Then
             Return cell
         End If
 
-        Return cell
+        Return 0
 
     End Function
 
