@@ -14,28 +14,28 @@ Public Class MetaData
         If _keys Is Nothing Then
             _keys = New List(Of SecurityKey)
             Try
-            Dim embedded = GetEmbeddedMetadata()
-            ' floating file with specific commit
-            Dim downloaded = ReadMetadataFromFile(FidoMetadataFileName, log)
-            Dim custom = ReadMetadataFromFile(CustomFidoMetadataFileName, log)
+                Dim embedded = GetEmbeddedMetadata()
+                ' floating file with specific commit
+                Dim downloaded = ReadMetadataFromFile(FidoMetadataFileName, log)
+                Dim custom = ReadMetadataFromFile(CustomFidoMetadataFileName, log)
 
-            Dim json As JToken
-            ' The downloaded file wins only if its "no" is strictly greater. A missing or
-            ' unreadable file reports 0, so the embedded copy is used then, and also on a tie.
-            If downloaded.Item2 > embedded.Item2 Then
-                json = downloaded.Item1
-            Else
-                json = embedded.Item1
-            End If
-            AppendToKeys(json)
-            ' Custom entries are added on top of the chosen set, with no duplicate check. If a
-            ' Guid appears twice, a lookup returns whichever copy sorts first.
-            If custom.Item1 IsNot Nothing Then
-                AppendToKeys(custom.Item1)
-            End If
+                Dim json As JToken
+                ' The downloaded file wins only if its "no" is strictly greater. A missing or
+                ' unreadable file reports 0, so the embedded copy is used then, and also on a tie.
+                If downloaded.Item2 > embedded.Item2 Then
+                    json = downloaded.Item1
+                Else
+                    json = embedded.Item1
+                End If
+                AppendToKeys(json)
+                ' Custom entries are added on top of the chosen set, with no duplicate check. If a
+                ' Guid appears twice, a lookup returns whichever copy sorts first.
+                If custom.Item1 IsNot Nothing Then
+                    AppendToKeys(custom.Item1)
+                End If
 
-            ' Sorting goes through CompareTo, so keys are ordered by their displayed label.
-            _keys.Sort()
+                ' Sorting goes through CompareTo, so keys are ordered by their displayed label.
+                _keys.Sort()
             Catch
                 _keys = Nothing
                 Throw

@@ -180,183 +180,183 @@ Partial Public Class ActiveDirectoryConnection
                     For Each member As SearchResult In groupMembers
                         Try
 
-                        Dim groupTypeDescription As String = String.Empty
-                        Dim userName As String = String.Empty
-                        Dim emailAddress As String = String.Empty
-                        Dim domainName As String = String.Empty
-                        Dim gDsPath As String = String.Empty
+                            Dim groupTypeDescription As String = String.Empty
+                            Dim userName As String = String.Empty
+                            Dim emailAddress As String = String.Empty
+                            Dim domainName As String = String.Empty
+                            Dim gDsPath As String = String.Empty
 
-                        Dim distinguishedName As String = member.Properties("distinguishedName")(0).ToString.Replace("/", "\/")
+                            Dim distinguishedName As String = member.Properties("distinguishedName")(0).ToString.Replace("/", "\/")
 
-                        ' If includeTypes is Emails and the group has a mail value, the group
-                        ' is returned as a single member and is not expanded. Otherwise, when
-                        ' nested is True, security groups are always expanded. Distribution
-                        ' groups are expanded only in Emails mode, which here means only those
-                        ' without a mail value.
-                        If member.Properties("objectClass").Contains("group") Then
-                            Log.AddText(String.Format("groupType: {0}", member.Properties("groupType")(0)), True, "GetGroupMembers")
-                            Dim nestedGroupType As GroupType = GetGroupType(CInt(member.Properties("groupType")(0)))
-                            Log.AddText(String.Format("Group Type: {0}", nestedGroupType), True, "GetGroupMembers")
-                            If member.Properties.Contains("mail") Then
-                                emailAddress = member.Properties("mail")(0).ToString
-                            End If
-                            If includeTypes = MemberTypes.Emails AndAlso Not String.IsNullOrEmpty(emailAddress) Then
-                                If userDetails Then
-                                    gDsPath = String.Format("LDAP://{0}/{1}", _domainControllerManager.GetDCname(GetDNSdomainFromLDAPpath(distinguishedName)), distinguishedName)
-                                    userName = member.Properties("sAMAccountName")(0).ToString
-                                    domainName = GetDNSdomainFromLDAPpath(distinguishedName)
-                                    Select Case nestedGroupType
-                                        Case GroupType.GlobalSecurity
-                                            groupTypeDescription = "Global Security Group"
-                                        Case GroupType.UniversalSecurity
-                                            groupTypeDescription = "Universal Security Group"
-                                        Case GroupType.GlobalDistribution
-                                            groupTypeDescription = "Global Distribution Group"
-                                        Case GroupType.UniversalDistribution
-                                            groupTypeDescription = "Universal Distribution Group"
-                                        Case Else
-                                            groupTypeDescription = "Unknown Group"
-                                    End Select
+                            ' If includeTypes is Emails and the group has a mail value, the group
+                            ' is returned as a single member and is not expanded. Otherwise, when
+                            ' nested is True, security groups are always expanded. Distribution
+                            ' groups are expanded only in Emails mode, which here means only those
+                            ' without a mail value.
+                            If member.Properties("objectClass").Contains("group") Then
+                                Log.AddText(String.Format("groupType: {0}", member.Properties("groupType")(0)), True, "GetGroupMembers")
+                                Dim nestedGroupType As GroupType = GetGroupType(CInt(member.Properties("groupType")(0)))
+                                Log.AddText(String.Format("Group Type: {0}", nestedGroupType), True, "GetGroupMembers")
+                                If member.Properties.Contains("mail") Then
+                                    emailAddress = member.Properties("mail")(0).ToString
+                                End If
+                                If includeTypes = MemberTypes.Emails AndAlso Not String.IsNullOrEmpty(emailAddress) Then
+                                    If userDetails Then
+                                        gDsPath = String.Format("LDAP://{0}/{1}", _domainControllerManager.GetDCname(GetDNSdomainFromLDAPpath(distinguishedName)), distinguishedName)
+                                        userName = member.Properties("sAMAccountName")(0).ToString
+                                        domainName = GetDNSdomainFromLDAPpath(distinguishedName)
+                                        Select Case nestedGroupType
+                                            Case GroupType.GlobalSecurity
+                                                groupTypeDescription = "Global Security Group"
+                                            Case GroupType.UniversalSecurity
+                                                groupTypeDescription = "Universal Security Group"
+                                            Case GroupType.GlobalDistribution
+                                                groupTypeDescription = "Global Distribution Group"
+                                            Case GroupType.UniversalDistribution
+                                                groupTypeDescription = "Universal Distribution Group"
+                                            Case Else
+                                                groupTypeDescription = "Unknown Group"
+                                        End Select
+                                    Else
+                                        ' if the user did not indicate they wanted ALL user details
+                                        ' then just return the member's ADsPath in Tuple(x, x, x, x, ADsPath)
+                                        gDsPath = distinguishedName
+                                    End If
+
+                                    members.Add(Tuple.Create(userName, emailAddress, domainName, groupTypeDescription, gDsPath))
                                 Else
-                                    ' if the user did not indicate they wanted ALL user details
-                                    ' then just return the member's ADsPath in Tuple(x, x, x, x, ADsPath)
-                                    gDsPath = distinguishedName
-                                End If
+                                    ' If nested is true we need to only include members from any group, contact, or user directly attached to the original group
+                                    If nested Then
+                                        ' If the nested group is Distribution and includeTypes = Emails
+                                        ' OR
+                                        ' If the nested group is Security
+                                        If (nestedGroupType = GroupType.GlobalDistribution OrElse nestedGroupType = GroupType.UniversalDistribution) AndAlso includeTypes = MemberTypes.Emails _
+                                                OrElse (nestedGroupType = GroupType.GlobalSecurity OrElse nestedGroupType = GroupType.UniversalSecurity) Then
+                                            Log.AddText("Found nested group", True, "GetGroupMembers")
+                                            ' Once the target DN has been recorded, further nested
+                                            ' groups are not searched. The list holds escaped DNs
+                                            ' and Contains is case-sensitive, so filterDN only
+                                            ' matches a DN with the same casing and escaping.
+                                            If Not String.IsNullOrEmpty(filterDN) AndAlso processed.Contains(filterDN) Then
+                                                Log.AddText(String.Format("Skipping the nested group {0} as the target DN has already been found.", distinguishedName), True, "GetGroupMembers")
+                                            ElseIf processed.Contains(distinguishedName) Then
+                                                Log.AddText(String.Format("Nested group already processed: {0}", distinguishedName), True, "GetGroupMembers")
+                                            Else
+                                                processed.Add(distinguishedName)
+                                                Using nestedMembers As DirectoryEntry = member.GetDirectoryEntry
+                                                    Log.AddText(String.Format("Calling nested GetGroupMembers for nested group: {0}", distinguishedName), True, "GetGroupMembers")
+                                                    ' The same processed list instance is passed down,
+                                                    ' so every level of the recursion shares one record
+                                                    ' of handled DNs.
+                                                    members.AddRange(GetGroupMembers(nestedMembers, nested, searchPrimaryGroupID, includeTypes, userDetails, filterDN, processed))
+                                                End Using
+                                            End If
 
-                                members.Add(Tuple.Create(userName, emailAddress, domainName, groupTypeDescription, gDsPath))
-                            Else
-                                ' If nested is true we need to only include members from any group, contact, or user directly attached to the original group
-                                If nested Then
-                                    ' If the nested group is Distribution and includeTypes = Emails
-                                    ' OR
-                                    ' If the nested group is Security
-                                    If (nestedGroupType = GroupType.GlobalDistribution OrElse nestedGroupType = GroupType.UniversalDistribution) AndAlso includeTypes = MemberTypes.Emails _
-                                            OrElse (nestedGroupType = GroupType.GlobalSecurity OrElse nestedGroupType = GroupType.UniversalSecurity) Then
-                                        Log.AddText("Found nested group", True, "GetGroupMembers")
-                                        ' Once the target DN has been recorded, further nested
-                                        ' groups are not searched. The list holds escaped DNs
-                                        ' and Contains is case-sensitive, so filterDN only
-                                        ' matches a DN with the same casing and escaping.
-                                        If Not String.IsNullOrEmpty(filterDN) AndAlso processed.Contains(filterDN) Then
-                                            Log.AddText(String.Format("Skipping the nested group {0} as the target DN has already been found.", distinguishedName), True, "GetGroupMembers")
-                                        ElseIf processed.Contains(distinguishedName) Then
-                                            Log.AddText(String.Format("Nested group already processed: {0}", distinguishedName), True, "GetGroupMembers")
-                                        Else
-                                            processed.Add(distinguishedName)
-                                            Using nestedMembers As DirectoryEntry = member.GetDirectoryEntry
-                                                Log.AddText(String.Format("Calling nested GetGroupMembers for nested group: {0}", distinguishedName), True, "GetGroupMembers")
-                                                ' The same processed list instance is passed down,
-                                                ' so every level of the recursion shares one record
-                                                ' of handled DNs.
-                                                members.AddRange(GetGroupMembers(nestedMembers, nested, searchPrimaryGroupID, includeTypes, userDetails, filterDN, processed))
-                                            End Using
                                         End If
-
                                     End If
                                 End If
-                            End If
-                            ' The group's DN is recorded whether or not it was returned or
-                            ' expanded, which lets the target check at the next nested group
-                            ' see it.
-                            processed.Add(distinguishedName)
-                        Else
-                            ' A member reached through several groups, or again through the
-                            ' primary group search, is returned only once.
-                            If processed.Contains(distinguishedName) Then
-                                Log.AddText(String.Format("Member already processed: {0}", distinguishedName), True, "GetGroupMembers")
-                            Else
-                                Log.AddText(String.Format("Processing member: {0}", distinguishedName), True, "GetGroupMembers")
-                                ' check if the item is a user
-                                If (includeTypes = MemberTypes.UsersAndComputers OrElse includeTypes = MemberTypes.Users OrElse includeTypes = MemberTypes.Emails) AndAlso
-                                    member.Properties("objectClass").Contains("user") AndAlso (includeTypes = MemberTypes.Emails OrElse Not member.Properties("objectClass").Contains("computer")) Then
-                                    If userDetails Then
-                                        gDsPath = String.Format("LDAP://{0}/{1}", _domainControllerManager.GetDCname(GetDNSdomainFromLDAPpath(distinguishedName)), distinguishedName)
-                                        userName = member.Properties("sAMAccountName")(0).ToString
-                                        If member.Properties.Contains("mail") Then
-                                            emailAddress = member.Properties("mail")(0).ToString
-                                        End If
-                                        domainName = GetDNSdomainFromLDAPpath(distinguishedName)
-                                        groupTypeDescription = "Active Directory User"
-                                    Else
-                                        ' if the user did not indicate they wanted ALL user details
-                                        ' then just return the member's ADsPath in Tuple(x, x, x, x, ADsPath)
-                                        gDsPath = distinguishedName
-                                    End If
-
-                                ElseIf includeTypes = MemberTypes.Emails AndAlso member.Properties("objectClass").Contains("contact") Then
-                                    If userDetails Then
-                                        gDsPath = String.Format("LDAP://{0}/{1}", _domainControllerManager.GetDCname(GetDNSdomainFromLDAPpath(distinguishedName)), distinguishedName)
-                                        ' Contacts are named by cn, not sAMAccountName.
-                                        userName = member.Properties("cn")(0).ToString
-                                        If member.Properties.Contains("mail") Then
-                                            emailAddress = member.Properties("mail")(0).ToString
-                                        End If
-                                        domainName = GetDNSdomainFromLDAPpath(distinguishedName)
-                                        groupTypeDescription = "Active Directory Contact"
-                                    Else
-                                        gDsPath = distinguishedName
-                                    End If
-                                ElseIf (includeTypes = MemberTypes.UsersAndComputers OrElse
-                                        includeTypes = MemberTypes.Users) AndAlso
-                                        member.Properties("objectClass").Contains("foreignSecurityPrincipal") Then
-                                    ' For a foreign security principal, the object's own path
-                                    ' is returned even when userDetails is False, not the
-                                    ' escaped DN used for the other member kinds.
-                                    gDsPath = member.Path
-                                    If userDetails Then
-                                        Try
-                                            ' If the account name has no "\", Split(...)(1)
-                                            ' throws and the catch below is used. In that case
-                                            ' the cn becomes the user name and the domain
-                                            ' becomes "Unknown".
-                                            Dim accountname As String = GetNTAccountNameFromSID(member.Properties("cn")(0).ToString)
-                                            userName = accountname.Split("\"c)(1)
-                                            domainName = accountname.Split("\"c)(0)
-
-                                        Catch ex As Exception
-                                            Log.AddText($"Error: {ex}", True, "GetGroupMembers")
-                                            userName = member.Properties("cn")(0).ToString
-                                            domainName = "Unknown"
-                                        End Try
-
-                                        ' this will detect foreign security principals coming from the same domain or workgroup as this computer
-                                        If GetComputerNetBiosName() = domainName Then
-                                            groupTypeDescription = "Local Windows Account"
-                                        Else
-                                            groupTypeDescription = "Windows Domain Account"
-                                        End If
-
-                                    End If
-
-                                    ' check if the item is a computer
-                                ElseIf (includeTypes = MemberTypes.UsersAndComputers OrElse includeTypes = MemberTypes.Computers) AndAlso
-                                    member.Properties("objectClass").Contains("computer") Then
-                                    If userDetails Then
-                                        gDsPath = String.Format("LDAP://{0}/{1}", _domainControllerManager.GetDCname(GetDNSdomainFromLDAPpath(distinguishedName)), distinguishedName)
-                                        userName = member.Properties("sAMAccountName")(0).ToString
-                                        domainName = GetDNSdomainFromLDAPpath(distinguishedName)
-                                        groupTypeDescription = "Active Directory Computer"
-                                    Else
-                                        ' if the user did not indicate they wanted ALL user details
-                                        ' then just return the member's ADsPath in Tuple(x, x, x, x, ADsPath)
-                                        gDsPath = distinguishedName
-                                    End If
-                                End If
-                                ' An empty gDsPath means the member's kind is not covered by
-                                ' includeTypes, so nothing is returned for it. Its DN is still
-                                ' added to processed below.
-                                If Not String.IsNullOrEmpty(gDsPath) Then
-                                    ' In Emails mode, only members that have an e-mail address
-                                    ' are returned.
-                                    If includeTypes <> MemberTypes.Emails OrElse (includeTypes = MemberTypes.Emails AndAlso member.Properties.Contains("mail")) Then
-                                        members.Add(Tuple.Create(userName, emailAddress, domainName, groupTypeDescription, gDsPath))
-                                    End If
-                                End If
-                                ' Members are recorded even when their kind was filtered out,
-                                ' so a later path to the same member skips it too.
+                                ' The group's DN is recorded whether or not it was returned or
+                                ' expanded, which lets the target check at the next nested group
+                                ' see it.
                                 processed.Add(distinguishedName)
+                            Else
+                                ' A member reached through several groups, or again through the
+                                ' primary group search, is returned only once.
+                                If processed.Contains(distinguishedName) Then
+                                    Log.AddText(String.Format("Member already processed: {0}", distinguishedName), True, "GetGroupMembers")
+                                Else
+                                    Log.AddText(String.Format("Processing member: {0}", distinguishedName), True, "GetGroupMembers")
+                                    ' check if the item is a user
+                                    If (includeTypes = MemberTypes.UsersAndComputers OrElse includeTypes = MemberTypes.Users OrElse includeTypes = MemberTypes.Emails) AndAlso
+                                        member.Properties("objectClass").Contains("user") AndAlso (includeTypes = MemberTypes.Emails OrElse Not member.Properties("objectClass").Contains("computer")) Then
+                                        If userDetails Then
+                                            gDsPath = String.Format("LDAP://{0}/{1}", _domainControllerManager.GetDCname(GetDNSdomainFromLDAPpath(distinguishedName)), distinguishedName)
+                                            userName = member.Properties("sAMAccountName")(0).ToString
+                                            If member.Properties.Contains("mail") Then
+                                                emailAddress = member.Properties("mail")(0).ToString
+                                            End If
+                                            domainName = GetDNSdomainFromLDAPpath(distinguishedName)
+                                            groupTypeDescription = "Active Directory User"
+                                        Else
+                                            ' if the user did not indicate they wanted ALL user details
+                                            ' then just return the member's ADsPath in Tuple(x, x, x, x, ADsPath)
+                                            gDsPath = distinguishedName
+                                        End If
+
+                                    ElseIf includeTypes = MemberTypes.Emails AndAlso member.Properties("objectClass").Contains("contact") Then
+                                        If userDetails Then
+                                            gDsPath = String.Format("LDAP://{0}/{1}", _domainControllerManager.GetDCname(GetDNSdomainFromLDAPpath(distinguishedName)), distinguishedName)
+                                            ' Contacts are named by cn, not sAMAccountName.
+                                            userName = member.Properties("cn")(0).ToString
+                                            If member.Properties.Contains("mail") Then
+                                                emailAddress = member.Properties("mail")(0).ToString
+                                            End If
+                                            domainName = GetDNSdomainFromLDAPpath(distinguishedName)
+                                            groupTypeDescription = "Active Directory Contact"
+                                        Else
+                                            gDsPath = distinguishedName
+                                        End If
+                                    ElseIf (includeTypes = MemberTypes.UsersAndComputers OrElse
+                                            includeTypes = MemberTypes.Users) AndAlso
+                                            member.Properties("objectClass").Contains("foreignSecurityPrincipal") Then
+                                        ' For a foreign security principal, the object's own path
+                                        ' is returned even when userDetails is False, not the
+                                        ' escaped DN used for the other member kinds.
+                                        gDsPath = member.Path
+                                        If userDetails Then
+                                            Try
+                                                ' If the account name has no "\", Split(...)(1)
+                                                ' throws and the catch below is used. In that case
+                                                ' the cn becomes the user name and the domain
+                                                ' becomes "Unknown".
+                                                Dim accountname As String = GetNTAccountNameFromSID(member.Properties("cn")(0).ToString)
+                                                userName = accountname.Split("\"c)(1)
+                                                domainName = accountname.Split("\"c)(0)
+
+                                            Catch ex As Exception
+                                                Log.AddText($"Error: {ex}", True, "GetGroupMembers")
+                                                userName = member.Properties("cn")(0).ToString
+                                                domainName = "Unknown"
+                                            End Try
+
+                                            ' this will detect foreign security principals coming from the same domain or workgroup as this computer
+                                            If GetComputerNetBiosName() = domainName Then
+                                                groupTypeDescription = "Local Windows Account"
+                                            Else
+                                                groupTypeDescription = "Windows Domain Account"
+                                            End If
+
+                                        End If
+
+                                        ' check if the item is a computer
+                                    ElseIf (includeTypes = MemberTypes.UsersAndComputers OrElse includeTypes = MemberTypes.Computers) AndAlso
+                                        member.Properties("objectClass").Contains("computer") Then
+                                        If userDetails Then
+                                            gDsPath = String.Format("LDAP://{0}/{1}", _domainControllerManager.GetDCname(GetDNSdomainFromLDAPpath(distinguishedName)), distinguishedName)
+                                            userName = member.Properties("sAMAccountName")(0).ToString
+                                            domainName = GetDNSdomainFromLDAPpath(distinguishedName)
+                                            groupTypeDescription = "Active Directory Computer"
+                                        Else
+                                            ' if the user did not indicate they wanted ALL user details
+                                            ' then just return the member's ADsPath in Tuple(x, x, x, x, ADsPath)
+                                            gDsPath = distinguishedName
+                                        End If
+                                    End If
+                                    ' An empty gDsPath means the member's kind is not covered by
+                                    ' includeTypes, so nothing is returned for it. Its DN is still
+                                    ' added to processed below.
+                                    If Not String.IsNullOrEmpty(gDsPath) Then
+                                        ' In Emails mode, only members that have an e-mail address
+                                        ' are returned.
+                                        If includeTypes <> MemberTypes.Emails OrElse (includeTypes = MemberTypes.Emails AndAlso member.Properties.Contains("mail")) Then
+                                            members.Add(Tuple.Create(userName, emailAddress, domainName, groupTypeDescription, gDsPath))
+                                        End If
+                                    End If
+                                    ' Members are recorded even when their kind was filtered out,
+                                    ' so a later path to the same member skips it too.
+                                    processed.Add(distinguishedName)
+                                End If
                             End If
-                        End If
 
 
                         Catch ex As Exception

@@ -1239,31 +1239,31 @@ Public Class DomainControllerManager
 
         For Each child As DirectoryEntry In entry.Children
             Using child
-            Dim schemaClassName As String = child.SchemaClassName
-            Select Case schemaClassName
-                Case "container"
+                Dim schemaClassName As String = child.SchemaClassName
+                Select Case schemaClassName
+                    Case "container"
 
-                    Select Case child.Name
-                        Case "CN=Keys", "CN=Program Data", "CN=Computers", "CN=ForeignSecurityPrincipals", "CN=System", "CN=Fenrirex External"
-                            'skip these built-in containers
-                        Case Else
-                            containers.Add(System.Tuple.Create(GetDisplayNameFromLdapName(child.Name), child.Path, child.SchemaClassName))
-                    End Select
+                        Select Case child.Name
+                            Case "CN=Keys", "CN=Program Data", "CN=Computers", "CN=ForeignSecurityPrincipals", "CN=System", "CN=Fenrirex External"
+                                'skip these built-in containers
+                            Case Else
+                                containers.Add(System.Tuple.Create(GetDisplayNameFromLdapName(child.Name), child.Path, child.SchemaClassName))
+                        End Select
 
-                Case "organizationalUnit"
+                    Case "organizationalUnit"
 
-                    Select Case child.Name
-                        Case "OU=Domain Controllers"
-                            'skip this built-in organizational unit
-                        Case Else
-                            containers.Add(System.Tuple.Create(GetDisplayNameFromLdapName(child.Name), child.Path, child.SchemaClassName))
-                    End Select
+                        Select Case child.Name
+                            Case "OU=Domain Controllers"
+                                'skip this built-in organizational unit
+                            Case Else
+                                containers.Add(System.Tuple.Create(GetDisplayNameFromLdapName(child.Name), child.Path, child.SchemaClassName))
+                        End Select
 
-                Case "builtinDomain"
+                    Case "builtinDomain"
 
-                    containers.Add(System.Tuple.Create(GetDisplayNameFromLdapName(child.Name), child.Path, child.SchemaClassName))
+                        containers.Add(System.Tuple.Create(GetDisplayNameFromLdapName(child.Name), child.Path, child.SchemaClassName))
 
-            End Select
+                End Select
             End Using
         Next
 

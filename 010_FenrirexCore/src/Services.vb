@@ -85,39 +85,39 @@ Public Class Services
 		End Try
 
 		Try
-		ServiceList = Searcher.Get()
+			ServiceList = Searcher.Get()
 
-		' When no service matches, the loop ends without a change or an error.
-		For Each Ele As System.Management.ManagementObject In ServiceList
+			' When no service matches, the loop ends without a change or an error.
+			For Each Ele As System.Management.ManagementObject In ServiceList
 
-			If Ele("Name").ToString.ToUpper = ServiceName.ToUpper Then
+				If Ele("Name").ToString.ToUpper = ServiceName.ToUpper Then
 
-				Params = Ele.GetMethodParameters("ChangeStartMode")
+					Params = Ele.GetMethodParameters("ChangeStartMode")
 
-				' Only Automatic, Manual and Disabled can be set. ChangeStartMode takes
-				' "Automatic", not the "Auto" that StartMode reports.
-				Select Case StartMode
-					Case ServiceStartupStatus.Automatic
-						Params("StartMode") = "Automatic"
-					Case ServiceStartupStatus.Disabled
-						Params("StartMode") = "Disabled"
-					Case ServiceStartupStatus.Manual
-						Params("StartMode") = "Manual"
-					Case Else
-						Throw New Exception("Invalid startup type provided: " & StartMode)
-				End Select
+					' Only Automatic, Manual and Disabled can be set. ChangeStartMode takes
+					' "Automatic", not the "Auto" that StartMode reports.
+					Select Case StartMode
+						Case ServiceStartupStatus.Automatic
+							Params("StartMode") = "Automatic"
+						Case ServiceStartupStatus.Disabled
+							Params("StartMode") = "Disabled"
+						Case ServiceStartupStatus.Manual
+							Params("StartMode") = "Manual"
+						Case Else
+							Throw New Exception("Invalid startup type provided: " & StartMode)
+					End Select
 
-				' ChangeStartMode returns 0 on success and any other code throws. The loop
-				' stops at the first match.
-				ExitCode = Convert.ToInt32(Ele.InvokeMethod("ChangeStartMode", Params, Nothing).Item("returnValue"))
+					' ChangeStartMode returns 0 on success and any other code throws. The loop
+					' stops at the first match.
+					ExitCode = Convert.ToInt32(Ele.InvokeMethod("ChangeStartMode", Params, Nothing).Item("returnValue"))
 
-				If ExitCode = 0 Then
-					Exit For
-				Else
-					Throw New Exception("Unable to change service start mode for services """ & ServiceName & """ Result code: " & ExitCode & ".")
+					If ExitCode = 0 Then
+						Exit For
+					Else
+						Throw New Exception("Unable to change service start mode for services """ & ServiceName & """ Result code: " & ExitCode & ".")
+					End If
 				End If
-			End If
-		Next
+			Next
 		Finally
 			If Not ServiceList Is Nothing Then ServiceList.Dispose()
 			If Not Searcher Is Nothing Then Searcher.Dispose()

@@ -360,183 +360,183 @@ Public Class YubiKeyDatabase
         SyncLock _lock
             Try
 
-            Dim searcher As DirectorySearcher = Nothing
+                Dim searcher As DirectorySearcher = Nothing
 
-            _log.AddText("Creating Fenrirex storage...", True, "CreateDatabase")
+                _log.AddText("Creating Fenrirex storage...", True, "CreateDatabase")
 
-            Try
-
-                searcher = _domainControllerManager.GetDomainPrimarySearcher()
-
-                searcher.SearchScope = SearchScope.Subtree
-                searcher.PropertyNamesOnly = True
-                searcher.Filter = "(&(objectClass=container)(CN=System))"
-                _log.AddText(String.Format("Search Filter: {0}", searcher.Filter), True, "CreateDatabase")
-                Dim result As SearchResult = searcher.FindOne()
-                _log.AddText(String.Format("Search Result exists: {0}", Not result Is Nothing), True, "CreateDatabase")
-                ' If no System container is found, result is Nothing, and the resulting exception
-                ' is rethrown below as ApplicationException.
-                systemDirectoryEntry = result.GetDirectoryEntry
-            Catch ex As Exception
-                _log.AddText(String.Format("Unable to locate the System container. {0}", ex), True, "CreateDatabase")
-                Throw New ApplicationException("Unable to locate the System container.", ex)
-            Finally
-                If searcher IsNot Nothing Then
-                    searcher.Dispose()
-                End If
-            End Try
-
-
-            Try
-
-                _log.AddText("Creating ""CN=Fenrirex"" container", True, "CreateDatabase")
-                introductionDirectoryEntry = systemDirectoryEntry.Children.Add("CN=Fenrirex", "container")
-                introductionDirectoryEntry.CommitChanges()
-                _log.AddText("Created ""CN=Fenrirex"" container", True, "CreateDatabase")
-
-            Catch ex As UnauthorizedAccessException
-                _log.AddText(String.Format("Unable to create Fenrirex container. {0}", ex), True, "CreateDatabase")
-                Throw New ApplicationException("Unable to create Fenrirex container.", ex)
-            Catch ex As DirectoryServicesCOMException
-                ' This error code is treated as "already exists". Any other COM error is only
-                ' logged, and the code still falls through to look up the existing child. It
-                ' throws only when that lookup also fails.
-                If ex.ErrorCode = -2147019886 Then
-                    _log.AddText("""CN=Fenrirex"" already exists.", True, "CreateDatabase")
-                Else
-                    _log.AddText(String.Format("Exception. ""CN=Fenrirex"". {0}", ex), True, "CreateDatabase")
-                End If
                 Try
-                    introductionDirectoryEntry = systemDirectoryEntry.Children.Find("CN=Fenrirex")
-                Catch ex1 As Exception
-                    _log.AddText(String.Format("Unable to locate the Fenrirex container. {0}", ex1), True, "CreateDatabase")
-                    Throw New ApplicationException("Unable to locate existing ""Fenrirex"" Service Connection Point.", ex1)
+
+                    searcher = _domainControllerManager.GetDomainPrimarySearcher()
+
+                    searcher.SearchScope = SearchScope.Subtree
+                    searcher.PropertyNamesOnly = True
+                    searcher.Filter = "(&(objectClass=container)(CN=System))"
+                    _log.AddText(String.Format("Search Filter: {0}", searcher.Filter), True, "CreateDatabase")
+                    Dim result As SearchResult = searcher.FindOne()
+                    _log.AddText(String.Format("Search Result exists: {0}", Not result Is Nothing), True, "CreateDatabase")
+                    ' If no System container is found, result is Nothing, and the resulting exception
+                    ' is rethrown below as ApplicationException.
+                    systemDirectoryEntry = result.GetDirectoryEntry
+                Catch ex As Exception
+                    _log.AddText(String.Format("Unable to locate the System container. {0}", ex), True, "CreateDatabase")
+                    Throw New ApplicationException("Unable to locate the System container.", ex)
+                Finally
+                    If searcher IsNot Nothing Then
+                        searcher.Dispose()
+                    End If
                 End Try
-            End Try
 
-            systemDirectoryEntry.Dispose()
-            systemDirectoryEntry = introductionDirectoryEntry
 
-            Try
-                _log.AddText("Creating ""CN=Authentication Server"" container", True, "CreateDatabase")
-                introductionDirectoryEntry = systemDirectoryEntry.Children.Add("CN=Authentication Server", "container")
-                introductionDirectoryEntry.CommitChanges()
-                _log.AddText("Created ""CN=Authentication Server"" container", True, "CreateDatabase")
-            Catch ex As UnauthorizedAccessException
-                _log.AddText(String.Format("Unable to create Authentication Server container. {0}", ex), True, "CreateDatabase")
-                Throw New ApplicationException("Unable to create Authentication Server container.", ex)
-            Catch ex As DirectoryServicesCOMException
-                If ex.ErrorCode = -2147019886 Then
-                    _log.AddText("""CN=Authentication Server,CN=Fenrirex"" already exists.", True, "CreateDatabase")
-                Else
-                    _log.AddText(String.Format("Exception. ""CN=Authentication Server"".  {0}", ex), True, "CreateDatabase")
-                End If
                 Try
-                    introductionDirectoryEntry = systemDirectoryEntry.Children.Find("CN=Authentication Server")
-                Catch ex1 As Exception
-                    _log.AddText(String.Format("Unable to locate the Authentication Server container. {0}", ex1), True, "CreateDatabase")
-                    Throw New ApplicationException("Unable to locate the Authentication Server container.", ex1)
+
+                    _log.AddText("Creating ""CN=Fenrirex"" container", True, "CreateDatabase")
+                    introductionDirectoryEntry = systemDirectoryEntry.Children.Add("CN=Fenrirex", "container")
+                    introductionDirectoryEntry.CommitChanges()
+                    _log.AddText("Created ""CN=Fenrirex"" container", True, "CreateDatabase")
+
+                Catch ex As UnauthorizedAccessException
+                    _log.AddText(String.Format("Unable to create Fenrirex container. {0}", ex), True, "CreateDatabase")
+                    Throw New ApplicationException("Unable to create Fenrirex container.", ex)
+                Catch ex As DirectoryServicesCOMException
+                    ' This error code is treated as "already exists". Any other COM error is only
+                    ' logged, and the code still falls through to look up the existing child. It
+                    ' throws only when that lookup also fails.
+                    If ex.ErrorCode = -2147019886 Then
+                        _log.AddText("""CN=Fenrirex"" already exists.", True, "CreateDatabase")
+                    Else
+                        _log.AddText(String.Format("Exception. ""CN=Fenrirex"". {0}", ex), True, "CreateDatabase")
+                    End If
+                    Try
+                        introductionDirectoryEntry = systemDirectoryEntry.Children.Find("CN=Fenrirex")
+                    Catch ex1 As Exception
+                        _log.AddText(String.Format("Unable to locate the Fenrirex container. {0}", ex1), True, "CreateDatabase")
+                        Throw New ApplicationException("Unable to locate existing ""Fenrirex"" Service Connection Point.", ex1)
+                    End Try
                 End Try
-            End Try
 
-            systemDirectoryEntry.Dispose()
-            systemDirectoryEntry = introductionDirectoryEntry
-
-            Try
-                _log.AddText(String.Format("Creating ""CN={0}"" container", DatabaseRootName), True, "CreateDatabase")
-                _databaseRootDirectoryEntry = systemDirectoryEntry.Children.Add("CN=YubiKey Database", "container")
-                ' The GUID in displayName is the marker that DatabaseExists and DeleteDatabaseRoot
-                ' search for. When the root already exists, the catch path only finds it and does
-                ' not add the marker.
-                _databaseRootDirectoryEntry.Properties("displayName").Add(DatabaseRootGuid)
-                _databaseRootDirectoryEntry.CommitChanges()
-                _log.AddText(String.Format("Created ""CN={0}"" container.", DatabaseRootName), True, "CreateDatabase")
-            Catch ex As UnauthorizedAccessException
-                _log.AddText(String.Format("Unable to create {0} container. {1}", DatabaseRootName, ex), True, "CreateDatabase")
-                Throw New ApplicationException(String.Format("Unable to create {0} container.", DatabaseRootName), ex)
-            Catch ex As DirectoryServicesCOMException
-                If ex.ErrorCode = -2147019886 Then
-                    _log.AddText(String.Format("""CN={0},CN=Authentication Server,CN=Fenrirex"" already exists.", DatabaseRootName), True, "CreateDatabase")
-                Else
-                    _log.AddText(String.Format("Exception. ""CN={0}"". {1}", DatabaseRootName, ex.Message), True, "CreateDatabase")
-                End If
-                Try
-                    _databaseRootDirectoryEntry = systemDirectoryEntry.Children.Find("CN=YubiKey Database")
-                Catch ex1 As Exception
-                    _log.AddText(String.Format("Unable to locate the {0} container. {1}", DatabaseRootName, ex1), True, "CreateDatabase")
-                    Throw New ApplicationException(String.Format("Unable to locate the {0} container.", DatabaseRootName), ex1)
-                End Try
-            End Try
-
-
-            _log.AddText("Setting ACL on """ + _databaseRootDirectoryEntry.Path + """ OU", True, "CreateDatabase")
-
-
-            SetDatabaseACL(_databaseRootDirectoryEntry)
-
-            Try
-                _log.AddText(String.Format("Creating ""CN={0}"" container", Container), True, "CreateDatabase")
-                ' The container's CN and displayName are both the container name.
-                _databaseContainerDirectoryEntry = _databaseRootDirectoryEntry.Children.Add("CN=" + Container, "container")
-                _databaseContainerDirectoryEntry.Properties("displayName").Add(Container)
-                _databaseContainerDirectoryEntry.CommitChanges()
-                _log.AddText(String.Format("Created ""CN={0}"" container", Container), True, "CreateDatabase")
-            Catch ex As UnauthorizedAccessException
-                _log.AddText(String.Format("Unable to create {0} container. {1}", Container, ex), True, "CreateDatabase")
-                Throw New ApplicationException(String.Format("Unable to create {0} container.", Container), ex)
-            Catch ex As DirectoryServicesCOMException
-                If ex.ErrorCode = -2147019886 Then
-                    _log.AddText("""CN= " + Container + ",CN=YubiKey Database,CN=Authentication Server,CN=Fenrirex"" already exists.", True, "CreateDatabase")
-                    _log.AddText("Return: False", True, "CreateDatabase")
-                    ' An existing container ends creation here, before the key is regenerated, so
-                    ' an existing database's key store is not overwritten. _Loaded is left as it
-                    ' was, and the lock is released on return.
-                    Return False
-                End If
-                _log.AddText("Error: ""CN=" + Container + """ " + ex.ToString, True, "CreateDatabase")
-                Try
-                    _databaseContainerDirectoryEntry = _databaseRootDirectoryEntry.Children.Find("CN=" + Container)
-                Catch ex1 As Exception
-                    _log.AddText(String.Format("Unable to locate the {0} container. {1}", Container, ex), True, "CreateDatabase")
-                    Throw New ApplicationException(String.Format("Unable to locate the {0} container.", Container), ex1)
-                End Try
-            End Try
-
-            _log.AddText(String.Format("Setting ACL on ""{0}"" OU", _databaseContainerDirectoryEntry.Path), True, "CreateDatabase")
-            SetDatabaseACL(_databaseContainerDirectoryEntry)
-
-            ' The Key Store object must exist before SaveSymmetricKey, which binds to it by path
-            ' and commits the key onto it.
-            CreateDatabasePartition(KeyStoreName)
-
-            ' A fresh key is generated only when the Key Store holds none. A key already stored
-            ' there is shared by every container under the root, so it is loaded instead.
-            Dim keyStoreHasKey As Boolean
-            Using keyStoreDirectoryEntry As DirectoryEntry = GetKeyStoreDirectoryEntry()
-                keyStoreHasKey = keyStoreDirectoryEntry.Properties("serviceBindingInformation").Count > 0
-            End Using
-
-            If keyStoreHasKey Then
-                If Not LoadSymmetricKey() Then
-                    Throw New ApplicationException("Unable to read the existing symmetric key from the Key Store.")
-                End If
-            Else
-                _symmetricKey = SymmetricCrypto.CreateEncryptionKeyString()
-
-                SaveSymmetricKey(_globalSettings.FenrirexServerCertificate)
-            End If
-
-            _Loaded = True
-            _log.AddText("Loaded set to true.", True, "CreateDatabase")
-
-            Finally
-            If systemDirectoryEntry IsNot Nothing Then
                 systemDirectoryEntry.Dispose()
-            End If
+                systemDirectoryEntry = introductionDirectoryEntry
 
-            If introductionDirectoryEntry IsNot Nothing Then
-                introductionDirectoryEntry.Dispose()
-            End If
+                Try
+                    _log.AddText("Creating ""CN=Authentication Server"" container", True, "CreateDatabase")
+                    introductionDirectoryEntry = systemDirectoryEntry.Children.Add("CN=Authentication Server", "container")
+                    introductionDirectoryEntry.CommitChanges()
+                    _log.AddText("Created ""CN=Authentication Server"" container", True, "CreateDatabase")
+                Catch ex As UnauthorizedAccessException
+                    _log.AddText(String.Format("Unable to create Authentication Server container. {0}", ex), True, "CreateDatabase")
+                    Throw New ApplicationException("Unable to create Authentication Server container.", ex)
+                Catch ex As DirectoryServicesCOMException
+                    If ex.ErrorCode = -2147019886 Then
+                        _log.AddText("""CN=Authentication Server,CN=Fenrirex"" already exists.", True, "CreateDatabase")
+                    Else
+                        _log.AddText(String.Format("Exception. ""CN=Authentication Server"".  {0}", ex), True, "CreateDatabase")
+                    End If
+                    Try
+                        introductionDirectoryEntry = systemDirectoryEntry.Children.Find("CN=Authentication Server")
+                    Catch ex1 As Exception
+                        _log.AddText(String.Format("Unable to locate the Authentication Server container. {0}", ex1), True, "CreateDatabase")
+                        Throw New ApplicationException("Unable to locate the Authentication Server container.", ex1)
+                    End Try
+                End Try
+
+                systemDirectoryEntry.Dispose()
+                systemDirectoryEntry = introductionDirectoryEntry
+
+                Try
+                    _log.AddText(String.Format("Creating ""CN={0}"" container", DatabaseRootName), True, "CreateDatabase")
+                    _databaseRootDirectoryEntry = systemDirectoryEntry.Children.Add("CN=YubiKey Database", "container")
+                    ' The GUID in displayName is the marker that DatabaseExists and DeleteDatabaseRoot
+                    ' search for. When the root already exists, the catch path only finds it and does
+                    ' not add the marker.
+                    _databaseRootDirectoryEntry.Properties("displayName").Add(DatabaseRootGuid)
+                    _databaseRootDirectoryEntry.CommitChanges()
+                    _log.AddText(String.Format("Created ""CN={0}"" container.", DatabaseRootName), True, "CreateDatabase")
+                Catch ex As UnauthorizedAccessException
+                    _log.AddText(String.Format("Unable to create {0} container. {1}", DatabaseRootName, ex), True, "CreateDatabase")
+                    Throw New ApplicationException(String.Format("Unable to create {0} container.", DatabaseRootName), ex)
+                Catch ex As DirectoryServicesCOMException
+                    If ex.ErrorCode = -2147019886 Then
+                        _log.AddText(String.Format("""CN={0},CN=Authentication Server,CN=Fenrirex"" already exists.", DatabaseRootName), True, "CreateDatabase")
+                    Else
+                        _log.AddText(String.Format("Exception. ""CN={0}"". {1}", DatabaseRootName, ex.Message), True, "CreateDatabase")
+                    End If
+                    Try
+                        _databaseRootDirectoryEntry = systemDirectoryEntry.Children.Find("CN=YubiKey Database")
+                    Catch ex1 As Exception
+                        _log.AddText(String.Format("Unable to locate the {0} container. {1}", DatabaseRootName, ex1), True, "CreateDatabase")
+                        Throw New ApplicationException(String.Format("Unable to locate the {0} container.", DatabaseRootName), ex1)
+                    End Try
+                End Try
+
+
+                _log.AddText("Setting ACL on """ + _databaseRootDirectoryEntry.Path + """ OU", True, "CreateDatabase")
+
+
+                SetDatabaseACL(_databaseRootDirectoryEntry)
+
+                Try
+                    _log.AddText(String.Format("Creating ""CN={0}"" container", Container), True, "CreateDatabase")
+                    ' The container's CN and displayName are both the container name.
+                    _databaseContainerDirectoryEntry = _databaseRootDirectoryEntry.Children.Add("CN=" + Container, "container")
+                    _databaseContainerDirectoryEntry.Properties("displayName").Add(Container)
+                    _databaseContainerDirectoryEntry.CommitChanges()
+                    _log.AddText(String.Format("Created ""CN={0}"" container", Container), True, "CreateDatabase")
+                Catch ex As UnauthorizedAccessException
+                    _log.AddText(String.Format("Unable to create {0} container. {1}", Container, ex), True, "CreateDatabase")
+                    Throw New ApplicationException(String.Format("Unable to create {0} container.", Container), ex)
+                Catch ex As DirectoryServicesCOMException
+                    If ex.ErrorCode = -2147019886 Then
+                        _log.AddText("""CN= " + Container + ",CN=YubiKey Database,CN=Authentication Server,CN=Fenrirex"" already exists.", True, "CreateDatabase")
+                        _log.AddText("Return: False", True, "CreateDatabase")
+                        ' An existing container ends creation here, before the key is regenerated, so
+                        ' an existing database's key store is not overwritten. _Loaded is left as it
+                        ' was, and the lock is released on return.
+                        Return False
+                    End If
+                    _log.AddText("Error: ""CN=" + Container + """ " + ex.ToString, True, "CreateDatabase")
+                    Try
+                        _databaseContainerDirectoryEntry = _databaseRootDirectoryEntry.Children.Find("CN=" + Container)
+                    Catch ex1 As Exception
+                        _log.AddText(String.Format("Unable to locate the {0} container. {1}", Container, ex), True, "CreateDatabase")
+                        Throw New ApplicationException(String.Format("Unable to locate the {0} container.", Container), ex1)
+                    End Try
+                End Try
+
+                _log.AddText(String.Format("Setting ACL on ""{0}"" OU", _databaseContainerDirectoryEntry.Path), True, "CreateDatabase")
+                SetDatabaseACL(_databaseContainerDirectoryEntry)
+
+                ' The Key Store object must exist before SaveSymmetricKey, which binds to it by path
+                ' and commits the key onto it.
+                CreateDatabasePartition(KeyStoreName)
+
+                ' A fresh key is generated only when the Key Store holds none. A key already stored
+                ' there is shared by every container under the root, so it is loaded instead.
+                Dim keyStoreHasKey As Boolean
+                Using keyStoreDirectoryEntry As DirectoryEntry = GetKeyStoreDirectoryEntry()
+                    keyStoreHasKey = keyStoreDirectoryEntry.Properties("serviceBindingInformation").Count > 0
+                End Using
+
+                If keyStoreHasKey Then
+                    If Not LoadSymmetricKey() Then
+                        Throw New ApplicationException("Unable to read the existing symmetric key from the Key Store.")
+                    End If
+                Else
+                    _symmetricKey = SymmetricCrypto.CreateEncryptionKeyString()
+
+                    SaveSymmetricKey(_globalSettings.FenrirexServerCertificate)
+                End If
+
+                _Loaded = True
+                _log.AddText("Loaded set to true.", True, "CreateDatabase")
+
+            Finally
+                If systemDirectoryEntry IsNot Nothing Then
+                    systemDirectoryEntry.Dispose()
+                End If
+
+                If introductionDirectoryEntry IsNot Nothing Then
+                    introductionDirectoryEntry.Dispose()
+                End If
             End Try
 
         End SyncLock

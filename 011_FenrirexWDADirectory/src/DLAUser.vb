@@ -3020,111 +3020,111 @@ Public Class DLAUser
 
         Using crypto As New AsymmetricCrypto
 
-        Log.AddText("Fetching global settings from singleton.", True, "LoadUserFromWebAPI")
-        Dim dlaSettings As DLAGlobalSettings = Singleton.Instance().GetGlobalSettings()
+            Log.AddText("Fetching global settings from singleton.", True, "LoadUserFromWebAPI")
+            Dim dlaSettings As DLAGlobalSettings = Singleton.Instance().GetGlobalSettings()
 
-        Log.AddText("Getting Authentication Server Manager from Singleton.", True, "LoadUserFromWebAPI")
-        Dim authServerManager As AuthenticationServerManager = Singleton.Instance().GetAuthenticationServerManager
+            Log.AddText("Getting Authentication Server Manager from Singleton.", True, "LoadUserFromWebAPI")
+            Dim authServerManager As AuthenticationServerManager = Singleton.Instance().GetAuthenticationServerManager
 
-        Log.AddText("Loading Windows Desktop Agent Cert", True, "LoadUserFromWebAPI")
-        Try
+            Log.AddText("Loading Windows Desktop Agent Cert", True, "LoadUserFromWebAPI")
+            Try
 
-            If String.IsNullOrEmpty(dlaSettings.FenrirexServerTrustedRootCertificate) Then
-                Log.AddText("Online Vault Trusted Root Certificate NOT specified", True, "LoadUserFromWebAPI")
-                LoadCertFromFriendlyName(crypto)
+                If String.IsNullOrEmpty(dlaSettings.FenrirexServerTrustedRootCertificate) Then
+                    Log.AddText("Online Vault Trusted Root Certificate NOT specified", True, "LoadUserFromWebAPI")
+                    LoadCertFromFriendlyName(crypto)
+                Else
+                    Log.AddText("Fenrirex Server Trusted Root Certificate IS specified", True, "LoadUserFromWebAPI")
+                    crypto.FromBase64RootCertChain(dlaSettings.FenrirexServerTrustedRootCertificate)
+                End If
+
+                Log.AddText("Reload Certificate From Store", True, "LoadUserFromWebAPI")
+                crypto.ReloadCertificateFromStore()
+                Log.AddText("Certificate reloaded", True, "LoadUserFromWebAPI")
+                base64Cert = crypto.GetBase64Cert(X509ContentType.Cert)
+
+                If authServerManager.UseRestApi Then base64Cert = EncodeBase64Certificate(base64Cert)
+
+                If String.IsNullOrEmpty(base64Cert) Then
+                    Log.AddText("Base64 certificate not available.", True, "LoadUserFromWebAPI")
+                    Throw New ApplicationException("Base64 certificate not available.")
+                End If
+
+            Catch ex As Exception
+                Log.AddText($"Error: {ex.Message}", True, "LoadUserFromWebAPI")
+                Log.AddText("User could not be loaded from WebAPI as the local certificate could not be found.", True, "LoadUserFromWebAPI")
+                Log.AddText("Setting Loaded = False", True, "LoadUserFromWebAPI")
+                _Loaded = False
+                Exit Function
+            End Try
+
+            Dim formValues As New Dictionary(Of String, String)
+
+            ' Add the Account Name(s) here 
+
+            Log.AddText("Building form Values...", True, "LoadUserFromWebAPI")
+            If Not String.IsNullOrEmpty(Realm) Then
+                formValues.Add("accountName", $"{Realm}\{AccountName}")
+            ElseIf Not String.IsNullOrEmpty(UPN) Then
+                formValues.Add("accountName", UPN)
             Else
-                Log.AddText("Fenrirex Server Trusted Root Certificate IS specified", True, "LoadUserFromWebAPI")
-                crypto.FromBase64RootCertChain(dlaSettings.FenrirexServerTrustedRootCertificate)
+                formValues.Add("accountName", AccountName)
             End If
 
-            Log.AddText("Reload Certificate From Store", True, "LoadUserFromWebAPI")
-            crypto.ReloadCertificateFromStore()
-            Log.AddText("Certificate reloaded", True, "LoadUserFromWebAPI")
-            base64Cert = crypto.GetBase64Cert(X509ContentType.Cert)
+            formValues.Add("base64Cert", base64Cert)
 
-            If authServerManager.UseRestApi Then base64Cert = EncodeBase64Certificate(base64Cert)
+            Dim serverResponse As ServerResponse = Await authServerManager.PostDataToServerAsync("GetUser", formValues)
 
-            If String.IsNullOrEmpty(base64Cert) Then
-                Log.AddText("Base64 certificate not available.", True, "LoadUserFromWebAPI")
-                Throw New ApplicationException("Base64 certificate not available.")
-            End If
+            Log.AddText($"Post data to url returned {serverResponse}", True, "LoadUserFromWebAPI")
 
-        Catch ex As Exception
-            Log.AddText($"Error: {ex.Message}", True, "LoadUserFromWebAPI")
-            Log.AddText("User could not be loaded from WebAPI as the local certificate could not be found.", True, "LoadUserFromWebAPI")
-            Log.AddText("Setting Loaded = False", True, "LoadUserFromWebAPI")
-            _Loaded = False
-            Exit Function
-        End Try
+            If serverResponse.Success Then
 
-        Dim formValues As New Dictionary(Of String, String)
+                Dim result As String = serverResponse.ParseResult()
 
-        ' Add the Account Name(s) here 
+                If String.IsNullOrEmpty(result) Then
+                    Log.AddText("The WebAPI responded but the user could not be found.", True, "LoadUserFromWebAPI")
 
-        Log.AddText("Building form Values...", True, "LoadUserFromWebAPI")
-        If Not String.IsNullOrEmpty(Realm) Then
-            formValues.Add("accountName", $"{Realm}\{AccountName}")
-        ElseIf Not String.IsNullOrEmpty(UPN) Then
-            formValues.Add("accountName", UPN)
-        Else
-            formValues.Add("accountName", AccountName)
-        End If
-
-        formValues.Add("base64Cert", base64Cert)
-
-        Dim serverResponse As ServerResponse = Await authServerManager.PostDataToServerAsync("GetUser", formValues)
-
-        Log.AddText($"Post data to url returned {serverResponse}", True, "LoadUserFromWebAPI")
-
-        If serverResponse.Success Then
-
-            Dim result As String = serverResponse.ParseResult()
-
-            If String.IsNullOrEmpty(result) Then
-                Log.AddText("The WebAPI responded but the user could not be found.", True, "LoadUserFromWebAPI")
-
-                Log.AddText("User Loaded = True", True, "LoadUserFromWebAPI")
-                _Loaded = True
-
-
-                ' The user could not be found on the Fenrirex Server.
-                ' The ID could be wrong or the user is not enrolled in Fenrirex.
-
-                Log.AddText("User Exists = False", True, "LoadUserFromWebAPI")
-                _Exists = False
-            Else
-                'The user was found.
-                ' "encryptedSymmetricKey, encryptedXML" 
-                Dim encryptedSymmetricKey As String = result.Split(","c)(0)
-                Dim encryptedXML As String = result.Split(","c)(1)
-
-                'Decrypt the XML data.
-                Dim symmetricKey As String = crypto.DecryptString(encryptedSymmetricKey)
-                Log.AddText($"symmetricKey length: {symmetricKey.Length}", True, "LoadUserFromWebAPI")
-                Dim plainXML As String = SymmetricCrypto.DecryptCompressed(encryptedXML, symmetricKey)
-                Log.AddText($"plainXML length: {plainXML.Length}", True, "LoadUserFromWebAPI")
-
-                'Load the properties.
-                Try
-                    LoadUserFromXml(plainXML)
-                    Log.AddText("WebAPI User properties load complete.", True, "LoadUserFromWebAPI")
-                    Log.AddText("WebAPI Loaded = True", True, "LoadUserFromWebAPI")
+                    Log.AddText("User Loaded = True", True, "LoadUserFromWebAPI")
                     _Loaded = True
-                Catch ex As Exception
 
-                    Log.AddText($"Error: {ex}", True, "LoadUserFromWebAPI")
-                    Log.AddText("User Properties failed to load.", True, "LoadUserFromWebAPI")
-                    Log.AddText("User Loaded = False", True, "LoadUserFromWebAPI")
-                    _Loaded = False
-                End Try
 
+                    ' The user could not be found on the Fenrirex Server.
+                    ' The ID could be wrong or the user is not enrolled in Fenrirex.
+
+                    Log.AddText("User Exists = False", True, "LoadUserFromWebAPI")
+                    _Exists = False
+                Else
+                    'The user was found.
+                    ' "encryptedSymmetricKey, encryptedXML" 
+                    Dim encryptedSymmetricKey As String = result.Split(","c)(0)
+                    Dim encryptedXML As String = result.Split(","c)(1)
+
+                    'Decrypt the XML data.
+                    Dim symmetricKey As String = crypto.DecryptString(encryptedSymmetricKey)
+                    Log.AddText($"symmetricKey length: {symmetricKey.Length}", True, "LoadUserFromWebAPI")
+                    Dim plainXML As String = SymmetricCrypto.DecryptCompressed(encryptedXML, symmetricKey)
+                    Log.AddText($"plainXML length: {plainXML.Length}", True, "LoadUserFromWebAPI")
+
+                    'Load the properties.
+                    Try
+                        LoadUserFromXml(plainXML)
+                        Log.AddText("WebAPI User properties load complete.", True, "LoadUserFromWebAPI")
+                        Log.AddText("WebAPI Loaded = True", True, "LoadUserFromWebAPI")
+                        _Loaded = True
+                    Catch ex As Exception
+
+                        Log.AddText($"Error: {ex}", True, "LoadUserFromWebAPI")
+                        Log.AddText("User Properties failed to load.", True, "LoadUserFromWebAPI")
+                        Log.AddText("User Loaded = False", True, "LoadUserFromWebAPI")
+                        _Loaded = False
+                    End Try
+
+                End If
+            Else
+                Log.AddText("User could not be loaded from the WebAPI as and invalid return was received.", True, "LoadUserFromWebAPI")
+                Log.AddText("User Loaded = False", True, "LoadUserFromWebAPI")
+                _Loaded = False
+                Exit Function
             End If
-        Else
-            Log.AddText("User could not be loaded from the WebAPI as and invalid return was received.", True, "LoadUserFromWebAPI")
-            Log.AddText("User Loaded = False", True, "LoadUserFromWebAPI")
-            _Loaded = False
-            Exit Function
-        End If
 
         End Using
 

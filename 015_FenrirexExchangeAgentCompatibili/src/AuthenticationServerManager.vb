@@ -1412,20 +1412,20 @@ Public Class AuthenticationServerManager
 
     Using parameterContent As New FormUrlEncodedContent(parameterData)
 
-    Using response As HttpResponseMessage = Await client.PostAsync(url, parameterContent).ConfigureAwait(False)
+      Using response As HttpResponseMessage = Await client.PostAsync(url, parameterContent).ConfigureAwait(False)
 
-    _log.AddText($"IsSuccessStatusCode: {response.IsSuccessStatusCode}", True, "GetIdentityServerBearerToken")
+        _log.AddText($"IsSuccessStatusCode: {response.IsSuccessStatusCode}", True, "GetIdentityServerBearerToken")
 
-    Dim rawResponse As String = Await response.Content.ReadAsStringAsync.ConfigureAwait(False)
+        Dim rawResponse As String = Await response.Content.ReadAsStringAsync.ConfigureAwait(False)
 
-    If response.IsSuccessStatusCode Then
-      ' The token is stored with domain\account as its subject, so ValidateBearerToken drops it
-      ' when a different account calls.
-      SetBearerToken(accountName, domain, JObject.Parse(rawResponse)(key).ToString())
-    Else
-      Throw New Exception($"Unable to authenticate. Got status code: {response.StatusCode}")
-    End If
-    End Using
+        If response.IsSuccessStatusCode Then
+          ' The token is stored with domain\account as its subject, so ValidateBearerToken drops it
+          ' when a different account calls.
+          SetBearerToken(accountName, domain, JObject.Parse(rawResponse)(key).ToString())
+        Else
+          Throw New Exception($"Unable to authenticate. Got status code: {response.StatusCode}")
+        End If
+      End Using
     End Using
 
   End Function

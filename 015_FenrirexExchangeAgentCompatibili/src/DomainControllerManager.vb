@@ -1194,37 +1194,37 @@ Public Class DomainControllerManager
 
         For Each childEntry As DirectoryEntry In entry.Children
             Using childEntry
-            Select Case childEntry.SchemaClassName
+                Select Case childEntry.SchemaClassName
 
-                Case "container"
-                    If childEntry.Name = "CN=Keys" Then 'Not permitted for membership of a group.
-                        Continue For
-                    ElseIf childEntry.Name = "CN=Program Data" Then
-                        Continue For
-                    ElseIf childEntry.Name = "CN=Computers" Then
-                        Continue For
-                    ElseIf childEntry.Name = "CN=ForeignSecurityPrincipals" Then 'Not to be displayed
-                        Continue For
-                    ElseIf childEntry.Name = "CN=System" Then 'Not permitted for membership of a group.
-                        Continue For
-                    ElseIf childEntry.Name = "CN=Fenrirex External" Then
-                        Continue For
+                    Case "container"
+                        If childEntry.Name = "CN=Keys" Then 'Not permitted for membership of a group.
+                            Continue For
+                        ElseIf childEntry.Name = "CN=Program Data" Then
+                            Continue For
+                        ElseIf childEntry.Name = "CN=Computers" Then
+                            Continue For
+                        ElseIf childEntry.Name = "CN=ForeignSecurityPrincipals" Then 'Not to be displayed
+                            Continue For
+                        ElseIf childEntry.Name = "CN=System" Then 'Not permitted for membership of a group.
+                            Continue For
+                        ElseIf childEntry.Name = "CN=Fenrirex External" Then
+                            Continue For
 
-                    Else
+                        Else
+                            result.Add(Tuple.Create(GetDisplayNameFromLdapName(childEntry.Name), childEntry.Path, childEntry.SchemaClassName))
+                        End If
+
+                    Case "organizationalUnit"
+                        If childEntry.Name = "OU=Domain Controllers" Then
+                            Continue For
+                        Else
+                            result.Add(Tuple.Create(GetDisplayNameFromLdapName(childEntry.Name), childEntry.Path, childEntry.SchemaClassName))
+                        End If
+
+                    Case "builtinDomain"
                         result.Add(Tuple.Create(GetDisplayNameFromLdapName(childEntry.Name), childEntry.Path, childEntry.SchemaClassName))
-                    End If
 
-                Case "organizationalUnit"
-                    If childEntry.Name = "OU=Domain Controllers" Then
-                        Continue For
-                    Else
-                        result.Add(Tuple.Create(GetDisplayNameFromLdapName(childEntry.Name), childEntry.Path, childEntry.SchemaClassName))
-                    End If
-
-                Case "builtinDomain"
-                    result.Add(Tuple.Create(GetDisplayNameFromLdapName(childEntry.Name), childEntry.Path, childEntry.SchemaClassName))
-
-            End Select
+                End Select
             End Using
         Next
 

@@ -330,47 +330,47 @@ Public Class HttpUtil
         End If
 
         SyncLock _httpClients
-        Dim configurationHasChanged As Boolean = False
-        ' _httpTimeout starts at TimeSpan.Zero, so the first call with a non-zero timeout counts
-        ' as a change.
-        If timeout.CompareTo(_httpTimeout) <> 0 Then
-            _log.AddText("Value of timeout has changed.", True, "GetHttpClient")
-            configurationHasChanged = True
-        End If
-        If accessKey <> _accessKey Then
-            _log.AddText("Value of accessKey has changed.", True, "GetHttpClient")
-            configurationHasChanged = True
-        End If
-
-        ' Timeout and access key are stored once per instance, not per cache key. A change
-        ' replaces only the current thread's client for this tag, and clients cached for other
-        ' threads or tags keep their old settings.
-        _httpTimeout = timeout
-        _accessKey = accessKey
-
-        Dim threadId As String = Thread.CurrentThread.ManagedThreadId.ToString()
-        ' Clients are cached per managed thread and tag. For example, thread 7 with tag "sms" uses
-        ' key "7(sms)", and an empty tag gives "7()".
-        Dim cacheKey As String = $"{threadId}({tag})"
-
-        Dim client As HttpClient = Nothing
-        _httpClients.TryGetValue(cacheKey, client)
-
-        If (configurationHasChanged) Then
-            If client IsNot Nothing Then
-                _log.AddText($"Disposing existing HttpClient object on thread {threadId}.", True, "GetHttpClient")
-                client.Dispose()
-                _httpClients.Remove(cacheKey)
+            Dim configurationHasChanged As Boolean = False
+            ' _httpTimeout starts at TimeSpan.Zero, so the first call with a non-zero timeout counts
+            ' as a change.
+            If timeout.CompareTo(_httpTimeout) <> 0 Then
+                _log.AddText("Value of timeout has changed.", True, "GetHttpClient")
+                configurationHasChanged = True
             End If
-        End If
+            If accessKey <> _accessKey Then
+                _log.AddText("Value of accessKey has changed.", True, "GetHttpClient")
+                configurationHasChanged = True
+            End If
 
-        If client Is Nothing OrElse configurationHasChanged Then
-            _log.AddText($"Creating new HttpClient object on thread {threadId}.", True, "GetHttpClient")
-            client = CreateHttpClient(timeout, accessKey, _log)
-            _httpClients.Add(cacheKey, client)
-        End If
+            ' Timeout and access key are stored once per instance, not per cache key. A change
+            ' replaces only the current thread's client for this tag, and clients cached for other
+            ' threads or tags keep their old settings.
+            _httpTimeout = timeout
+            _accessKey = accessKey
 
-        Return client
+            Dim threadId As String = Thread.CurrentThread.ManagedThreadId.ToString()
+            ' Clients are cached per managed thread and tag. For example, thread 7 with tag "sms" uses
+            ' key "7(sms)", and an empty tag gives "7()".
+            Dim cacheKey As String = $"{threadId}({tag})"
+
+            Dim client As HttpClient = Nothing
+            _httpClients.TryGetValue(cacheKey, client)
+
+            If (configurationHasChanged) Then
+                If client IsNot Nothing Then
+                    _log.AddText($"Disposing existing HttpClient object on thread {threadId}.", True, "GetHttpClient")
+                    client.Dispose()
+                    _httpClients.Remove(cacheKey)
+                End If
+            End If
+
+            If client Is Nothing OrElse configurationHasChanged Then
+                _log.AddText($"Creating new HttpClient object on thread {threadId}.", True, "GetHttpClient")
+                client = CreateHttpClient(timeout, accessKey, _log)
+                _httpClients.Add(cacheKey, client)
+            End If
+
+            Return client
         End SyncLock
     End Function
 

@@ -96,25 +96,25 @@ Partial Public Class WSAPI
                 _log.AddText("Domain is enabled for PSM", True)
                 _log.AddText("Creating HashDatabase", True)
                 Using hashDatabase As New Fenrirex.Core.HashDatabase(dnsDomain, _log)
-                If hashDatabase.DatabaseExists() Then
-                    ' The database exists, load it.
-                    _log.AddText("Exists, Loading database", True)
-                    hashDatabase.Load()
-                    _log.AddText(String.Format("Loaded: {0}", hashDatabase.Loaded), True)
-                    If hashDatabase.Loaded Then
-                        ' Look up the current PWD Hash in the database.
-                        _log.AddText("Calling HashExists", True)
-                        result = hashDatabase.HashExists(md4Hash)
+                    If hashDatabase.DatabaseExists() Then
+                        ' The database exists, load it.
+                        _log.AddText("Exists, Loading database", True)
+                        hashDatabase.Load()
+                        _log.AddText(String.Format("Loaded: {0}", hashDatabase.Loaded), True)
+                        If hashDatabase.Loaded Then
+                            ' Look up the current PWD Hash in the database.
+                            _log.AddText("Calling HashExists", True)
+                            result = hashDatabase.HashExists(md4Hash)
+                        Else
+                            ' For some reason the Hash database could not be loaded.
+                            _log.AddText("Hash database could not be loaded.", True)
+                            result = False
+                        End If
                     Else
-                        ' For some reason the Hash database could not be loaded.
-                        _log.AddText("Hash database could not be loaded.", True)
+                        ' For some reason the Hash database does not exist for this domain.
+                        _log.AddText("Hash database does not exist.", True)
                         result = False
                     End If
-                Else
-                    ' For some reason the Hash database does not exist for this domain.
-                    _log.AddText("Hash database does not exist.", True)
-                    result = False
-                End If
                 End Using
 
                 _log.AddText(String.Format("The identity {0} queried a hash entry in the domain {1}.", GetCurrentIdentityName(), dnsDomain), True)
@@ -325,12 +325,12 @@ Partial Public Class WSAPI
             _log.AddText("Getting user", True)
             Using accountUser As User = GetCoreUserBasic(accountName)
 
-            If accountUser.ExistsAD Then
-                _log.AddText(String.Format("Calling user.ValidateADPassword({0})", Logfile.FormatPassword(password, "")), True)
-                result = accountUser.ValidateADPassword(password) = AbstractEngine.ValidateCredentialResults.ValidCredentials
-            Else
-                _log.AddText("The specified account does not exist in Active Directory.", True)
-            End If
+                If accountUser.ExistsAD Then
+                    _log.AddText(String.Format("Calling user.ValidateADPassword({0})", Logfile.FormatPassword(password, "")), True)
+                    result = accountUser.ValidateADPassword(password) = AbstractEngine.ValidateCredentialResults.ValidCredentials
+                Else
+                    _log.AddText("The specified account does not exist in Active Directory.", True)
+                End If
             End Using
             _log.AddText(String.Format("validPassword: {0}", result), True)
             _log.AddLineBlank()

@@ -331,20 +331,20 @@ Public Class Common
                 ' its StartMode is none of the five listed values, the loop ends without a
                 ' Return and the enum's default value is returned.
                 Using objService
-                If objService("Name").ToString.ToUpper = ServiceName.ToUpper Then
-                    Select Case objService("StartMode").ToString
-                        Case "Boot"
-                            Return ServiceStartupStatus.BootLevel
-                        Case "System"
-                            Return ServiceStartupStatus.StartupLevel
-                        Case "Auto"
-                            Return ServiceStartupStatus.Automatic
-                        Case "Manual"
-                            Return ServiceStartupStatus.Manual
-                        Case "Disabled"
-                            Return ServiceStartupStatus.Disabled
-                    End Select
-                End If
+                    If objService("Name").ToString.ToUpper = ServiceName.ToUpper Then
+                        Select Case objService("StartMode").ToString
+                            Case "Boot"
+                                Return ServiceStartupStatus.BootLevel
+                            Case "System"
+                                Return ServiceStartupStatus.StartupLevel
+                            Case "Auto"
+                                Return ServiceStartupStatus.Automatic
+                            Case "Manual"
+                                Return ServiceStartupStatus.Manual
+                            Case "Disabled"
+                                Return ServiceStartupStatus.Disabled
+                        End Select
+                    End If
                 End Using
             Next
         Catch ex As Exception

@@ -3326,97 +3326,97 @@ Public Class DLAUser
         Dim base64cert As String = String.Empty
         Using aSymetricCrypt As New AsymmetricCrypto()
 
-        'get global settings from singleton
-        Log.AddText("Fetching global settings from singleton.", True)
-        Dim globalSettings As DLAGlobalSettings = Singleton.Instance().GetGlobalSettings()
+            'get global settings from singleton
+            Log.AddText("Fetching global settings from singleton.", True)
+            Dim globalSettings As DLAGlobalSettings = Singleton.Instance().GetGlobalSettings()
 
-        Log.AddText("Loading Desktop Logon Agent Cert", True)
-
-        Try
-            If String.IsNullOrEmpty(globalSettings.FenrirexServerTrustedRootCertificate) Then
-                Log.AddText("Fenrirex Server Trusted Root Certificate NOT specified", True)
-                aSymetricCrypt.FromFriendlyName(FenrirexDesktopLogonAgentCert)
-            Else
-                Log.AddText("Fenrirex Server Trusted Root Certificate IS specified", True)
-                aSymetricCrypt.FromBase64RootCertChain(globalSettings.FenrirexServerTrustedRootCertificate)
-            End If
-
-            Log.AddText("Reload Certificate From Store", True)
-            aSymetricCrypt.ReloadCertificateFromStore()
-
-            Log.AddText("Certificate reloaded", True)
-
-            base64cert = aSymetricCrypt.GetBase64Cert(Security.Cryptography.X509Certificates.X509ContentType.Cert)
-            If String.IsNullOrEmpty(base64cert) Then
-                Log.AddText("Base64 certificate not available.", True)
-                Log.AddLineBlank()
-                Throw New ApplicationException("Base64 certificate not available.")
-            End If
-        Catch ex As Exception
-            Log.AddText(String.Format("Error: {0}", ex.Message), True)
-            Log.AddText("User could not be loaded from WebAPI as the local certificate could not be found.", True)
-            Log.AddText("Setting Loaded = False", True)
-            _Loaded = False
-            Log.AddLineBlank()
-            Exit Function
-        End Try
-
-        Log.AddText("Getting Authentication Server Manager from Singleton.", True)
-        Dim aServer As Fenrirex.Core.AuthenticationServerManager = Singleton.Instance.GetAuthenticationServerManager
-
-        Dim formValues As New Dictionary(Of String, String)
-
-        Log.AddText("Building form Values...", True)
-        ' Same identifier precedence as LoadUserFromAD.
-        If Not String.IsNullOrEmpty(Me.DirectPath) Then
-            formValues.Add("accountName", Me.DirectPath)
-        ElseIf Not String.IsNullOrEmpty(Me.UPN) Then
-            formValues.Add("accountName", Me.UPN)
-        ElseIf Not String.IsNullOrEmpty(Me.Realm) Then
-            formValues.Add("accountName", Me.Realm & "\" & Me.AccountName)
-        Else
-            formValues.Add("accountName", Me.AccountName)
-        End If
-
-        formValues.Add("base64Cert", base64cert)
-
-        Dim Response As ServerResponse = Await aServer.PostDataToServerAsync("GetUser", formValues)
-        Log.AddText(String.Format("Post data to url returned {0}", Response), True)
-
-        If Response.Success = True Then
-
-            Dim str2Split As String = Response.ParseResult
-
-            ' The reply holds a certificate-encrypted symmetric key and the encrypted, compressed
-            ' XML; only the first two comma-separated parts are used. Errors in this split and in
-            ' the two decryptions below are not caught in this method.
-            Dim symmetricKeyString As String = str2Split.Split(",")(0)
-            Dim compressedStr As String = str2Split.Split(",")(1)
-            Dim symmetricKey As String = aSymetricCrypt.DecryptString(symmetricKeyString)
-            Log.AddText(String.Format("symmetricKey length: {0}", symmetricKey.Length), True)
-            Dim plainXML = SymmetricCrypto.DecryptCompressed(compressedStr, symmetricKey)
-            Log.AddText(String.Format("plainXML length: {0}", plainXML.Length), True)
+            Log.AddText("Loading Desktop Logon Agent Cert", True)
 
             Try
+                If String.IsNullOrEmpty(globalSettings.FenrirexServerTrustedRootCertificate) Then
+                    Log.AddText("Fenrirex Server Trusted Root Certificate NOT specified", True)
+                    aSymetricCrypt.FromFriendlyName(FenrirexDesktopLogonAgentCert)
+                Else
+                    Log.AddText("Fenrirex Server Trusted Root Certificate IS specified", True)
+                    aSymetricCrypt.FromBase64RootCertChain(globalSettings.FenrirexServerTrustedRootCertificate)
+                End If
 
-                LoadUserFromXML(plainXML)
+                Log.AddText("Reload Certificate From Store", True)
+                aSymetricCrypt.ReloadCertificateFromStore()
 
-                Log.AddText("WebAPI User properties load complete.", True)
-                Log.AddText("WebAPI Loaded = True", True)
-                _Loaded = True
+                Log.AddText("Certificate reloaded", True)
 
+                base64cert = aSymetricCrypt.GetBase64Cert(Security.Cryptography.X509Certificates.X509ContentType.Cert)
+                If String.IsNullOrEmpty(base64cert) Then
+                    Log.AddText("Base64 certificate not available.", True)
+                    Log.AddLineBlank()
+                    Throw New ApplicationException("Base64 certificate not available.")
+                End If
             Catch ex As Exception
-                Log.AddText(String.Format("Error: {0}", ex), True)
-                Log.AddText("User Properties failed to load.", True)
-                Log.AddText("User Loaded = False", True)
+                Log.AddText(String.Format("Error: {0}", ex.Message), True)
+                Log.AddText("User could not be loaded from WebAPI as the local certificate could not be found.", True)
+                Log.AddText("Setting Loaded = False", True)
                 _Loaded = False
+                Log.AddLineBlank()
+                Exit Function
             End Try
 
-        Else
-            Log.AddText("User could not be loaded as WebAPI return was invalid.", True)
-            Log.AddText("User Loaded = False", True)
-            _Loaded = False
-        End If
+            Log.AddText("Getting Authentication Server Manager from Singleton.", True)
+            Dim aServer As Fenrirex.Core.AuthenticationServerManager = Singleton.Instance.GetAuthenticationServerManager
+
+            Dim formValues As New Dictionary(Of String, String)
+
+            Log.AddText("Building form Values...", True)
+            ' Same identifier precedence as LoadUserFromAD.
+            If Not String.IsNullOrEmpty(Me.DirectPath) Then
+                formValues.Add("accountName", Me.DirectPath)
+            ElseIf Not String.IsNullOrEmpty(Me.UPN) Then
+                formValues.Add("accountName", Me.UPN)
+            ElseIf Not String.IsNullOrEmpty(Me.Realm) Then
+                formValues.Add("accountName", Me.Realm & "\" & Me.AccountName)
+            Else
+                formValues.Add("accountName", Me.AccountName)
+            End If
+
+            formValues.Add("base64Cert", base64cert)
+
+            Dim Response As ServerResponse = Await aServer.PostDataToServerAsync("GetUser", formValues)
+            Log.AddText(String.Format("Post data to url returned {0}", Response), True)
+
+            If Response.Success = True Then
+
+                Dim str2Split As String = Response.ParseResult
+
+                ' The reply holds a certificate-encrypted symmetric key and the encrypted, compressed
+                ' XML; only the first two comma-separated parts are used. Errors in this split and in
+                ' the two decryptions below are not caught in this method.
+                Dim symmetricKeyString As String = str2Split.Split(",")(0)
+                Dim compressedStr As String = str2Split.Split(",")(1)
+                Dim symmetricKey As String = aSymetricCrypt.DecryptString(symmetricKeyString)
+                Log.AddText(String.Format("symmetricKey length: {0}", symmetricKey.Length), True)
+                Dim plainXML = SymmetricCrypto.DecryptCompressed(compressedStr, symmetricKey)
+                Log.AddText(String.Format("plainXML length: {0}", plainXML.Length), True)
+
+                Try
+
+                    LoadUserFromXML(plainXML)
+
+                    Log.AddText("WebAPI User properties load complete.", True)
+                    Log.AddText("WebAPI Loaded = True", True)
+                    _Loaded = True
+
+                Catch ex As Exception
+                    Log.AddText(String.Format("Error: {0}", ex), True)
+                    Log.AddText("User Properties failed to load.", True)
+                    Log.AddText("User Loaded = False", True)
+                    _Loaded = False
+                End Try
+
+            Else
+                Log.AddText("User could not be loaded as WebAPI return was invalid.", True)
+                Log.AddText("User Loaded = False", True)
+                _Loaded = False
+            End If
 
         End Using
 
