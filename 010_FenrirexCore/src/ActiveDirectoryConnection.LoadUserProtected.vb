@@ -192,9 +192,8 @@ Partial Public Class ActiveDirectoryConnection
                 sb.Append(String.Format("Protected core user: {0}{1}", ex.Message, vbCrLf))
             End Try
 
-            ' The error check that throws sits inside this block. For a PsmOnly user, a core
-            ' blob failure collected in sb is checked after this block and thrown before the
-            ' user is marked loaded or saved.
+            ' The error check that throws follows this block, so a PsmOnly user's core blob
+            ' failure collected in sb is thrown too, before the user is marked loaded or saved.
             If Not user.PsmOnly Then
 
                 ' Get the PINgrid User Profile protected XML blob
@@ -373,20 +372,13 @@ Partial Public Class ActiveDirectoryConnection
                 End Try
 
                 Log.AddText(String.Format("Errors Length: {0} characters", sb.Length), True, "LoadUserProtected")
-                ' Any section that fell back to defaults makes the whole load fail here, with
-                ' event 2806 and an exception. The throw comes before LoadedProtected and
-                ' SaveUser, so nothing is saved, including a disable or a migration already
-                ' marked by mustSave.
-                If sb.Length > 0 Then
-                    ' An error occurred loading a XML blob
-                    sb.Append(String.Format("{0}Unable to load the user account.", vbCrLf))
-                    EventLog.WriteEntry(EventLogs.FenrirexAD, String.Format("One or more errors occurred loading protected user information.{0}{1}", vbCrLf, sb), EventLogEntryType.Warning, 2806)
-                    Log.AddText("Throwing ApplicationException", True, "LoadUserProtected")
-                    Throw New ApplicationException(sb.ToString)
-                End If
 
             End If
 
+            ' Any section that fell back to defaults, or a PsmOnly user's core blob, makes the
+            ' whole load fail here, with event 2806 and an exception. The throw comes before
+            ' LoadedProtected and SaveUser, so nothing is saved, including a disable or a
+            ' migration already marked by mustSave.
             If sb.Length > 0 Then
                 ' An error occurred loading a XML blob
                 sb.Append(String.Format("{0}Unable to load the user account.", vbCrLf))
