@@ -55,6 +55,16 @@ Public Class ActiveDirectoryTools
     End Function
 
     ''' <summary>
+    ''' A path with its prefix removed, without its server part: the text after the first "/", or
+    ''' the whole text when it names no server. A slash escaped in a name ("\/") ends no server part.
+    ''' </summary>
+    Public Shared Function RemoveServerFromPath(path As String) As String
+        Dim slashIndex As Integer = path.IndexOf("/"c)
+        If slashIndex > 0 AndAlso path(slashIndex - 1) <> "\"c Then Return path.Substring(slashIndex + 1)
+        Return path
+    End Function
+
+    ''' <summary>
     ''' Removes the server's DNS path from the LDAP path, to keep things clean for comparisons
     ''' </summary>
     ''' <param name="LDAPPath">Active Directory Path</param>
@@ -68,18 +78,12 @@ Public Class ActiveDirectoryTools
             ' Remove first, to avoid possible dupes.
             If LDAPPath.Contains("LDAP://") Then
                 strServerDNS = LDAPPath.Replace("LDAP://", "")
-                Dim slashIndex As Integer = strServerDNS.IndexOf("/"c)
-                If slashIndex > 0 AndAlso strServerDNS(slashIndex - 1) <> "\"c Then
-                    strServerDNS = strServerDNS.Substring(slashIndex + 1)
-                End If
+                strServerDNS = RemoveServerFromPath(strServerDNS)
                 strServerDNS = "LDAP://" & strServerDNS
 
             ElseIf LDAPPath.Contains("GC://") Then
                 strServerDNS = LDAPPath.Replace("GC://", "")
-                Dim slashIndex As Integer = strServerDNS.IndexOf("/"c)
-                If slashIndex > 0 AndAlso strServerDNS(slashIndex - 1) <> "\"c Then
-                    strServerDNS = strServerDNS.Substring(slashIndex + 1)
-                End If
+                strServerDNS = RemoveServerFromPath(strServerDNS)
 
                 strServerDNS = "GC://" & strServerDNS
             Else
@@ -153,10 +157,7 @@ Public Class ActiveDirectoryTools
 
             strServerDN = LDAPPath.Replace("LDAP://", "")
             strServerDN = strServerDN.Replace("GC://", "")
-            Dim slashIndex As Integer = strServerDN.IndexOf("/"c)
-            If slashIndex > 0 AndAlso strServerDN(slashIndex - 1) <> "\"c Then
-                strServerDN = strServerDN.Substring(slashIndex + 1)
-            End If
+            strServerDN = RemoveServerFromPath(strServerDN)
 
             Return strServerDN
         Else

@@ -1576,10 +1576,7 @@ Public Class DomainControllerManager
                 Dim ldapServerOU As String = LDAPPath.Replace("LDAP://", "")
                 ' A serverless path has no unescaped '/' after the prefix and is kept whole.
                 ' Otherwise the text after the first '/' survives.
-                Dim slashIndex As Integer = ldapServerOU.IndexOf("/"c)
-                If slashIndex > 0 AndAlso ldapServerOU(slashIndex - 1) <> "\"c Then
-                    ldapServerOU = ldapServerOU.Substring(slashIndex + 1)
-                End If
+                ldapServerOU = ActiveDirectoryTools.RemoveServerFromPath(ldapServerOU)
 
                 newLDAPpath = $"LDAP://{serverFQDN}/{ldapServerOU}"
             ElseIf InStr(LDAPPath, "GC://", CompareMethod.Text) <> 0 Then
@@ -1587,10 +1584,7 @@ Public Class DomainControllerManager
                 _log.AddText($"serverFQDN: {serverFQDN}", True, NameOf(GetLdapPathWithServerFqdn))
 
                 Dim ldapServerOU As String = LDAPPath.Replace("GC://", "")
-                Dim slashIndex As Integer = ldapServerOU.IndexOf("/"c)
-                If slashIndex > 0 AndAlso ldapServerOU(slashIndex - 1) <> "\"c Then
-                    ldapServerOU = ldapServerOU.Substring(slashIndex + 1)
-                End If
+                ldapServerOU = ActiveDirectoryTools.RemoveServerFromPath(ldapServerOU)
 
                 newLDAPpath = $"GC://{serverFQDN}/{ldapServerOU}"
             Else
