@@ -669,9 +669,10 @@ Partial Public Class Authenticate
                     _log.AddText("authUser.RadiusAccessChallengeSet is Nothing or older than RadiusAccessChallengeTimout value.", True, "VerifyRadiusUser")
                     authUser.RadiusAccessChallengeSet = Date.Now
 
-                    authUser.Save(False)
-
                 End If
+
+                ' Save user (to record BadLoginAttempts, BadLoginCount, and possibly Lockout)
+                authUser.Save(False)
                 Return RadiusRfcCodes.AccessChallenge
 
             Else
