@@ -182,10 +182,12 @@ Partial Public Class ActiveDirectoryConnection
             Log.AddText("Search complete", True, "GetUsersTableUnhandled")
 
             ' If no container matches, searcher stays on the Realms container itself, so the user
-            ' search below covers every realm.
+            ' search below covers every realm, with the attribute values loaded again.
             If res IsNot Nothing Then
                 searcher = New DirectorySearcher(res.GetDirectoryEntry)
                 searcher.SearchScope = SearchScope.Subtree
+            Else
+                searcher.PropertyNamesOnly = False
             End If
         End If
 
