@@ -98,8 +98,13 @@ Partial Public Class ActiveDirectoryConnection
         End Try
 
         Log.AddText($"Version: {productVersion}", True, "AddComputerToServersGroupAD")
-        ' This needs server from the first search. The line is outside any Try, so an
+        ' This needs server from the first search. If the computer was not found, as reported
+        ' above, the connection point is not added. The line is outside any Try, so an
         ' exception here leaves the method and is not reported through sb.
+        If server Is Nothing Then
+            sb.AppendLine()
+            Return
+        End If
         Using entry = server.GetDirectoryEntry()
             Dim connectionPoint As DirectoryEntry = Nothing
 
