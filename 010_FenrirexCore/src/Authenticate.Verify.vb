@@ -315,7 +315,6 @@ Partial Public Class Authenticate
         Dim newTokenBuffer As String()
 
         newTokenBuffer = Nothing
-        tokenBuffer = Nothing
         message = ""
 
         Select Case product
@@ -381,7 +380,7 @@ Partial Public Class Authenticate
                     End If
 
                     ' A Nothing result from the generator cancels the send, so tokenBuffer is
-                    ' returned as Nothing.
+                    ' returned as given.
                     If newTokenBuffer Is Nothing Then
                         bSendKeys = False
                     Else
@@ -482,7 +481,7 @@ Partial Public Class Authenticate
         End If
 
         ' The returned array and the ByRef tokenBuffer hold the new buffer only after a successful
-        ' delivery. In every other case both are Nothing.
+        ' delivery. In every other case both hold the buffer given.
         Return tokenBuffer
 
     End Function

@@ -28,7 +28,7 @@ Public Class GeneratorTests
     End Sub
 
     ' A batch of PINpass tokens made for an empty buffer and mailed, through the
-    ' SOAP client; a batch the mail server refuses is no batch, and the buffer is left empty.
+    ' SOAP client; a batch the mail server refuses is no batch, and the buffer is left as it was.
     <Fact>
     Public Sub PresendTokensAreMadeAndMailed()
         Dim seed(31) As Byte
@@ -42,8 +42,9 @@ Public Class GeneratorTests
             Dim message = RunningSite.Received(address)
             Assert.All(tokens, Sub(token) Assert.Contains(Fenrirex.PinPass.Engine.GetTOTPToken(seed, token, 6, True), message))
 
-            Assert.Null(service.SendPresendToken(AuthRad.wsFenrirex.ApplicationProviderLibraries.PinPass, buffer, {}, 3, 6, seed, retries, AuthRad.wsFenrirex.DeliveryMethods.Email, "nobody@fenrirex.invalid", {}))
-            Assert.Null(buffer)
+            Dim earlier As String() = {"0-0"}
+            Assert.Equal({"0-0"}, service.SendPresendToken(AuthRad.wsFenrirex.ApplicationProviderLibraries.PinPass, earlier, {}, 3, 6, seed, retries, AuthRad.wsFenrirex.DeliveryMethods.Email, "nobody@fenrirex.invalid", {}))
+            Assert.Equal({"0-0"}, earlier)
         End Using
     End Sub
 
