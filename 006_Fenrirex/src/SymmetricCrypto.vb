@@ -394,13 +394,13 @@ Public Class SymmetricCrypto
 
     Public Shared Function GetRandomChars(ByVal length As Integer) As Char()
 
-        Return System.Text.Encoding.ASCII.GetChars(GetRandomBytes(length))
+        Return System.Text.Encoding.ASCII.GetChars(GetRandomBytes(length).Select(Function(b) CByte(b And &H7F)).ToArray)
 
     End Function
 
     Public Shared Function GetRandomString(ByVal length As Integer) As String
 
-        Return System.Text.Encoding.ASCII.GetString(GetRandomBytes(length))
+        Return System.Text.Encoding.ASCII.GetString(GetRandomBytes(length).Select(Function(b) CByte(b And &H7F)).ToArray)
 
     End Function
 

@@ -62,6 +62,13 @@ Public Class CryptoTests
         Assert.Equal("79927398713", CheckDigitExtension.AppendCheckDigit("7992739871"))
     End Sub
 
+    <Fact>
+    Public Sub NewKeysSpreadOverAllAsciiCharacters()
+        ' 320 random characters hold about 2 question marks when each is one of the 128 alike.
+        Dim keys = String.Concat(Enumerable.Range(0, 5).Select(Function(i) SymmetricCrypto.CreateEncryptionKeyString() & New String(SymmetricCrypto.CreateEncryptionKeyChars())))
+        Assert.InRange(keys.Count(Function(c) c = "?"c), 0, 31)
+    End Sub
+
     ''' <summary>A self-signed RSA certificate with its key, as a PFX file protected by "pw".</summary>
     Private Shared Function MakePfx(bits As Integer) As Byte()
         Dim generator As New RsaKeyPairGenerator()
