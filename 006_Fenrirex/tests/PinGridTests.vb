@@ -97,4 +97,13 @@ Public Class PinGridTests
         Assert.Throws(Of ApplicationException)(Function() New PinGrid.GridGraphics(448).GenerateMatrix(cap.Substring(1), Log))
     End Sub
 
+    <Fact>
+    Public Sub TenCellGridFitsItsImage()
+        Using image = New PinGrid.GridGraphics(448).GenerateMatrix(10, Log)
+            ' At 448 pixels ten cells are 42 wide with gaps of 7: the last cell ends at 436, the edge stays clear.
+            Assert.Equal(PinGrid.GridGraphics.MatrixColourQuadrant4Default, image.GetPixel(436, 436).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), image.GetPixel(445, 445).ToArgb())
+        End Using
+    End Sub
+
 End Class

@@ -59,7 +59,7 @@ Public Class GridGraphics
     Public Sub New(theme As MatrixThemes, matrixSizeDPI As Integer, matrixColourQuadrant1 As Integer, matrixColourQuadrant2 As Integer, matrixColourQuadrant3 As Integer, matrixColourQuadrant4 As Integer)
         _matrixSizeDPI = matrixSizeDPI
         ' A Double assigned to an Integer is rounded: 448 / 6.4 gives 70. GenerateMatrix
-        ' recomputes this for 6- and 8-cell grids.
+        ' recomputes this for 6-, 8- and 10-cell grids.
         _matrixCellSize = matrixSizeDPI / 6.4
         _quadrant1Colour = Color.FromArgb(matrixColourQuadrant1)
         _quadrant2Colour = Color.FromArgb(matrixColourQuadrant2)
@@ -400,8 +400,8 @@ Public Class GridGraphics
 
             If cellCount = 0 Then cellCount = _MIPMatrixSize
 
-            ' Only 6 and 8 are handled; any other count, 10 included, leaves cell size, gap and
-            ' start positions at the values the instance already holds.
+            ' A count other than 6, 8 or 10 leaves cell size, gap and start positions at the
+            ' values the instance already holds.
             Select Case cellCount
                 Case 6
                     _matrixCellSize = (DPISize / 6.4)
@@ -415,6 +415,13 @@ Public Class GridGraphics
                     _plotCharYStart = _startYPosition
                 Case 8
                     _matrixCellSize = (DPISize / 8.5)
+                    _quadrantGap = CInt(Math.Truncate((DPISize - (_matrixCellSize * cellCount)) / 4))
+                    _startXPosition = _quadrantGap
+                    _startYPosition = _startXPosition
+                    _plotCharXStart = _startXPosition
+                    _plotCharYStart = _startYPosition
+                Case 10
+                    _matrixCellSize = (DPISize / 10.6)
                     _quadrantGap = CInt(Math.Truncate((DPISize - (_matrixCellSize * cellCount)) / 4))
                     _startXPosition = _quadrantGap
                     _startYPosition = _startXPosition
