@@ -504,8 +504,18 @@ Public Class GridGraphics
                     _plotCharXStart = _startXPosition
                     _plotCharYStart = _startYPosition
 
-                ' Any other count, 10 included, changes no field, so the cell size and gap from
-                ' the constructor or the previous call stay in effect.
+                Case 10
+                    _matrixCellSize = CInt(DPISize / 10.6)
+                    _matrixFontSize = CInt(_matrixCellSize / 3)
+                    ' For 320 pixels this gives cells of 30, 300 pixels of cells and a gap of 5.
+                    _quadrantGap = CInt(Math.Truncate((CInt(DPISize - (_matrixCellSize * cellCount))) / 4))
+                    _startXPosition = _quadrantGap
+                    _startYPosition = _startXPosition
+                    _plotCharXStart = _startXPosition
+                    _plotCharYStart = _startYPosition
+
+                ' Any other count changes no field, so the cell size and gap from the
+                ' constructor or the previous call stay in effect.
                 Case Else
                     'Nothing to do.
             End Select

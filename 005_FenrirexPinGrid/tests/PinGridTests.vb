@@ -114,4 +114,13 @@ Public Class PinGridTests
         Assert.Throws(Of ApplicationException)(Function() New GridGraphics(320).GenerateMatrix(7))
     End Sub
 
+    <Fact>
+    Public Sub TenCellGridFitsItsImage()
+        Using image = New GridGraphics(320).GenerateMatrix(10)
+            ' At 320 pixels ten cells are 30 wide with gaps of 5: the last cell ends at 311, the edge stays clear.
+            Assert.Equal(GridGraphics.MatrixColourQuadrant4Default, image.GetPixel(311, 311).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), image.GetPixel(317, 317).ToArgb())
+        End Using
+    End Sub
+
 End Class
