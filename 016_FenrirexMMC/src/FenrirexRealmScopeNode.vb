@@ -30,6 +30,7 @@ Public Class FenrirexRealmScopeNode
                 ' the realm list.
                 If RealmManager.Delete(CStr(Me.Tag)) Then
                     CType(Me.Parent, FenrirexRealmRootScopeNode).RefreshRealmList(Nothing)
+                    status.Complete("Realm Deleted.", True)
                 Else
                     status.Complete("A Realm cannot be deleted if it contains users.", False)
                     MsgBox("A Realm cannot be deleted if it contains users.", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Delete Realm")
@@ -39,7 +40,6 @@ Public Class FenrirexRealmScopeNode
             status.Complete(ex.Message, False)
             MsgBox(ex.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Delete Realm")
         End Try
-        status.Complete("Realm Deleted.", True)
 
 
     End Sub

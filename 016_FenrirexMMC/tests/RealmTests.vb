@@ -33,6 +33,7 @@ Public Class RealmTests
                           WhenMessage(DialogResult.OK, "cannot be deleted if it contains users")
                           console.Delete()
                           Assert.Contains("cannot be deleted if it contains users", Messages.Last())
+                          Assert.Equal("A Realm cannot be deleted if it contains users.", console.StatusText)
                           Assert.Contains(realm, RealmManager.GetRealms())
 
                           console.SelectNode("Realms", realm)
