@@ -54,6 +54,7 @@ Public Class FenrirexRealmScopeNode
         Catch ex As Exception
             status.Complete(ex.Message, False)
             MsgBox(ex.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Rename Realm")
+            Exit Sub
         End Try
         status.Complete("Realm Remamed.", True)
 

@@ -38,6 +38,9 @@ Public Class RealmTests
 
                           console.SelectNode("Realms", realm)
                           console.SelectResults()
+                          WhenMessage(DialogResult.OK, "character was found")
+                          console.Rename(renamed & ",")
+                          Assert.Equal("A "","" character was found in the specified Realm name.", console.StatusText)
                           console.Rename(renamed)
                           Assert.Contains(renamed, RealmManager.GetRealms())
                           Assert.DoesNotContain(realm, RealmManager.GetRealms())
