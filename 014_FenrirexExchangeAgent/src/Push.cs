@@ -80,7 +80,7 @@ namespace Fenrirex.ExchangeAgent
                     Common.Log.AddText("flowStep is blank.", true, "DoStep");
                     Common.Log.AddText("flowStepData supplied = " + !string.IsNullOrEmpty(flowStepData) + ".", true, "DoStep");
                     Common.Log.AddText($"Common.Policy.EnableAdPasswordless = {Common.Policy.EnableAdPasswordless}.", true, "DoStep");
-                    if (!string.IsNullOrEmpty(flowStepData) && !Common.Policy.EnableAdPasswordless)
+                    if (!Common.Policy.EnableAdPasswordless)
                     {
                         Common.Log.AddText("Validating password.", true, "DoStep");
 

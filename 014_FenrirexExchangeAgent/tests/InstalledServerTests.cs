@@ -124,5 +124,12 @@ namespace Fenrirex.ExchangeAgent.Tests
             var stopped = new System.Diagnostics.EventLog("Application").Entries.Cast<EventLogEntry>().Last(entry => entry.InstanceId == 4071 && entry.TimeGenerated >= since);
             Assert.Equal("A push request to a device failed: Object reference not set to an instance of an object", stopped.Message);
         }
+
+        /// <summary>Where the policy asks for the AD password, a first step with none is refused.</summary>
+        [Fact]
+        public void AFirstStepWithoutAPasswordIsRefused()
+        {
+            Assert.Contains("\"flowError\":\"Invalid user or password\"", Step(FirstStep("")));
+        }
     }
 }
