@@ -542,8 +542,12 @@ public class RegisterSecurityKeyCredential : CredentialProviderCredential, IConn
 
                 Common.Log.AddText($"Got make credential result: {result}", true, "RegisterKey");
 
-                // The result is logged but not checked before success is recorded. Only an
-                // exception counts as failure here.
+                // The service answers null where it could not make or store the credential.
+                if (result == null)
+                {
+                    return false;
+                }
+
                 EventLog.WriteEntry("Fido Credential Provider", "A credential for " + _deviceInfo.ProductString + " was successfully registered", System.Diagnostics.EventLogEntryType.Information, 5077);
 
                 return true;

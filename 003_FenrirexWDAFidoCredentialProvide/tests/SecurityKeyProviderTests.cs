@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using Fenrirex.WDA.CredentialProvider.Interop;
 using Fenrirex.WDA.CredentialProvider.Tests;
 using Fenrirex.WDA.FidoCredentialProvider.Views;
+using Fenrirex.WDA.Models;
 using Xunit;
 using static Fenrirex.WDA.CredentialProvider.Interop._CREDENTIAL_PROVIDER_USAGE_SCENARIO;
 
@@ -114,6 +115,25 @@ namespace Fenrirex.WDA.FidoCredentialProvider.Tests
             var result = screen.Submit(tile, (OldPassword, "Winter2024!"), (NewPassword, "Spring2025!"), (ConfirmPassword, "Spring2025!"));
             Assert.Equal("The password was not updated." + Environment.NewLine, result.Text);
             Assert.Null(result.Logon);
+        }
+
+        /// <summary>
+        /// A key with a PIN whose credential the agent could not make (the key is not at hand) is
+        /// shown as not registered.
+        /// </summary>
+        [Fact]
+        public void AKeyTheAgentCouldNotRegisterIsShownAsNotRegistered()
+        {
+            var provider = new SecurityKeyProvider();
+            var screen = new LogonScreen(provider);
+            screen.Start(CPUS_LOGON);
+            var view = new SecurityKeyRegisterView(provider, new List<string> { "S-1-5-18" }, new List<string> { @"NT AUTHORITY\SYSTEM" }, false);
+            view.AddFields();
+            var options = new DeviceOptionsMessage("no-key") { Options = new Dictionary<string, bool> { ["clientPin"] = true } };
+            var tile = new RegisterSecurityKeyCredential(view, "S-1-5-18", @"NT AUTHORITY\SYSTEM", new DeviceInfo { Path = "no-key" }, options, "pin", false);
+            tile.Advise(screen.Events);
+
+            Assert.Equal("The security key was not registered.", screen.Submit(tile, ((uint)view.GetFieldIndex("txtPin"), "123456")).Text);
         }
     }
 
