@@ -70,5 +70,12 @@ namespace Fenrirex.WDA.Tests
             pin.AppendChar('x');
             Assert.False(pin.IsNumeric());
         }
+
+        [Fact]
+        public void BioEnrolmentSupportIsReadFromTheKeysBioEnrollOption()
+        {
+            Assert.False(new Models.DeviceOptionsMessage { Options = new Dictionary<string, bool> { ["clientPin"] = true } }.SupportsBioEnroll());
+            Assert.True(new Models.DeviceOptionsMessage { Options = new Dictionary<string, bool> { ["bioEnroll"] = false } }.SupportsBioEnroll());
+        }
     }
 }

@@ -64,8 +64,8 @@ public class DeviceOptionsMessage
     }
 
     /// <summary>
-    /// Checks only that the "clientPin" key is present, whatever its value, and does not look at
-    /// "bioEnroll".
+    /// Checks only that the "bioEnroll" key is present, whatever its value; present but false
+    /// means bio enrolment support with no fingerprint enrolled yet.
     /// </summary>
     public bool SupportsBioEnroll()
     {
@@ -73,7 +73,7 @@ public class DeviceOptionsMessage
         {
             return false;
         }
-        return Options.ContainsKey("clientPin");
+        return Options.ContainsKey("bioEnroll");
     }
 
     public bool SupportsUserPresence()
