@@ -43,7 +43,7 @@ Public Class WinDLACOM
             proxyBinding.ReaderQuotas.MaxArrayLength = 2181876
             proxyBinding.TransactionFlow = True
             proxyBinding.TransferMode = System.ServiceModel.TransferMode.Buffered
-            proxyBinding.Security.Mode = System.ServiceModel.SecurityMode.None
+            proxyBinding.Security.Mode = System.ServiceModel.SecurityMode.Transport
             proxyBinding.OpenTimeout = New TimeSpan(0, 23, 0)
             log.AddText("Binding properties set complete", True)
         Catch ex As Exception

@@ -372,7 +372,7 @@ Public Class Service
         newServeiceNamePipeBinding.ReaderQuotas.MaxArrayLength = 2181876
         newServeiceNamePipeBinding.TransactionFlow = True
         newServeiceNamePipeBinding.TransferMode = TransferMode.Buffered
-        newServeiceNamePipeBinding.Security.Mode = SecurityMode.None
+        newServeiceNamePipeBinding.Security.Mode = SecurityMode.Transport
         newServeiceNamePipeBinding.OpenTimeout = New TimeSpan(0, 23, 0)
 
         Log.AddText("Binding set complete", True)
