@@ -400,7 +400,7 @@ Public Class SymmetricCrypto
 
     Public Shared Function GetRandomString(ByVal length As Integer) As String
 
-        Return System.Text.Encoding.ASCII.GetString(GetRandomBytes(length).Select(Function(b) CByte(b And &H7F)).ToArray)
+        Return New String(GetRandomChars(length))
 
     End Function
 
