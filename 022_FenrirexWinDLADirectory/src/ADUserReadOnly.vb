@@ -634,6 +634,7 @@ Public Class ADUserReadOnly
 
                 Try
                     Dim upp As New XMLBlobPinPhraseUser(xmlFenrirexPinPhraseUser)
+                    _PinPhraseRequire2FA = upp.PinPhraseRequire2FA
                     Log.AddText("PinPhraseRequire2FA set to: " + _PinPhraseRequire2FA.ToString(), True)
 
                     _PinPhraseEnable2FA = upp.PinPhraseEnable2FA

@@ -69,6 +69,29 @@ obody")
     End Sub
 
     <Fact>
+    Public Sub AUserWhosePinPhraseBlobRequiresTwoFactorIsLoadedSo()
+        Dim domainDn = String.Join(",", Environ("FENRIREX_AD_DOMAIN").Split("."c).Select(Function(part) "DC=" & part))
+        Dim path = $"LDAP://{Environ("FENRIREX_LDAP_SERVER")}/CN=phrase2fa-user,CN=Users,{domainDn}"
+        If DirectoryServices.DirectoryEntry.Exists(path) Then
+            Using existing As New DirectoryServices.DirectoryEntry(path)
+                existing.DeleteTree()
+            End Using
+        End If
+        Using users As New DirectoryServices.DirectoryEntry($"LDAP://CN=Users,{domainDn}"), entry = users.Children.Add("CN=phrase2fa-user", "user")
+            entry.Properties("sAMAccountName").Value = "phrase2fa-user"
+            entry.Properties("carLicense").Add("FenrirexCoreUser:<FenrirexLDAP><Enabled>True</Enabled></FenrirexLDAP>")
+            entry.Properties("carLicense").Add("FenrirexPinPhraseUser:<FenrirexLDAP><PinPhraseRequire2FA>True</PinPhraseRequire2FA></FenrirexLDAP>")
+            entry.CommitChanges()
+        End Using
+
+        Dim user As New ADUserReadOnly($"LDAP://CN=phrase2fa-user,CN=Users,{domainDn}", "")
+        user.Load(New List(Of String))
+
+        Assert.True(user.Exists)
+        Assert.True(user.PinPhraseRequire2FA)
+    End Sub
+
+    <Fact>
     Public Sub ServerAnswersAreReadInTheirXmlAndPlainForms()
         Assert.Equal(RadiusReturnCodes.InvalidPIN, Common.GetReturnCode("<?xml version=""1.0""?><string>2</string>"))
         Assert.Equal(RadiusReturnCodes.AccountExpired, Common.GetReturnCode("05,secret,with,commas"))
