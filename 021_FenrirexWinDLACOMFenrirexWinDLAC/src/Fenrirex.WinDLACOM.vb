@@ -77,7 +77,8 @@ Public Class WinDLACOM
                 .SafeLog = True
             }
         Catch ex As Exception
-            logfile = Nothing
+            ' Without the logging settings, a log that writes nothing.
+            logfile = New Logfile
         End Try
         Return logfile
     End Function

@@ -28,6 +28,19 @@ Public Class OnlineTests
     End Sub
 
     <Fact>
+    Public Sub TheBridgeIsMadeWhereNoLoggingFolderIsSet()
+        Using settings = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Fenrirex\WinDLA")
+            Dim folder = settings.GetValue("LoggingFolder")
+            settings.DeleteValue("LoggingFolder", False)
+            Try
+                Assert.Equal(1, WinDLAMachine.Bridge(Function(b) b.ServiceOperational()))
+            Finally
+                settings.SetValue("LoggingFolder", folder)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WhatTheServerMustAnswerIsRefusedWhenItDoesNot()
         Assert.Equal(ServiceNotAvailable, WinDLAMachine.Bridge(Function(b) b.ValidateUser(WinDLAMachine.User, "12345678")))
         Assert.Equal(ServiceNotAvailable, WinDLAMachine.Bridge(Function(b) b.SendRealTimeToken(WinDLAMachine.User)))
