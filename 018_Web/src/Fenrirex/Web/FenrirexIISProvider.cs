@@ -172,7 +172,7 @@ namespace Fenrirex.Web
                 if ( _log == null )
                     _log = Singleton.Instance().GetLogfile(LogfileName, false);
             }
-            catch {} // fail silently
+            catch { _log = new Logfile(); } // fail silently, with a log that writes nothing
 
             // default the name if none was given
             if ( name == null || name.Length == 0 )

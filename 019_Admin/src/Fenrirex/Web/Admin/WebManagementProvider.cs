@@ -104,7 +104,8 @@ namespace Fenrirex.Web.Admin
             base.Initialize(name, config);
 
             // Event source and log setup failures are swallowed, so the provider still loads; a
-            // failed event source check still leaves the log to be set up.
+            // failed event source check still leaves the log to be set up, and a log that cannot
+            // be set up is one that writes nothing, which ValidateUser can still call.
             try
             {
                 //Verify if the event log exists
@@ -119,7 +120,7 @@ namespace Fenrirex.Web.Admin
                     _log = Fenrirex.Core.Singleton.Instance().GetLogfile(Common.LogfileName, false);
 
             }
-            catch { }
+            catch { _log = new Logfile(); }
 
             // Initialize default values.
             if (name == null || name.Length == 0)
