@@ -14,17 +14,16 @@ Partial Public Class ActiveDirectoryConnection
 
     ''' <summary>
     ''' Copies every basic setting from globalSettings onto the XML already stored in the directory
-    ''' and writes it back only when the blob reports a change. Only two failures reach the caller:
-    ''' failing to resolve the directory entry and a failed commit. Any error while copying or
-    ''' writing the settings is logged and swallowed. A Nothing globalSettings ends up on that
-    ''' swallowed path: the first property read throws, event 3823 is written, and nothing is
-    ''' committed.
+    ''' and writes it back only when the blob reports a change. Every failure reaches the caller:
+    ''' failing to resolve the directory entry, an error while copying or writing the settings
+    ''' (logged as event 3823, with nothing committed) and a failed commit. A Nothing
+    ''' globalSettings fails on the copying path, at the first property read.
     ''' </summary>
     Public Overrides Sub SaveGlobalSettingsBasic(globalSettings As GlobalSettings)
         Log.AddHeader1("SaveGlobalSettingsBasic")
 
         ' Only the presence of the argument is logged here. A Nothing value is not rejected at
-        ' this point and fails later inside the swallowed block.
+        ' this point and fails later, at the first property read.
         Log.AddText("Received Values globalSettings exists: " & (Not globalSettings Is Nothing).ToString, True, "SaveGlobalSettingsBasic")
 
         ' False until the attribute has actually been rewritten. This is the sole condition for
@@ -460,11 +459,12 @@ Partial Public Class ActiveDirectoryConnection
             Log.AddText("Unable to save Global Settings information.", True, "SaveGlobalSettingsBasic")
 
             Log.AddText(String.Format("Error: {0}", ex), True, "SaveGlobalSettingsBasic")
+            Throw
         End Try
 
         Log.AddText("Modified: " & modified.ToString, True, "SaveGlobalSettingsBasic")
-        ' CommitChanges is called only when the attribute was rewritten. An unchanged blob or a
-        ' swallowed error above both skip the directory round trip.
+        ' CommitChanges is called only when the attribute was rewritten. An unchanged blob skips
+        ' the directory round trip.
         If modified Then
             Try
                 Log.AddText("Committing changes", True, "SaveGlobalSettingsBasic")
@@ -481,9 +481,8 @@ Partial Public Class ActiveDirectoryConnection
                 Log.AddText(String.Format("_mustSaveGlobalSettings set to: {0}", _mustSaveGlobalSettings), True, "SaveGlobalSettingsBasic")
 
             Catch ex As Exception
-                ' A commit failure is logged as event 3814 and then rethrown, so unlike errors
-                ' during copying, the caller does see this one. The locally cached attribute value
-                ' still holds the unsaved XML.
+                ' A commit failure is logged as event 3814 and then rethrown, so the caller sees
+                ' this one too. The locally cached attribute value still holds the unsaved XML.
                 EventLog.WriteEntry(EventLogs.FenrirexAD, String.Format("An error occurred saving Global Settings basic information.{0}{1}", vbCrLf, ex.Message), EventLogEntryType.Error, 3814)
                 Log.AddText(String.Format("Error: {0}", ex), True, "SaveGlobalSettingsBasic")
                 Log.AddText("Throwing existing exception", True, "SaveGlobalSettingsBasic")
