@@ -160,8 +160,9 @@ Public Class ManagePinGridWizard
 
     ''' <summary>
     ''' There are three ways out. _flgCloseNow, set when loading the account failed, closes with no
-    ''' prompt. A finished wizard disposes the user and hides. Otherwise the administrator must
-    ''' confirm, and answering No cancels the close.
+    ''' prompt. A finished wizard disposes the user and hides. While page 11 still updates the
+    ''' accounts, the close is cancelled. Otherwise the administrator must confirm, and answering No
+    ''' cancels the close.
     ''' </summary>
     Private Sub frmWizard_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
 
@@ -171,6 +172,9 @@ Public Class ManagePinGridWizard
                     _user.Dispose()
                 End If
                 Me.Hide()
+            ElseIf _currentPage = 11 AndAlso Not cmdNext.Enabled Then
+                ' DoWork is still saving and mailing with the user object.
+                e.Cancel = True
             Else
                 If MmcMessageBox("Are you sure want to cancel the Wizard?", MessageBoxIcon.Question, MessageBoxButtons.YesNo, MessageBoxDefaultButton.Button2, ApplicationProductName, Me) = DialogResult.Yes Then
                     If _user IsNot Nothing Then

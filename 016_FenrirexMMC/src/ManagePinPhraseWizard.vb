@@ -223,7 +223,8 @@ Public Class ManagePinPhraseWizard
 
     ''' <summary>
     ''' After a load failure the form closes with no prompt, and after Finish the user object is
-    ''' disposed. Otherwise the administrator must confirm, and answering No cancels the close.
+    ''' disposed. While page 11 still updates the accounts, the close is cancelled. Otherwise the
+    ''' administrator must confirm, and answering No cancels the close.
     ''' </summary>
     Private Sub frmWizard_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         If Not _flgCloseNow Then
@@ -232,6 +233,9 @@ Public Class ManagePinPhraseWizard
                     _user.Dispose()
                 End If
                 Me.Hide()
+            ElseIf _currentPage = 11 AndAlso Not cmdNext.Enabled Then
+                ' DoWork is still saving and mailing with the user object.
+                e.Cancel = True
             Else
                 Dim dlgMessage As DialogResult
                 dlgMessage = ThreadSafe.MmcMessageBox("Are you sure want to cancel the Wizard?", MessageBoxIcon.Question, MessageBoxButtons.YesNo, MessageBoxDefaultButton.Button2, ApplicationProductName, Me)
