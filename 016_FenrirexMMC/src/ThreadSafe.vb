@@ -431,7 +431,7 @@ Public Module ThreadSafe
     End Function
 
     Public Delegate Sub SetControlItemsDelegate(ByVal control As Object, ByVal Items As Object)
-    Public Sub ItemsAsync(ByVal control As ProgressBar, ByVal Items As Object)
+    Public Sub ItemsAsync(ByVal control As Object, ByVal Items As Object)
         SetControlItems(control, Items)
     End Sub
     Public Sub SetControlItems(ByVal control As Object, ByVal Items As Object)
@@ -441,7 +441,9 @@ Public Module ThreadSafe
             Dim d As New SetControlValueDelegate(AddressOf SetControlItems)
             control.Invoke(d, New Object() {control, Items})
         Else
-            control.Items = Items
+            ' A control's Items collection has no setter, so its contents are replaced.
+            control.Items.Clear()
+            control.Items.AddRange(Items)
         End If
     End Sub
 

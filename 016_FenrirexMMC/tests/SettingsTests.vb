@@ -97,6 +97,16 @@ Public Class SettingsTests
                       End Sub)
     End Sub
 
+    ' A control's items, set as the wizards set their controls, are replaced.
+    <Fact>
+    Public Sub ItemsSetOnAListReplaceItsItems()
+        Using list As New ListBox
+            list.Items.Add("old")
+            ThreadSafe.ItemsAsync(list, New Object() {"a", "b"})
+            Assert.Equal({"a", "b"}, list.Items.Cast(Of String)())
+        End Using
+    End Sub
+
     ''' <summary>The page's control, on its tab brought to the front as the administrator does.</summary>
     Private Shared Function Page(Of T As Control)(sheet As PropertySheetWindow) As T
         Dim control = sheet.Pages.Select(Function(p) p.Control).OfType(Of T).Single()
