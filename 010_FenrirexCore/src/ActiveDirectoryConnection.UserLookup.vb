@@ -134,7 +134,7 @@ Partial Public Class ActiveDirectoryConnection
             realmUsers = path.Contains(String.Format("CN={0},CN=Fenrirex,CN=System", RealmsContainerName))
             Log.AddText(String.Format("realmUsers: {0}", realmUsers), True, "GetUsersTableUnhandled")
             ' A null user name and password bind with the security context of the calling thread.
-            searcher = New DirectorySearcher(New DirectoryEntry(path, Nothing, Nothing, AuthenticationTypes.ServerBind))
+            searcher = New DirectorySearcher(New DirectoryEntry(path, Nothing, Nothing, AuthenticationTypes.Secure Or AuthenticationTypes.ServerBind))
             ' With a full LDAP path and no term, only the direct children of that container are
             ' listed. A term widens this to the whole subtree. "*" counts as a term here, so it
             ' searches the subtree while still using the same unfiltered query as the empty case.
