@@ -358,6 +358,7 @@ Public Class SymmetricCrypto
                 Dim handle As System.Runtime.InteropServices.GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(decryptedArray, System.Runtime.InteropServices.GCHandleType.Pinned)
                 Decryptor.TransformBlock(AESEncryptedOTP, 0, AESEncryptedOTP.Length, decryptedArray, 0)
                 Decryptor.TransformFinalBlock(AESEncryptedOTP, 0, 0)
+                handle.Free()
 
 
             End Using
