@@ -70,8 +70,8 @@ obody")
 
     <Fact>
     Public Sub AUserWhosePinPhraseBlobRequiresTwoFactorIsLoadedSo()
-        Dim domainDn = String.Join(",", Environ("FENRIREX_AD_DOMAIN").Split("."c).Select(Function(part) "DC=" & part))
-        Dim path = $"LDAP://{Environ("FENRIREX_LDAP_SERVER")}/CN=phrase2fa-user,CN=Users,{domainDn}"
+        Dim domainDn = ActiveDirectoryTools.GetDistinguishedNameFromDNSdomain(Environ("FENRIREX_AD_DOMAIN"))
+        Dim path = $"LDAP://CN=phrase2fa-user,CN=Users,{domainDn}"
         If DirectoryServices.DirectoryEntry.Exists(path) Then
             Using existing As New DirectoryServices.DirectoryEntry(path)
                 existing.DeleteTree()
@@ -84,7 +84,7 @@ obody")
             entry.CommitChanges()
         End Using
 
-        Dim user As New ADUserReadOnly($"LDAP://CN=phrase2fa-user,CN=Users,{domainDn}", "")
+        Dim user As New ADUserReadOnly(path, "")
         user.Load(New List(Of String))
 
         Assert.True(user.Exists)
