@@ -20,4 +20,6 @@ fi
 # tests run as a machine of the directory's domain: in their own UTS namespace whose NIS domain name
 # (which Mono reports as the computer's domain) is the directory's. A test that hangs (the agents'
 # channels wait 23 minutes for an answer) is stopped after 5 minutes and named, and the rest run on.
-unshare --uts sh -c 'domainname "$FENRIREX_AD_DOMAIN" && exec dotnet test Fenrirex.sln -m:1 --blame-hang-timeout 5m --blame-hang-dump-type none "$@"' sh "$@"
+# A project's test classes run one after another too: Mono now and then crashes (SIGSEGV in
+# mono_metadata_decode_row_col) when several start at once.
+unshare --uts sh -c 'domainname "$FENRIREX_AD_DOMAIN" && exec dotnet test Fenrirex.sln -m:1 --blame-hang-timeout 5m --blame-hang-dump-type none "$@" -- xUnit.ParallelizeTestCollections=false' sh "$@"
