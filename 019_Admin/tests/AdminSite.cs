@@ -135,7 +135,7 @@ namespace Fenrirex.Web.Admin.Tests
             user.Enabled = true;
             user.ValidFrom = new DateTime(1753, 1, 1);
             user.ValidTo = new DateTime(9998, 12, 31);
-            user.PinGridProvision(6, "", false);
+            user.PinGridProvision(6, "", true);
             user.PinPhraseProvision("", 4);
             user.PinPassProvision(Pin, false, 6);
             user.PinPassDelivery = DeliveryMethods.Email;
