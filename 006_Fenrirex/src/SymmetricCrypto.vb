@@ -141,7 +141,7 @@ Public Class SymmetricCrypto
                     derivedEncryptionKey = controller.GetBytes(32)
                 End Using
             Else
-                derivedEncryptionKey = System.Text.Encoding.UTF8.GetBytes(encryptionKey.Substring(0, 32))
+                derivedEncryptionKey = System.Text.Encoding.UTF8.GetBytes(encryptionKey).Take(32).ToArray()
             End If
 
             '//write the encrypted bytes to a memory stream
@@ -187,7 +187,7 @@ Public Class SymmetricCrypto
                     derivedDecryptionKey = controller.GetBytes(32)
                 End Using
             Else
-                derivedDecryptionKey = System.Text.Encoding.UTF8.GetBytes(decryptionKey.Substring(0, 32))
+                derivedDecryptionKey = System.Text.Encoding.UTF8.GetBytes(decryptionKey).Take(32).ToArray()
             End If
 
             Using decryption As MemoryStream = New MemoryStream()
@@ -228,7 +228,7 @@ Public Class SymmetricCrypto
                 key = controller.GetBytes(32)
             End Using
         Else
-            key = System.Text.Encoding.UTF8.GetBytes(decryptionKey.Substring(0, 32))
+            key = System.Text.Encoding.UTF8.GetBytes(decryptionKey).Take(32).ToArray()
         End If
         Using aesProvider As New AesCryptoServiceProvider, decryptor = aesProvider.CreateDecryptor(key, iv)
             Dim cypher As Byte() = Convert.FromBase64String(parts(2))

@@ -29,8 +29,9 @@ Public Class CryptoTests
     <Theory>
     <InlineData("short key")>
     <InlineData("0123456789abcdef0123456789abcdef and more")>
+    <InlineData("Schlüssel für den Cache, länger als 32 Zeichen")>
     Public Sub CompressedBlobOpensOnlyWithItsKey(key As String)
-        ' A key under 32 characters is stretched with PBKDF2; a longer one is cut to 32.
+        ' A key under 32 characters is stretched with PBKDF2; a longer one is cut to its first 32 bytes.
         Dim xml = "<user name=""alice"">" & New String("x"c, 500) & "</user>"
         Dim blob = SymmetricCrypto.EncryptCompressed(xml, key)
         Assert.StartsWith("a2z:", blob)
