@@ -399,7 +399,7 @@ Friend Class XmlBlobCoreUserProtected
                     ' fields, so Nothing is written as the JSON "null". On reading, that becomes
                     ' Nothing again.
                     XmlCommon.WriteXMLElement(xw, "Devices", Newtonsoft.Json.JsonConvert.SerializeObject(_devices))
-                    ' This must match the settings used when reading Credentials.
+                    ' This must match the TypeNameHandling used when reading Credentials.
                     XmlCommon.WriteXMLElement(xw, "Credentials", Newtonsoft.Json.JsonConvert.SerializeObject(_credentials, _jsonSerializerAddTypeNames))
                     XmlCommon.WriteXMLElement(xw, "KeySetupParameters", Newtonsoft.Json.JsonConvert.SerializeObject(_keySetupParameters))
                     XmlCommon.WriteXMLElement(xw, "CredentialOptions", Newtonsoft.Json.JsonConvert.SerializeObject(_credentialOptions))
@@ -529,9 +529,10 @@ Friend Class XmlBlobCoreUserProtected
             Try
                 Dim xnode As XmlNode = xml.SelectSingleNode("//Credentials/node()")
                 If xnode IsNot Nothing Then
-                    ' This uses the same TypeNameHandling settings the writer used, so derived
-                    ' credential types are restored.
-                    _credentials = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Models.Credential))(xnode.Value, _jsonSerializerAddTypeNames)
+                    ' This uses the same TypeNameHandling the writer used, so derived credential
+                    ' types are restored. An entry that cannot be read is skipped, so the others
+                    ' are kept and written back on the next save.
+                    _credentials = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Models.Credential))(xnode.Value, New JsonSerializerSettings() With {.TypeNameHandling = _jsonSerializerAddTypeNames.TypeNameHandling, .Error = Sub(sender, e) e.ErrorContext.Handled = True})
                 Else
                     _credentials = Nothing
                 End If

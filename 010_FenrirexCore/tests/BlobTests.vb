@@ -1,4 +1,6 @@
 Imports System.Security.Cryptography
+Imports System.Text.RegularExpressions
+Imports Fenrirex.Core.Models.Fido2
 Imports Fenrirex.Core.Models.Identity
 Imports Xunit
 
@@ -78,6 +80,19 @@ Public Class BlobTests
         Dim stored = secret.GetXMLdataEncrypted()
 
         Assert.Throws(Of CryptographicException)(Function() New XmlBlobPinGridUserProtected(stored, Keys("key-2")))
+    End Sub
+
+    <Fact>
+    Public Sub ACredentialThatCannotBeReadLeavesTheOthersStored()
+        Dim secret As New XmlBlobCoreUserProtected(String.Empty, Keys("key-1"))
+        secret.Credentials = New List(Of Models.Credential) From {New FidoCredential With {.Name = "retired"}, New FidoCredential With {.Name = "kept"}}
+        ' The first entry names a credential type that this version does not have.
+        Dim xml = New Regex("FidoCredential,").Replace(secret.GetXmlData(), "RetiredCredential,", 1)
+
+        Dim loaded As New XmlBlobCoreUserProtected(XmlCommon.EncryptXML(xml, "key-1"), Keys("key-1"))
+
+        Assert.Equal("kept", Assert.IsType(Of FidoCredential)(loaded.Credentials.Single()).Name)
+        Assert.Contains("""kept""", loaded.GetXmlData())
     End Sub
 
 End Class
