@@ -627,30 +627,27 @@ Public Class Common
 
                 ' encrypt it to cacheKeyCypher
                 Using ac As New AsymmetricCrypto
-                    If string.IsNullOrEmpty(globalSettings.FenrirexServerTrustedRootCertificate) Then
-                        Try
+                    Try
+                        If string.IsNullOrEmpty(globalSettings.FenrirexServerTrustedRootCertificate) Then
                             LoadCertFromFriendlyName(ac)
-                            log.AddText("Encrypting new key", true, "GetEncryptionKey")
-                            cacheKeyCypher = ac.EncryptString(newKey)
-                            Log.AddText("Encryption done", true, "GetEncryptionKey")
-                        Catch ex As Exception
-                            log.AddText($"Error accessing certificate: {ex.Message}", true, "GetEncryptionKey")
-                            cacheKeyCypher = String.Empty
-                            ' Both values are cleared so a key that was never protected is
-                            ' neither saved nor returned.
-                            newKey = string.Empty
-                            Log.AddText("Key cleanup done", true, "GetEncryptionKey")
-                        End Try
-                    Else
-                        log.AddText("Online Vault Trusted Root Certificate IS specified", true, "GetEncryptionKey")
-                        ac.FromBase64RootCertChain(globalSettings.FenrirexServerTrustedRootCertificate)
-                    End If
+                        Else
+                            log.AddText("Online Vault Trusted Root Certificate IS specified", true, "GetEncryptionKey")
+                            ac.FromBase64RootCertChain(globalSettings.FenrirexServerTrustedRootCertificate)
+                        End If
+                        log.AddText("Encrypting new key", true, "GetEncryptionKey")
+                        cacheKeyCypher = ac.EncryptString(newKey)
+                        Log.AddText("Encryption done", true, "GetEncryptionKey")
+                    Catch ex As Exception
+                        log.AddText($"Error accessing certificate: {ex.Message}", true, "GetEncryptionKey")
+                        cacheKeyCypher = String.Empty
+                        ' Both values are cleared so a key that was never protected is
+                        ' neither saved nor returned.
+                        newKey = string.Empty
+                        Log.AddText("Key cleanup done", true, "GetEncryptionKey")
+                    End Try
                 End Using
 
                 log.AddText($"cacheKeyCypher: {cacheKeyCypher}", true, "GetEncryptionKey")
-                ' When a trusted root certificate is configured, the branch above only loads
-                ' the chain and never encrypts. cacheKeyCypher then stays empty, nothing is
-                ' stored, and the fresh newKey is returned for this process only.
                 If Not String.IsNullOrEmpty(cacheKeyCypher) Then
                     Try
                         Log.AddText("Saving CacheKeyCypher", true, "GetEncryptionKey")
@@ -675,28 +672,26 @@ Public Class Common
                 If Not String.IsNullOrEmpty(cacheKeyCypher) Then
                     ' decrypt cacheKeyCypher
                     Using ac As New AsymmetricCrypto
-                        ' With a trusted root certificate configured, nothing is decrypted
-                        ' here and decryptedKey stays empty.
-                        If string.IsNullOrEmpty(globalSettings.FenrirexServerTrustedRootCertificate) Then
-                            Try
+                        Try
+                            If string.IsNullOrEmpty(globalSettings.FenrirexServerTrustedRootCertificate) Then
                                 LoadCertFromFriendlyName(ac)
-                                Log.AddText("Reload Certificate From Store", true, "GetEncryptionKey")
-                                ac.ReloadCertificateFromStore()
-                                Log.AddText("Decrypting CacheKey", true, "GetEncryptionKey")
-                                decryptedKey = ac.DecryptString(cacheKeyCypher)
-                            Catch ex As Exception
-                                log.AddText($"Error Decrypting CacheKey: {ex.Message}", true, "GetEncryptionKey")
-                                log.AddText("Invalid CacheKey deleted", true, "GetEncryptionKey")
-                                ' A cypher that cannot be decrypted is removed so the next
-                                ' pass treats the key as missing instead of failing on it
-                                ' again.
-                                fenrirexSettings.DeleteValue("CacheKeyCypher")
-                                recreateDatabasesRequired = true
-                            End Try
-                        Else
-                            log.AddText("Online Vault Trusted Root Certificate IS specified", true, "GetEncryptionKey")
-                            ac.FromBase64RootCertChain(globalSettings.FenrirexServerTrustedRootCertificate)
-                        End If
+                            Else
+                                log.AddText("Online Vault Trusted Root Certificate IS specified", true, "GetEncryptionKey")
+                                ac.FromBase64RootCertChain(globalSettings.FenrirexServerTrustedRootCertificate)
+                            End If
+                            Log.AddText("Reload Certificate From Store", true, "GetEncryptionKey")
+                            ac.ReloadCertificateFromStore()
+                            Log.AddText("Decrypting CacheKey", true, "GetEncryptionKey")
+                            decryptedKey = ac.DecryptString(cacheKeyCypher)
+                        Catch ex As Exception
+                            log.AddText($"Error Decrypting CacheKey: {ex.Message}", true, "GetEncryptionKey")
+                            log.AddText("Invalid CacheKey deleted", true, "GetEncryptionKey")
+                            ' A cypher that cannot be decrypted is removed so the next
+                            ' pass treats the key as missing instead of failing on it
+                            ' again.
+                            fenrirexSettings.DeleteValue("CacheKeyCypher")
+                            recreateDatabasesRequired = true
+                        End Try
                     End Using
                 End If
             Else
